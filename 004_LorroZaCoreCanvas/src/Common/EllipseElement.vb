@@ -1,0 +1,23 @@
+Imports System.Runtime.Serialization
+
+Namespace Common
+
+    ''' <summary>
+    ''' Has no data members of its own and is reported as not creatable.
+    ''' </summary>
+    <ElementName(GetType(ElementNames))>
+    <DataContract(Namespace:=CanvasElement.CanvasNS)>
+    Public NotInheritable Class EllipseElement : Inherits Element
+
+#Region " METHODS "
+
+        Public Overrides ReadOnly Property IsCreatable As Boolean
+            Get
+                Return False
+            End Get
+        End Property
+
+#End Region
+
+    End Class
+End Namespace

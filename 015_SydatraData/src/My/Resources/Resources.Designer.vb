@@ -1,0 +1,86 @@
+Option Strict On
+Option Explicit On
+
+Imports System
+
+Namespace My.Resources
+    
+    '''<summary>
+    '''  A strongly-typed resource class, for looking up localized strings, etc.
+    '''</summary>
+    <Global.System.CodeDom.Compiler.GeneratedCodeAttribute("System.Resources.Tools.StronglyTypedResourceBuilder", "4.0.0.0"),  _
+     Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+     Global.System.Runtime.CompilerServices.CompilerGeneratedAttribute(),  _
+     Global.Microsoft.VisualBasic.HideModuleNameAttribute()>  _
+    Friend Module Resources
+        
+        Private resourceMan As Global.System.Resources.ResourceManager
+        
+        Private resourceCulture As Global.System.Globalization.CultureInfo
+        
+        '''<summary>
+        '''  Returns the cached ResourceManager instance used by this class.
+        '''</summary>
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Friend ReadOnly Property ResourceManager() As Global.System.Resources.ResourceManager
+            Get
+                If Object.ReferenceEquals(resourceMan, Nothing) Then
+                    Dim temp As Global.System.Resources.ResourceManager = New Global.System.Resources.ResourceManager("Sydatra.Data.Resources", GetType(Resources).Assembly)
+                    resourceMan = temp
+                End If
+                Return resourceMan
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Overrides the current thread's CurrentUICulture property for all
+        '''  resource lookups using this strongly typed resource class.
+        '''</summary>
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Friend Property Culture() As Global.System.Globalization.CultureInfo
+            Get
+                Return resourceCulture
+            End Get
+            Set
+                resourceCulture = value
+            End Set
+        End Property
+        
+        '''<summary>
+        '''  Looks up a localized string similar to Audit logging failed. 
+        '''
+        '''System Status: Indeterminate..
+        '''</summary>
+        Friend ReadOnly Property AUDIT_FAILED() As String
+            Get
+                Return ResourceManager.GetString("AUDIT_FAILED", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Looks up a localized string similar to Audit logging failed. 
+        '''
+        '''System Status: Indeterminate.
+        '''Reason: Database not found.
+        '''Action: Verify the database properties and ensure the database exists..
+        '''</summary>
+        Friend ReadOnly Property AUDIT_DB_NOT_FOUND() As String
+            Get
+                Return ResourceManager.GetString("AUDIT_DB_NOT_FOUND", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Looks up a localized string similar to Audit logging failed. 
+        '''
+        '''System Status: Indeterminate.
+        '''Reason: Stored procedure not found.
+        '''Action: Restore the stored procedure or sync the database..
+        '''</summary>
+        Friend ReadOnly Property AUDIT_SP_NOT_FOUND() As String
+            Get
+                Return ResourceManager.GetString("AUDIT_SP_NOT_FOUND", resourceCulture)
+            End Get
+        End Property
+    End Module
+End Namespace

@@ -1,0 +1,12 @@
+Namespace Licensing
+    ''' <summary>
+    ''' Active is listed first, so an unset LicenseStatus has value 0 and reads as Active.
+    ''' </summary>
+    Public Enum LicenseStatus
+        Active
+        Expired
+        Invalid
+        Missing
+    End Enum
+
+End Namespace

@@ -1,0 +1,31 @@
+Imports Sydatra.Rules.Internals
+
+Namespace Library
+	Friend NotInheritable Class HasDefinedFunc
+		Inherits BooleanTerm
+
+		Friend NotInheritable Class Factory
+			Inherits TermFactory
+
+			Friend Sub New()
+				MyBase.New("has-defined-func", 0, 0)
+			End Sub
+
+			Public Overrides Function Create(node As TreeNode) As Term
+				Return New HasDefinedFunc(node)
+			End Function
+		End Class
+
+		Private Sub New(node As TreeNode)
+			MyBase.New(node)
+		End Sub
+
+		''' <summary>
+		''' The answer comes from ctx.Functions for this node and can change as definitions are
+		''' added or removed.
+		''' </summary>
+		Protected Overrides Function GetBooleanValue(ctx As Context) As Boolean?
+			Return ctx.Functions.HasDefined(Node)
+		End Function
+	End Class
+End Namespace

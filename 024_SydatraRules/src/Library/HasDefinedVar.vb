@@ -1,0 +1,31 @@
+Imports Sydatra.Rules.Internals
+
+Namespace Library
+	Friend NotInheritable Class HasDefinedVar
+		Inherits BooleanTerm
+
+		Friend NotInheritable Class Factory
+			Inherits TermFactory
+
+			Friend Sub New()
+				MyBase.New("has-defined-var", 0, 0)
+			End Sub
+
+			Public Overrides Function Create(node As TreeNode) As Term
+				Return New HasDefinedVar(node)
+			End Function
+		End Class
+
+		Private Sub New(node As TreeNode)
+			MyBase.New(node)
+		End Sub
+
+		''' <summary>
+		''' The answer comes from ctx.Variables for this node and can change as definitions are
+		''' added or removed.
+		''' </summary>
+		Protected Overrides Function GetBooleanValue(ctx As Context) As Boolean?
+			Return ctx.Variables.HasDefined(Node)
+		End Function
+	End Class
+End Namespace

@@ -1,0 +1,45 @@
+Imports Sydatra.Rules.Internals
+
+Namespace Terms
+
+    Friend NotInheritable Class HasAlerts
+        Inherits BooleanTerm
+
+#Region "Constructors"
+
+        Private Sub New(node As TreeNode)
+            MyBase.New(node)
+        End Sub
+
+#End Region
+
+#Region "Term Members"
+
+        ''' <summary>
+        ''' Read from the context on every evaluation, so alerts raised earlier in the same run are
+        ''' seen. The term takes no sub-terms.
+        ''' </summary>
+        Public Overrides Function GetBoolean(ctx As Context) As Boolean?
+            Return (ctx.HasAlerts)
+        End Function
+
+#End Region
+
+#Region "Term Factory"
+
+        Friend NotInheritable Class Factory
+            Inherits TermFactory
+
+            Friend Sub New()
+                MyBase.New("has-alerts", 0, 0)
+            End Sub
+
+            Public Overrides Function Create(node As TreeNode) As Term
+                Return New HasAlerts(node)
+            End Function
+        End Class
+
+#End Region
+    End Class
+
+End Namespace

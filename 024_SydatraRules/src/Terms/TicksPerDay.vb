@@ -1,0 +1,29 @@
+Imports Sydatra.Rules.Internals
+
+Namespace Terms
+''' <summary>
+''' The number of ticks in one day.
+''' </summary>
+Friend NotInheritable Class TicksPerDay : Inherits LongTerm
+
+    Private Sub New(node As TreeNode)
+        MyBase.New(node)
+    End Sub
+
+    Public Overrides Function GetLong(ctx As Context) As Long?
+        ' A tick is 100 nanoseconds, so this is 864,000,000,000; the context is not used and the
+        ' value is never empty.
+        Return TimeSpan.TicksPerDay
+    End Function
+
+    Friend NotInheritable Class Factory : Inherits TermFactory
+        Friend Sub New()
+            MyBase.New("ticks-per-day", 0, 0)
+        End Sub
+        Public Overrides Function Create(node As TreeNode) As Term
+            Return New TicksPerDay(node)
+        End Function
+    End Class
+
+End Class
+End Namespace

@@ -1,0 +1,44 @@
+Imports Sydatra.Rules.Internals
+
+Namespace Terms
+
+    Friend NotInheritable Class ToLong
+        Inherits LongTerm
+
+#Region "Constructors"
+
+        Private Sub New(node As TreeNode)
+            MyBase.New(node)
+        End Sub
+
+#End Region
+
+#Region "Term Members"
+
+        Public Overrides Function GetLong(ctx As Context) As Long?
+            ' There is no conversion logic here. The sub-term's own GetLong does the work, and a
+            ' NULL result passes through unchanged.
+            Return Me.Node.SubTerms(0).GetLong(ctx)
+        End Function
+
+#End Region
+
+#Region "Factory"
+
+        Friend NotInheritable Class Factory
+            Inherits TermFactory
+
+            Friend Sub New()
+                MyBase.New(New String() {"clng", "to-long"}, 1, 1)
+            End Sub
+
+            Public Overrides Function Create(node As TreeNode) As Term
+                Return New ToLong(node)
+            End Function
+        End Class
+
+#End Region
+
+    End Class
+
+End Namespace

@@ -1,0 +1,60 @@
+Imports System.Web
+Imports LorroZa.Web.Utilities
+Imports LorroZa.Web.Extensions
+Imports System.ComponentModel
+Imports LorroZa.Web
+Imports LorroZa.Web.Resources
+
+Namespace Binders
+    Public Class ModelBinderV5 : Inherits System.Web.Mvc.DefaultModelBinder
+
+#Region " Overides "
+
+        Protected Overrides Function GetModelProperties(ByVal controllerContext As System.Web.Mvc.ControllerContext, ByVal bindingContext As System.Web.Mvc.ModelBindingContext) As System.ComponentModel.PropertyDescriptorCollection
+            'Add the object to the graph so the ModelState can access it during validation.
+            LorroZa.Web.ObjectGraphContext.Add(bindingContext.ModelName, bindingContext.Model)
+            Return MyBase.GetModelProperties(controllerContext, bindingContext)
+        End Function
+
+        Public Overrides Function BindModel(ByVal controllerContext As System.Web.Mvc.ControllerContext, ByVal bindingContext As System.Web.Mvc.ModelBindingContext) As Object
+            Dim model As Object = Nothing
+            Try
+                If JsonBinderUtil.IsModelJsonEncoded(bindingContext) Then
+                    model = JsonBinderUtil.DecodeJson(bindingContext)
+                Else
+                    model = MyBase.BindModel(controllerContext, bindingContext)
+                End If
+            Catch e As Global.System.Web.HttpRequestValidationException
+                model = bindingContext.ValueProvider.GetValidatedValue(bindingContext.ModelName, False).AttemptedValue
+                BinderUtil.AddErrorToModelState(bindingContext, LorroZa_Web.HTTP_REQUEST_VALIDATION_ERR_MSG)
+            End Try
+            Return model
+        End Function
+
+        Protected Overrides Sub OnModelUpdated(ByVal controllerContext As System.Web.Mvc.ControllerContext, ByVal bindingContext As System.Web.Mvc.ModelBindingContext)
+            MyBase.OnModelUpdated(controllerContext, bindingContext)
+            ProcessBusinessRuleValidator(bindingContext.Model, bindingContext)
+        End Sub
+
+        Protected Overrides Function OnPropertyValidating(ByVal controllerContext As System.Web.Mvc.ControllerContext, ByVal bindingContext As System.Web.Mvc.ModelBindingContext, ByVal propertyDescriptor As System.ComponentModel.PropertyDescriptor, ByVal value As Object) As Boolean
+            JsonBinderUtil.ValidateRequest(controllerContext, bindingContext, propertyDescriptor, value)
+            Return MyBase.OnPropertyValidating(controllerContext, bindingContext, propertyDescriptor, value)
+        End Function
+
+        Protected Sub ProcessBusinessRuleValidator(ByVal model As Object, ByVal bindingContext As System.Web.Mvc.ModelBindingContext)
+            If TypeOf model Is LorroZa.Web.IRuleValidator Then
+                If HttpContext.Current.Request.QueryString("NoValidate") Is Nothing Then
+                    model.Validate()
+                End If
+                'Add model errors to model state.
+                For Each v As ValidationViolation In RuleViolationManager.ValidationViolations
+                    v.AddToModelState(bindingContext.ModelState)
+                Next
+            End If
+        End Sub
+
+#End Region
+
+    End Class
+
+End Namespace

@@ -1,0 +1,65 @@
+Imports System.Runtime.Serialization
+
+Namespace Canvas
+
+  ''' <summary>
+  ''' Represents a nullable property.
+  ''' </summary>
+  <DataContract([Namespace]:="http://schemas.garvira.com/v6.0.0/canvas")> _
+  Public NotInheritable Class IntegerProperty
+
+    <DataMember(Order:=1, EmitDefaultValue:=False)> Public Property Text As String
+    <DataMember(Order:=2, EmitDefaultValue:=False)> Public Property Value As Nullable(Of Int32)
+
+    Public ReadOnly Property HasValue As Boolean
+      Get
+        Return Me.Value.HasValue
+      End Get
+    End Property
+
+    Public Sub Load(ctx As ICanvasContext, e As Element, prefix As String)
+
+      ' Non-blank Text takes precedence; Value is cleared first, so a tag error or a blank result
+      ' leaves it null.
+      If Not String.IsNullOrWhiteSpace(Me.Text) Then
+        'set default
+        Me.Value = Nothing
+
+        'apply tags
+        Dim temp As String = Nothing
+        If Not ctx.ReplaceTags(Me.Text, temp) Then
+          e.AddError(String.Format("{0}: Text contains Data Tag errors.", prefix))
+          Return
+        End If
+
+        'validate
+        If Not String.IsNullOrWhiteSpace(temp) Then
+          Dim i As Int32 = 0
+          ' Only whole numbers in Int32 range parse; "1.5" or "3000000000" adds an error and
+          ' leaves Value null.
+          If Int32.TryParse(temp, i) Then
+            Me.Value = i
+          Else
+            e.AddError(String.Format("{0}: Failed to convert Text to an integer.", prefix))
+          End If
+        End If
+      End If
+
+    End Sub
+
+    ''' <summary>
+    ''' Text is hashed in preference to Value, matching the precedence Load applies.
+    ''' </summary>
+    Public Sub HashProperty(hash As Sydatra.Core.Security.IncrementalHash)
+
+      If Not String.IsNullOrWhiteSpace(Me.Text) Then
+        hash.Apply(Me.Text)
+      Else
+        hash.Apply(Me.Value)
+      End If
+
+    End Sub
+
+  End Class
+
+End Namespace

@@ -1,0 +1,26 @@
+Imports System.Runtime.Serialization
+
+Namespace Licensing
+
+	''' <summary>
+	''' Changing this namespace or a member name changes the serialized contract seen by peers.
+	''' </summary>
+	<DataContract([Namespace]:="http://schemas.garvira.com/v5.3.0/services")> _
+	Public NotInheritable Class ProductLicense
+
+#Region "Public Properties"
+
+		<DataMember()>
+		Public Property ProductID As Guid
+
+		<DataMember()>
+		Public Property ProductName As String
+
+		<DataMember()>
+		Public Property LicenseXML As String
+
+#End Region
+
+	End Class
+
+End Namespace

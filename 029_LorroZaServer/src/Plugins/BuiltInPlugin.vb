@@ -1,0 +1,19 @@
+Imports LorroZa.Core.Plugins
+
+Namespace Plugins
+
+    ''' <summary>
+    ''' Represents the built-in plugin.
+    ''' </summary>
+    Friend NotInheritable Class BuiltInPlugin : Inherits PluginBase
+
+        Friend Sub New()
+            ' Identifier "builtin".
+            MyBase.New("builtin", "Built-In", "Built-In platform actions.")
+            ' Set in the constructor, so every instance starts enabled.
+            IsEnabled = True
+        End Sub
+
+    End Class
+
+End Namespace

@@ -1,0 +1,83 @@
+Imports System.Web.Mvc
+Imports LorroZa.Web.UI.FeatureSets
+Imports LorroZa.Services.Security
+Imports Sydatra.Services
+
+Namespace Security
+    ''' <summary>
+    ''' Moves the password policy between the password service and a PasswordPolicyUIO for the
+    ''' feature to edit.
+    ''' </summary>
+    Public Class PasswordPolicyArbiter
+        Inherits Arbiter
+
+        Private _passwordService As IPasswordService = New PasswordServiceClient()
+
+        ' Properties
+        Public Property ID As String = Nothing
+
+        Public Sub New()
+            ' Short type name only; the namespace is not part of it.
+            MyBase.TargetType = GetType(PasswordPolicyUIO).Name
+        End Sub
+
+        ' Load/Save Methods
+        Public Overrides Sub Load()
+            MyBase.Load()
+            Dim settingsDTO As PasswordPolicyDTO = Nothing
+            Dim playlistUIO As New PasswordPolicyUIO()
+
+            settingsDTO = GetSettings()
+
+            playlistUIO.MinDigits = settingsDTO.MinDigits
+            playlistUIO.MinLength = settingsDTO.MinLength
+            playlistUIO.MinLower = settingsDTO.MinLower
+            playlistUIO.MinSpecial = settingsDTO.MinSpecial
+            playlistUIO.MinUpper = settingsDTO.MinUpper
+
+            MyBase.InnerTarget = playlistUIO
+        End Sub
+
+        Public Overrides Sub Commit()
+            MyBase.Commit()
+            ' Re-reads the stored policy so any DTO values the UIO does not carry keep their
+            ' stored values.
+            Dim settingsDTO As PasswordPolicyDTO = GetSettings()
+            Dim playlistUIO As PasswordPolicyUIO = TryCast(MyBase.InnerTarget, PasswordPolicyUIO)
+
+            ' If loading failed, nothing is saved and no error is raised.
+            If settingsDTO IsNot Nothing Then
+                settingsDTO.MinDigits = playlistUIO.MinDigits
+                settingsDTO.MinLength = playlistUIO.MinLength
+                settingsDTO.MinLower = playlistUIO.MinLower
+                settingsDTO.MinSpecial = playlistUIO.MinSpecial
+                settingsDTO.MinUpper = playlistUIO.MinUpper
+
+                SaveSettings(settingsDTO)
+            End If
+        End Sub
+
+        Private Function GetSettings() As PasswordPolicyDTO
+            Dim result As PasswordPolicyDTO = Nothing
+            Dim response As ServiceResponse(Of PasswordPolicyDTO) = _passwordService.LoadPasswordPolicy()
+
+            ' On a service error this returns Nothing rather than a partial DTO.
+            If Not response.HasError Then
+                result = response.Data
+            End If
+
+            Return result
+        End Function
+
+        Private Sub SaveSettings(ByVal dto As PasswordPolicyDTO)
+            Dim response As ServiceResponse = _passwordService.SavePasswordPolicy(dto)
+
+            If response.HasError Then
+                ' Save errors go to RuleViolationManager.Throw rather than being dropped.
+                RuleViolationManager.Throw(response.Error)
+            End If
+        End Sub
+
+    End Class
+
+End Namespace

@@ -1,0 +1,5 @@
+Imports LorroZa.Web.UI.FeatureSets.ResourceResolvers
+
+Namespace Attributes.Config
+
+End Namespace
