@@ -20,7 +20,7 @@ Namespace Jobs
     ''' </summary>
     Public Sub New(id As Guid, srcName As String, validateOnly As Boolean)
       Me.Id = id
-      Me.CreatedBy = UserInfo.GetCurrentUserName
+      Me.CreatedBy = CurrentUser.GetName()
       Me.DateCreated = Date.Now
       Me.IsValidateOnly = validateOnly
       Me.JobStatus = JobStatus.Running

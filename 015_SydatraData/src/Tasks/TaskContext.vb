@@ -1,3 +1,5 @@
+Namespace Global.Sydatra.Core
+
 Public NotInheritable Class TaskContext
     Implements IDisposable
 
@@ -63,3 +65,5 @@ Public NotInheritable Class TaskContext
     End Sub
 
 End Class
+
+End Namespace

@@ -1,6 +1,6 @@
 Imports System.Threading
 Imports Sydatra.Core.Security
-Namespace Internals
+Namespace Global.Sydatra.Core.Internals
 
     ''' <summary>
     ''' Entry point for running work off the calling thread. Every path captures the caller's user
@@ -54,7 +54,7 @@ Namespace Internals
             Private ReadOnly Task As ThreadStart
 
             Private Sub New(task As ThreadStart)
-                MyBase.New(UserInfo.GetCurrentUserName)
+                MyBase.New(CurrentUser.GetName())
                 Me.Task = task
             End Sub
 
@@ -89,7 +89,7 @@ Namespace Internals
             Private ReadOnly State As Object
 
             Private Sub New(task As WaitCallback, State As Object)
-                MyBase.New(UserInfo.GetCurrentUserName)
+                MyBase.New(CurrentUser.GetName())
                 Me.Task = task
                 Me.State = State
             End Sub
@@ -146,7 +146,7 @@ Namespace Internals
             Private ReadOnly Lock As New Object
 
             Private Sub New(task As TimerCallback, state As Object, period As TimeSpan)
-                MyBase.New(UserInfo.GetCurrentUserName)
+                MyBase.New(CurrentUser.GetName())
                 Me.Task = task
                 Me.State = state
                 Me.Period = period

@@ -7,7 +7,7 @@ Imports Sydatra.Core.Tasks
 Imports Sydatra.Services
 Imports System.Collections.Generic
 
-Namespace Mail
+Namespace Global.Sydatra.Core.Mail
 ''' <summary>
 ''' Builds and sends one message from the settings and this instance's properties, with a new SMTP
 ''' client for each send.
