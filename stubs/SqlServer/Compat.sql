@@ -1,0 +1,56 @@
+-- Part of the SQL Server stand-in (stubs/SqlServer): the few things SQL Server code takes for granted that
+-- PostgreSQL lacks. The stand-in installs them into template1 and postgres when it starts, so every database
+-- created through it has them.
+
+-- bit columns are boolean here; SQL Server code writes and compares them as 1 and 0.
+UPDATE pg_cast SET castcontext = 'a' WHERE castsource = 'integer'::regtype AND casttarget = 'boolean'::regtype;
+CREATE OR REPLACE FUNCTION tds_bool_eq_int(boolean, integer) RETURNS boolean LANGUAGE sql IMMUTABLE AS 'SELECT $1 = ($2 <> 0)';
+CREATE OR REPLACE FUNCTION tds_bool_ne_int(boolean, integer) RETURNS boolean LANGUAGE sql IMMUTABLE AS 'SELECT $1 <> ($2 <> 0)';
+DO $$ BEGIN
+  IF NOT EXISTS (SELECT 1 FROM pg_operator WHERE oprname = '=' AND oprleft = 'boolean'::regtype AND oprright = 'integer'::regtype) THEN
+    CREATE OPERATOR = (LEFTARG = boolean, RIGHTARG = integer, FUNCTION = tds_bool_eq_int);
+    CREATE OPERATOR <> (LEFTARG = boolean, RIGHTARG = integer, FUNCTION = tds_bool_ne_int);
+  END IF;
+END $$;
+
+-- master's list of databases, as the install tool asks for it. Names compare as in SQL Server, whatever their
+-- case (citext; the stand-in puts sys on the search path).
+CREATE SCHEMA IF NOT EXISTS sys;
+CREATE EXTENSION IF NOT EXISTS citext SCHEMA sys;
+DROP VIEW IF EXISTS sys.databases;
+CREATE VIEW sys.databases AS SELECT datname::sys.citext AS name FROM pg_database;
+
+-- T-SQL functions that the program's own SQL calls.
+CREATE OR REPLACE FUNCTION serverproperty(name text) RETURNS text LANGUAGE sql STABLE
+  AS $$ SELECT CASE lower(name) WHEN 'machinename' THEN 'localhost' WHEN 'servername' THEN 'localhost' END $$;
+CREATE OR REPLACE FUNCTION datepart(part text, d timestamp) RETURNS int LANGUAGE sql IMMUTABLE AS $$ SELECT date_part(part, d)::int $$;
+CREATE OR REPLACE FUNCTION datediff(part text, a timestamp, b timestamp) RETURNS int LANGUAGE sql IMMUTABLE
+  AS $$ SELECT CASE lower(part) WHEN 'day' THEN b::date - a::date END $$;
+
+-- A byte of a bit mask (SUBSTRING(mask, i, 1) & m) tested as in SQL Server.
+CREATE OR REPLACE FUNCTION tds_byte_and(bytea, integer) RETURNS integer LANGUAGE sql IMMUTABLE
+  AS 'SELECT CASE WHEN length($1) = 0 THEN 0 ELSE get_byte($1, 0) & $2 END';
+DO $$ BEGIN
+  IF NOT EXISTS (SELECT 1 FROM pg_operator WHERE oprname = '&' AND oprleft = 'bytea'::regtype) THEN
+    CREATE OPERATOR & (LEFTARG = bytea, RIGHTARG = integer, FUNCTION = tds_byte_and);
+  END IF;
+END $$;
+
+-- The install tool's questions about the catalogue and its rights (the stand-in's user may do everything).
+CREATE OR REPLACE VIEW sys.objects AS
+  SELECT c.oid::int AS object_id, c.relname::sys.citext AS name, CASE c.relkind WHEN 'v' THEN 'V' ELSE 'U' END AS type
+  FROM pg_class c WHERE c.relnamespace = 'public'::regnamespace AND c.relkind IN ('r', 'v', 'p')
+  UNION ALL
+  SELECT p.oid::int, p.proname::sys.citext, CASE WHEN p.prorettype = 'void'::regtype THEN 'P' ELSE 'FN' END
+  FROM pg_proc p WHERE p.pronamespace = 'public'::regnamespace;
+CREATE OR REPLACE FUNCTION object_id(text) RETURNS int LANGUAGE sql STABLE
+  AS $$ SELECT o.object_id FROM sys.objects o WHERE o.name::text = regexp_replace(lower($1), '^\[?dbo\]?\.|[\[\]]', '', 'g') LIMIT 1 $$;
+CREATE OR REPLACE VIEW sys.information_schema_tables AS
+  SELECT CASE table_schema WHEN 'public' THEN 'dbo' ELSE table_schema END::sys.citext AS table_schema,
+         table_name::sys.citext AS table_name, table_type::text AS table_type
+  FROM information_schema.tables WHERE table_schema NOT IN ('pg_catalog', 'information_schema', 'sys');
+CREATE OR REPLACE FUNCTION has_perms_by_name(text, text, text) RETURNS int LANGUAGE sql AS 'SELECT 1';
+CREATE OR REPLACE FUNCTION is_rolemember(text) RETURNS int LANGUAGE sql AS 'SELECT 1';
+CREATE OR REPLACE FUNCTION is_srvrolemember(text) RETURNS int LANGUAGE sql AS 'SELECT 1';
+CREATE OR REPLACE FUNCTION has_dbaccess(text) RETURNS int LANGUAGE sql STABLE
+  AS $$ SELECT CASE WHEN EXISTS (SELECT 1 FROM pg_database WHERE datname = lower($1)) THEN 1 END $$;
