@@ -8,6 +8,6 @@ Public Interface ILog
 
     Sub TraceFormat(format As String, ParamArray args As Object())
 
-    Sub WarnFormat(ex As Exception, format As String, ParamArray args As Object())
+    Overloads Sub WarnFormat(ex As Exception, format As String, ParamArray args As Object())
 
 End Interface

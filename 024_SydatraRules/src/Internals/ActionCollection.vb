@@ -12,7 +12,7 @@ Namespace Internals
         Friend Sub New()
         End Sub
 
-        Default Public ReadOnly Property Item(keyword As String) As IEnumerable(Of Action)
+        Default Public Overloads ReadOnly Property Item(keyword As String) As IEnumerable(Of Action)
             Get
                 Return GetActions(keyword)
             End Get
@@ -20,7 +20,7 @@ Namespace Internals
 
         ' >>>>>>>>>>>>>>>>>>>>>>
 
-        Default Public ReadOnly Property Item(keywords() As String) As IEnumerable(Of Action)
+        Default Public Overloads ReadOnly Property Item(keywords() As String) As IEnumerable(Of Action)
             Get
                 Return GetActions(keywords)
             End Get

@@ -323,7 +323,7 @@ Friend NotInheritable Class Compiler
       ' Line info is kept so errors built from elements can report their line.
       Return XElement.Parse(source.Content, LoadOptions.SetLineInfo)
     Catch ex As XmlException
-      Throw New RuleException(ex, source.Name, ex.LineNumber, ex.Message)
+      Throw New RuleException(ex, source.ID, source.Name, ex.LineNumber, ex.Message)
     Catch ex As Exception
       Throw New RuleException(ex, My.Resources.ERR_FAILED_TO_PARSE_RULES)
     End Try

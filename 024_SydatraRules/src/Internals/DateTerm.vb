@@ -47,7 +47,7 @@ Public MustInherit Class DateTerm
   ''' <summary>
   ''' Assign a value to another term
   ''' </summary>
-  Public Overridable Sub AssignTo(ctx As Internals.Context, that As Term) Implements Term.AssignTo
+  Public Overridable Sub AssignTo(ctx As Context, that As Term) Implements Term.AssignTo
     Throw New RuleException(Me.Node, My.Resources.ERR_TERM_NOT_ASSIGNABLE, Me.Keyword)
   End Sub
 
@@ -55,7 +55,7 @@ Public MustInherit Class DateTerm
   ''' Compare one term to another, and return -1 if this term is smaller than that, 
   ''' zero if they are equal, and +1 if this term is bigger than that
   ''' </summary>
-  Public Overridable Function CompareTo(ctx As Internals.Context, that As Internals.Term,
+  Public Overridable Function CompareTo(ctx As Context, that As Internals.Term,
                                         ignoreCase As Boolean) As Integer? Implements Term.CompareTo
 
     ' If either side has no value, the result is Nothing rather than an ordering. The other term
@@ -74,21 +74,21 @@ Public MustInherit Class DateTerm
   ''' The common DataType that represents the value 
   ''' (which may have something different than the expression type)
   ''' </summary>
-  Public Function GetDataType(ctx As Internals.Context) As DataType Implements Term.GetDataType
+  Public Function GetDataType(ctx As Context) As DataType Implements Term.GetDataType
     Return DataType.Date
   End Function
 
   ''' <summary>
   ''' Returns the current value of the expression as a Boolean
   ''' </summary>
-  Public Function GetBoolean(ctx As Internals.Context) As Boolean? Implements Term.GetBoolean
+  Public Function GetBoolean(ctx As Context) As Boolean? Implements Term.GetBoolean
     Throw New RuleException(Me.Node, My.Resources.ERR_CONVERT_DATE_TO_BOOL, Me.Keyword)
   End Function
 
   ''' <summary>
   ''' Returns the current DateTime value of the expression
   ''' </summary>
-  Public Function GetDate(ctx As Internals.Context) As Date? Implements Term.GetDate
+  Public Function GetDate(ctx As Context) As Date? Implements Term.GetDate
     ' A RuleException passes through unchanged and keeps the node it was raised for. Any other
     ' exception is wrapped with this node, and its message becomes "keyword: message".
     Try
@@ -103,7 +103,7 @@ Public MustInherit Class DateTerm
   ''' <summary>
   ''' Returns the current value of the expression as a Decimal
   ''' </summary>
-  Public Function GetDecimal(ctx As Internals.Context) As Decimal? Implements Term.GetDecimal
+  Public Function GetDecimal(ctx As Context) As Decimal? Implements Term.GetDecimal
     Dim d = GetDate(ctx)
     If d Is Nothing Then Return Nothing
     ' Ticks count 100-nanosecond intervals from Date.MinValue, so one day after the minimum is
@@ -114,14 +114,14 @@ Public MustInherit Class DateTerm
   ''' <summary>
   ''' Returns the current value of the expression as an Integer
   ''' </summary>
-  Public Function GetInteger(ctx As Internals.Context) As Integer? Implements Term.GetInteger
+  Public Function GetInteger(ctx As Context) As Integer? Implements Term.GetInteger
     Throw New RuleException(Me.Node, My.Resources.ERR_CONVERT_DATE_TO_INT32, Me.Keyword)
   End Function
 
   ''' <summary>
   ''' Returns the current value of the expression as a Long Integer
   ''' </summary>
-  Public Function GetLong(ctx As Internals.Context) As Long? Implements Term.GetLong
+  Public Function GetLong(ctx As Context) As Long? Implements Term.GetLong
     Dim d = GetDate(ctx)
     If d Is Nothing Then Return Nothing
     Return d.Value.Ticks
@@ -130,7 +130,7 @@ Public MustInherit Class DateTerm
   ''' <summary>
   ''' Returns the current value of the expression as a String
   ''' </summary>
-  Public Function GetString(ctx As Internals.Context) As String Implements Term.GetString
+  Public Function GetString(ctx As Context) As String Implements Term.GetString
     Dim d = GetDate(ctx)
     If d Is Nothing Then Return Nothing
     ' The text follows the current culture, so reading it back under another culture may fail or
@@ -141,7 +141,7 @@ Public MustInherit Class DateTerm
   ''' <summary>
   ''' Return the raw value
   ''' </summary>
-  Public Function GetValue(ctx As Internals.Context) As Object Implements Term.GetValue
+  Public Function GetValue(ctx As Context) As Object Implements Term.GetValue
     Dim d = GetDate(ctx)
     If d Is Nothing Then Return Nothing
     Return d.Value
@@ -150,7 +150,7 @@ Public MustInherit Class DateTerm
   ''' <summary>
   ''' Returns True if the expression has a value
   ''' </summary>
-  Public Function HasValue(ctx As Internals.Context) As Boolean Implements Term.HasValue
+  Public Function HasValue(ctx As Context) As Boolean Implements Term.HasValue
     ' This evaluates the term fully, so any evaluation error propagates instead of yielding False.
     Return GetDate(ctx).HasValue
   End Function

@@ -50,7 +50,7 @@ Public MustInherit Class DecimalTerm
   ''' <summary>
   ''' Assign a value to another term
   ''' </summary>
-  Public Overridable Sub AssignTo(ctx As Internals.Context, that As Term) Implements Term.AssignTo
+  Public Overridable Sub AssignTo(ctx As Context, that As Term) Implements Term.AssignTo
     Throw New RuleException(Me.Node, My.Resources.ERR_TERM_NOT_ASSIGNABLE, Me.Keyword)
   End Sub
 
@@ -58,7 +58,7 @@ Public MustInherit Class DecimalTerm
   ''' Compare one term to another, and return -1 if this term is smaller than that, 
   ''' zero if they are equal, and +1 if this term is bigger than that
   ''' </summary>
-  Public Overridable Function CompareTo(ctx As Internals.Context, that As Internals.Term,
+  Public Overridable Function CompareTo(ctx As Context, that As Internals.Term,
                                         ignoreCase As Boolean) As Integer? Implements Term.CompareTo
 
     ' The other term is read through its own GetDecimal, so a date is compared by its ticks and a
@@ -77,14 +77,14 @@ Public MustInherit Class DecimalTerm
   ''' The common DataType that represents the value 
   ''' (which may have something different than the expression type)
   ''' </summary>
-  Public Function GetDataType(ctx As Internals.Context) As DataType Implements Term.GetDataType
+  Public Function GetDataType(ctx As Context) As DataType Implements Term.GetDataType
     Return DataType.Decimal
   End Function
 
   ''' <summary>
   ''' Returns the current value of the expression as a Boolean
   ''' </summary>
-  Public Function GetBoolean(ctx As Internals.Context) As Boolean? Implements Term.GetBoolean
+  Public Function GetBoolean(ctx As Context) As Boolean? Implements Term.GetBoolean
     Dim i = GetDecimal(ctx)
     If i Is Nothing Then Return Nothing
     ' Any nonzero value is True, including 0.1 and -3.
@@ -94,7 +94,7 @@ Public MustInherit Class DecimalTerm
   ''' <summary>
   ''' Returns the current DateTime value of the expression
   ''' </summary>
-  Public Function GetDate(ctx As Internals.Context) As Date? Implements Term.GetDate
+  Public Function GetDate(ctx As Context) As Date? Implements Term.GetDate
     ' This goes through GetLong, so the value is rounded first and then read as ticks. The Date
     ' constructor accepts only ticks from 0 to Date.MaxValue.Ticks.
     Dim i = GetLong(ctx)
@@ -105,7 +105,7 @@ Public MustInherit Class DecimalTerm
   ''' <summary>
   ''' Returns the current value of the expression as a Decimal
   ''' </summary>
-  Public Function GetDecimal(ctx As Internals.Context) As Decimal? Implements Term.GetDecimal
+  Public Function GetDecimal(ctx As Context) As Decimal? Implements Term.GetDecimal
     ' A RuleException passes through unchanged. Any other exception is wrapped with this node and
     ' keyword.
     Try
@@ -120,7 +120,7 @@ Public MustInherit Class DecimalTerm
   ''' <summary>
   ''' Returns the current value of the expression as an Integer
   ''' </summary>
-  Public Function GetInteger(ctx As Internals.Context) As Integer? Implements Term.GetInteger
+  Public Function GetInteger(ctx As Context) As Integer? Implements Term.GetInteger
     Dim d = GetDecimal(ctx)
     If d Is Nothing Then Return Nothing
     Try
@@ -135,7 +135,7 @@ Public MustInherit Class DecimalTerm
   ''' <summary>
   ''' Returns the current value of the expression as a Long Integer
   ''' </summary>
-  Public Function GetLong(ctx As Internals.Context) As Long? Implements Term.GetLong
+  Public Function GetLong(ctx As Context) As Long? Implements Term.GetLong
     Dim d = GetDecimal(ctx)
     If d Is Nothing Then Return Nothing
     Try
@@ -150,7 +150,7 @@ Public MustInherit Class DecimalTerm
   ''' <summary>
   ''' Returns the current value of the expression as a String
   ''' </summary>
-  Public Function GetString(ctx As Internals.Context) As String Implements Term.GetString
+  Public Function GetString(ctx As Context) As String Implements Term.GetString
     Dim d = GetDecimal(ctx)
     If d Is Nothing Then Return Nothing
     Return CStr(d.Value)
@@ -159,7 +159,7 @@ Public MustInherit Class DecimalTerm
   ''' <summary>
   ''' Return the raw value
   ''' </summary>
-  Public Function GetValue(ctx As Internals.Context) As Object Implements Term.GetValue
+  Public Function GetValue(ctx As Context) As Object Implements Term.GetValue
     Dim d = GetDecimal(ctx)
     If d Is Nothing Then Return Nothing
     Return d.Value
@@ -168,7 +168,7 @@ Public MustInherit Class DecimalTerm
   ''' <summary>
   ''' Returns True if the expression has a value
   ''' </summary>
-  Public Function HasValue(ctx As Internals.Context) As Boolean Implements Term.HasValue
+  Public Function HasValue(ctx As Context) As Boolean Implements Term.HasValue
     Return GetDecimal(ctx).HasValue
   End Function
 

@@ -46,7 +46,7 @@ Public MustInherit Class IntegerTerm
   ''' <summary>
   ''' Assign a value to another term
   ''' </summary>
-  Public Overridable Sub AssignTo(ctx As Internals.Context, that As Term) Implements Term.AssignTo
+  Public Overridable Sub AssignTo(ctx As Context, that As Term) Implements Term.AssignTo
     Throw New RuleException(Me.Node, My.Resources.ERR_TERM_NOT_ASSIGNABLE, Me.Keyword)
   End Sub
 
@@ -54,7 +54,7 @@ Public MustInherit Class IntegerTerm
   ''' Compare one term to another, and return -1 if this term is smaller than that, 
   ''' zero if they are equal, and +1 if this term is bigger than that
   ''' </summary>
-  Public Overridable Function CompareTo(ctx As Internals.Context, that As Internals.Term,
+  Public Overridable Function CompareTo(ctx As Context, that As Internals.Term,
                                         ignoreCase As Boolean) As Integer? Implements Term.CompareTo
 
     ' The other term is converted to Int32. A decimal 2.5 rounds to 2 and compares equal to 2, and
@@ -72,14 +72,14 @@ Public MustInherit Class IntegerTerm
   ''' The common DataType that represents the value 
   ''' (which may have something different than the expression type)
   ''' </summary>
-  Public Function GetDataType(ctx As Internals.Context) As DataType Implements Term.GetDataType
+  Public Function GetDataType(ctx As Context) As DataType Implements Term.GetDataType
     Return DataType.Integer
   End Function
 
   ''' <summary>
   ''' Returns the current value of the expression as a Boolean
   ''' </summary>
-  Public Function GetBoolean(ctx As Internals.Context) As Boolean? Implements Term.GetBoolean
+  Public Function GetBoolean(ctx As Context) As Boolean? Implements Term.GetBoolean
     Dim i = GetInteger(ctx)
     If i Is Nothing Then Return Nothing
     ' Any nonzero value is True, so -1 is True.
@@ -89,7 +89,7 @@ Public MustInherit Class IntegerTerm
   ''' <summary>
   ''' Returns the current DateTime value of the expression
   ''' </summary>
-  Public Function GetDate(ctx As Internals.Context) As Date? Implements Term.GetDate
+  Public Function GetDate(ctx As Context) As Date? Implements Term.GetDate
     ' An Integer never converts to a date, unlike LongTerm, which reads its value as ticks.
     Throw New RuleException(Me.Node, My.Resources.ERR_CONVERT_INT32_TO_DATE, Me.Keyword)
   End Function
@@ -97,7 +97,7 @@ Public MustInherit Class IntegerTerm
   ''' <summary>
   ''' Returns the current value of the expression as a Decimal
   ''' </summary>
-  Public Function GetDecimal(ctx As Internals.Context) As Decimal? Implements Term.GetDecimal
+  Public Function GetDecimal(ctx As Context) As Decimal? Implements Term.GetDecimal
     Dim i = GetInteger(ctx)
     If i Is Nothing Then Return Nothing
     ' Widening to Decimal is exact for every Int32.
@@ -107,7 +107,7 @@ Public MustInherit Class IntegerTerm
   ''' <summary>
   ''' Returns the current value of the expression as an Integer
   ''' </summary>
-  Public Function GetInteger(ctx As Internals.Context) As Integer? Implements Term.GetInteger
+  Public Function GetInteger(ctx As Context) As Integer? Implements Term.GetInteger
     ' A RuleException passes through unchanged. Any other exception is wrapped with this node and
     ' keyword.
     Try
@@ -122,7 +122,7 @@ Public MustInherit Class IntegerTerm
   ''' <summary>
   ''' Returns the current value of the expression as a Long Integer
   ''' </summary>
-  Public Function GetLong(ctx As Internals.Context) As Long? Implements Term.GetLong
+  Public Function GetLong(ctx As Context) As Long? Implements Term.GetLong
     Dim d = GetInteger(ctx)
     If d Is Nothing Then Return Nothing
     Return d.Value
@@ -131,7 +131,7 @@ Public MustInherit Class IntegerTerm
   ''' <summary>
   ''' Returns the current value of the expression as a String
   ''' </summary>
-  Public Function GetString(ctx As Internals.Context) As String Implements Term.GetString
+  Public Function GetString(ctx As Context) As String Implements Term.GetString
     Dim i = GetInteger(ctx)
     If i Is Nothing Then Return Nothing
     Return CStr(i.Value)
@@ -140,7 +140,7 @@ Public MustInherit Class IntegerTerm
   ''' <summary>
   ''' Return the raw value
   ''' </summary>
-  Public Function GetValue(ctx As Internals.Context) As Object Implements Term.GetValue
+  Public Function GetValue(ctx As Context) As Object Implements Term.GetValue
     Dim i = GetInteger(ctx)
     If i Is Nothing Then Return Nothing
     Return i.Value
@@ -149,7 +149,7 @@ Public MustInherit Class IntegerTerm
   ''' <summary>
   ''' Returns True if the expression has a value
   ''' </summary>
-  Public Function HasValue(ctx As Internals.Context) As Boolean Implements Term.HasValue
+  Public Function HasValue(ctx As Context) As Boolean Implements Term.HasValue
     Return GetInteger(ctx).HasValue
   End Function
 

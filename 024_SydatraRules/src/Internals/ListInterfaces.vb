@@ -20,6 +20,10 @@ Namespace Internals
     Inherits Term
     Inherits IUndefinable
 
+    ReadOnly Property Count As Integer
+    ReadOnly Property DataType As DataType
+    ReadOnly Property IsContext As Boolean
+
     Sub Add(ByVal ctx As Context, ByVal that As Term)
     Sub Append(ByVal dsv As String, ByVal sep As String)
     Sub Clear()

@@ -46,7 +46,7 @@ Public MustInherit Class LongTerm
   ''' <summary>
   ''' Assign a value to another term
   ''' </summary>
-  Public Overridable Sub AssignTo(ctx As Internals.Context, that As Term) Implements Term.AssignTo
+  Public Overridable Sub AssignTo(ctx As Context, that As Term) Implements Term.AssignTo
     Throw New RuleException(Me.Node, My.Resources.ERR_TERM_NOT_ASSIGNABLE, Me.Keyword)
   End Sub
 
@@ -54,7 +54,7 @@ Public MustInherit Class LongTerm
   ''' Compare one term to another, and return -1 if this term is smaller than that, 
   ''' zero if they are equal, and +1 if this term is bigger than that
   ''' </summary>
-  Public Overridable Function CompareTo(ctx As Internals.Context, that As Internals.Term,
+  Public Overridable Function CompareTo(ctx As Context, that As Internals.Term,
                                         ignoreCase As Boolean) As Integer? Implements Term.CompareTo
 
     ' The other term is converted to Int64. A date therefore compares by its ticks, and a decimal
@@ -72,14 +72,14 @@ Public MustInherit Class LongTerm
   ''' The common DataType that represents the value 
   ''' (which may have something different than the expression type)
   ''' </summary>
-  Public Function GetDataType(ctx As Internals.Context) As DataType Implements Term.GetDataType
+  Public Function GetDataType(ctx As Context) As DataType Implements Term.GetDataType
     Return DataType.Long
   End Function
 
   ''' <summary>
   ''' Returns the current value of the expression as a Boolean
   ''' </summary>
-  Public Function GetBoolean(ctx As Internals.Context) As Boolean? Implements Term.GetBoolean
+  Public Function GetBoolean(ctx As Context) As Boolean? Implements Term.GetBoolean
     Dim i = GetLong(ctx)
     If i Is Nothing Then Return Nothing
     ' Any nonzero value is True.
@@ -89,7 +89,7 @@ Public MustInherit Class LongTerm
   ''' <summary>
   ''' Returns the current DateTime value of the expression
   ''' </summary>
-  Public Function GetDate(ctx As Internals.Context) As Date? Implements Term.GetDate
+  Public Function GetDate(ctx As Context) As Date? Implements Term.GetDate
     Dim i = GetLong(ctx)
     If i Is Nothing Then Return Nothing
     ' The value is taken as ticks. It must lie between 0 and Date.MaxValue.Ticks, or the Date
@@ -100,7 +100,7 @@ Public MustInherit Class LongTerm
   ''' <summary>
   ''' Returns the current value of the expression as a Decimal
   ''' </summary>
-  Public Function GetDecimal(ctx As Internals.Context) As Decimal? Implements Term.GetDecimal
+  Public Function GetDecimal(ctx As Context) As Decimal? Implements Term.GetDecimal
     Dim i = GetLong(ctx)
     If i Is Nothing Then Return Nothing
     ' Decimal holds every Int64 exactly, so no precision is lost.
@@ -110,7 +110,7 @@ Public MustInherit Class LongTerm
   ''' <summary>
   ''' Returns the current value of the expression as an Integer
   ''' </summary>
-  Public Function GetInteger(ctx As Internals.Context) As Integer? Implements Term.GetInteger
+  Public Function GetInteger(ctx As Context) As Integer? Implements Term.GetInteger
     Dim i = GetLong(ctx)
     If i Is Nothing Then Return Nothing
     Try
@@ -125,7 +125,7 @@ Public MustInherit Class LongTerm
   ''' <summary>
   ''' Returns the current value of the expression as a Long Integer
   ''' </summary>
-  Public Function GetLong(ctx As Internals.Context) As Long? Implements Term.GetLong
+  Public Function GetLong(ctx As Context) As Long? Implements Term.GetLong
     ' A RuleException passes through unchanged. Any other exception is wrapped with this node and
     ' keyword.
     Try
@@ -140,7 +140,7 @@ Public MustInherit Class LongTerm
   ''' <summary>
   ''' Returns the current value of the expression as a String
   ''' </summary>
-  Public Function GetString(ctx As Internals.Context) As String Implements Term.GetString
+  Public Function GetString(ctx As Context) As String Implements Term.GetString
     Dim i = GetLong(ctx)
     If i Is Nothing Then Return Nothing
     Return CStr(i.Value)
@@ -149,7 +149,7 @@ Public MustInherit Class LongTerm
   ''' <summary>
   ''' Return the raw value
   ''' </summary>
-  Public Function GetValue(ctx As Internals.Context) As Object Implements Term.GetValue
+  Public Function GetValue(ctx As Context) As Object Implements Term.GetValue
     Dim i = GetLong(ctx)
     If i Is Nothing Then Return Nothing
     Return i.Value
@@ -158,7 +158,7 @@ Public MustInherit Class LongTerm
   ''' <summary>
   ''' Returns True if the expression has a value
   ''' </summary>
-  Public Function HasValue(ctx As Internals.Context) As Boolean Implements Term.HasValue
+  Public Function HasValue(ctx As Context) As Boolean Implements Term.HasValue
     Return GetLong(ctx).HasValue
   End Function
 

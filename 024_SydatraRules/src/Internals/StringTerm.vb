@@ -46,7 +46,7 @@ Public MustInherit Class StringTerm
   ''' <summary>
   ''' Assign a value to another term
   ''' </summary>
-  Public Overridable Sub AssignTo(ctx As Internals.Context, that As Term) Implements Term.AssignTo
+  Public Overridable Sub AssignTo(ctx As Context, that As Term) Implements Term.AssignTo
     Throw New RuleException(Me.Node, My.Resources.ERR_TERM_NOT_ASSIGNABLE, Me.Keyword)
   End Sub
 
@@ -54,7 +54,7 @@ Public MustInherit Class StringTerm
   ''' Compare one term to another, and return -1 if this term is smaller than that, 
   ''' zero if they are equal, and +1 if this term is bigger than that
   ''' </summary>
-  Public Overridable Function CompareTo(ctx As Internals.Context, that As Internals.Term,
+  Public Overridable Function CompareTo(ctx As Context, that As Internals.Term,
                                         ignoreCase As Boolean) As Integer? Implements Term.CompareTo
 
     ' The other term is read as text, so numbers compare as strings: "10" sorts before "9".
@@ -80,14 +80,14 @@ Public MustInherit Class StringTerm
   ''' The common DataType that represents the value 
   ''' (which may have something different than the expression type)
   ''' </summary>
-  Public Function GetDataType(ctx As Internals.Context) As DataType Implements Term.GetDataType
+  Public Function GetDataType(ctx As Context) As DataType Implements Term.GetDataType
     Return DataType.String
   End Function
 
   ''' <summary>
   ''' Returns the current value of the expression as a Boolean
   ''' </summary>
-  Public Function GetBoolean(ctx As Internals.Context) As Boolean? Implements Term.GetBoolean
+  Public Function GetBoolean(ctx As Context) As Boolean? Implements Term.GetBoolean
     Dim s = GetString(ctx)
     If s Is Nothing Then Return Nothing
     Dim b As Boolean
@@ -100,7 +100,7 @@ Public MustInherit Class StringTerm
   ''' <summary>
   ''' Returns the current DateTime value of the expression
   ''' </summary>
-  Public Function GetDate(ctx As Internals.Context) As Date? Implements Term.GetDate
+  Public Function GetDate(ctx As Context) As Date? Implements Term.GetDate
     Dim s = GetString(ctx)
     If s Is Nothing Then Return Nothing
     Dim d As Date
@@ -113,7 +113,7 @@ Public MustInherit Class StringTerm
   ''' <summary>
   ''' Returns the current value of the expression as a Decimal
   ''' </summary>
-  Public Function GetDecimal(ctx As Internals.Context) As Decimal? Implements Term.GetDecimal
+  Public Function GetDecimal(ctx As Context) As Decimal? Implements Term.GetDecimal
     Dim s = GetString(ctx)
     If s Is Nothing Then Return Nothing
     Dim d As Decimal
@@ -125,7 +125,7 @@ Public MustInherit Class StringTerm
   ''' <summary>
   ''' Returns the current value of the expression as an Integer
   ''' </summary>
-  Public Function GetInteger(ctx As Internals.Context) As Integer? Implements Term.GetInteger
+  Public Function GetInteger(ctx As Context) As Integer? Implements Term.GetInteger
     Dim s = GetString(ctx)
     Dim i As Integer
     ' Nothing is checked before parsing, so a missing value stays Nothing instead of throwing.
@@ -137,7 +137,7 @@ Public MustInherit Class StringTerm
   ''' <summary>
   ''' Returns the current value of the expression as a Long Integer
   ''' </summary>
-  Public Function GetLong(ctx As Internals.Context) As Long? Implements Term.GetLong
+  Public Function GetLong(ctx As Context) As Long? Implements Term.GetLong
     Dim s = GetString(ctx)
     Dim i As Long
     ' Nothing is checked before parsing, so a missing value stays Nothing instead of throwing.
@@ -149,7 +149,7 @@ Public MustInherit Class StringTerm
   ''' <summary>
   ''' Returns the current value of the expression as a String
   ''' </summary>
-  Public Function GetString(ctx As Internals.Context) As String Implements Term.GetString
+  Public Function GetString(ctx As Context) As String Implements Term.GetString
     ' A RuleException passes through unchanged. Any other exception is wrapped with this node and
     ' keyword.
     Try
@@ -164,14 +164,14 @@ Public MustInherit Class StringTerm
   ''' <summary>
   ''' Return the raw value
   ''' </summary>
-  Public Function GetValue(ctx As Internals.Context) As Object Implements Term.GetValue
+  Public Function GetValue(ctx As Context) As Object Implements Term.GetValue
     Return GetString(ctx)
   End Function
 
   ''' <summary>
   ''' Returns True if the expression has a value
   ''' </summary>
-  Public Function HasValue(ctx As Internals.Context) As Boolean Implements Term.HasValue
+  Public Function HasValue(ctx As Context) As Boolean Implements Term.HasValue
     ' Only Nothing counts as no value. An empty string is a value.
     Return GetString(ctx) IsNot Nothing
   End Function

@@ -1,11 +1,11 @@
 Namespace Internals
 
-  Friend Interface Variable
+  Friend Interface IVariable
     Inherits Term
-    ''' <summary>
-    ''' Undefine takes the Context, as ListTerm.Undefine does.
-    ''' </summary>
-    Sub Undefine(ctx As Context)
+    ' Undefine, from IUndefinable, takes the Context, as ListTerm.Undefine does.
+    Inherits IUndefinable
+    ReadOnly Property DataType As DataType
+    ReadOnly Property IsContext As Boolean
   End Interface
 
 End Namespace

@@ -13,14 +13,14 @@ Namespace Library
     Private ReadOnly ValueStack As New Stack(Of Date?)
 
 
-    Friend ReadOnly Property Count As Integer
+    Friend ReadOnly Property Count As Integer Implements IListTerm.Count
       Get
         Return Me.List.Count
       End Get
     End Property
 
-    Friend ReadOnly Property DataType As DataType
-    Friend ReadOnly Property IsContext As Boolean
+    Friend ReadOnly Property DataType As DataType Implements IListTerm.DataType
+    Friend ReadOnly Property IsContext As Boolean Implements IListTerm.IsContext
 
 
     Friend Sub New(ctx As Context, node As TreeNode, id As String, dataType As DataType, isContext As Boolean)
@@ -92,10 +92,10 @@ Namespace Library
     End Sub
 
     ''' <summary>
-    ''' Any order other than CollationOrder sorts newest first.
+    ''' Any order other than Ascending sorts newest first.
     ''' </summary>
     Friend Sub Sort(order As IterateOrder) Implements IListTerm.Sort
-      If order = IterateOrder.CollationOrder Then
+      If order = IterateOrder.Ascending Then
         Me.List.Sort()
       Else
         Me.List.Sort(Function(a, b) b.CompareTo(a))
@@ -179,7 +179,7 @@ Namespace Library
     Private Function CopyList(order? As IterateOrder, reverse As Boolean) As List(Of Date)
       Dim dates = Me.List.ToList
       If order.HasValue Then
-        If order.Value = IterateOrder.CollationOrder Then
+        If order.Value = IterateOrder.Ascending Then
           dates.Sort()
         Else
           dates.Sort(Function(a, b) b.CompareTo(a))
@@ -198,7 +198,7 @@ Namespace Library
       Dim result As New List(Of Date)
       Dim items = Me.Node.GetTerm("items", False)
       If items IsNot Nothing Then
-        For Each node In items.Node.SubTerms
+        For Each node As Term In items.Node.SubTerms
           Dim d = node.GetDate(ctx)
           If d.HasValue Then result.Add(d.Value)
         Next node

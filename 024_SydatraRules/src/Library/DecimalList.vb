@@ -12,14 +12,14 @@ Namespace Library
         Private ItemValue As Decimal?
         Private ReadOnly ValueStack As New Stack(Of Decimal?)
 
-        Friend ReadOnly Property Count As Integer
+        Friend ReadOnly Property Count As Integer Implements IListTerm.Count
             Get
                 Return Me.List.Count
             End Get
         End Property
 
-        Friend ReadOnly Property DataType As DataType
-        Friend ReadOnly Property IsContext As Boolean
+        Friend ReadOnly Property DataType As DataType Implements IListTerm.DataType
+        Friend ReadOnly Property IsContext As Boolean Implements IListTerm.IsContext
 
         Friend Sub New(ctx As Context, node As TreeNode, id As String, dataType As DataType, isContext As Boolean)
             MyBase.New(node)

@@ -13,19 +13,19 @@ Friend NotInheritable Class IntegerList
     Private _DataType As DataType
     Private _IsContext As Boolean
 
-    Friend ReadOnly Property Count As Integer
+    Friend ReadOnly Property Count As Integer Implements IListTerm.Count
         Get
             Return List.Count
         End Get
     End Property
 
-    Friend ReadOnly Property DataType As DataType
+    Friend ReadOnly Property DataType As DataType Implements IListTerm.DataType
         Get
             Return _DataType
         End Get
     End Property
 
-    Friend ReadOnly Property IsContext As Boolean
+    Friend ReadOnly Property IsContext As Boolean Implements IListTerm.IsContext
         Get
             Return _IsContext
         End Get

@@ -15,7 +15,7 @@ Namespace Library
             ' Invoke the base constructor.
             MyBase.New(node)
             ' Store the procedure.
-            IDTerm = node.GetTerm("id")
+            IDTerm = node.GetTerm("id", False)
             ' A fixed id is read only when there is no id term. A term, when present, is evaluated
             ' again on each execution.
             If IDTerm Is Nothing Then

@@ -10,15 +10,15 @@ Friend NotInheritable Class LongList
 	Private ItemValue As Long?
 	Private ReadOnly ValueStack As New Stack(Of Long?)
 
-	Friend ReadOnly Property Count As Integer
+	Friend ReadOnly Property Count As Integer Implements IListTerm.Count
 		Get
 			Return List.Count
 		End Get
 	End Property
 
-	Friend ReadOnly Property DataType As DataType
+	Friend ReadOnly Property DataType As DataType Implements IListTerm.DataType
 
-	Friend ReadOnly Property IsContext As Boolean
+	Friend ReadOnly Property IsContext As Boolean Implements IListTerm.IsContext
 
 	Friend Sub New(ctx As Context, node As TreeNode, id As String, dataType As DataType, isContext As Boolean)
 		MyBase.New(node)
@@ -245,7 +245,7 @@ Friend NotInheritable Class LongList
 			' same list, or a caller that stops early, leave the term showing the enclosing loop's
 			' item.
 			ValueStack.Push(ItemValue)
-			For Each val In items
+			For Each val As Long In items
 				ItemValue = val
 				Yield Me
 			Next
@@ -255,7 +255,7 @@ Friend NotInheritable Class LongList
 	End Function
 
 	Private Iterator Function Split(dsv As String, sep As String) As IEnumerable(Of Long)
-		For Each str In StringExtensions.SplitEx(dsv, sep)
+		For Each str As String In StringExtensions.SplitEx(dsv, sep)
 			Dim val As Long
 			' Any unparsable piece throws. Because the pieces are yielded lazily, Append keeps the
 			' items added before the bad one.

@@ -22,20 +22,20 @@ Namespace Library
 
     '' Context ''
 
-    Friend ReadOnly Property Count As Integer
+    Friend ReadOnly Property Count As Integer Implements IListTerm.Count
       Get
         Return Me.List.Count
       End Get
     End Property
 
-    Friend ReadOnly Property DataType As DataType
+    Friend ReadOnly Property DataType As DataType Implements IListTerm.DataType
       Get
         Return Me._DataType
       End Get
     End Property
     Private _DataType As DataType
 
-    Friend ReadOnly Property IsContext As Boolean
+    Friend ReadOnly Property IsContext As Boolean Implements IListTerm.IsContext
       Get
         Return Me._IsContext
       End Get

@@ -28,10 +28,10 @@ Namespace Library
 
         Protected Sub New(ByVal node As TreeNode)
             MyBase.New(node)
-            IDTerm = node.GetTerm("id")
-            PathTerm = node.GetTerm("path")
-            NameTerm = node.GetTerm("name")
-            ValueTerm = node.GetTerm("value")
+            IDTerm = node.GetTerm("id", False)
+            PathTerm = node.GetTerm("path", False)
+            NameTerm = node.GetTerm("name", False)
+            ValueTerm = node.GetTerm("value", False)
             If IDTerm Is Nothing Then
                 ID = node.GetID()
             End If
