@@ -26,7 +26,7 @@ Namespace Rules
       MyBase.New()
       ' Add throws ArgumentException on a duplicate key instead of overwriting; keys compare
       ' case-sensitively.
-      For Each item In pairs
+      For Each item As KeyValuePair(Of String, Object) In pairs
         Me.Add(item.Key, item.Value)
       Next
     End Sub
