@@ -18,7 +18,7 @@ Friend NotInheritable Class CanvasV4
 
 #Region "Static Data"
 
-    Private Shared ReadOnly Log As ILog = log4net.LogManager.GetLogger(GetType(CanvasV3))
+    Private Shared ReadOnly Log As ILog = log4net.LogManager.GetLogger(GetType(CanvasV4))
 
 #End Region
 
