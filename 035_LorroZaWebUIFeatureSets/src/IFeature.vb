@@ -9,6 +9,7 @@ Public Interface IFeature
   Sub Save()
   Sub Unload()
   Sub RegisterFlexHandlers()
+  ReadOnly Property Flex() As Flex
 
   Sub OnError(errors As IErrorCodeCollection)
   ''' <summary>
