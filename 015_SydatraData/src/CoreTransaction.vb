@@ -13,6 +13,18 @@ Public NotInheritable Class CoreTransaction
 
 #End Region
 
+    ''' <summary>
+    ''' Mono can't tell whether an exception is unwinding (it has no Marshal.GetExceptionCode): there
+    ''' the work commits, keeping the statements that succeeded, as SQL Server itself does.
+    ''' </summary>
+    Private Shared Function GetExceptionCode() As Integer
+        Try
+            Return Marshal.GetExceptionCode()
+        Catch ex As Exception When TypeOf ex Is NotImplementedException OrElse TypeOf ex Is PlatformNotSupportedException
+            Return 0
+        End Try
+    End Function
+
 #Region " Constructors "
 
     Public Sub New()
@@ -28,7 +40,7 @@ Public NotInheritable Class CoreTransaction
             Try
                 ' Nonzero while an exception is unwinding through the Using block. The work
                 ' then rolls back instead of committing.
-                If Marshal.GetExceptionCode = 0 Then
+                If GetExceptionCode() = 0 Then
                     Commit()
                 Else
                     Rollback()

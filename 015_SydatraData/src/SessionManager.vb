@@ -414,7 +414,7 @@ Public NotInheritable Class SessionManager
 
     Private Shared Function GetSessionContextClass() As String
 
-        Dim contextType As Type
+        Dim contextType As System.Type
         ' AppDomainAppId is set only under ASP.NET; elsewhere each thread gets its own session.
         If System.Web.HttpRuntime.AppDomainAppId IsNot Nothing Then
             contextType = GetType(SessionContext)

@@ -118,6 +118,10 @@ Public Class ServiceResponse(Of T)
         Me.Data = data
     End Sub
 
+    Public Shared Widening Operator CType(data As T) As ServiceResponse(Of T)
+        Return New ServiceResponse(Of T)(data)
+    End Operator
+
     <DataMember()>
     Public Property Data As T
 

@@ -5,4 +5,9 @@ Public Interface IServiceHost
   ''' </summary>
   Sub InitService()
 
+  ''' <summary>
+  ''' The service contract the host is registered under.
+  ''' </summary>
+  ReadOnly Property Contract As Type
+
 End Interface

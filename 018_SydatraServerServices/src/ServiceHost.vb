@@ -16,7 +16,7 @@ Public MustInherit Class ServiceHost(Of TContract, TService As {New, TContract})
 	''' <summary>
 	''' The type of service contract.
 	''' </summary>
-	Public ReadOnly Property Contract As Type
+	Public ReadOnly Property Contract As Type Implements IServiceHost.Contract
 		Get
 			' This is the contract interface, not the implementing type. The TService
 			' constraint makes every implementation also implement TContract.

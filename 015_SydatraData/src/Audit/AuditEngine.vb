@@ -247,7 +247,7 @@ Namespace Audit
         ''' <param name="cmd">The <see cref="IDbCommand" />.</param>
         ''' <param name="obj">The object to be audited.</param>
         ''' <param name="type">The <see cref="Type" /> of object.</param>
-        Private Shared Sub AddParameters( cmd As IDbCommand, obj As Object, type As Type )
+        Private Shared Sub AddParameters( cmd As IDbCommand, obj As Object, type As System.Type )
             ' Non-public properties are included. Attributes are read without inheritance, so an
             ' override of an audited property must repeat Auditable.
             Dim properties = type.GetProperties( BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic )

@@ -38,11 +38,18 @@ Public NotInheritable Class TaskContext
 
     Private Disposed As Boolean
 
+    ''' <summary>
+    ''' CurrentUser reads the task's user from Tasks.TaskContext, so this context activates that one
+    ''' as well.
+    ''' </summary>
+    Private ReadOnly UserContext As Tasks.TaskContext
+
     Public Sub New()
         Me.New("SYSTEM")
     End Sub
 
     Public Sub New(userName As String)
+        UserContext = New Tasks.TaskContext(userName)
         ' Only the outermost context on a thread sets the user. Nested contexts leave it
         ' unchanged.
         If Not IsActive Then
@@ -58,6 +65,7 @@ Public NotInheritable Class TaskContext
         Try
             SessionManager.UnbindSession()
         Finally
+            CType(UserContext, IDisposable).Dispose()
             IsActive = False
             UserName = Nothing
             Disposed = True

@@ -290,7 +290,7 @@ Namespace Tasks
 		''' <param name="format">The format.</param>
 		''' <param name="args">The arguments.</param>
 		Public Function CreateError(format As String, ParamArray args() As Object) As TaskMessageDTO
-			Return New TaskMessageDTO(TaskMessageLevel.Err, format, args)
+			Return New TaskMessageDTO(TaskMessageLevel.Error, format, args)
 		End Function
 
 		''' <summary>
