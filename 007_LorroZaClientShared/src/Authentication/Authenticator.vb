@@ -34,7 +34,7 @@ Namespace Authentication
                 Return _current
             End Get
         End Property
-        Protected ReadOnly Property ServiceAuthMode() As AuthenticationMode
+        Protected ReadOnly Property ServiceAuthMode() As LorroZa.Services.Security.AuthenticationMode
             Get
                 Return DirectCast(New LoginServiceClient(), ILoginService).GetAuthenticationMode().Data
             End Get

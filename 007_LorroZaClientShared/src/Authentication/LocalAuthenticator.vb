@@ -54,7 +54,7 @@ Namespace Authentication
         End Sub
 
         Protected Overrides Function IsAuthenticationModeAligned() As Boolean
-            Return (ServiceAuthMode = AuthenticationMode.Local AndAlso ClientEnvironment.AuthenticationMode = ClientEnvironment.AuthenticationModes.Local)
+            Return (ServiceAuthMode = LorroZa.Services.Security.AuthenticationMode.Local AndAlso ClientEnvironment.AuthenticationMode = ClientEnvironment.AuthenticationModes.Local)
         End Function
 #Region "Support Functions"
         Private Function GenerateIdentity(userName As String) As ClaimsIdentity

@@ -27,7 +27,7 @@ Public Class Authenticator
     ''' </summary>
     Public Shared Function Login(userName As String, password As String, shouldRotateSessionId As Boolean) As ServiceResponse
         'validate with the service
-        Dim response As ServiceResponse(Of UserDTO) = _loginService.Login(userName, password)
+        Dim response As ServiceResponse(Of UserDTO) = _loginService.Login(New CredentialsDTO With {.Username = userName, .Password = password})
         ' Non-persistent cookie lasting 20 minutes from this call; the identity carries only the
         ' name claim.
         If response.HasError = False Then
@@ -49,7 +49,7 @@ Public Class Authenticator
     Public Shared Sub Login(userName As String)
         If (Sydatra.Client.Environment.ClientEnvironment.AuthenticationMode = Sydatra.Client.Environment.ClientEnvironment.AuthenticationModes.WindowsIntegrated) Then
             'validate with service
-            _loginService.Login(userName)
+            _loginService.Login(New CredentialsDTO With {.Username = userName})
         End If
     End Sub
 
