@@ -366,4 +366,9 @@ Public Class MessageScreen
             Return ResourceManager.GetString("UNHANDLED_ERROR_TITLE", resourceCulture)
         End Get
     End Property
+    Public Shared ReadOnly Property USER_NOT_LICENSED_MESSAGE() As String
+        Get
+            Return ResourceManager.GetString("USER_NOT_LICENSED_MESSAGE", resourceCulture)
+        End Get
+    End Property
 End Class

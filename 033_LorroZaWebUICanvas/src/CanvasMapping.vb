@@ -7,10 +7,19 @@ Public Class CanvasMapping
 
     Protected Overrides Sub Configure()
 
+        'Component: the base maps that the documents and elements include, and their parts
+        CreateMap(Of Component, ComponentDTO).
+            ForMember(Function(m) m.ID, Sub(o) o.MapFrom(Function(m) If(String.IsNullOrEmpty(m.ComponentID), Guid.Empty, Guid.Parse(m.ComponentID))))
+        CreateMap(Of ComponentDTO, Component).
+            ForMember(Function(m) m.ComponentID, Sub(o) o.MapFrom(Function(m) m.ID.ToString))
+        CreateMap(Of DynamicProperty, DynamicPropertyDTO).ReverseMap()
+        CreateMap(Of CanvasVariable, CanvasVariableDTO).ReverseMap()
+        CreateMap(Of ElementError, ElementErrorDTO).ReverseMap()
+        CreateMap(Of DocumentScript, DocumentScriptDTO).ReverseMap()
+
         'Document
         CreateMap(Of Document, DocumentDTO).
             IncludeBase(Of Component, ComponentDTO).
-            ForMember(Function(m) m.Parent, Sub(o) o.Ignore()).
             ForMember(Function(m) m.Type, Sub(o) o.MapFrom(Function(m) m.CanvasType)).
             AfterMap(Of MapToAttributes(Of Document, DocumentDTO))()
 
@@ -27,16 +36,10 @@ Public Class CanvasMapping
         'Element
         CreateMap(Of Element, ElementDTO).
             IncludeBase(Of Component, ComponentDTO).
-            ForMember(Function(m) m.Parent, Sub(o) o.Ignore()).
             AfterMap(Of MapToAttributes(Of Element, ElementDTO))()
 
-        ' DesignDocument, DynamicHash and ElementType are left unmapped here and keep their
-        ' default values on the new Element.
         CreateMap(Of ElementDTO, Element).
             IncludeBase(Of ComponentDTO, Component).
-            ForMember(Function(m) m.DesignDocument, Sub(o) o.Ignore()).
-            ForMember(Function(m) m.DynamicHash, Sub(o) o.Ignore()).
-            ForMember(Function(m) m.ElementType, Sub(o) o.Ignore()).
             AfterMap(Of MapFromAttributes(Of ElementDTO, Element))()
 
     End Sub

@@ -1,6 +1,5 @@
 ''' <summary>
-''' Holds an error number, message and tags. ErrorCode itself is not part of IErrorCode, so callers
-''' that see only the interface cannot read it.
+''' Holds an error number, message and tags.
 ''' </summary>
 Public Class ErrorCode
     Implements IErrorCode
@@ -21,7 +20,7 @@ Public Class ErrorCode
         Me.Tags = tags
     End Sub
 
-    Public Property ErrorCode As Integer
+    Public Property ErrorCode As Integer Implements IErrorCode.ErrorCode
     Public Property ErrorMessage As String Implements IErrorCode.ErrorMessage
     Public Property Tags As Dictionary(Of String, Object) = New Dictionary(Of String, Object)() Implements IErrorCode.Tags
     Public Property Handled As Boolean Implements IErrorCode.Handled

@@ -3,6 +3,8 @@ Imports System.Collections.Generic
 
 Public Interface IErrorCode
 
+  Property ErrorCode() As Integer
+
   Property ErrorMessage() As String
 
   Property Tags() As Dictionary(Of String, Object)

@@ -1,0 +1,76 @@
+Imports AutoMapper
+Imports LorroZa.Services.Canvas
+Imports LorroZa.Web.UI.FeatureSets
+
+''' <summary>
+''' A canvas element as the designer's client receives it, mapped by CanvasMapping from the DTO
+''' that the canvas service hands, and back; and its properties bound to canvas variables.
+''' </summary>
+Public Class CanvasMappingTests
+
+    Private Shared ReadOnly Gate As New Object
+
+    Private Shared Sub Configure()
+        Mapper.Reset()
+        Mapper.AddProfile(New CanvasMapping)
+    End Sub
+
+    <Fact>
+    Public Sub ElementDtoBecomesTheClientElementWithItsAttributesAsProperties()
+        SyncLock Gate
+            Configure()
+            Dim id = Guid.NewGuid
+            Dim variable = Guid.NewGuid
+            Dim dto As New GroupDTO With {.ID = id}
+            dto.Attributes.Add("X", "10")
+            dto.Attributes.Add("Width", "300")
+            dto.Attributes.Add("AnchorRight", "5")
+            dto.Dynamics.Add(New DynamicPropertyDTO With {.VariableID = variable, .ClientPath = "x"})
+
+            Dim element = Mapper.Map(Of ElementDTO, Element)(dto)
+
+            Assert.Equal(id.ToString, element.ComponentID)
+            Assert.Equal(10, element.X)
+            Assert.Equal(300, element.Width)
+            Assert.Equal(5, element.AnchorRight)
+            Assert.Null(element.AnchorBottom)
+            Assert.Equal(variable, element.Dynamics.Single.VariableId)
+            Assert.Equal("x", element.Dynamics.Single.ClientPath)
+        End SyncLock
+    End Sub
+
+    <Fact>
+    Public Sub ClientElementGoesBackWithItsMarkedPropertiesAsAttributes()
+        SyncLock Gate
+            Configure()
+            Dim id = Guid.NewGuid
+            Dim element As New Element With {.ComponentID = id.ToString, .X = 7, .Height = 40}
+
+            Dim dto = Mapper.Map(Of Element, ElementDTO)(element, New GroupDTO)
+
+            Assert.Equal(id, dto.ID)
+            Assert.Equal("7", dto.Attributes("X"))
+            Assert.Equal("40", dto.Attributes("Height"))
+            Assert.False(dto.Attributes.ContainsKey("Errors"))
+        End SyncLock
+    End Sub
+
+    <Fact>
+    Public Sub OnlyBoundPropertiesAreSavedToTheElement()
+        Dim element As New Element
+        Dim arbiter As New ElementArbiter(element) With {.InnerTarget = element}
+        Dim feature As New ElementGeneral(New TargetContext(arbiter))
+
+        feature.InitDynamics()
+        Assert.Equal({"x", "y", "height", "width", "anchorBottom", "anchorRight"}, feature.Dynamics.Select(Function(d) d.ClientPath))
+        Assert.Equal(GetType(Integer?).FullName, feature.Dynamics.Last.DataType)
+
+        Dim variable = Guid.NewGuid
+        feature.Dynamics.First.VariableId = variable
+        feature.SaveDynamics()
+
+        Assert.Equal("x", element.Dynamics.Single.ClientPath)
+        Assert.Equal(variable, element.Dynamics.Single.VariableId)
+    End Sub
+
+End Class
