@@ -25,7 +25,16 @@ CREATE OR REPLACE FUNCTION serverproperty(name text) RETURNS text LANGUAGE sql S
   AS $$ SELECT CASE lower(name) WHEN 'machinename' THEN 'localhost' WHEN 'servername' THEN 'localhost' END $$;
 CREATE OR REPLACE FUNCTION datepart(part text, d timestamp) RETURNS int LANGUAGE sql IMMUTABLE AS $$ SELECT date_part(part, d)::int $$;
 CREATE OR REPLACE FUNCTION datediff(part text, a timestamp, b timestamp) RETURNS int LANGUAGE sql IMMUTABLE
-  AS $$ SELECT CASE lower(part) WHEN 'day' THEN b::date - a::date END $$;
+  AS $$ SELECT CASE lower(part) WHEN 'day' THEN b::date - a::date
+                               WHEN 'hour' THEN floor(extract(epoch FROM b - a) / 3600)::int END $$;
+
+-- Strings joined with + as in SQL Server (NHibernate writes concat() so).
+CREATE OR REPLACE FUNCTION tds_text_concat(text, text) RETURNS text LANGUAGE sql IMMUTABLE AS 'SELECT $1 || $2';
+DO $$ BEGIN
+  IF NOT EXISTS (SELECT 1 FROM pg_operator WHERE oprname = '+' AND oprleft = 'text'::regtype AND oprright = 'text'::regtype) THEN
+    CREATE OPERATOR + (LEFTARG = text, RIGHTARG = text, FUNCTION = tds_text_concat);
+  END IF;
+END $$;
 
 -- A byte of a bit mask (SUBSTRING(mask, i, 1) & m) tested as in SQL Server.
 CREATE OR REPLACE FUNCTION tds_byte_and(bytea, integer) RETURNS integer LANGUAGE sql IMMUTABLE

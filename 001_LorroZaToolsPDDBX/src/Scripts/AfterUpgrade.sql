@@ -1,0 +1,1 @@
+-- Run last by an upgrade: nothing to tidy after this version's objects.

@@ -1,0 +1,1 @@
+-- Run by an upgrade before the objects are matched: renames of objects (see Objects.xml, <rename>) go here.

@@ -1,0 +1,1 @@
+-- Run after the seed data by an install and an upgrade: this version's tables declare their constraints themselves.

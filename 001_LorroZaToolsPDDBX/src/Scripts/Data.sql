@@ -1,0 +1,97 @@
+-- The rows a new database needs, run by an install and again by every upgrade: rows already there are kept.
+-- INFO: Seeding system settings, built-in groups and the administrator ...
+
+-- System settings. DataType: 0 internal, 1 string, 2 integer, 3 boolean, 4 markup (stored base64), 5 object (XML).
+-- The two unnamed settings hold the keys that Crypto.Init makes on the server's first start; database.version is set
+-- by PDDBX when the install or upgrade is done.
+INSERT INTO [dbo].[System_Setting] ([SettingId], [Category], [Name], [DataType], [DefaultValue], [IsHidden], [IsMarkup], [IsXML], [CreatedBy], [CreatedDate])
+SELECT v.[SettingId], v.[Category], v.[Name], v.[DataType], v.[DefaultValue], v.[IsHidden],
+	CASE WHEN v.[DataType] = 4 THEN 1 ELSE 0 END, CASE WHEN v.[DataType] = 5 THEN 1 ELSE 0 END, 'system', GETDATE()
+FROM (VALUES
+	('database.version', 'System', 'Database Version', 0, '6.2.0.76', 1),
+	('5B4EF448-5602-45B1-9873-FF4CECB50167', 'System', NULL, 0, NULL, 1),
+	('2D1211E9-B4A3-45F9-A573-50B96D59340E', 'System', NULL, 0, NULL, 1),
+	('sys.application.id', 'System', 'Application ID', 0, NULL, 1),
+	('sys.application.name', 'System', 'Application Name', 1, 'LorroZa', 0),
+	('sys.application.url', 'System', 'Application URL', 1, NULL, 0),
+	('sys.application.work.directory', 'System', 'Work Directory', 1, NULL, 0),
+	('sys.audit.enabled', 'System', 'Audit Enabled', 3, 'False', 0),
+	('sys.flags', 'System', 'Flags', 5, NULL, 1),
+	('support.url', 'System', 'Support URL', 1, NULL, 0),
+	('security.authentication.mode', 'Security', 'Authentication Mode', 1, 'Local', 0),
+	('security.registration.mode', 'Security', 'Registration Mode', 1, 'Disabled', 0),
+	('security.password.policy', 'Security', 'Password Policy', 5, NULL, 0),
+	('security.password.reset.expiration', 'Security', 'Password Reset Code Expiration (minutes)', 2, '60', 0),
+	('security.verification.expiration', 'Security', 'Verification Code Expiration (minutes)', 2, '1440', 0),
+	('security.email.domain.whitelist', 'Security', 'E-mail Domain Whitelist', 1, NULL, 0),
+	('security.account.approval.email.list', 'Security', 'Account Approval E-mail List', 1, NULL, 0),
+	('security.account.approved.message', 'Security', 'Account Approved Message', 4, NULL, 0),
+	('security.account.created.message', 'Security', 'Account Created Message', 4, NULL, 0),
+	('security.account.registered.message', 'Security', 'Account Registered Message', 4, NULL, 0),
+	('security.account.requires.approval.message', 'Security', 'Account Requires Approval Message', 4, NULL, 0),
+	('security.email.changed.message', 'Security', 'E-mail Changed Message', 4, NULL, 0),
+	('security.password.changed.message', 'Security', 'Password Changed Message', 4, NULL, 0),
+	('security.password.reset.message', 'Security', 'Password Reset Message', 4, NULL, 0),
+	('security.password.reset.error.message', 'Security', 'Password Reset Error Message', 4, NULL, 0),
+	('security.verification.message', 'Security', 'Verification Message', 4, NULL, 0),
+	('security.verification.error.message', 'Security', 'Verification Error Message', 4, NULL, 0),
+	('mail.server.settings', 'Mail', 'Mail Server', 5, NULL, 0),
+	('mail.notifications.enabled', 'Mail', 'Notifications Enabled', 3, 'False', 0),
+	('mail.notifications.whitelist', 'Mail', 'Notifications Whitelist', 1, NULL, 0),
+	('core.query.page.size', 'Queries', 'Page Size', 2, '50', 0),
+	('core.query.transient.age', 'Queries', 'Transient Age (minutes)', 2, '1440', 0),
+	('core.query.export.maxrows', 'Queries', 'Export Maximum Rows', 2, '10000', 0),
+	('core.query.cache.absolute.expiration', 'Queries', 'Cache Absolute Expiration', 2, '0', 0),
+	('core.query.cache.sliding.expiration', 'Queries', 'Cache Sliding Expiration', 2, '0', 0),
+	('chart.max.series', 'Queries', 'Chart Maximum Series', 2, '10', 0),
+	('chart.max.series.size', 'Queries', 'Chart Maximum Series Size', 2, '100', 0),
+	('chart.query.max.results', 'Queries', 'Chart Maximum Results', 2, '1000', 0),
+	('jobs.cron.expressions', 'Jobs', 'Cron Expressions', 5, NULL, 0),
+	('jobs.default.run.as', 'Jobs', 'Default Run As', 1, NULL, 0),
+	('jobs.notification.error.message', 'Jobs', 'Error Message', 4, NULL, 0),
+	('jobs.notification.success.message', 'Jobs', 'Success Message', 4, NULL, 0),
+	('licensing.settings', 'Licensing', 'Licensing', 5, NULL, 1),
+	('licensing.notification.message', 'Licensing', 'Notification Message', 4, NULL, 0),
+	('statistics.settings', 'System', 'Statistics', 5, NULL, 1),
+	('maintenance.mode.settings', 'System', 'Maintenance Mode', 5, NULL, 0),
+	('theme.branding.colors', 'Web', 'Branding Colors', 0, NULL, 1),
+	('theme.custom.colors', 'Web', 'Custom Colors', 0, NULL, 1),
+	('web.ui.framework.theme', 'Web', 'Framework Theme', 5, NULL, 0),
+	('web.ui.login.theme', 'Web', 'Login Theme', 5, NULL, 0),
+	('web.ui.form.home.markup', 'Web', 'Home Markup', 4, NULL, 0),
+	('web.ui.form.home.url', 'Web', 'Home URL', 1, NULL, 0),
+	('web.ui.framework.toolbar.entity.adminonly', 'Web', 'Entity Toolbar For Administrators Only', 3, 'False', 0),
+	('web.ui.global.search.entity.type.filters', 'Web', 'Global Search Entity Types', 1, NULL, 0),
+	('user.history.lastviewed.entity.maxcount', 'Web', 'Recent Entities', 2, '10', 0),
+	('user.history.lastviewed.query.maxcount', 'Web', 'Recent Queries', 2, '10', 0)
+) AS v ([SettingId], [Category], [Name], [DataType], [DefaultValue], [IsHidden])
+WHERE NOT EXISTS (SELECT 1 FROM [dbo].[System_Setting] s WHERE s.[SettingId] = v.[SettingId])
+GO
+
+-- The built-in groups (IdentityType 2 Everyone, 3 Administrators, 4 System Administrators), found by name.
+INSERT INTO [dbo].[Identity] ([IdentityType], [Name], [Description], [CreatedBy], [CreatedDate])
+SELECT v.[IdentityType], v.[Name], v.[Description], 'system', GETDATE()
+FROM (VALUES
+	(2, 'Everyone', 'All users'),
+	(3, 'Administrators', 'Administrators of the application'),
+	(4, 'System Administrators', 'Administrators of the application and its system settings')
+) AS v ([IdentityType], [Name], [Description])
+WHERE NOT EXISTS (SELECT 1 FROM [dbo].[Identity] i WHERE i.[IdentityType] = v.[IdentityType])
+GO
+
+-- The administrator of a new installation: user "admin", initial password "admin", to be changed at the first
+-- sign-in. The hash is Crypto.HashPassword's (PBKDF2, 16-byte salt, 32-byte hash, 10000 iterations, base64).
+-- INFO: Administrator: user "admin", initial password "admin" (change it at the first sign-in).
+INSERT INTO [dbo].[Identity] ([IdentityType], [Name], [Description], [IsApproved], [IsVerified], [IsPasswordChangeRequired], [LicenseType], [PropertiesXML], [CreatedBy], [CreatedDate])
+SELECT 0, 'admin', 'Administrator', 1, 1, 1, 1,
+	'<Properties xmlns="http://schemas.garvira.com/v5.2/Core" xmlns:i="http://www.w3.org/2001/XMLSchema-instance"><PasswordHash>JGsbJ5eSBjkga0uD7K/N6yO64p84LUgJG1+3Jh4oJTrWW+XL0rt6QWtixx9OvviA</PasswordHash></Properties>',
+	'system', GETDATE()
+WHERE NOT EXISTS (SELECT 1 FROM [dbo].[Identity] WHERE [IdentityType] = 0)
+GO
+
+INSERT INTO [dbo].[Group_Member] ([GroupId], [MemberId], [CreatedBy], [CreatedDate])
+SELECT g.[Id], u.[Id], 'system', GETDATE()
+FROM [dbo].[Identity] AS g, [dbo].[Identity] AS u
+WHERE g.[IdentityType] IN (3, 4) AND u.[IdentityType] = 0 AND u.[Name] = 'admin'
+	AND NOT EXISTS (SELECT 1 FROM [dbo].[Group_Member] m WHERE m.[GroupId] = g.[Id] AND m.[MemberId] = u.[Id])
+GO

@@ -1,0 +1,1 @@
+-- Run by an install after the objects: the built-in themes.

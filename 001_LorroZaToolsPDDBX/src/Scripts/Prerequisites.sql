@@ -1,0 +1,1 @@
+-- Run first by an upgrade, before the session factory starts: nothing is needed before this version's objects.

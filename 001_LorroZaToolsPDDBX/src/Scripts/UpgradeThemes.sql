@@ -1,0 +1,1 @@
+-- Run by an upgrade after the tables and views: the built-in themes.
