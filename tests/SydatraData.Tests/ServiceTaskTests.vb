@@ -87,7 +87,12 @@ Public Class ServiceTaskTests
     <Fact>
     Public Sub TasksOfOneKindRunOneAfterAnother()
         Dim release As New ManualResetEventSlim()
-        Dim first = New ImportTask().Start(Sub(t) release.Wait(15000))
+        Dim firstRuns As New ManualResetEventSlim()
+        Dim first = New ImportTask().Start(Sub(t)
+                                               firstRuns.Set()
+                                               release.Wait(15000)
+                                           End Sub)
+        Assert.True(firstRuns.Wait(10000))
         Dim secondRan As New ManualResetEventSlim()
         Dim second = New ImportTask().Start(Sub(t) secondRan.Set())
 
