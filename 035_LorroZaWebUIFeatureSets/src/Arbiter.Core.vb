@@ -56,7 +56,7 @@ Public MustInherit Class Arbiter
     Public ReadOnly Property Attributes As New ArbiterAttributes Implements IArbiter.Attributes
 
     <Newtonsoft.Json.JsonIgnore>
-    Public ReadOnly Property Errors As IErrorCodeCollection = New ErrorCodeCollection
+    Public ReadOnly Property Errors As New ErrorCodeCollection
 
     Public Overridable Sub Load() Implements IArbiter.Load
     End Sub
@@ -99,6 +99,15 @@ Public Class ArbiterAttributes : Inherits Dictionary(Of String, ArbiterAttribute
     Public Sub New()
         MyBase.New(StringComparer.CurrentCultureIgnoreCase)
     End Sub
+
+    ''' <summary>
+    ''' The value of the named attribute as T; the default of T when there is none.
+    ''' </summary>
+    Public Function GetValue(Of T)(key As String) As T
+        Dim attribute As ArbiterAttribute = Nothing
+        If TryGetValue(key, attribute) AndAlso attribute IsNot Nothing Then Return attribute.GetValue(Of T)()
+        Return Nothing
+    End Function
 End Class
 
 ''' <summary>

@@ -26,6 +26,13 @@ Public Class ErrorCodeCollection
         Items.Add(New ErrorCode(errorCode, errorMessage, tags))
     End Sub
 
+    ''' <summary>
+    ''' A failed service call's error, with its code, message and tags.
+    ''' </summary>
+    Public Sub AddError(serviceError As Sydatra.Services.ServiceError)
+        AddError(serviceError.Code, serviceError.Message, serviceError.Tags)
+    End Sub
+
     Public Function GetErrorByTag(tag As String) As IErrorCode Implements IErrorCodeCollection.GetErrorByTag
         Return Items.FirstOrDefault(Function(e) e.Tags IsNot Nothing AndAlso e.Tags.ContainsKey(tag))
     End Function

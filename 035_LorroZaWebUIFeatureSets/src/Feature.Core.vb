@@ -5,7 +5,7 @@ Imports Sydatra.Client.Extensions
 ''' context that the engine hands it. Every step does nothing here; features override them.
 ''' </summary>
 Public MustInherit Class Feature
-    Implements IFeature
+    Implements IFeature, IValidatable
 
     Private _context As TargetContext
 
@@ -19,6 +19,12 @@ Public MustInherit Class Feature
         End Get
     End Property
 
+    Protected ReadOnly Property FeatureSet As IFeatureSet
+        Get
+            Return Context.FeatureSet
+        End Get
+    End Property
+
     Protected ReadOnly Property Arbiter As IArbiter
         Get
             Return Context.Arbiter
@@ -26,9 +32,27 @@ Public MustInherit Class Feature
     End Property
 
     ''' <summary>
+    ''' The arbiter's output, which goes to the client with the target.
+    ''' </summary>
+    Protected ReadOnly Property Output As OutputCollection
+        Get
+            Return Context.Arbiter.Output
+        End Get
+    End Property
+
+    ''' <summary>
     ''' The values and editors that the feature registers at run time.
     ''' </summary>
     Public ReadOnly Property Flex As New Flex Implements IFeature.Flex
+
+    ''' <summary>
+    ''' The warnings and errors that the feature finds in its values.
+    ''' </summary>
+    Protected ReadOnly Property Errors As FeatureErrors
+        Get
+            Return New FeatureErrors(Me)
+        End Get
+    End Property
 
     Public Overridable Sub Load() Implements IFeature.Load
     End Sub
@@ -67,7 +91,13 @@ Public MustInherit Class Feature
         Next
     End Sub
 
-    Public Overridable Sub SetInitializationData(data As Dictionary(Of String, Object)) Implements IFeature.SetInitializationData
+    Protected Overridable Sub SetInitializationData(data As Dictionary(Of String, Object)) Implements IFeature.SetInitializationData
+    End Sub
+
+    ''' <summary>
+    ''' Checks the feature's values when the engine runs with validation; nothing here.
+    ''' </summary>
+    Public Overridable Sub Validate() Implements IValidatable.Validate
     End Sub
 
     Public Overridable Function GetResultData() As Dictionary(Of String, Object) Implements IFeature.GetResultData
@@ -94,5 +124,41 @@ Public MustInherit Class Feature
     Protected Function IsCreateRequired() As Boolean
         Return Context.Arbiter.IsCreateRequired
     End Function
+
+End Class
+
+''' <summary>
+''' Records what a feature finds wrong as validation violations of the current request, on the
+''' feature and the named property (none when no key is given).
+''' </summary>
+Public Class FeatureErrors
+
+    Private ReadOnly _feature As IFeature
+
+    Public Sub New(feature As IFeature)
+        _feature = feature
+    End Sub
+
+    Public Sub AddWarning(key As String, message As String, tags As IDictionary(Of String, Object))
+        Dim violation As New LorroZa.Web.ValidationViolation(_feature, key, message)
+        If tags IsNot Nothing Then
+            For Each tag In tags
+                violation.Tags(tag.Key) = tag.Value
+            Next
+        End If
+        LorroZa.Web.RuleViolationManager.ValidationViolations.Add(violation)
+    End Sub
+
+    Public Sub AddWarning(message As String, tags As IDictionary(Of String, Object))
+        AddWarning(String.Empty, message, tags)
+    End Sub
+
+    Public Sub CreateError(key As String, message As String)
+        AddWarning(key, message, Nothing)
+    End Sub
+
+    Public Sub CreateError(serviceError As Sydatra.Services.ServiceError)
+        AddWarning(String.Empty, serviceError.Message, serviceError.Tags)
+    End Sub
 
 End Class

@@ -218,7 +218,11 @@ Namespace Editors.Modifiers
 
         Public Property Discriminator As Type Implements IMapErrorCodes.Discriminator
 
+        ''' <summary>
+        ''' The error's own message becomes a validation violation on the model's property.
+        ''' </summary>
         Public Overridable Sub HandleError(model As Object, attribute As IMapErrorCodes, serviceError As IErrorCode, propertyName As String)
+            LorroZa.Web.RuleViolationManager.ValidationViolations.Add(New LorroZa.Web.ValidationViolation(model, propertyName, serviceError.ErrorMessage))
         End Sub
 
     End Class

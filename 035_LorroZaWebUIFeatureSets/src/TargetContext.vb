@@ -47,6 +47,10 @@ Public Class Configuration
         Return RegisterFeatureSet(GetType(T))
     End Function
 
+    Public Function RegisterFeatureSet(Of T)(discriminator As String) As FeatureSetDefinition
+        Return RegisterFeatureSet(GetType(T), discriminator)
+    End Function
+
     Public Function RegisterFeatureSet(targetType As Type) As FeatureSetDefinition
         Return RegisterFeatureSet(targetType, Nothing)
     End Function

@@ -61,11 +61,11 @@ Public Class TargetEditor
     End Set
   End Property
 
-  Public Property Editors() As Dictionary(Of String, List(Of UI.Editor))
+  Public Property Editors() As Dictionary(Of String, List(Of Editor))
     Get
       Return Me._Editors
     End Get
-    Set(ByVal value As Dictionary(Of String, List(Of UI.Editor)))
+    Set(ByVal value As Dictionary(Of String, List(Of Editor)))
       Me._Editors = value
     End Set
   End Property
@@ -112,7 +112,7 @@ Public Class TargetEditor
       ' Editors whose group id is null, empty or whitespace are dropped and appear in no group.
       If Not String.IsNullOrWhiteSpace(editorDetail.GroupId) Then
         ' The first editor of a group creates that group's list.
-        If Not dict.ContainsKey(editorDetail.GroupId) Then dict.Add(editorDetail.GroupId, New List(Of LorroZa.Web.UI.Editor))
+        If Not dict.ContainsKey(editorDetail.GroupId) Then dict.Add(editorDetail.GroupId, New List(Of Editor))
         dict(editorDetail.GroupId).Add(editorDetail.Editor)
       End If
     Next

@@ -6,6 +6,7 @@ Imports LorroZa.Web.UI.FeatureSets
 ''' A canvas element as the designer's client receives it, mapped by CanvasMapping from the DTO
 ''' that the canvas service hands, and back; and its properties bound to canvas variables.
 ''' </summary>
+<Collection("AutoMapper")>
 Public Class CanvasMappingTests
 
     Private Shared ReadOnly Gate As New Object

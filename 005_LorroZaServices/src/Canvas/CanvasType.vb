@@ -13,6 +13,27 @@ Namespace Canvas
     Properties = 3
     ListData = 4
     DocType = 5
+    None = 6
+    [Empty] = 7
+    Form = 8
+    Process = 9
+    View = 10
+    Dash = 11
+    Prop = 12
+    Component = 13
+    Workspace = 14
+    Wizard = 15
+    Layout = 16
+    DataGrid = 17
+    GeneralCanvas = 18
+    Documents = 19
+    [Type] = 20
+    List = 21
+    Dialog = 22
+    ListExtension = 23
+    ListForm = 24
+    Modal = 25
+    Page = 26
   End Enum
 
 End Namespace

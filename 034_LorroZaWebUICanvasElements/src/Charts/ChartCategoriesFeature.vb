@@ -19,7 +19,7 @@ Namespace Charts
         ''' <summary>
         ''' Tagged with error code 3, distinct from the code 2 used on legend fields.
         ''' </summary>
-        <Editors.Modifiers.MapErrorCodes(3)>
+        <FeatureSets.Editors.Modifiers.MapErrorCodes(3)>
         Public Property CategoryFields As New List(Of LorroZa.Services.Canvas.Charts.CategoryFieldDTO)
 
         Public Overrides Sub Load()

@@ -19,7 +19,7 @@ Namespace Charts
         ''' <summary>
         ''' Tagged with error code 2, distinct from the code 3 used on category fields.
         ''' </summary>
-        <Editors.Modifiers.MapErrorCodes(2)>
+        <FeatureSets.Editors.Modifiers.MapErrorCodes(2)>
         Public Property LegendFields As New List(Of LegendFieldDTO)
 
         Public Overrides Sub Load()

@@ -119,7 +119,7 @@ Namespace Common
         ''' Entity scope returns False, so EntityId stays editable.
         ''' </summary>
         Public Function IsGlobalScope() As Boolean
-            Return Scope = ReportScope.Global_
+            Return Scope = ReportScope.Global
         End Function
 
         Public Overrides Sub RegisterDynamics(e As RegisterDynamicsArgs(Of Report, ReportDTO))
@@ -136,7 +136,7 @@ Namespace Common
 
             data.Add("reportScope", New List(Of LorroZa.Web.UI.FeatureSets.Editors.ListItem) From {
                 New LorroZa.Web.UI.FeatureSets.Editors.ListItem("Entity", ReportScope.Entity),
-                New LorroZa.Web.UI.FeatureSets.Editors.ListItem("Global", ReportScope.Global_)
+                New LorroZa.Web.UI.FeatureSets.Editors.ListItem("Global", ReportScope.Global)
             })
         End Sub
 

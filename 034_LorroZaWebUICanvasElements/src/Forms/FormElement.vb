@@ -36,7 +36,7 @@ Namespace Forms
         End Sub
 
         Private Property _FormID As String
-        <Editors.Modifiers.Order(1)>
+        <Modifiers.Order(1)>
         <StringEditor>
         Public Property FormID() As String
             Set(value As String)

@@ -63,7 +63,7 @@ Namespace Process
         ''' </summary>
         <Order(4)>
         <Ignore("ShowCurrentDisabled", True)>
-        <Editors.BorderWidthEditor(1, 50)>
+        <UI.Canvas.Editors.BorderWidthEditor(1, 50)>
         Public Property CurrentBorderWidth As Integer
 
 #End Region
@@ -92,7 +92,7 @@ Namespace Process
 
         <Order(4)>
         <Ignore("ShowVisitedDisabled", True)>
-        <Editors.BorderWidthEditor(1, 50)>
+        <UI.Canvas.Editors.BorderWidthEditor(1, 50)>
         Public Property VisitedBorderWidth As Integer
 
 #End Region
@@ -217,7 +217,7 @@ Namespace Process
 
         <Order(5)>
         <Ignore("ShowCurrentDisabled", True)>
-        <Editors.BorderWidthEditor(1, 50)>
+        <UI.Canvas.Editors.BorderWidthEditor(1, 50)>
         Public Property CurrentBorderWidth As Integer
 
 #End Region
@@ -241,7 +241,7 @@ Namespace Process
         Public Property SelectedBorderColor As String
 
         <Order(4)>
-        <Editors.BorderWidthEditor(1, 50)>
+        <UI.Canvas.Editors.BorderWidthEditor(1, 50)>
         Public Property SelectedBorderWidth As Integer
 
 #End Region
@@ -270,7 +270,7 @@ Namespace Process
 
         <Order(4)>
         <Ignore("ShowVisitedDisabled", True)>
-        <Editors.BorderWidthEditor(1, 50)>
+        <UI.Canvas.Editors.BorderWidthEditor(1, 50)>
         Public Property VisitedBorderWidth As Integer
 
 #End Region

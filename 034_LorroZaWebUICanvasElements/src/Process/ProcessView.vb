@@ -505,13 +505,13 @@ Namespace Process
         <Order(1)>
         <OnChangePostback(False)>
         <BooleanEditor("Show", "Hide")>
-        <MapErrorCodesAttribute(CanvasProcessValidation.ProcessViewerMustContainElements)>
+        <MapErrorCodes(CanvasProcessValidation.ProcessViewerMustContainElements)>
         Public Property ShowKeys As Boolean
 
         <Order(2)>
         <OnChangePostback(False)>
         <BooleanEditor("Show", "Hide")>
-        <MapErrorCodesAttribute(CanvasProcessValidation.ProcessViewerMustContainElements)>
+        <MapErrorCodes(CanvasProcessValidation.ProcessViewerMustContainElements)>
         Public Property ShowStages As Boolean
 
         ''' <summary>

@@ -14,6 +14,15 @@ Namespace Extensions
             Return Char.ToLowerInvariant(value(0)) & value.Substring(1)
         End Function
 
+        ''' <summary>
+        ''' The text without its HTML tags, as plain text for a tooltip. Nothing is returned as it is.
+        ''' </summary>
+        <Extension()>
+        Public Function RemoveHtml(value As String) As String
+            If value Is Nothing Then Return Nothing
+            Return Net.WebUtility.HtmlDecode(Text.RegularExpressions.Regex.Replace(value, "<[^>]*>", String.Empty))
+        End Function
+
     End Module
 
 End Namespace

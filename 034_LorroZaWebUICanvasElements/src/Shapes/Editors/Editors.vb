@@ -19,7 +19,7 @@ Namespace Shapes.Editors
 
     End Class
 
-    Public Class LineCapStyle
+    Public Class LineCapStyleAttribute
         Inherits ListEditorBase
 
         ''' <summary>

@@ -154,7 +154,17 @@ Namespace Editors
             Me.NameProperty = nameProperty.CamelCase
         End Sub
 
+        ''' <summary>
+        ''' DefaultNameProperty is the feature's property that keeps the name shown when no script
+        ''' is chosen (Nothing: none).
+        ''' </summary>
+        Public Sub New(nameProperty As String, defaultNameProperty As String)
+            Me.New(nameProperty)
+            If defaultNameProperty IsNot Nothing Then Me.DefaultNameProperty = defaultNameProperty.CamelCase
+        End Sub
+
         Public ReadOnly Property NameProperty As String
+        Public ReadOnly Property DefaultNameProperty As String
     End Class
 
     ''' <summary>
@@ -185,6 +195,100 @@ Namespace Editors
         Public Sub New()
             Script = "PDJS.Shared.Features.Editors.FontSizeEditor"
         End Sub
+    End Class
+
+    ''' <summary>
+    ''' Selects a font by name.
+    ''' </summary>
+    <AttributeUsage(AttributeTargets.Property, AllowMultiple:=False)>
+    Public Class FontNameEditor
+        Inherits MicroEditor
+
+        Public Sub New()
+            Script = "PDJS.Shared.Features.Editors.FontNameEditor"
+        End Sub
+    End Class
+
+    ''' <summary>
+    ''' Edits a decimal number.
+    ''' </summary>
+    <AttributeUsage(AttributeTargets.Property, AllowMultiple:=False)>
+    Public Class DecimalEditor
+        Inherits MicroEditor
+
+        Public Sub New()
+            Script = "PDJS.Shared.Features.Editors.DecimalEditor"
+        End Sub
+    End Class
+
+    ''' <summary>
+    ''' Selects a view and edits its state; the value is the view state's id.
+    ''' </summary>
+    <AttributeUsage(AttributeTargets.Property, AllowMultiple:=False)>
+    Public Class ViewEditor
+        Inherits MicroEditor
+
+        Public Sub New()
+            Script = "PDJS.Shared.Features.Editors.ViewEditor"
+        End Sub
+    End Class
+
+    ''' <summary>
+    ''' Selects a report; NameProperty is the feature's property that keeps the report's name,
+    ''' ViewStateProperty the one that keeps the id of the view state its list is shown in.
+    ''' </summary>
+    <AttributeUsage(AttributeTargets.Property, AllowMultiple:=False)>
+    Public Class ReportSelectorEditor
+        Inherits MicroEditor
+
+        Public Sub New(nameProperty As String, viewStateProperty As String)
+            Script = "PDJS.Shared.Features.Editors.ReportSelectorEditor"
+            Me.NameProperty = nameProperty.CamelCase
+            Me.ViewStateProperty = viewStateProperty.CamelCase
+        End Sub
+
+        Public ReadOnly Property NameProperty As String
+        Public ReadOnly Property ViewStateProperty As String
+    End Class
+
+    ''' <summary>
+    ''' Edits the display format of a value, a FormatEditorDTO: its type says which formats fit.
+    ''' </summary>
+    <AttributeUsage(AttributeTargets.Property, AllowMultiple:=False)>
+    Public Class FormatEditor
+        Inherits MicroEditor
+
+        Public Sub New()
+            Script = "PDJS.Shared.Features.Editors.FormatEditor"
+        End Sub
+
+        ''' <summary>
+        ''' A format string, the kind of value it formats and, for decimals, the digits after the
+        ''' point.
+        ''' </summary>
+        Public Class FormatEditorDTO
+
+            Public Enum FormatType
+                [Integer]
+                [Decimal]
+                DateTime
+                [Date]
+                Int32
+                Int64
+            End Enum
+
+            Public Sub New()
+            End Sub
+
+            Public Sub New(type As FormatType, scale As Integer)
+                Me.Type = type
+                Me.Scale = scale
+            End Sub
+
+            Public Property Format As String
+            Public Property Type As FormatType
+            Public Property Scale As Integer
+        End Class
     End Class
 
 End Namespace

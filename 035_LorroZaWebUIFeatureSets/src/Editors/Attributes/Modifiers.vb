@@ -140,7 +140,7 @@ Namespace Editors.Modifiers
     ''' The editor's value is a length in HTML units (px, %, em...).
     ''' </summary>
     <AttributeUsage(AttributeTargets.Property, AllowMultiple:=False)>
-    Public Class HtmlUnits
+    Public Class HtmlUnitsAttribute
         Inherits EditorModifier
 
         Public Overrides Sub Apply(args As EditorModifierEventArgs)
