@@ -16,4 +16,6 @@ Public Enum CacheRegion
 
     LongTerm
 
+    EntityLight
+
 End Enum

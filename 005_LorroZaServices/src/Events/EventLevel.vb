@@ -11,6 +11,7 @@ Namespace Events
     Information
     Warning
     [Error]
+    Info = Information
   End Enum
 
 End Namespace

@@ -7,6 +7,13 @@ Namespace Security
       Windows
       Local
       AzureAD
+      ' The same modes under the other names that the callers use.
+      [Default] = Windows
+      Azure = AzureAD
+      LocalAccounts = Local
+      INT = Windows
+      EXT = Local
+      GUEST = 3
    End Enum
 
 End Namespace

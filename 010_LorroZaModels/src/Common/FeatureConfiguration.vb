@@ -111,7 +111,7 @@ Public NotInheritable Class FeatureConfiguration
     End Function
 
     Public Function GetFeatureInfo(featureType As System.Type) As FeatureInfo
-        Return Me.Target.Features(featureType)
+        Return Me.Target(featureType)
     End Function
 
     Friend Sub Populate(obj As FeaturedObject)

@@ -1,4 +1,3 @@
-Imports System.Collections.ObjectModel
 Imports System.Reflection
 
 Namespace Collections
@@ -6,12 +5,13 @@ Namespace Collections
     ''' <summary>
     ''' A list that keeps its items in order and also finds them by key. The key of an item is
     ''' taken by the selector given to the constructor; a derived class built with no selector
-    ''' keys its items by their Id property.
+    ''' keys its items by their Id property. Items are reached by key or in order, not by index.
     ''' </summary>
     Public Class ListMap(Of TKey, TValue)
-        Inherits Collection(Of TValue)
+        Implements IEnumerable(Of TValue)
 
         Private ReadOnly _keySelector As Func(Of TValue, TKey)
+        Private ReadOnly _items As New List(Of TValue)
         Private ReadOnly _map As New Dictionary(Of TKey, TValue)
 
         Public Sub New(keySelector As Func(Of TValue, TKey))
@@ -21,6 +21,31 @@ Namespace Collections
 
         Protected Sub New()
             _keySelector = AddressOf GetIdKey
+        End Sub
+
+        Public ReadOnly Property Count As Integer
+            Get
+                Return _items.Count
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' Adds the item at the end; a second item under the same key is refused.
+        ''' </summary>
+        Public Sub Add(item As TValue)
+            _map.Add(_keySelector(item), item)
+            _items.Add(item)
+        End Sub
+
+        Public Function Remove(item As TValue) As Boolean
+            If Not _items.Remove(item) Then Return False
+            _map.Remove(_keySelector(item))
+            Return True
+        End Function
+
+        Public Sub Clear()
+            _items.Clear()
+            _map.Clear()
         End Sub
 
         ''' <summary>
@@ -36,32 +61,13 @@ Namespace Collections
             Return key IsNot Nothing AndAlso _map.ContainsKey(key)
         End Function
 
-        Protected Overrides Sub InsertItem(index As Integer, item As TValue)
-            ' A second item under the same key is refused, so the list and the map stay alike.
-            _map.Add(_keySelector(item), item)
-            MyBase.InsertItem(index, item)
-        End Sub
+        Public Function GetEnumerator() As IEnumerator(Of TValue) Implements IEnumerable(Of TValue).GetEnumerator
+            Return _items.GetEnumerator()
+        End Function
 
-        Protected Overrides Sub SetItem(index As Integer, item As TValue)
-            Dim key As TKey = _keySelector(item)
-            Dim oldKey As TKey = _keySelector(Me.Items(index))
-            If Not EqualityComparer(Of TKey).Default.Equals(key, oldKey) AndAlso _map.ContainsKey(key) Then
-                Throw New ArgumentException(String.Format("An item with the key '{0}' is already in the list.", key))
-            End If
-            _map.Remove(oldKey)
-            _map.Add(key, item)
-            MyBase.SetItem(index, item)
-        End Sub
-
-        Protected Overrides Sub RemoveItem(index As Integer)
-            _map.Remove(_keySelector(Me.Items(index)))
-            MyBase.RemoveItem(index)
-        End Sub
-
-        Protected Overrides Sub ClearItems()
-            _map.Clear()
-            MyBase.ClearItems()
-        End Sub
+        Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
+            Return GetEnumerator()
+        End Function
 
         Private Shared Function GetIdKey(item As TValue) As TKey
             Dim prop As PropertyInfo = item.GetType().GetProperty("Id", BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.IgnoreCase)

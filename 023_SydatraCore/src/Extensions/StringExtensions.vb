@@ -1,4 +1,5 @@
 Imports System.Runtime.CompilerServices
+Imports System.Text.RegularExpressions
 
 Namespace Extensions
 
@@ -21,6 +22,32 @@ Namespace Extensions
         Public Function Splitter(value As String, ParamArray separators As Char()) As IEnumerable(Of String)
             If value Is Nothing Then Return Enumerable.Empty(Of String)()
             Return value.Split(separators).Select(Function(s) s.Trim()).Where(Function(s) s.Length > 0).ToList()
+        End Function
+
+        Private ReadOnly Markup As New Regex("<[A-Za-z/!?]", RegexOptions.Compiled)
+
+        ''' <summary>
+        ''' Whether the value holds markup: a tag, a closing tag, a comment or a declaration.
+        ''' </summary>
+        <Extension()>
+        Public Function ContainsMarkup(value As String) As Boolean
+            Return value IsNot Nothing AndAlso Markup.IsMatch(value)
+        End Function
+
+        ''' <summary>
+        ''' Whether any of the values holds markup.
+        ''' </summary>
+        <Extension()>
+        Public Function ContainsMarkup(values As IEnumerable(Of String)) As Boolean
+            Return values IsNot Nothing AndAlso values.Any(Function(v) ContainsMarkup(v))
+        End Function
+
+        ''' <summary>
+        ''' The enum value named by the text (names may be joined by commas for flags).
+        ''' </summary>
+        <Extension()>
+        Public Function ToEnum(Of T As Structure)(value As String, Optional ignoreCase As Boolean = False) As T
+            Return DirectCast([Enum].Parse(GetType(T), value, ignoreCase), T)
         End Function
 
     End Module

@@ -15,6 +15,16 @@ Namespace Extensions
         End Function
 
         <Extension>
+        Public Function Format(doc As XDocument, settings As XmlWriterSettings) As String
+            Using text As New StringWriter()
+                Using writer = XmlWriter.Create(text, settings)
+                    doc.Save(writer)
+                End Using
+                Return text.ToString()
+            End Using
+        End Function
+
+        <Extension>
         Public Function Format(doc As XmlDocument, indent As Boolean) As String
             Dim settings As New XmlWriterSettings With {.Indent = indent, .OmitXmlDeclaration = True}
             Using text As New StringWriter()

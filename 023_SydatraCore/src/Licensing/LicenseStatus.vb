@@ -7,6 +7,7 @@ Namespace Licensing
         Expired
         Invalid
         Missing
+        NotFound = Missing
     End Enum
 
 End Namespace

@@ -35,7 +35,26 @@ Namespace Security
         End Sub
 
         Public Shared Function Encrypt(value As String) As String
-            Using aes = CreateAes()
+            Return Encrypt(value, GetKey(CipherKey))
+        End Function
+
+        ''' <summary>
+        ''' Encrypts with the installation's key salted for one use, so that only the same salt decrypts
+        ''' </summary>
+        Public Shared Function Encrypt(value As String, salt As String) As String
+            Return Encrypt(value, SaltKey(salt))
+        End Function
+
+        Public Shared Function Decrypt(value As String) As String
+            Return Decrypt(value, GetKey(CipherKey))
+        End Function
+
+        Public Shared Function Decrypt(value As String, salt As String) As String
+            Return Decrypt(value, SaltKey(salt))
+        End Function
+
+        Private Shared Function Encrypt(value As String, key As Byte()) As String
+            Using aes = CreateAes(key)
                 aes.GenerateIV()
                 Dim data = Encoding.UTF8.GetBytes(value)
                 Using enc = aes.CreateEncryptor()
@@ -45,9 +64,9 @@ Namespace Security
             End Using
         End Function
 
-        Public Shared Function Decrypt(value As String) As String
+        Private Shared Function Decrypt(value As String, key As Byte()) As String
             Dim data = Convert.FromBase64String(value)
-            Using aes = CreateAes()
+            Using aes = CreateAes(key)
                 aes.IV = data.Take(aes.BlockSize \ 8).ToArray()
                 Using dec = aes.CreateDecryptor()
                     Dim plain = dec.TransformFinalBlock(data, aes.IV.Length, data.Length - aes.IV.Length)
@@ -85,10 +104,16 @@ Namespace Security
             End Using
         End Function
 
-        Private Shared Function CreateAes() As Aes
+        Private Shared Function CreateAes(key As Byte()) As Aes
             Dim alg = Aes.Create()
-            alg.Key = GetKey(CipherKey)
+            alg.Key = key
             Return alg
+        End Function
+
+        Private Shared Function SaltKey(salt As String) As Byte()
+            Using hmac = New HMACSHA256(GetKey(CipherKey))
+                Return hmac.ComputeHash(Encoding.UTF8.GetBytes(salt))
+            End Using
         End Function
 
         Private Shared Function GetKey(key As Byte()) As Byte()

@@ -30,7 +30,7 @@ Namespace Canvas
                 Return DocumentContent.ToXML(Content)
             End Get
             Set(value As String)
-                Content = DocumentContent.ToObject(value)
+                Content = DocumentContent.FromXML(value)
             End Set
         End Property
 

@@ -18,6 +18,22 @@ Namespace Canvas
             Me.ID = id
         End Sub
 
+        ' As for elements: items can be created, are not destroyed and have nothing of their own
+        ' to reset or save unless a subclass says otherwise.
+        Public Overridable ReadOnly Property IsCreatable As Boolean = True Implements ICollectionItem.IsCreatable
+
+        Public Overridable ReadOnly Property IsDestroyable As Boolean = False Implements ICollectionItem.IsDestroyable
+
+        Public Overridable Sub Destroy() Implements ICollectionItem.Destroy
+        End Sub
+
+        Public Overridable Sub ResetDesign() Implements ICollectionItem.ResetDesign
+        End Sub
+
+        Public Overridable Function SaveDesign() As Boolean Implements ICollectionItem.SaveDesign
+            Return True
+        End Function
+
     End Class
 
 End Namespace

@@ -20,11 +20,14 @@ Namespace Canvas
 #End Region
 
 #Region " IComponent properties "
-        Public Property ID As Guid Implements IComponent.ID
+        <DataMember(Order:=0)>
+        Public Property ID As Guid Implements ICollectionItem.ID
 #End Region
 
-        Public Property Attributes As New Attributes
-        Public Property Dynamics As New DynamicPropertyList
+        <DataMember(Order:=1)>
+        Public Property Attributes As New Attributes Implements IComponent.Attributes
+        <DataMember(Order:=2, EmitDefaultValue:=False)>
+        Public Property Dynamics As New DynamicPropertyList Implements IComponent.Dynamics
 
 #Region " Public Properties "
         ''' <summary>

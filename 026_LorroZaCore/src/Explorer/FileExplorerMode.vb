@@ -6,10 +6,12 @@ Namespace Explorer
     FolderRollup = 0
     EntityRollup = 1
     DescendantsRollup = 2
+    ListAndDetails = FolderRollup
   End Enum
 
   Public Enum DoubleClickMode
     OpenEntity = 0
     OpenProperties = 1
+    [Default] = OpenEntity
   End Enum
 End Namespace

@@ -161,6 +161,26 @@ Public MustInherit Class ExtensionColumn
 #Region "Methods"
     Protected Friend MustOverride Function GetColumnSQL() As String
 
+    ''' <summary>
+    ''' The value as stored, from the value given by a caller; kinds of column that store
+    ''' something else than what they are given override this.
+    ''' </summary>
+    Protected Friend Overridable Function ImportObject(obj As Object) As Object
+        Return obj
+    End Function
+
+    ''' <summary>
+    ''' Binds a value of the column to a query parameter.
+    ''' </summary>
+    Protected Friend Overridable Sub SetParameter(q As NHibernate.IQuery, name As String, obj As Object)
+        If obj Is Nothing Then
+            ' A null has no type of its own to bind with.
+            q.SetParameter(name, Nothing, NHibernate.NHibernateUtil.String)
+        Else
+            q.SetParameter(name, obj)
+        End If
+    End Sub
+
     Public Overrides Sub Delete()
         ' Unsaved columns have nothing to drop. When the owning collection's Delete returns True,
         ' this call stops there. Otherwise the event fires, constraints are rebuilt and the

@@ -33,8 +33,8 @@ Namespace Files
 
       Public Overloads Sub Clear()
          ' Iterates over a copy because Remove changes Items during the loop.
-         For Each item In Me.Items.Values.ToList
-            Me.Remove(item.EntityType)
+         For Each link In Me.Items.Values.ToList
+            Me.Remove(link.EntityType)
          Next
          Me.Items.Clear()
       End Sub

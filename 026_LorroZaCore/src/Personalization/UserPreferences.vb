@@ -21,10 +21,10 @@ Namespace Personalization
     Public Property RecentViews As RecentViewList = New RecentViewList
 
     <DataMember(Order:=3)> _
-    Public Property ExplorerAncestorDisplayMode As Services.Personalization.AncestorDisplayMode = Services.Personalization.AncestorDisplayMode.Exclude
+    Public Property ExplorerAncestorDisplayMode As Services.Personalization.AncestorDisplayMode = Services.Personalization.AncestorDisplayMode.None
 
     <DataMember(Order:=5)> _
-    Public Property GlobalDoubleClickBehavior As Services.Personalization.OnOpenBehavior = Services.Personalization.OnOpenBehavior.ShowSummary
+    Public Property GlobalDoubleClickBehavior As Services.Personalization.OnOpenBehavior = Services.Personalization.OnOpenBehavior.Explorer
 
     <DataMember(Order:=6)> _
     Public Property OpenLastViewedExplorerFolder As Boolean
@@ -54,7 +54,7 @@ Namespace Personalization
     Public Property ScrollBarSize As Integer = 14
 
     <DataMember(Order:=15)> _
-    Public Property OnCreateBehavior As Services.Personalization.OnCreateBehavior = Services.Personalization.OnCreateBehavior.None
+    Public Property OnCreateBehavior As Services.Personalization.OnCreateBehavior = Services.Personalization.OnCreateBehavior.Default
 
     <DataMember(Order:=16)> _
     Public Property XmlFormatSettings As XmlFormatSettings = New XmlFormatSettings

@@ -54,7 +54,7 @@ Namespace Processes
         Public Overridable Property StatusOnExecute As ProcessStatus
 
         <Auditable("ExpressionID")>
-        Public Overridable Property Expression As NamedExpression
+        Public Overridable Property Expression As Expressions.NamedExpression
 
         <Auditable()>
         Public Overridable Property IsHidden As Boolean

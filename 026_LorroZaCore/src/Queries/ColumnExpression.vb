@@ -36,6 +36,13 @@ Namespace Queries
 #Region " Methods (internal) "
 
         ''' <summary>
+        ''' A copy over the same column and functions.
+        ''' </summary>
+        Friend Function Clone() As ColumnExpression
+            Return New ColumnExpression(Me.Column, Me.Functions.ToArray())
+        End Function
+
+        ''' <summary>
         ''' Functions are applied to the column's SQL by QueryFunction.ToSQL.
         ''' </summary>
         Friend Overridable Function ToSQL() As String

@@ -13,12 +13,12 @@ Namespace Queries
         ''' Comparison of one column (or the column wrapped in functions) against a bound value.
         ''' Size, scale and SQL come from the column definition.
         ''' </summary>
-        Private ReadOnly FilterType As Type
+        Private ReadOnly FilterType As System.Type
         Private ReadOnly FilterSize, FilterScale As Integer
         Private ReadOnly FilterSQL As String
         Private ReadOnly Functions As IEnumerable(Of QueryFunction)
         Private ReadOnly [Operator] As OperatorInfo
-        Private ReadOnly ReturnType As Type
+        Private ReadOnly ReturnType As System.Type
         Private ReadOnly Value As Object
 
         Friend Sub New(ByVal def As QueryColumn, ByVal oper As FilterOperator,
@@ -93,7 +93,7 @@ Namespace Queries
 
         Private Sub SetParameter(ByVal q As IQuery, ByVal name As String)
 
-            Dim vType As Type = ReturnType
+            Dim vType As System.Type = ReturnType
             If vType Is Nothing Then vType = FilterType
 
             Select Case vType
@@ -122,7 +122,7 @@ Namespace Queries
             Dim vals() As String =
                     CStr(Value).Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries)
 
-            Dim fType As Type = ReturnType
+            Dim fType As System.Type = ReturnType
             If fType Is Nothing Then fType = FilterType
 
             Select Case fType

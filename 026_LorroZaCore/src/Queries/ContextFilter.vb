@@ -98,7 +98,7 @@ Namespace Queries
                 Exit Sub
             End If
 
-            Dim vType As Type = val.GetType()
+            Dim vType As System.Type = val.GetType()
 
             ' Matching is by exact runtime type, so enums or Short values fall to the collection
             ' check. String must stay ahead of that check, because it is also IEnumerable(Of
@@ -115,7 +115,7 @@ Namespace Queries
                 Case GetType(String)
                     q.SetString(name, val, Integer.MaxValue)
                 Case Else
-                    Dim arg As Type = Nothing
+                    Dim arg As System.Type = Nothing
                     If IsEnumerable(vType, arg) Then
                         SetParameter(q, name, val, arg)
                     Else
@@ -128,7 +128,7 @@ Namespace Queries
         End Sub
 
         Private Shared Sub SetParameter(ByVal q As IQuery, ByVal name As String,
-                                        ByVal val As Object, ByVal arg As Type)
+                                        ByVal val As Object, ByVal arg As System.Type)
 
             ' Integer sequences need their own cast, because generic variance does not convert
             ' IEnumerable(Of Integer) to IEnumerable(Of Object). Items are joined with spaces, so
@@ -144,13 +144,13 @@ Namespace Queries
 
         End Sub
 
-        Private Shared Function IsEnumerable(ByVal valType As Type, ByRef arg As Type) As Boolean
+        Private Shared Function IsEnumerable(ByVal valType As System.Type, ByRef arg As System.Type) As Boolean
 
             arg = Nothing
 
             ' When several IEnumerable(Of T) interfaces are implemented, the first one reported is
             ' used.
-            Dim ifx As Type = (From interf As Type In valType.GetInterfaces
+            Dim ifx As System.Type = (From interf As System.Type In valType.GetInterfaces
                                Where interf.IsGenericType AndAlso
                                      interf.GetGenericTypeDefinition() Is GetType(IEnumerable(Of )) _
                                ).FirstOrDefault()
@@ -159,7 +159,7 @@ Namespace Queries
                 Return False
             End If
 
-            Dim args As Type() = ifx.GetGenericArguments()
+            Dim args As System.Type() = ifx.GetGenericArguments()
             arg = args(0)
             Return True
 
@@ -240,11 +240,11 @@ Namespace Queries
                 Return New ContextFilter(Me, values)
             Else
                 Return CType(
-                        Type.GetType(ClassName).GetConstructor(
+                        System.Type.GetType(ClassName).GetConstructor(
                                 Reflection.BindingFlags.Instance Or
                                 Reflection.BindingFlags.Public Or
                                 Reflection.BindingFlags.NonPublic,
-                                Nothing, New Type() {GetType(ContextFilterFactory),
+                                Nothing, New System.Type() {GetType(ContextFilterFactory),
                                                      GetType(IDictionary(Of String, Object))}, Nothing
                                 ).Invoke(New Object() {Me, values}),
                         FilterExpression)

@@ -24,6 +24,9 @@ Namespace Queries
         NotInList = OperatorFlags.NotInList
 		IsNull = OperatorFlags.IsNull
 		NotNull = OperatorFlags.NotNull
+
+		' Operators that take no value.
+		EmptyOperators = OperatorFlags.NullOps
 	End Enum
 
 End Namespace

@@ -12,6 +12,11 @@ Namespace Queries
 		''' </summary>
 		Function GetId() As String
 
+		''' <summary>
+		''' Whether the view state is the one for editing the view.
+		''' </summary>
+		ReadOnly Property IsEditor As Boolean
+
 	End Interface
 
 End Namespace

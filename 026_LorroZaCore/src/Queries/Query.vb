@@ -111,7 +111,7 @@ Namespace Queries
         ''' <param name="values">The collection of values to add when instantiating the filter</param>
         Public Sub AddContextFilter(id As String, values As IDictionary(Of String, Object))
 
-            Dim fac As ContextFilterFactory = Palette(id)
+            Dim fac As ContextFilterFactory = Palette.Filter(id)
             If fac Is Nothing Then
                 ' Palette(id) returns Nothing for an unknown id, and this is reported here rather
                 ' than left to fail later.
@@ -277,14 +277,14 @@ Namespace Queries
 
             'add security filters
             If ACL_UserID IsNot Nothing Then
-                q.SetInt32("uid", ACL_UserID)
+                q.SetInt32("uid", ACL_UserID.Value)
                 q.SetParameterList("gids", ACL_GroupIDs)
             End If
             If AuthMode IsNot Nothing Then
-                q.SetInt32("authMode", AuthMode)
+                q.SetInt32("authMode", AuthMode.Value)
             End If
             If UserFilter IsNot Nothing Then
-                q.SetInt32("user", UserFilter)
+                q.SetInt32("user", UserFilter.Value)
             End If
 
             Return q

@@ -7,7 +7,7 @@ Namespace Queries
     Public NotInheritable Class QueryColumn
         Inherits FilterFactory
 
-        Private _filterType As Type = GetType(String)
+        Private _filterType As System.Type = GetType(String)
         Private _format As String
 
         Private ReadOnly IfType As String
@@ -21,14 +21,14 @@ Namespace Queries
 
         Public ReadOnly Property Name As String
         Public ReadOnly Property ColumnClass As String
-        Public ReadOnly Property ColumnType As Type = GetType(String)
+        Public ReadOnly Property ColumnType As System.Type = GetType(String)
         Public ReadOnly Property FilterClass As String
-        Public Property FilterType As Type
+        Public Property FilterType As System.Type
             Get
                 ' Falls back to ColumnType whenever the backing field is Nothing.
                 Return If(_filterType, ColumnType)
             End Get
-            Private Set(value As Type)
+            Private Set(value As System.Type)
                 _filterType = value
             End Set
         End Property
@@ -91,10 +91,10 @@ Namespace Queries
             If col.@type IsNot Nothing Then
                 ' Passing True makes an unknown type name throw instead of leaving ColumnType as
                 ' String.
-                _ColumnType = Type.GetType(col.@type, True)
+                _ColumnType = System.Type.GetType(col.@type, True)
             End If
             If col.@filterType IsNot Nothing Then
-                FilterType = Type.GetType(col.@filterType, True)
+                FilterType = System.Type.GetType(col.@filterType, True)
             Else
                 FilterType = ColumnType
             End If
@@ -178,12 +178,12 @@ Namespace Queries
 
             _Name = If(col.@name, def.Name)
             If col.@type IsNot Nothing Then
-                _ColumnType = Type.GetType(col.@type, True)
+                _ColumnType = System.Type.GetType(col.@type, True)
             Else
                 _ColumnType = def.ColumnType
             End If
             If col.@filterType IsNot Nothing Then
-                FilterType = Type.GetType(col.@filterType, True)
+                FilterType = System.Type.GetType(col.@filterType, True)
             Else
                 FilterType = def.FilterType
             End If

@@ -317,8 +317,8 @@ Namespace Queries
                 ' With no columns element, columns, groups and order are inherited as they are.
                 If colems Is Nothing Then
                     'add inherited columns
-                    For Each column In pdef.Columns
-                        AddColumn(column)
+                    For Each pcol In pdef.Columns
+                        AddColumn(pcol)
                     Next
                     'add inherited groups
                     For Each grp In pdef.Groups

@@ -168,11 +168,11 @@ Namespace Queries
 #Region " Public Methods "
 
         ''' <summary>
-        ''' pal.Item(Me.Id) is used without a null check. The id must therefore be in the palette,
+        ''' pal(Me.Id) is used without a null check. The id must therefore be in the palette,
         ''' and Clean drops filters whose column is missing when no bounds are given.
         ''' </summary>
         Public Function ToFilter(ByVal pal As QueryPalette) As FilterExpression
-            Dim col As QueryColumn = pal.Item(Me.Id)
+            Dim col As QueryColumn = pal(Me.Id)
             Dim func As QueryFunction = Nothing
             If col.FilterType.Equals(GetType(Date)) Then
                 Dim days As Integer = 0

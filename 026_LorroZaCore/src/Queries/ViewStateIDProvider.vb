@@ -86,7 +86,7 @@ Namespace Queries
 
         Public Property ViewID() As System.Nullable(Of Integer)
 
-        Public Property IsEditor() As Boolean
+        Public Property IsEditor() As Boolean Implements IViewStateIdProvider.IsEditor
 
 #End Region
 

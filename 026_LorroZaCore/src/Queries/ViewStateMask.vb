@@ -11,7 +11,7 @@ Public NotInheritable Class ViewStateMask
     Public Property EntityID As Integer?
     Public Property FolderID As Integer?
     Public Property ViewID As Integer?
-    Friend Property IsEditor As Boolean
+    Friend Property IsEditor As Boolean Implements IViewStateIdProvider.IsEditor
 
     ''' <summary>
     ''' Each nullable ID becomes its value or "%", then ".", with "editor" or "*" at the end. For

@@ -89,7 +89,7 @@ Namespace Variables
             Return qry.Exists()
         End Function
 
-        Public Shared Function Load(name As String) As SystemVariable
+        Public Overloads Shared Function Load(name As String) As SystemVariable
             Dim qry As IQuery = PersistableBase(Of SystemVariable, Guid).GetQuery("SystemVariable.Load")
             qry.SetAnsiString("name", name)
 
@@ -182,7 +182,7 @@ Namespace Variables
                 Case VariableType.Number
                     Dim result As Decimal? = Me.GetDecimalValue(previous)
                     If result.HasValue Then Return result.Value
-                Case VariableType.Text
+                Case VariableType.String
                     Return Me.GetStringValue(previous)
             End Select
 
