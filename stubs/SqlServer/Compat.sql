@@ -63,3 +63,12 @@ CREATE OR REPLACE FUNCTION is_rolemember(text) RETURNS int LANGUAGE sql AS 'SELE
 CREATE OR REPLACE FUNCTION is_srvrolemember(text) RETURNS int LANGUAGE sql AS 'SELECT 1';
 CREATE OR REPLACE FUNCTION has_dbaccess(text) RETURNS int LANGUAGE sql STABLE
   AS $$ SELECT CASE WHEN EXISTS (SELECT 1 FROM pg_database WHERE datname = lower($1)) THEN 1 END $$;
+
+-- The catalogue of CLR types that SqlClient reads with GetSchema("DataTypes") (NHibernate reads it for its
+-- reserved words when the session factory is built): PostgreSQL holds none.
+CREATE OR REPLACE VIEW sys.assemblies AS SELECT NULL::text AS name, NULL::int AS assembly_id WHERE false;
+CREATE OR REPLACE VIEW sys.assembly_types AS SELECT NULL::int AS assembly_id, NULL::text AS assembly_class,
+  NULL::boolean AS is_nullable, NULL::boolean AS is_fixed_length, NULL::smallint AS max_length WHERE false;
+CREATE OR REPLACE FUNCTION assemblyproperty(text, text) RETURNS text LANGUAGE sql IMMUTABLE AS 'SELECT NULL::text';
+CREATE OR REPLACE VIEW sys.types AS SELECT NULL::text AS name, NULL::boolean AS is_nullable, NULL::smallint AS max_length,
+  NULL::boolean AS is_table_type WHERE false;
