@@ -8,6 +8,9 @@ Namespace Licensing
         Invalid
         Missing
         NotFound = Missing
+        ' Other names that the callers use for an active licence.
+        Valid = Active
+        Void = Active
     End Enum
 
 End Namespace
