@@ -183,9 +183,10 @@ Public NotInheritable Class Application
     ''' <summary>
     ''' Gets the assembly version.
     ''' </summary>
+    ''' <param name="type">A type of the assembly to read, or Nothing for this part's assembly.</param>
     ''' <returns>The assembly version.</returns>
-    Public Shared Function GetVersion() As Version
-        Dim assembly As Assembly = GetAssembly()
+    Public Shared Function GetVersion(Optional ByVal type As Type = Nothing) As Version
+        Dim assembly As Assembly = If(type Is Nothing, GetAssembly(), type.Assembly)
         Dim version As Version = assembly.GetFileVersion()
         If version <= New Version("0.0.0.0") Then
             Return assembly.GetBaseVersion()
@@ -248,8 +249,8 @@ Public NotInheritable Class Application
     End Function
 
     Private Shared Function GetAssembly() As Assembly
-        ' Every version and product lookup in this class refers to this assembly, not the
-        ' entry assembly.
+        ' The version and product lookups of this class refer to this assembly, not the entry
+        ' assembly, unless GetVersion is given a type.
         Return GetType(Application).Assembly
     End Function
 End Class

@@ -60,6 +60,11 @@ Namespace Reports
    Public Enum ReportType
       Template
       RuleScript
+      HTML
+      ' Other names that the callers use.
+      Compiled = Template
+      Rule = RuleScript
+      Rules = RuleScript
    End Enum
 
 End Namespace

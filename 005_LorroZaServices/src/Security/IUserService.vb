@@ -67,6 +67,15 @@ Namespace Security
 		None
 		Full
 		[ReadOnly]
+		Unlimited
+		GuestUser
+		' Other names that the callers use.
+		FullPermissions = Full
+		Read = [ReadOnly]
+		Unlicensed = None
+		Concurrent = Unlimited
+		Dynamic = Unlimited
+		Registered = Unlimited
 	End Enum
 
 End Namespace

@@ -43,6 +43,9 @@ Public NotInheritable Class MailClient
   Public Property UserAgent() As String
 
 
+  Public ReadOnly Property Attachments() As New List(Of Attachment)
+
+
 #End Region
 
 
@@ -182,6 +185,10 @@ Public NotInheritable Class MailClient
     message.Body = Me.Body
     message.BodyEncoding = Encoding.UTF8
     message.IsBodyHtml = Me.IsBodyHtml
+
+    For Each item In Me.Attachments
+      message.Attachments.Add (item)
+    Next
 
     If Not [String].IsNullOrWhiteSpace (Settings.ReplyTo) Then
       message.ReplyToList.Add (NormalizeAddressList (Settings.ReplyTo))

@@ -92,7 +92,7 @@ Namespace Canvas
         Public Iterator Function GetScriptIDs() As IEnumerable(Of Guid)
             If Not String.IsNullOrWhiteSpace(ID) Then
                 For Each p In Parameters
-                    If p.Type = Services.Canvas.ParameterType.Script Then
+                    If p.Type = Services.Canvas.ParameterType.RuleScript Then
                         Dim value = CType(p.Value, String)
                         Dim surrogate As Guid
                         If Guid.TryParse(value, surrogate) Then

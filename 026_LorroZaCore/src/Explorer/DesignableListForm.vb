@@ -43,7 +43,7 @@ Namespace Explorer
         ''' Shadows the base Document with a canvas document, created with the ListForm canvas type
         ''' when the form is constructed.
         ''' </summary>
-        Public Overridable Shadows Property Document As Canvas.CanvasDocument
+        Public Overridable Shadows Property Document As Canvas.CanvasDocument Implements ICanvasForm.Document
             Get
                 Return _doc
             End Get

@@ -121,7 +121,7 @@ Namespace Expressions
     ''' </summary>
     Private Function GetKey(ParamArray args() As Object) As String
 
-      Return GetKey(Of NamedExpression)(args)
+      Return MyBase.GetKey(Of NamedExpression)(args)
 
     End Function
 

@@ -11,6 +11,7 @@ Namespace Notifications
     ''' </summary>
     <DataContract([Namespace]:="http://schemas.garvira.com/v5.2/Core", Name:="MailServerSettings")>
     Public NotInheritable Class MailServerSettings
+        Implements IMailSettings
 
         ''' <summary>
         ''' The default maximum number of outgoing e-mail recipients.
@@ -28,19 +29,19 @@ Namespace Notifications
         '.. Properties
 
         <DataMember(Order:=1)>
-        Public Property Server As String
+        Public Property Server As String Implements IMailSettings.Server
 
         ''' <summary>
         ''' A newly created object gets these defaults: port 25, no SSL and a timeout of 90.
         ''' </summary>
         <DataMember(Order:=2)>
-        Public Property Port As Integer = 25
+        Public Property Port As Integer = 25 Implements IMailSettings.Port
 
         <DataMember(Order:=3)>
-        Public Property UseSSL As Boolean = False
+        Public Property UseSSL As Boolean = False Implements IMailSettings.EnableSSL
 
         <DataMember(Order:=4)>
-        Public Property Username As String
+        Public Property Username As String Implements IMailSettings.Username
 
         ''' <summary>
         ''' Only the encrypted text is serialized, under the member name Password. Changing that
@@ -50,13 +51,13 @@ Namespace Notifications
         Private Property PasswordX As String
 
         <DataMember(Order:=6)>
-        Public Property From As String
+        Public Property From As String Implements IMailSettings.From
 
         <DataMember(Order:=7)>
-        Public Property ReplyTo As String
+        Public Property ReplyTo As String Implements IMailSettings.ReplyTo
 
         <DataMember(Order:=8)>
-        Public Property Timeout As Integer = 90
+        Public Property Timeout As Integer = 90 Implements IMailSettings.Timeout
 
         ''' <summary>
         '''  Gets or sets the maximum number of allowed e-mail recipients.
@@ -64,7 +65,7 @@ Namespace Notifications
         <DataMember(Order:=9)>
         Public Property MaxRecipients As Integer = MAX_RECIPIENTS
 
-        Public Property Password As String
+        Public Property Password As String Implements IMailSettings.Password
             Get
                 ' Decrypts on every read. When nothing is stored, this returns Nothing without
                 ' calling Decrypt.

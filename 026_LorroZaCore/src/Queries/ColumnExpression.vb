@@ -116,7 +116,10 @@ Namespace Queries
         ''' functions.
         ''' </summary>
         Public Overloads Sub Add(col As QueryColumn, ParamArray funcs As QueryFunction())
-            Dim exp As New ColumnExpression(col, funcs)
+            Add(New ColumnExpression(col, funcs))
+        End Sub
+
+        Friend Overloads Sub Add(exp As ColumnExpression)
             _items.Add(exp)
             If (exp.IsAggregated) Then
                 _hasAggregates = True

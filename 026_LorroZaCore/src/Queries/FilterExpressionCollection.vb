@@ -1,11 +1,19 @@
 Namespace Queries
 
     ''' <summary>
-    ''' Append-ordered list of the filters of a query, found by position or by Id. Add refuses
-    ''' Nothing and a second filter with the same Id.
+    ''' Append-only, ordered list of filters. It offers no removal or indexing, and Nothing is
+    ''' accepted by Add.
     ''' </summary>
     Public NotInheritable Class FilterExpressionCollection
-        Inherits System.Collections.ObjectModel.KeyedCollection(Of String, FilterExpression)
+        Implements IEnumerable(Of FilterExpression)
+
+        Private ReadOnly _items As New List(Of FilterExpression)
+
+        Public ReadOnly Property Count() As Integer
+            Get
+                Return _items.Count
+            End Get
+        End Property
 
         ''' <summary>
         ''' Only this assembly creates instances.
@@ -13,23 +21,16 @@ Namespace Queries
         Friend Sub New()
         End Sub
 
-        ''' <summary>
-        ''' Gets the key of the specified filter expression
-        ''' </summary>
-        ''' <param name="flt">The filter expression</param>
-        ''' <returns>The key value</returns>
-        ''' <exception cref="System.ArgumentNullException"></exception>
-        ''' <remarks></remarks>
-        Protected Overrides Function GetKeyForItem(ByVal flt As FilterExpression) As String
+        Public Sub Add(ByVal item As FilterExpression)
+            _items.Add(item)
+        End Sub
 
-            ' KeyedCollection also throws an ArgumentException when an added filter's Id is
-            ' already present.
-            If flt Is Nothing Then Throw New System.ArgumentNullException("flt")
+        Public Function GetEnumerator() As System.Collections.Generic.IEnumerator(Of FilterExpression) Implements System.Collections.Generic.IEnumerable(Of FilterExpression).GetEnumerator
+            Return _items.GetEnumerator()
+        End Function
 
-            ' The filter Id is the key, so Query can bind and render filters by position while
-            ' looking them up by id.
-            Return flt.Id
-
+        Private Function GetEnumerator1() As System.Collections.IEnumerator Implements System.Collections.IEnumerable.GetEnumerator
+            Return GetEnumerator()
         End Function
 
     End Class

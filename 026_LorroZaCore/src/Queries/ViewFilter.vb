@@ -299,7 +299,7 @@ Namespace Queries
                         filter.QueryColumn = bcolumn.QueryColumn
                     End If
                 Else
-                    Dim col As QueryColumn = pal.Item(filter.Id)
+                    Dim col As QueryColumn = pal(filter.Id)
                     If col Is Nothing Then
                         Items.Remove(filter)
                     Else

@@ -460,7 +460,7 @@ Namespace Rules
         ''' <summary>
         ''' loads a rule set from the database
         ''' </summary>
-        Public Shared Function Load(ByVal name As String) As RuleScript
+        Public Overloads Shared Function Load(ByVal name As String) As RuleScript
 
             ' Looks up a script by name, the same key that Exists checks.
             Return GetQuery("RuleScript.Load").

@@ -89,7 +89,7 @@ Namespace Security
             Assert(lic, UserLicenseType.ReadOnly)
         End Sub
 
-        Private Sub Assert(ByVal lic As License, type As UserLicenseType)
+        Private Overloads Sub Assert(ByVal lic As License, type As UserLicenseType)
             Dim max As Integer = DefaultMax(type)
 
             ' An expired licence uses the defaults instead of its own limits. An unlimited

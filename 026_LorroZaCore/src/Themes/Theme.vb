@@ -245,7 +245,7 @@ Namespace Themes
         ''' <param name="name">The theme name</param>
         ''' <returns>The <see cref="Theme"/> instance of found, or Nothing</returns>
         ''' 
-        Public Shared Function Load(name As String) As Theme
+        Public Overloads Shared Function Load(name As String) As Theme
             Return GetQuery("Theme.Load") _
                 .SetString("name", name) _
                 .First(Of Theme)()
