@@ -85,7 +85,7 @@ Namespace LorroZa
             BundleConfig.RegisterBundles(BundleTable.Bundles)
             BinderConfig.RegisterBinders()
 
-            Modules.EditorModules.RegisterDefaultModules()
+            Global.LorroZa.Web.UI.FeatureSets.Modules.EditorModules.RegisterDefaultModules()
         End Sub
 
         Private Shared Sub InitClientEnvironment()

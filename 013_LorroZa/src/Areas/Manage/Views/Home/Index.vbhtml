@@ -1,0 +1,8 @@
+<!DOCTYPE html>
+<html>
+<head><title>Manage</title></head>
+<body>
+<h1>Manage</h1>
+
+</body>
+</html>

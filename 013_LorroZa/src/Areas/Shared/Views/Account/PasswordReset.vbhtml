@@ -1,0 +1,15 @@
+@ModelType LorroZa.Client.Shared.PasswordResetModel
+<!DOCTYPE html>
+<html>
+<head><title>Password Reset</title></head>
+<body>
+<h1>Password Reset</h1>
+<p>@Model.Description</p>
+@Using Html.BeginForm()
+    @Html.ValidationSummary()
+    @Html.HiddenFor(Function(m) m.Code)
+    @<label>New password @Html.PasswordFor(Function(m) m.NewPassword)</label>
+    @<button type="submit">OK</button>
+End Using
+</body>
+</html>

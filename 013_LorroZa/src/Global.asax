@@ -1,0 +1,1 @@
+<%@ Application Codebehind="LorroZa\Global.asax.vb" Inherits="LorroZa.MvcApplication" Language="VB" %>

@@ -1,0 +1,1 @@
+<%@ WebHandler Language="VB" CodeBehind="LorroZa\Uploads.ashx.vb" Class="LorroZa.Uploads" %>

@@ -1,0 +1,8 @@
+<!DOCTYPE html>
+<html>
+<head><title>Icons</title></head>
+<body>
+<h1>Icons</h1>
+<div class="icon-browser" data-query="@Url.Action("Query", "IconBrowser")"></div>
+</body>
+</html>

@@ -1,0 +1,13 @@
+@ModelType LorroZa.Models.Personalization.Preferences
+<!DOCTYPE html>
+<html>
+<head><title>Preferences</title></head>
+<body>
+<h1>Preferences</h1>
+@Using Html.BeginForm()
+    @Html.ValidationSummary()
+    @Html.EditorForModel()
+    @<button type="submit">OK</button>
+End Using
+</body>
+</html>
