@@ -29,6 +29,10 @@ Public NotInheritable Class LogConfigurator
     '' Configure using config file ...
     XmlConfigurator.Configure()
 
+    '' Let the log file be read while it is written (the event log page reads it) ...
+
+    SetLockingModel ("LogFile")
+
     '' Configure logger(s) not included in config file ...
 
     SetLevel ("NHibernate", Level.Warn)
@@ -51,6 +55,13 @@ Public NotInheritable Class LogConfigurator
 
 
 #Region " Properties "
+
+  ''' <summary>
+  '''   Gets the file that the "LogFile" appender writes
+  ''' </summary>
+  Public Shared Function GetLogFilePath() As String
+    Return GetLogFile ("LogFile")
+  End Function
 
 #End Region
 
