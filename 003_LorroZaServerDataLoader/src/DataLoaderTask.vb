@@ -202,7 +202,7 @@ Public NotInheritable Class DataLoaderTask
 
                 Catch ex As Exception
                     Log.Error("Failed to save workbook.", ex)
-                    ' A failed save marks the job as Errored.
+                    ' A failed save marks the job with the Exception status.
                     Me.Exception = ex
                 End Try
             End If
@@ -211,12 +211,12 @@ Public NotInheritable Class DataLoaderTask
 
             ' An exception outranks validation errors when setting the status.
             If Exception IsNot Nothing Then
-                job.JobStatus = DataLoaderStatus.Errored
+                job.JobStatus = DataLoaderStatus.Exception
 
             ElseIf NumErrors > 0 Then
-                job.JobStatus = DataLoaderStatus.Complete_with_errors
+                job.JobStatus = DataLoaderStatus.Warnings
             Else
-                job.JobStatus = DataLoaderStatus.Complete
+                job.JobStatus = DataLoaderStatus.Success
             End If
         End Using
     End Sub

@@ -148,7 +148,7 @@ Friend NotInheritable Class ExportFiles
 			Console.WriteLine("Exporting file {0} of {1} ...", index, count)
 		End If
 
-		Dim entity = LorroZa.Core.File.Load(fileID)
+		Dim entity = LorroZa.Core.Files.File.Load(fileID)
 
 		Dim parentPath = GetParentPath(entity)
 		Dim folderPath = GetFolderPath(entity)
@@ -242,7 +242,7 @@ Friend NotInheritable Class ExportFiles
 	''' <summary>
 	''' Cached by folder Id. The root folder, the one without a parent, is never part of the path.
 	''' </summary>
-	Private Function GetFolderPath(file As LorroZa.Core.File) As String
+	Private Function GetFolderPath(file As LorroZa.Core.Files.File) As String
 		Dim folderPath As String = Nothing
 		If Not FolderPaths.TryGetValue(file.Folder.Id, folderPath) Then
 			Dim paths = New List(Of String)()
@@ -272,7 +272,7 @@ Friend NotInheritable Class ExportFiles
 		Return folderPath
 	End Function
 
-	Private Function GetParentPath(file As LorroZa.Core.File) As String
+	Private Function GetParentPath(file As LorroZa.Core.Files.File) As String
 		Dim parentPath As String = Nothing
 		' Every file must have a parent record; the cache is keyed by its Id.
 		If Not ParentPaths.TryGetValue(file.GetParentID().Value, parentPath) Then

@@ -24,7 +24,7 @@ Friend Module Main
 		Try
 			' The constructor parses and runs the command. CommandException is a user error and
 			' shows only its message; anything else is also logged in full.
-			Call New Dispatcher(clp)
+			Dim dispatcher As New Dispatcher(clp)
 		Catch ex As CommandException
 			Console.WriteLine()
 			LogConsole.ErrorFormat("ERROR: {0}", ex.Message)
@@ -43,7 +43,7 @@ Friend Module Main
 #Region " Common Functions "
 
 	Private Function GetProductName() As String
-		Return Application.GetProductName(GetType(Main))
+		Return GetType(Main).Assembly.GetProductName()
 	End Function
 
 	Friend Function GetVersion() As Version

@@ -80,14 +80,22 @@ Public MustInherit Class Feature
     Public Overridable Sub OnError(errors As IErrorCodeCollection) Implements IFeature.OnError
         For Each [property] In Me.GetType.GetProperties()
             For Each attr As Editors.Modifiers.MapErrorCodes In [property].GetCustomAttributes(GetType(Editors.Modifiers.MapErrorCodes), True)
-                For Each code In attr.ErrorCodes
-                    Dim found = errors.GetError(code)
-                    If found IsNot Nothing AndAlso Not found.Handled Then
-                        attr.HandleError(Me, attr, found, [property].Name)
-                        found.Handled = True
-                    End If
-                Next
+                HandleErrors(errors, attr, [property].Name)
             Next
+        Next
+        ' Codes mapped on the feature itself belong to no one property.
+        For Each attr As Editors.Modifiers.MapErrorCodes In Me.GetType.GetCustomAttributes(GetType(Editors.Modifiers.MapErrorCodes), True)
+            HandleErrors(errors, attr, Nothing)
+        Next
+    End Sub
+
+    Private Sub HandleErrors(errors As IErrorCodeCollection, attr As Editors.Modifiers.MapErrorCodes, propertyName As String)
+        For Each code In attr.ErrorCodes
+            Dim found = errors.GetError(code)
+            If found IsNot Nothing AndAlso Not found.Handled Then
+                attr.HandleError(Me, attr, found, propertyName)
+                found.Handled = True
+            End If
         Next
     End Sub
 

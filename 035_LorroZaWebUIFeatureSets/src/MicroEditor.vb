@@ -199,7 +199,7 @@ Namespace Editors.Modifiers
     ''' Marks the property that the arbiter's error codes belong to; the feature's OnError hands
     ''' each matching error to HandleError.
     ''' </summary>
-    <AttributeUsage(AttributeTargets.Property, AllowMultiple:=True)>
+    <AttributeUsage(AttributeTargets.Property Or AttributeTargets.Class, AllowMultiple:=True)>
     Public Class MapErrorCodes
         Inherits EditorModifier
         Implements IMapErrorCodes

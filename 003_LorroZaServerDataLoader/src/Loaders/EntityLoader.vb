@@ -232,7 +232,7 @@ Namespace Loaders
                     ent.SetParent(Nothing)
 
                 Case Else
-                    Dim entref = EntRef.Parse(action)
+                    Dim entref = Loaders.EntRef.Parse(action)
                     Dim parent = Task.Cache.GetEntityByRef(entref)
 
                     ent.SetParent(parent)

@@ -87,9 +87,9 @@ Namespace Loaders
          Dim scale As Integer = 0
          Dim precision As Integer = 0
 
-         ' Numeric lists get a fixed scale of 28, and the Scale column supplies the precision. A
+         ' Decimal lists get a fixed scale of 28, and the Scale column supplies the precision. A
          ' blank Scale reads as 0 here. Other types pass 0 and 0.
-         If datatype = SelectionListDataType.Numeric Then
+         If datatype = SelectionListDataType.Decimal Then
             scale = 28
             precision = GetInt(row, Column.Scale, 0).Value
          End If
@@ -134,10 +134,10 @@ Namespace Loaders
          Dim scale As Integer = 0
          Dim precision As Integer = 0
 
-         If datatype = SelectionListDataType.Numeric Then
+         If datatype = SelectionListDataType.Decimal Then
             scale = 28
             precision = GetInt(row, Column.Scale, 0).Value
-            ' Unlike import, a blank Scale is an error for Numeric lists.
+            ' Unlike import, a blank Scale is an error for Decimal lists.
             Dim n As Nullable(Of Integer) = GetInt(row, Column.Scale, Nothing)
             If Not n.HasValue Then
                AddError(row, Column.Scale, "Scale is required!")

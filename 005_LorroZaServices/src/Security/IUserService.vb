@@ -67,15 +67,15 @@ Namespace Security
 		None
 		Full
 		[ReadOnly]
-		Unlimited
 		GuestUser
-		' Other names that the callers use.
+		' Other names that the callers use: a full licence, whether counted or unlimited.
 		FullPermissions = Full
+		Unlimited = Full
+		Concurrent = Full
+		Dynamic = Full
+		Registered = Full
 		Read = [ReadOnly]
 		Unlicensed = None
-		Concurrent = Unlimited
-		Dynamic = Unlimited
-		Registered = Unlimited
 	End Enum
 
 End Namespace

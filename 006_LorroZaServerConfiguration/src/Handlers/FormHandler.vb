@@ -221,9 +221,9 @@ Namespace Handlers
 
          For Each e In parent.<Variables>.<Variable>
             Dim source = GetString(e.<Source>)
-            ' Only variables whose source is Field carry a SystemVariableID. The source is
+            ' Only variables whose source is System carry a SystemVariableID. The source is
             ' compared without regard to case.
-            If String.Equals(source, Services.Canvas.VariableSource.Field.ToString(), StringComparison.OrdinalIgnoreCase) Then
+            If String.Equals(source, Services.Canvas.VariableSource.System.ToString(), StringComparison.OrdinalIgnoreCase) Then
 
                Dim p = e.<SystemVariableID>.FirstOrDefault()
                Dim id As Guid

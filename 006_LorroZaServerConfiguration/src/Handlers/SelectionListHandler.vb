@@ -49,8 +49,8 @@ Namespace Handlers
             Dim List = New SelectionList(type, name, GetString(e.<desc>))
 
             ' config
-            If type = SelectionListDataType.Scale Then
-                ' The scale setting is applied only for Scale lists and only when the attribute
+            If type = SelectionListDataType.Decimal Then
+                ' The scale setting is applied only for Decimal lists and only when the attribute
                 ' parses. Otherwise the constructor's setting stays.
                 Dim value = ParseInteger(e.@scale)
                 If value.HasValue Then

@@ -27,7 +27,7 @@ Namespace Canvas
         ''' Names must be plain identifiers: "total_2" and "_x" pass, while "2total" and "my-var"
         ''' fail.
         ''' </summary>
-        <Order(1), Required, RegularExpression("^[A-Za-z_][A-Za-z0-9_]*$", ErrorMessage:="Cannot start with a number and may contain only letter, number, and underscore characters."), StringEditor()>
+        <Order(1), Modifiers.Required, RegularExpression("^[A-Za-z_][A-Za-z0-9_]*$", ErrorMessage:="Cannot start with a number and may contain only letter, number, and underscore characters."), StringEditor()>
         Public Property Name As String
         ''' <summary>
         ''' Source is locked once IsCreateRequired returns False, so it can only be picked when the
@@ -47,7 +47,7 @@ Namespace Canvas
         ''' </summary>
         <Order(4), Ignore("IsLocalVariable", False), StringEditor(AllowDataTags:=True)>
         Public Property LocalValue As String
-        <Order(5), Required("IsSystemVariable", True), Ignore("IsSystemVariable", False), SystemVariableEditor("SystemVariableName")>
+        <Order(5), Modifiers.Required("IsSystemVariable", True), Ignore("IsSystemVariable", False), SystemVariableEditor("SystemVariableName")>
         Public Property SystemVariableID As Guid?
         <Order(6), BooleanEditor()>
         Public Property IsNullable As Boolean

@@ -34,7 +34,7 @@ Namespace ExplorerModel
             ' The service is called each time the list is populated; each form type's CustomID
             ' becomes the stored value.
             With service.GetFormTypes()
-                For Each type In .Data
+                For Each type As LorroZa.Services.Explorer.Model.FormTypeDTO In .Data
                     list.Add(New ListItem(type.Name, type.CustomID))
                 Next
             End With

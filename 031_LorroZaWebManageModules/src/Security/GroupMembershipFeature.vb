@@ -6,7 +6,7 @@ Imports LorroZa.Web.UI.FeatureSets.Editors.Modifiers
 Imports LorroZa.Models
 Namespace Security
     <MacroEditor(Script:="PDJS.Manage.Users.GroupMembershipEditor")>
-    <MapErrorCodes(GetType(IGroupService), 7)>
+    <MapServiceErrorCodes(GetType(IGroupService), 7)>
     Public Class GroupMembershipFeature
         Inherits Feature(Of GroupUIO)
 

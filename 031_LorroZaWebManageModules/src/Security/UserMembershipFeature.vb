@@ -9,7 +9,7 @@ Namespace Security
     ''' Edits which groups a user belongs to through a client-side script editor.
     ''' </summary>
     <MacroEditor(Script:="PDJS.Manage.Users.UserMembershipEditor")>
-    <MapErrorCodes(GetType(IUserService), 15)>
+    <MapServiceErrorCodes(GetType(IUserService), 15)>
     Public Class UserMembershipFeature
         Inherits Feature(Of UserUIO)
 

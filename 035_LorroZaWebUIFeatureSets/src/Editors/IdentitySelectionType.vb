@@ -18,5 +18,10 @@ Namespace Editors
 
     Groups
 
+    ' Other names that the callers use.
+    User = Users
+
+    Role = Groups
+
   End Enum
 End Namespace

@@ -9,5 +9,6 @@ Namespace Editors
     List
     DelimitedString
     Flags
+    Array
   End Enum
 End Namespace

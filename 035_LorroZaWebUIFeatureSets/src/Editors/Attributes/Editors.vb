@@ -38,6 +38,19 @@ Namespace Editors
         Public Property AllowInlineColors As Boolean
         Public Property AllowThemeColors As Boolean
         Public Property AllowTransparent As Boolean
+
+        ''' <summary>
+        ''' The name some callers give AllowTransparent.
+        ''' </summary>
+        Public Property AllowTransparency As Boolean
+            Get
+                Return AllowTransparent
+            End Get
+            Set(value As Boolean)
+                AllowTransparent = value
+            End Set
+        End Property
+
         Public Property TargetTheme As String
         Public Property Order As Integer
     End Class
