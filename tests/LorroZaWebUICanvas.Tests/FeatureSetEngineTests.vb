@@ -64,6 +64,7 @@ Public Class FeatureSetEngineTests
     End Class
 
     Shared Sub New()
+        LorroZa.Web.UI.FeatureSets.Modules.EditorModules.RegisterDefaultModules()
         Configuration.Current.RegisterFeatureSet(Of Note)().RegisterGroup("general", "General").RegisterFeature(Of NoteTitleFeature)()
     End Sub
 

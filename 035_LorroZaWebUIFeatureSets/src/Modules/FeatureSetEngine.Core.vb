@@ -148,9 +148,18 @@ End Class
 ''' </summary>
 Public NotInheritable Class EditorModules
 
-    Private Shared ReadOnly _modules As New List(Of IEditorModule) From {New DelegationModule, New ModifierModule}
+    Private Shared ReadOnly _modules As New List(Of IEditorModule)
 
     Private Sub New()
+    End Sub
+
+    ''' <summary>
+    ''' Registers the modules every editor runs through (delegation, then modifiers), once.
+    ''' </summary>
+    Public Shared Sub RegisterDefaultModules()
+        SyncLock _modules
+            If _modules.Count = 0 Then _modules.AddRange({New DelegationModule, New ModifierModule})
+        End SyncLock
     End Sub
 
     Public Shared Sub ExecuteLoad(args As EditorModuleEventArgs)
