@@ -195,7 +195,7 @@ Friend Class ReportView
 		q.Columns.Add(col)
 		' Drops rows with no extension row id, so every extension Result carries a RowID.
 		q.Filters.Add(
-			col.CreateFilter(FilterOperator.NotNullOrEmpty, Nothing)
+			col.CreateFilter(FilterOperator.NotNull, Nothing)
 		)
 	End Sub
 

@@ -174,7 +174,7 @@ Public NotInheritable Class ViewExporter
 
         ' RowCount can end up below RowTotal here, and AddRecordCount and AddWarning both test
         ' for that.
-        Dim result As QueryResult = query.Execute(rowLimit:=MaxRows)
+        Dim result As QueryResult = query.Execute(pageSize:=MaxRows)
         Dim i As Integer = 0
 
         For Each column As QueryColumn In result.Columns

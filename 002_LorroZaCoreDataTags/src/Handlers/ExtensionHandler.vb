@@ -207,7 +207,7 @@ Namespace Handlers
 				If strPattern IsNot Nothing Then
 					Return datOutput.ToString(strPattern)
 				End If
-				Return col.FormatValue(datOutput)
+				Return DirectCast(col, Formattable).FormatValue(datOutput)
 			End If
 			Return datOutput
 		End Function
@@ -223,7 +223,7 @@ Namespace Handlers
 				If strPattern IsNot Nothing Then
 					Return decOutput.ToString(strPattern)
 				End If
-				Return col.FormatValue(decOutput)
+				Return DirectCast(col, Formattable).FormatValue(decOutput)
 			End If
 			Return decOutput
 		End Function
@@ -239,7 +239,7 @@ Namespace Handlers
 				If strPattern IsNot Nothing Then
 					Return intOutput.ToString(strPattern)
 				End If
-				Return col.FormatValue(intOutput)
+				Return DirectCast(col, Formattable).FormatValue(intOutput)
 			End If
 			Return intOutput
 		End Function
@@ -255,7 +255,7 @@ Namespace Handlers
 				If strPattern IsNot Nothing Then
 					Return longOutput.ToString(strPattern)
 				End If
-				Return col.FormatValue(longOutput)
+				Return DirectCast(col, Formattable).FormatValue(longOutput)
 			End If
 			Return longOutput
 		End Function
@@ -322,6 +322,19 @@ Namespace Handlers
 				item = SelectionListItem.Load(intValue.Value)
 			End If
 			Return GetListItemInfo(path, item)
+		End Function
+
+		Private Function GetMSLData(ByVal path As DataTagPath, ByVal obj As Object, ByVal col As ExtensionColumn, ByVal itemID As String) As Object
+			' The cell holds the ids of the selected items, or Nothing when none is selected.
+			Dim selected As IList(Of Integer) = DirectCast(obj, IList(Of Integer))
+
+			If String.IsNullOrWhiteSpace(itemID) = False Then
+				'Single List Item - Is this item one of the selected?
+				Dim item As SelectionListItem = GetListItem(path, col, itemID)
+				Return FormatBoolean(path, selected IsNot Nothing AndAlso selected.Contains(item.Id), "Yes,No")
+			End If
+
+			Return GetMSLItems(path, If(selected, New List(Of Integer)))
 		End Function
 
 		Private Function GetMSLItems(ByVal path As DataTagPath, ByVal selected As IList(Of Integer)) As Object
@@ -445,14 +458,14 @@ Namespace Handlers
 					End If
 					Return CDec(item.Value)
 
-				Case SelectionListDataType.[Integer]
+				Case SelectionListDataType.Int32
 					If path.URL.HasFormat() = True Then
 						Dim strPattern As String = path.URL.Format()
 						Return CInt(item.Value).ToString(strPattern)
 					End If
 					Return CInt(item.Value)
 
-				Case SelectionListDataType.[Long]
+				Case SelectionListDataType.Int64
 					If path.URL.HasFormat() = True Then
 						Dim strPattern As String = path.URL.Format()
 						Return CLng(item.Value).ToString(strPattern)

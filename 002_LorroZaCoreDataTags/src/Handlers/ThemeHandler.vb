@@ -69,7 +69,7 @@ Namespace Handlers
 		Private Function IsDark(path As DataTagPath) As Boolean
 			' The default theme scope is always used. Nothing in the path changes which theme is
 			' checked.
-			Return ct.CurrentTheme.GetTheme(st.ThemeScope.Default, Nothing).IsDark
+			Return ct.CurrentTheme.GetTheme(st.ThemeScope.Hub, Nothing).IsDark
 		End Function
 
 #End Region

@@ -244,7 +244,7 @@ Namespace Charts
         ''' </summary>
         Friend Function HasActiveFilters() As Boolean
 
-            For Each filter In Me
+            For Each filter As ChartFilter In Me
                 If filter.IsActive Then Return True
             Next
 

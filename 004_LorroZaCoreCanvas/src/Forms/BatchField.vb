@@ -302,7 +302,7 @@ Namespace Forms
                 filters.Add("ExcludeEveryone")
                 filters.Add("ExcludeAllAdmins")
 
-            ElseIf (Me.Scope = BatchFieldScope.Entire) Then
+            ElseIf (Me.Scope = BatchFieldScope.Entity) Then
 
                 Dim id As Integer? = If(Me.EntityID, ctx.EntityID)
                 If (id.HasValue) Then

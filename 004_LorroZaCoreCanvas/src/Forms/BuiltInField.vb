@@ -26,7 +26,7 @@ Namespace Forms
             MyBase.LoadActual(ctx)
 
             ' ensure current user has application permissions
-            If Not ctx.HasPermissions(CanvasPermissions.Write) Then IsDisabled = True
+            If Not ctx.HasPermissions(Services.Security.Permissions.Entity.EditFormData) Then IsDisabled = True
         End Sub
 
 #End Region
@@ -41,7 +41,7 @@ Namespace Forms
             If Not MyBase.SaveField(ctx) Then Return False
 
             ' ensure current user has application permissions
-            If Not ctx.HasPermissions(CanvasPermissions.Write) Then Return False
+            If Not ctx.HasPermissions(Services.Security.Permissions.Entity.EditFormData) Then Return False
 
             Return True
         End Function

@@ -66,7 +66,7 @@ Namespace Forms
                     End If
 
                     ' Linking needs read permission on the target entity.
-                    If Not entity.ACL.HasPermissions(AccessTypes.Read, Nothing) Then
+                    If Not entity.ACL.HasPermissions(Services.Security.Permissions.Entity.Read, Nothing) Then
                         Throw New ValidationException("You do not have read permissions on the selected entity.")
                     End If
 

@@ -174,14 +174,14 @@ Namespace Forms
                     End If
                 End If
 
-                ' The parent's type must be linked to this record's type. The user also needs Edit
-                ' permission on the parent before the child is added.
+                ' The parent's type must be linked to this record's type. The user also needs the
+                ' permission to add children to the parent.
                 If (EntityTypeLink.Load(DirectCast(p.Type, EntityType).Id,
                                             DirectCast(e.Type, EntityType).Id) Is Nothing) Then
                     Throw New ValidationException("The selected parent is not valid for this entity.")
                 End If
 
-                If (Not p.ACL.HasPermissions(PersistPermission.Edit, Nothing)) Then
+                If (Not p.ACL.HasPermissions(Services.Security.Permissions.Entity.AddChildren, Nothing)) Then
                     Throw New ValidationException("You do not have permission to add children to '{0}'.", p.Name)
                 End If
             End If

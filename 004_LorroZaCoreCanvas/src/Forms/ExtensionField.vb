@@ -90,7 +90,7 @@ Namespace Forms
             If InitColumn() Then
                 ' Without write permission the field loads disabled, and SaveField also refuses,
                 ' so both checks must stay in step.
-                If Not ctx.HasPermissions(AccessTypes.Write) Then
+                If Not ctx.HasPermissions(Services.Security.Permissions.Entity.EditFormData) Then
                     MyBase.IsDisabled = True
                 End If
                 If String.IsNullOrWhiteSpace(Me.Tooltip) Then
@@ -110,7 +110,7 @@ Namespace Forms
             If Not MyBase.SaveField(ctx) Then Return False
 
             ' If we don't have write permissions on the extension's container, don't save it.
-            If Not ctx.HasPermissions(AccessTypes.Write) Then Return False
+            If Not ctx.HasPermissions(Services.Security.Permissions.Entity.EditFormData) Then Return False
 
             Return True
         End Function
@@ -122,6 +122,13 @@ Namespace Forms
             ' without raising an error.
             If Me.ColumnIsReadOnly OrElse Me.IsReadOnly Then Return False
             Return True
+        End Function
+
+        ''' <summary>
+        ''' The field's column by its ID; a column of another kind than the field's counts as not found.
+        ''' </summary>
+        Private Function LoadColumn() As T
+            Return TryCast(ExtensionColumn.Load(ColumnID), T)
         End Function
 
         ''' <summary>

@@ -54,7 +54,7 @@ Public NotInheritable Class FormButton
 
       ' Without EnforceSecurity the button stays enabled even when the user lacks read permission.
       If EnforceSecurity Then
-         If Not ctx.HasPermissions(Level.Read) Then
+         If Not ctx.HasPermissions(Services.Security.Permissions.Entity.Read) Then
             IsDisabled = True
          End If
       End If

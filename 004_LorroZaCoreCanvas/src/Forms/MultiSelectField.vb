@@ -84,7 +84,7 @@ Namespace Forms
                 If Me.IsRequired Then Throw New ValidationException(My.Resources.FIELD_IS_REQUIRED, Me.GetLabel())
             Else
                 ' Duplicate IDs are not rejected. Only unknown IDs fail.
-                For Each id In Me.SelectedIDs
+                For Each id As Integer In Me.SelectedIDs
                     If Not Me.Column.SelectionList.Items.ContainsID(id) Then
                         Throw New ValidationException(My.Resources.LIST_ITEM_NOT_FOUND)
                     End If

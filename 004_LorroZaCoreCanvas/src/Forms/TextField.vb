@@ -33,7 +33,7 @@ Public NotInheritable Class TextField
       DefaultLabel = DEFAULT_LABEL
 
       If EnforceSecurity Then
-         If Not ctx.HasPermissions(Level.Read) Then
+         If Not ctx.HasPermissions(Services.Security.Permissions.Entity.Read) Then
             IsDisabled = True
          End If
       End If

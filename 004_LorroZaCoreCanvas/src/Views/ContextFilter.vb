@@ -140,7 +140,7 @@ Namespace Views
         Public Overrides Function SaveDesign() As Boolean
             Dim view As Queries.View
             Dim vsip As Queries.IViewStateIdProvider
-            Dim vstate As Queries.IViewState
+            Dim vstate As Queries.ViewState
 
             If Not MyBase.SaveDesign() Then Return False
 
@@ -230,11 +230,11 @@ Namespace Views
 
             ' Each scope maps to one named filter with an "entityId" parameter.
             Select Case Me.Scope
-                Case ElementContextScope.ThisEntity
+                Case ElementContextScope.EntityOnly
                     retVal.Add("EntityOnly", "entityId", eid.Value)
-                Case ElementContextScope.Descendants
+                Case ElementContextScope.DescendantsOnly
                     retVal.Add("DescendantsOnly", "entityId", eid.Value)
-                Case ElementContextScope.ThisAndDescendants
+                Case ElementContextScope.EntityAndDescendants
                     retVal.Add("EntityAndDescendants", "entityId", eid.Value)
             End Select
 

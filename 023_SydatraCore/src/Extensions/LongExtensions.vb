@@ -7,6 +7,7 @@ Public Module LongExtensions
     ''' </summary>
     ''' <param name="bytes">The number of bytes</param>
     ''' <returns>Formatted for one of B, KB, MB, GB, TB or PB</returns>
+    <System.Runtime.CompilerServices.Extension>
     Public Function FormatBytes(bytes As Long) As String
         ' Thresholds are powers of 1024, tested largest first, so 1536 gives "1.50 KB"; negative
         ' counts fall through to Bytes.

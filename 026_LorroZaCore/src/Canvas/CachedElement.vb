@@ -72,7 +72,7 @@ Namespace Canvas
             Me.CacheEntityID = ctx.EntityID
         End Sub
 
-        Public Overridable Sub LoadCachedData(ctx As ICanvasContext)
+        Public Overridable Sub LoadCachedData(ctx As ICanvasContext, values As LorroZa.Services.Rules.ContextValueCollection)
             Me.CacheDocumentID = ctx.DocumentID
             Me.CacheEntityID = ctx.EntityID
         End Sub

@@ -13,6 +13,9 @@ Namespace Queries
         System = 4
         Source = 5
         User = 6
+        ' Other names that the callers use.
+        Entity = Management
+        Report = 2
     End Enum
 
 End Namespace
