@@ -12,6 +12,8 @@ Namespace Canvas
     ''' None shares value 0 with Global, so the two compare equal.
     ''' </summary>
     None = 0
+    ' Another name that the callers use.
+    Entity = EntityOnly
   End Enum
 
 End Namespace

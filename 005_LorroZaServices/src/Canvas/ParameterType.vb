@@ -15,6 +15,10 @@ Namespace Canvas
     Report = 6
     RuleScript = 7
     EntityType = 8
+    EntityID = 9
+    RuleEventType = 10
+    ' Another name that the callers use.
+    ScriptID = RuleScript
   End Enum
 
 End Namespace
