@@ -10,6 +10,8 @@ Imports LorroZa.Core.Entities
 Public NotInheritable Class RuleSetCache
   Inherits CacheManager
 
+  Private Shared ReadOnly Log As Sydatra.Logging.ILog = Sydatra.Logging.LogManager.GetLogger(Of RuleSetCache)()
+
   Private Sub New()
     ' Entries expire one hour after being stored.
     MyBase.New(New TimeSpan(1, 0, 0))
@@ -27,7 +29,7 @@ Public NotInheritable Class RuleSetCache
     End SyncLock
   End Sub
 
-  Public Shared Function GetRuleSet(scriptID As Guid?, scriptName As String) As RuleSet
+  Public Overloads Shared Function GetRuleSet(scriptID As Guid?, scriptName As String) As RuleSet
     ' An ID takes precedence over a name. With neither, Nothing is returned.
     If scriptID IsNot Nothing Then
       Return Instance.GetRuleSet(scriptID.Value)
@@ -117,7 +119,7 @@ Public NotInheritable Class RuleSetCache
   End Function
 
   Private Function LoadScript(scriptID As Guid) As RuleScript
-    Dim result As RuleScript = LorroZa.Core.Entities.RuleScript.Load(scriptID)
+    Dim result As RuleScript = RuleScript.Load(scriptID)
     If result Is Nothing Then
       Throw New RuleException("Rule Script not found.").AddTag("ID", scriptID)
     End If
@@ -125,7 +127,7 @@ Public NotInheritable Class RuleSetCache
   End Function
 
   Private Function LoadScript(scriptName As String) As RuleScript
-    Dim result As RuleScript = LorroZa.Core.Entities.RuleScript.Load(scriptName)
+    Dim result As RuleScript = RuleScript.Load(scriptName)
     If result Is Nothing Then
       Throw New RuleException("Rule Script not found: {0}", scriptName)
     End If

@@ -1,3 +1,5 @@
+Namespace Internals
+
 Public NotInheritable Class Validation
 
   Public Enum FieldType
@@ -8,6 +10,7 @@ Public NotInheritable Class Validation
     Description
     Parent
     Process
+    Column
   End Enum
 
   ''' <summary>
@@ -63,3 +66,5 @@ Public NotInheritable Class Validation
   End Class
 
 End Class
+
+End Namespace

@@ -20,6 +20,16 @@ Namespace Internals
       Return text
     End Function
 
+    ''' <summary>
+    ''' As GetColumnID, where the column must also be of type T.
+    ''' </summary>
+    <Extension>
+    Friend Function GetID(Of T As ExtensionColumn)(node As TreeNode) As String
+      Dim text = node.GetID
+      If TypeOf ExtensionColumn.Load(text) IsNot T Then Throw New RuleException(node, "Extension Column '{0}' not found.", text).AddTag("Type", GetType(T).Name)
+      Return text
+    End Function
+
     <Extension>
     Friend Function GetItemID(node As TreeNode) As String
       Dim text As String = Nothing

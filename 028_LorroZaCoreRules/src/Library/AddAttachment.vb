@@ -79,7 +79,7 @@ Namespace Library
 			Else
 				' The target is used as the source only when it is a File; otherwise the name and
 				' type come only from terms and may be Nothing.
-				Dim targetFile As File = TryCast(etx.GetTargetEntity, File)
+				Dim targetFile As Core.Files.File = TryCast(etx.GetTargetEntity, Core.Files.File)
 				Dim name As String = GetName(ctx, targetFile)
 				Dim filePath As String = GetFilePath(ctx, targetFile)
 				Dim type As String = GetMediaType(ctx, targetFile)
@@ -101,7 +101,7 @@ Namespace Library
 		End Function
 
 		Private Function GetName(ctx As Context,
-		 Optional sourceFile As File = Nothing) As String
+		 Optional sourceFile As Core.Files.File = Nothing) As String
 			If Me.NameTerm IsNot Nothing Then
 				Dim name As String = NameTerm.GetString(ctx)
 				If String.IsNullOrWhiteSpace(name) Then Throw New RuleException(Me.NameTerm.Node, "Name term must have value.")
@@ -119,7 +119,7 @@ Namespace Library
 		End Function
 
 		Private Function GetFilePath(ctx As Context,
-		 Optional sourceFile As File = Nothing) As String
+		 Optional sourceFile As Core.Files.File = Nothing) As String
 			If Me.PathTerm IsNot Nothing Then
 				Dim filePath As String = PathTerm.GetString(ctx)
 				If String.IsNullOrWhiteSpace(filePath) Then Throw New RuleException(Me.PathTerm.Node, "Path term must have value.")
@@ -133,7 +133,7 @@ Namespace Library
 		End Function
 
 		Private Function GetMediaType(ctx As Context,
-		 Optional sourceFile As File = Nothing) As String
+		 Optional sourceFile As Core.Files.File = Nothing) As String
 			If Me.TypeTerm IsNot Nothing Then
 				Dim media As String = TypeTerm.GetString(ctx)
 				If String.IsNullOrWhiteSpace(media) Then _

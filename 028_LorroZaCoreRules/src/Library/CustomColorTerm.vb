@@ -35,10 +35,10 @@ Friend NotInheritable Class CustomColorTerm
     Protected Overrides Function GetStringValue(ctx As Context) As String
         Dim colorID = DirectCast(ctx, EntityContext).GetID(Node, ID, IDTerm)
 
-        Dim cssVariableName = ThemeColor.AddCustomPrefix(colorID)
+        Dim cssVariableName = ThemeColor.CUSTOM_PREFIX & colorID
         ' The lookup uses the prefixed name, so an unknown id fails here as a rule error rather
         ' than yielding a var() reference to an undefined variable.
-        If Not ThemeColors.GetCustom().ContainsKey(cssVariableName) Then Throw New RuleException(Node, "Custom color not found.")
+        If Not ThemeColors.GetCustomColors().ContainsKey(cssVariableName) Then Throw New RuleException(Node, "Custom color not found.")
 
         Return $"var(--{cssVariableName})"
     End Function

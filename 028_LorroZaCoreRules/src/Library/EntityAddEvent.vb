@@ -55,15 +55,15 @@ Namespace Library
                 Dim eventMessage As String = GetMessage(ctx).TrimOrNull
 
                 ' Any value left as Nothing skips the event without an error; the action still
-                ' returns Neutral.
-                If eventCategory Is Nothing OrElse eventAction Is Nothing OrElse eventMessage Is Nothing Then Return Control.Neutral
+                ' returns Continue.
+                If eventCategory Is Nothing OrElse eventAction Is Nothing OrElse eventMessage Is Nothing Then Return Control.Continue
 
                 EntityEvent.Create(ent.Id, eventCategory, eventAction, eventMessage)
 
             End If
 
-            ' Neutral is returned on every path, including when no entity is found.
-            Return Control.Neutral
+            ' Continue is returned on every path, including when no entity is found.
+            Return Control.Continue
         End Function
 
         Private Function GetAction(ByVal ctx As Sydatra.Rules.Context) As String

@@ -48,7 +48,7 @@ Namespace Library
       Dim ent = etx.GetEntity(Node)
 
       ' If no record resolves, the action does nothing and execution continues.
-      If ent Is Nothing Then Return Control.ResumeNext
+      If ent Is Nothing Then Return Control.Continue
 
       If TagName IsNot Nothing Then
 
@@ -60,7 +60,7 @@ Namespace Library
           ent.Tags.Add(TagName)
         End If
 
-        Return Control.ResumeNext
+        Return Control.Continue
 
       End If
 
@@ -75,7 +75,7 @@ Namespace Library
         ent.Tags.Add(name)
       Next
 
-      Return Control.ResumeNext
+      Return Control.Continue
 
     End Function
 

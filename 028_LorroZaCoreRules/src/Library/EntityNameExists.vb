@@ -54,9 +54,9 @@ Namespace Library
         Private Function Exists(name As String, parentID As Integer?) As Boolean
             Dim q As IQuery
             If parentID.HasValue Then
-                q = GetQuery("EntityNameExists.CountAllInParent").SetString("name", name).SetInt32("parent", parentID.Value)
+                q = CurrentSession.GetQuery("EntityNameExists.CountAllInParent").SetString("name", name).SetInt32("parent", parentID.Value)
             Else
-                q = GetQuery("EntityNameExists.CountAll").SetString("name", name)
+                q = CurrentSession.GetQuery("EntityNameExists.CountAll").SetString("name", name)
             End If
             ' At least two matching rows are needed for True. A count of exactly 1 gives False.
             Return q.Count > 1
@@ -65,9 +65,9 @@ Namespace Library
         Private Function Exists(name As String, parentID As Integer?, type As String) As Boolean
             Dim q As IQuery
             If parentID.HasValue Then
-                q = GetQuery("EntityNameExists.CountTypeInParent").SetString("name", name).SetInt32("parent", parentID.Value).SetString("type", type)
+                q = CurrentSession.GetQuery("EntityNameExists.CountTypeInParent").SetString("name", name).SetInt32("parent", parentID.Value).SetString("type", type)
             Else
-                q = GetQuery("EntityNameExists.CountType").SetString("name", name).SetString("type", type)
+                q = CurrentSession.GetQuery("EntityNameExists.CountType").SetString("name", name).SetString("type", type)
             End If
             ' Same rule as the all-types count: True only when the count is above 1.
             Return q.Count > 1
@@ -78,9 +78,9 @@ Namespace Library
             If parentID.HasValue Then
                 ' The type names are bound as an NHibernate parameter list. The cast to
                 ' IEnumerable picks the non-generic SetParameterList overload.
-                q = GetQuery("EntityNameExists.CountTypesInParent").SetString("name", name).SetInt32("parent", parentID.Value).SetParameterList("types", DirectCast(types, IEnumerable))
+                q = CurrentSession.GetQuery("EntityNameExists.CountTypesInParent").SetString("name", name).SetInt32("parent", parentID.Value).SetParameterList("types", DirectCast(types, IEnumerable))
             Else
-                q = GetQuery("EntityNameExists.CountTypes").SetString("name", name).SetParameterList("types", DirectCast(types, IEnumerable))
+                q = CurrentSession.GetQuery("EntityNameExists.CountTypes").SetString("name", name).SetParameterList("types", DirectCast(types, IEnumerable))
             End If
             Return q.Count > 1
         End Function

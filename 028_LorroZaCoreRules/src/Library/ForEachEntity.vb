@@ -298,10 +298,10 @@ Namespace Library
 
       For Each entId In ids
         Dim ctl = etx.ExecuteUsing(Node, entId, 0)
-        If ctl <> Control.ResumeNext Then Return ConsumeBreak(ctl)
+        If ctl <> Control.Continue Then Return ConsumeBreak(ctl)
       Next
 
-      Return Control.ResumeNext
+      Return Control.Continue
 
     End Function
 

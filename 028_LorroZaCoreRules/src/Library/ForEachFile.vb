@@ -278,10 +278,10 @@ Namespace Library
 
       For Each fileId In ids
         Dim ctl = etx.ExecuteUsing(Node, fileId, 0)
-        If ctl <> Control.ResumeNext Then Return ConsumeBreak(ctl)
+        If ctl <> Control.Continue Then Return ConsumeBreak(ctl)
       Next
 
-      Return Control.ResumeNext
+      Return Control.Continue
 
     End Function
 

@@ -6,7 +6,7 @@ Namespace Library
 
 		Private ReadOnly MaxRows As Integer
 
-		Private Sub New(ByVal node As Internals.TreeNode)
+		Private Sub New(ByVal node As TreeNode)
 			MyBase.New(node)
 
 			' Negative "max" values are clamped to 0 before being passed to the query.
@@ -87,7 +87,7 @@ Namespace Library
 				End If
 			End Sub
 
-			Protected Overrides Function GetStringValue(ByVal ctx As Internals.Context) As String
+			Protected Overrides Function GetStringValue(ByVal ctx As Context) As String
 				Throw New NotSupportedException()
 			End Function
 
@@ -102,7 +102,7 @@ Namespace Library
 					OnlyLocalTerms = True
 				End Sub
 
-				Public Overrides Function Create(ByVal node As Internals.TreeNode) As Internals.Term
+				Public Overrides Function Create(ByVal node As TreeNode) As Term
 					Return New QueryModifier(node)
 				End Function
 
@@ -125,7 +125,7 @@ Namespace Library
 				ev.Validate(Me)
 			End Sub
 
-			Protected Overrides Function GetStringValue(ByVal ctx As Internals.Context) As String
+			Protected Overrides Function GetStringValue(ByVal ctx As Context) As String
 				Throw New NotSupportedException()
 			End Function
 
@@ -137,7 +137,7 @@ Namespace Library
 					MyBase.New(1, 1)
 				End Sub
 
-				Public Overrides Function Create(ByVal node As Internals.TreeNode) As Internals.Term
+				Public Overrides Function Create(ByVal node As TreeNode) As Term
 					Return New Where(node)
 				End Function
 
@@ -182,7 +182,7 @@ Namespace Library
 				q.OrderBy(col)
 			End Sub
 
-			Protected Overrides Function GetStringValue(ByVal ctx As Internals.Context) As String
+			Protected Overrides Function GetStringValue(ByVal ctx As Context) As String
 				Throw New NotSupportedException()
 			End Function
 
@@ -196,7 +196,7 @@ Namespace Library
 					OnlyLocalTerms = True
 				End Sub
 
-				Public Overrides Function Create(ByVal node As Internals.TreeNode) As Internals.Term
+				Public Overrides Function Create(ByVal node As TreeNode) As Term
 					Return New OrderBy(node)
 				End Function
 
@@ -215,7 +215,7 @@ Namespace Library
 			MyBase.New(node)
 		End Sub
 
-		Protected Overrides Function Execute(ByVal ctx As Internals.Context) As Internals.Control
+		Protected Overrides Function Execute(ByVal ctx As Context) As Control
 			Dim etx As EntityContext = DirectCast(ctx, EntityContext)
 			' The list extension is set only while a row action runs, so outside one this throws.
 			' The row deleted is the one the DAL currently targets.
@@ -232,7 +232,7 @@ Namespace Library
 				MyBase.New("delete-row", 0, 0, 0, 0)
 			End Sub
 
-			Public Overrides Function Create(ByVal node As Internals.TreeNode) As Action
+			Public Overrides Function Create(ByVal node As TreeNode) As Action
 				Return New DeleteRow(node)
 			End Function
 		End Class
@@ -246,7 +246,7 @@ Namespace Library
 
 		Private ReadOnly Log As Sydatra.Logging.ILog = Sydatra.Logging.LogManager.GetLogger(Of NewRow)()
 
-		Private Sub New(ByVal node As Internals.TreeNode)
+		Private Sub New(ByVal node As TreeNode)
 			MyBase.New(node)
 		End Sub
 
@@ -292,7 +292,7 @@ Namespace Library
 				MyBase.New("new-row", 0, 0, 1, Integer.MaxValue)
 			End Sub
 
-			Public Overrides Function Create(ByVal node As Internals.TreeNode) As Internals.Action
+			Public Overrides Function Create(ByVal node As TreeNode) As Action
 				Return New NewRow(node)
 			End Function
 
@@ -316,7 +316,7 @@ Namespace Library
 			ExtID = GetID(node)
 		End Sub
 
-		Protected NotOverridable Overrides Function Execute(ByVal ctx As Internals.Context) As Internals.Control
+		Protected NotOverridable Overrides Function Execute(ByVal ctx As Context) As Control
 			Dim etx As EntityContext = DirectCast(ctx, EntityContext)
 			Dim lex As Extensions.Extension = etx.LoadExtension(Node, ExtID, False)
 			' Only List Data Extensions are accepted.

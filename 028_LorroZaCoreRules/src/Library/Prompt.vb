@@ -26,7 +26,7 @@ Namespace Library
 			End Function
 		End Class
 
-		Private Sub New(node As Internals.TreeNode)
+		Private Sub New(node As TreeNode)
 			MyBase.New(node)
 			' Defaults: no cancel, shown on alerts, hidden on errors, no rollback.
 			Me.AllowCancel = node.GetBoolean("allow-cancel", False)
@@ -65,7 +65,7 @@ Namespace Library
 				etx.Task?.AddWarn("Ignored prompt.")
 			Else
 				etx.Prompt = GetPrompt(etx)
-				If Me.Rollback Then Return Control.Rollback
+				If Me.Rollback Then Return Control.Abort
 			End If
 
 			Return Control.Continue

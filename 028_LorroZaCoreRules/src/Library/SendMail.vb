@@ -59,7 +59,7 @@ Namespace Library
             ' address, subject, body or attachment is resolved.
             If Not SendMail.IsEnabled Then
                 Log.Warn("Notifications are disabled.")
-                Return Control.Normal
+                Return Control.Continue
             End If
 
             Dim listTo As List(Of String) = MailClient.ToAddressList(SendTo.GetString(ctx))
@@ -80,7 +80,7 @@ Namespace Library
             ' Without any To address nothing is sent, even when CC addresses remain.
             If listTo.Count = 0 Then
                 If lenTo > 0 Then Log.Warn("Notification disabled due to whitelist.")
-                Return Control.Normal
+                Return Control.Continue
             End If
 
             Dim subj As String = Subject.GetString(ctx)
@@ -101,7 +101,7 @@ Namespace Library
                 mail.Send()
             Next
 
-            Return Control.Normal
+            Return Control.Continue
 
         End Function
 

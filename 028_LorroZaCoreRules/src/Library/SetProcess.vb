@@ -48,7 +48,7 @@ Namespace Library
 
 		End Sub
 
-		Protected Overrides Function Execute(ByVal ctx As Global.Sydatra.Rules.Context) As Internals.Control
+		Protected Overrides Function Execute(ByVal ctx As Global.Sydatra.Rules.Context) As Control
 			Dim ent As EntityBase = DirectCast(ctx, EntityContext).GetTargetEntity(0)
 			If ent IsNot Nothing Then
 				OnExecute(ctx, ent)
@@ -132,7 +132,7 @@ Namespace Library
 				MyBase.New("set-process", 0, 2, 0, 0)
 			End Sub
 
-			Public Overrides Function Create(ByVal node As TreeNode) As Internals.Action
+			Public Overrides Function Create(ByVal node As TreeNode) As Action
 				Return New SetProcess(node)
 			End Function
 

@@ -51,7 +51,7 @@ Namespace Library
 					Return New BooleanVariable(Me.Node, var, Me.OldValue)
 				Case VariableType.Date
 					Return New DateVariable(Me.Node, var, Me.OldValue)
-				Case VariableType.Decimal
+				Case VariableType.Number
 					Return New DecimalVariable(Me.Node, var, Me.OldValue)
 				Case VariableType.String
 					Return New StringVariable(Me.Node, var, Me.OldValue)

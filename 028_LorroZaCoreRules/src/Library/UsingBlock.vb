@@ -1,13 +1,13 @@
 Namespace Library
 
-	Friend NotInheritable Class UsingBlock : Inherits Internals.ActionBase
+	Friend NotInheritable Class UsingBlock : Inherits ActionBase
 
-		Private ReadOnly Target As Internals.Term
+		Private ReadOnly Target As Term
 		Private ReadOnly Depth As Integer?
 		Private ReadOnly CustomID As String
 		Private ReadOnly URL As String
 
-		Private Sub New(ByVal node As Internals.TreeNode)
+		Private Sub New(ByVal node As TreeNode)
 			MyBase.New(node)
 
 			' Only one source is kept, tried in this order: a positional term, then the "url"
@@ -28,7 +28,7 @@ Namespace Library
 			End If
 		End Sub
 
-		Protected Overrides Function Execute(ByVal ctx As Internals.Context) As Internals.Control
+		Protected Overrides Function Execute(ByVal ctx As Context) As Control
 			Dim etx As EntityContext = DirectCast(ctx, EntityContext)
 			Dim ent As EntityBase = Nothing
 			If Target IsNot Nothing Then
@@ -55,19 +55,19 @@ Namespace Library
 				End If
 			End If
 			If ent Is Nothing Then
-				Return Internals.Control.Continue
+				Return Control.Continue
 			End If
 			' The block runs with the found entity as target and row 0.
 			Return etx.ExecuteUsing(Node, ent.Id, 0)
 		End Function
 
-		Friend NotInheritable Class Factory : Inherits Internals.ActionFactory
+		Friend NotInheritable Class Factory : Inherits ActionFactory
 
 			Friend Sub New()
 				MyBase.New("using", 0, 1, 1, Integer.MaxValue)
 			End Sub
 
-			Public Overrides Function Create(ByVal node As Internals.TreeNode) As Internals.Action
+			Public Overrides Function Create(ByVal node As TreeNode) As Sydatra.Rules.Internals.Action
 				Return New UsingBlock(node)
 			End Function
 
@@ -75,12 +75,12 @@ Namespace Library
 
 	End Class
 
-	Friend NotInheritable Class ExtClear : Inherits Internals.ActionBase
+	Friend NotInheritable Class ExtClear : Inherits ActionBase
 
 		Private ReadOnly ID As String
-		Private ReadOnly IDTerm As Internals.Term
+		Private ReadOnly IDTerm As Term
 
-		Private Sub New(ByVal node As Internals.TreeNode)
+		Private Sub New(ByVal node As TreeNode)
 			MyBase.New(node)
 
 			IDTerm = node.GetTerm("id", False)
@@ -89,7 +89,7 @@ Namespace Library
 			End If
 		End Sub
 
-		Protected Overrides Function Execute(ByVal ctx As Internals.Context) As Internals.Control
+		Protected Overrides Function Execute(ByVal ctx As Context) As Control
 			Dim etx As EntityContext = DirectCast(ctx, EntityContext)
 			Dim col As Extensions.ExtensionColumn
 			' The column comes from the literal id or from the "id" term. When no extension DAL is
@@ -97,10 +97,10 @@ Namespace Library
 			col = etx.LoadExtensionColumn(Node, ID, IDTerm)
 			Dim dal As Extensions.ExtensionDAL = etx.GetDAL(Node, col)
 			If dal IsNot Nothing Then dal.SetObject(col, Nothing)
-			Return Internals.Control.Continue
+			Return Control.Continue
 		End Function
 
-		Friend NotInheritable Class Factory : Inherits Internals.ActionFactory
+		Friend NotInheritable Class Factory : Inherits ActionFactory
 
 			Friend Sub New()
 				MyBase.New("ext-clear", 0, 2, 0, 0)
@@ -109,7 +109,7 @@ Namespace Library
 				OnlyLocalTerms = True
 			End Sub
 
-			Public Overrides Function Create(ByVal node As Internals.TreeNode) As Internals.Action
+			Public Overrides Function Create(ByVal node As TreeNode) As Sydatra.Rules.Internals.Action
 				Return New ExtClear(node)
 			End Function
 
@@ -117,13 +117,13 @@ Namespace Library
 
 	End Class
 
-	Friend NotInheritable Class ExtFlush : Inherits Internals.ActionBase
+	Friend NotInheritable Class ExtFlush : Inherits ActionBase
 
 		Private ReadOnly ID As String
-		Private ReadOnly IDTerm As Internals.Term
+		Private ReadOnly IDTerm As Term
 		Private ReadOnly Session As Boolean
 
-		Private Sub New(ByVal node As Internals.TreeNode)
+		Private Sub New(ByVal node As TreeNode)
 			MyBase.New(node)
 
 			IDTerm = node.GetTerm("id", False)
@@ -133,7 +133,7 @@ Namespace Library
 			Session = node.GetBoolean("all", False)
 		End Sub
 
-		Protected Overrides Function Execute(ByVal ctx As Internals.Context) As Internals.Control
+		Protected Overrides Function Execute(ByVal ctx As Context) As Control
 			Dim etx As EntityContext = DirectCast(ctx, EntityContext)
 			Dim extId As String = GetID(ctx)
 			' With no id, "all" flushes the whole context, and without it only the current DAL is
@@ -153,17 +153,17 @@ Namespace Library
 				col = etx.LoadExtensionColumn(Node, extId, Nothing)
 				etx.DAL.Flush(col.Extension, False)
 			End If
-			Return Internals.Control.Continue
+			Return Control.Continue
 		End Function
 
-		Protected Function GetID(ByVal ctx As Internals.Context) As String
+		Protected Function GetID(ByVal ctx As Context) As String
 			If IDTerm Is Nothing Then
 				Return ID
 			End If
 			Return IDTerm.GetString(ctx)
 		End Function
 
-		Friend NotInheritable Class Factory : Inherits Internals.ActionFactory
+		Friend NotInheritable Class Factory : Inherits ActionFactory
 
 			Friend Sub New()
 				MyBase.New("ext-flush", 0, 1, 0, 0)
@@ -171,7 +171,7 @@ Namespace Library
 				OnlyLocalTerms = True
 			End Sub
 
-			Public Overrides Function Create(ByVal node As Internals.TreeNode) As Internals.Action
+			Public Overrides Function Create(ByVal node As TreeNode) As Sydatra.Rules.Internals.Action
 				Return New ExtFlush(node)
 			End Function
 
@@ -179,12 +179,12 @@ Namespace Library
 
 	End Class
 
-	Friend NotInheritable Class ExtReset : Inherits Internals.ActionBase
+	Friend NotInheritable Class ExtReset : Inherits ActionBase
 
 		Private ReadOnly ID As String
-		Private ReadOnly IDTerm As Internals.Term
+		Private ReadOnly IDTerm As Term
 
-		Private Sub New(ByVal node As Internals.TreeNode)
+		Private Sub New(ByVal node As TreeNode)
 			MyBase.New(node)
 
 			IDTerm = node.GetTerm("id", False)
@@ -193,16 +193,16 @@ Namespace Library
 			End If
 		End Sub
 
-		Protected Overrides Function Execute(ByVal ctx As Internals.Context) As Internals.Control
+		Protected Overrides Function Execute(ByVal ctx As Context) As Control
 			Dim etx As EntityContext = DirectCast(ctx, EntityContext)
 			Dim col As Extensions.ExtensionColumn
 			col = etx.LoadExtensionColumn(Node, ID, IDTerm)
 			' Only the given column's changes are undone, on the context's current DAL.
 			etx.DAL.UndoChanges(col)
-			Return Internals.Control.Continue
+			Return Control.Continue
 		End Function
 
-		Friend NotInheritable Class Factory : Inherits Internals.ActionFactory
+		Friend NotInheritable Class Factory : Inherits ActionFactory
 
 			Friend Sub New()
 				MyBase.New("ext-reset", 0, 1, 0, 0)
@@ -210,7 +210,7 @@ Namespace Library
 				OnlyLocalTerms = True
 			End Sub
 
-			Public Overrides Function Create(ByVal node As Internals.TreeNode) As Internals.Action
+			Public Overrides Function Create(ByVal node As TreeNode) As Sydatra.Rules.Internals.Action
 				Return New ExtReset(node)
 			End Function
 

@@ -39,7 +39,7 @@ Namespace Library
 				Throw
 
 			Catch ex As Exception
-				Throw New RuleException(Node, ex, Resources.ERR_FAILED_TO_EVAL_TERM, Keyword)
+				Throw New RuleException(Node, ex, My.Resources.ERR_FAILED_TO_EVAL_TERM, Keyword)
 			End Try
 		End Function
 

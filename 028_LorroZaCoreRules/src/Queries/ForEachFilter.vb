@@ -15,7 +15,7 @@ Namespace Queries
         ''' Maps each rule keyword to its translator. ToSQL looks keywords up exactly, and
         ''' Dictionary.Add throws on a duplicate key, so each keyword can be registered only once.
         ''' </summary>
-        Protected ReadOnly Functions As New Dictionary(Of String, Func(Of Rules.Internals.Term, String))
+        Protected ReadOnly Functions As New Dictionary(Of String, Func(Of Term, String))
 
         Protected MustOverride Overloads Function ToColumn(ByVal target As ColumnTerm) As String
         ' Assumes JoinColumn set and Join handled.
@@ -200,7 +200,7 @@ Namespace Queries
         ''' Lookups through a joined table need GetID to know which field to return. Null, empty and
         ''' whitespace-only values are all rejected.
         ''' </summary>
-        Protected Sub CheckGetID(ByVal node As Rules.Internals.TreeNode, ByVal getID As String)
+        Protected Sub CheckGetID(ByVal node As TreeNode, ByVal getID As String)
             If String.IsNullOrWhiteSpace(getID) Then
                 Throw New Rules.RuleException(node, My.Resources.Resources.QUERY_GET_REQUIRED)
             End If
@@ -210,8 +210,8 @@ Namespace Queries
         ''' Every sub-term passes back through here, so nested expressions are translated
         ''' depth-first.
         ''' </summary>
-        Friend Function ToSQL(ByVal target As Rules.Internals.Term) As String
-            Dim d As Func(Of Rules.Internals.Term, String) = Nothing
+        Friend Function ToSQL(ByVal target As Term) As String
+            Dim d As Func(Of Term, String) = Nothing
             If Functions.TryGetValue(target.Keyword, d) Then
                 Return d(target)
             End If
@@ -220,18 +220,18 @@ Namespace Queries
             Throw New Rules.RuleException(target.Node, My.Resources.Resources.QUERY_WHERE_NOT_SUPPORTED, target.Keyword)
         End Function
 
-        Private Function ToAND(ByVal target As Rules.Internals.Term) As String
+        Private Function ToAND(ByVal target As Term) As String
             Return Multiary(target, "AND")
         End Function
 
-        Private Function ToOR(ByVal target As Rules.Internals.Term) As String
+        Private Function ToOR(ByVal target As Term) As String
             Return Multiary(target, "OR")
         End Function
 
         ''' <summary>
         ''' NOT is written before its operand and uses only the first sub-term.
         ''' </summary>
-        Private Function ToNOT(ByVal target As Rules.Internals.Term) As String
+        Private Function ToNOT(ByVal target As Term) As String
             Return Unary(target, "NOT", False)
         End Function
 
@@ -239,27 +239,27 @@ Namespace Queries
         ''' Two operands give "(a = b)"; more give "(a IN (b, c))". ToNEQ does the same with
         ''' &lt;&gt; and NOT IN.
         ''' </summary>
-        Private Function ToEQ(ByVal target As Rules.Internals.Term) As String
+        Private Function ToEQ(ByVal target As Term) As String
             Return Binary(target, "=", "IN")
         End Function
 
-        Private Function ToNEQ(ByVal target As Rules.Internals.Term) As String
+        Private Function ToNEQ(ByVal target As Term) As String
             Return Binary(target, "<>", "NOT IN")
         End Function
 
-        Private Function ToGE(ByVal target As Rules.Internals.Term) As String
+        Private Function ToGE(ByVal target As Term) As String
             Return Binary(target, ">=")
         End Function
 
-        Private Function ToGT(ByVal target As Rules.Internals.Term) As String
+        Private Function ToGT(ByVal target As Term) As String
             Return Binary(target, ">")
         End Function
 
-        Private Function ToLE(ByVal target As Rules.Internals.Term) As String
+        Private Function ToLE(ByVal target As Term) As String
             Return Binary(target, "<=")
         End Function
 
-        Private Function ToLT(ByVal target As Rules.Internals.Term) As String
+        Private Function ToLT(ByVal target As Term) As String
             Return Binary(target, "<")
         End Function
 
@@ -267,29 +267,29 @@ Namespace Queries
         ''' One operand gives "(x IS NULL)". Several are tested one by one and joined by OR, so any
         ''' null operand matches. ToNotNull joins with AND, so all operands must be non-null.
         ''' </summary>
-        Private Function ToIsNull(ByVal target As Rules.Internals.Term) As String
+        Private Function ToIsNull(ByVal target As Term) As String
             Return Unary(target, "IS NULL", "OR")
         End Function
 
-        Private Function ToNotNull(ByVal target As Rules.Internals.Term) As String
+        Private Function ToNotNull(ByVal target As Term) As String
             Return Unary(target, "IS NOT NULL", "AND")
         End Function
 
-        Private Function ToBool(ByVal target As Rules.Internals.Term) As String
+        Private Function ToBool(ByVal target As Term) As String
             ' Emits a constant predicate, "(1 = 1)" for true and "(0 = 1)" for false, so it can
             ' stand alone as a condition.
             Return String.Format("({0} = 1)", If(target.GetBoolean(Context).Value, 1, 0))
         End Function
 
-        Private Function ToDate(ByVal target As Rules.Internals.Term) As String
+        Private Function ToDate(ByVal target As Term) As String
             Return ToDate(target.GetDate(Context).Value)
         End Function
 
-        Private Function ToString(ByVal target As Rules.Internals.Term) As String
+        Private Function ToString(ByVal target As Term) As String
             Return Quote(target.GetString(Context))
         End Function
 
-        Private Function ToValue(ByVal target As Rules.Internals.Term) As String
+        Private Function ToValue(ByVal target As Term) As String
             Return ToNumber(target.GetString(Context))
         End Function
 
@@ -297,43 +297,43 @@ Namespace Queries
         ''' A variable with no value becomes SQL NULL. Otherwise its runtime type picks the literal
         ''' form, and any type other than bool, date or string is rendered as a number.
         ''' </summary>
-        Private Function ToVariable(ByVal target As Rules.Internals.Term) As String
+        Private Function ToVariable(ByVal target As Term) As String
             If Not target.HasValue(Context) Then
                 Return "NULL"
             End If
 
             Select Case target.GetDataType(Context)
-                Case Rules.Internals.DataType.Bool
+                Case DataType.Bool
                     Return ToBool(target)
-                Case Rules.Internals.DataType.Date
+                Case DataType.Date
                     Return ToDate(target)
-                Case Rules.Internals.DataType.String
+                Case DataType.String
                     Return ToString(target)
                 Case Else
                     Return ToNumber(target.GetString(Context))
             End Select
         End Function
 
-        Private Function ToNow(ByVal target As Rules.Internals.Term) As String
+        Private Function ToNow(ByVal target As Term) As String
             Return ToDate(Date.Now)
         End Function
 
-        Private Function ToToday(ByVal target As Rules.Internals.Term) As String
+        Private Function ToToday(ByVal target As Term) As String
             Return ToDate(Date.Today)
         End Function
 
         ''' <summary>
         ''' DATEPART gives 1 to 12 for month and 1 to 4 for quarter.
         ''' </summary>
-        Private Function ToMonth(ByVal target As Rules.Internals.Term) As String
+        Private Function ToMonth(ByVal target As Term) As String
             Return String.Format("DATEPART(month, {0})", ToSQL(target.Node.SubTerms(0)))
         End Function
 
-        Private Function ToQuarter(ByVal target As Rules.Internals.Term) As String
+        Private Function ToQuarter(ByVal target As Term) As String
             Return String.Format("DATEPART(quarter, {0})", ToSQL(target.Node.SubTerms(0)))
         End Function
 
-        Private Function ToYear(ByVal target As Rules.Internals.Term) As String
+        Private Function ToYear(ByVal target As Term) As String
             Return String.Format("DATEPART(year, {0})", ToSQL(target.Node.SubTerms(0)))
         End Function
 
@@ -341,7 +341,7 @@ Namespace Queries
         ''' DATEDIFF counts day boundaries crossed from a to b, so a at 23:00 and b at 01:00 the
         ''' next day gives 1.
         ''' </summary>
-        Private Function ToDiffDays(ByVal target As Rules.Internals.Term) As String
+        Private Function ToDiffDays(ByVal target As Term) As String
             Dim a = target.Node.SubTerms(0)
             Dim b = target.Node.SubTerms(1)
 
@@ -352,21 +352,21 @@ Namespace Queries
         ''' The pattern operand goes through [dbo].[EscapeLike] and LIKE uses '~' as its escape
         ''' character, so the two must agree on that character.
         ''' </summary>
-        Private Function ToContains(ByVal target As Rules.Internals.Term) As String
+        Private Function ToContains(ByVal target As Term) As String
             Dim a = ToSQL(target.Node.SubTerms(0))
             Dim b = ToSQL(target.Node.SubTerms(1))
 
             Return String.Format("({0} LIKE CONCAT('%', [dbo].[EscapeLike]({1}), '%') ESCAPE '~')", a, b)
         End Function
 
-        Private Function ToEndsWith(ByVal target As Rules.Internals.Term) As String
+        Private Function ToEndsWith(ByVal target As Term) As String
             Dim a = ToSQL(target.Node.SubTerms(0))
             Dim b = ToSQL(target.Node.SubTerms(1))
 
             Return String.Format("({0} LIKE CONCAT('%', [dbo].[EscapeLike]({1})) ESCAPE '~')", a, b)
         End Function
 
-        Private Function ToStartsWith(ByVal target As Rules.Internals.Term) As String
+        Private Function ToStartsWith(ByVal target As Term) As String
             Dim a = ToSQL(target.Node.SubTerms(0))
             Dim b = ToSQL(target.Node.SubTerms(1))
 
@@ -377,15 +377,15 @@ Namespace Queries
         ''' A term under the "column" keyword must be a ColumnTerm, or DirectCast throws
         ''' InvalidCastException.
         ''' </summary>
-        Private Overloads Function ToColumn(ByVal target As Rules.Internals.Term) As String
+        Private Overloads Function ToColumn(ByVal target As Term) As String
             Return ToColumn(DirectCast(target, ColumnTerm))
         End Function
 
         ''' <summary>
         ''' postfix True gives "(x op)", otherwise "(op x)". Only the first sub-term is used.
         ''' </summary>
-        Private Function Unary(ByVal target As Rules.Internals.Term, ByVal op As String, ByVal postfix As Boolean) As String
-            Dim one As Rules.Internals.Term
+        Private Function Unary(ByVal target As Term, ByVal op As String, ByVal postfix As Boolean) As String
+            Dim one As Term
 
             one = target.Node.SubTerms(0)
 
@@ -400,7 +400,7 @@ Namespace Queries
         ''' One operand falls through to the postfix form. Otherwise each operand gets its own test,
         ''' joined by listOp on a new line, e.g. "((a IS NULL)" then "OR (b IS NULL))".
         ''' </summary>
-        Private Function Unary(ByVal target As Rules.Internals.Term, ByVal op As String, ByVal listOp As String) As String
+        Private Function Unary(ByVal target As Term, ByVal op As String, ByVal listOp As String) As String
             If target.Node.SubTerms.Count = 1 Then
                 Return Unary(target, op, True)
             End If
@@ -428,12 +428,12 @@ Namespace Queries
         ''' <summary>
         ''' Uses exactly the first two sub-terms.
         ''' </summary>
-        Private Function Binary(ByVal target As Rules.Internals.Term, ByVal op As String) As String
-            Dim one As Rules.Internals.Term
+        Private Function Binary(ByVal target As Term, ByVal op As String) As String
+            Dim one As Term
 
             one = target.Node.SubTerms(0)
 
-            Dim two As Rules.Internals.Term
+            Dim two As Term
 
             two = target.Node.SubTerms(1)
 
@@ -444,14 +444,14 @@ Namespace Queries
         ''' Three or more operands become a list test on the first one, e.g. eq(a, b, c) gives "(a
         ''' IN (b, c))".
         ''' </summary>
-        Private Function Binary(ByVal target As Rules.Internals.Term, ByVal op As String, ByVal listOp As String) As String
+        Private Function Binary(ByVal target As Term, ByVal op As String, ByVal listOp As String) As String
             If target.Node.SubTerms.Count = 2 Then
                 Return Binary(target, op)
             End If
 
             Dim buf As New System.Text.StringBuilder
 
-            Dim one As Rules.Internals.Term
+            Dim one As Term
             one = target.Node.SubTerms(0)
 
             buf.Append(String.Format("({0} {1} (", ToSQL(one), listOp))
@@ -477,7 +477,7 @@ Namespace Queries
         ''' A single sub-term comes back without extra parentheses. More are joined by op, each on a
         ''' new line, inside one pair of parentheses.
         ''' </summary>
-        Private Function Multiary(ByVal target As Rules.Internals.Term, ByVal op As String) As String
+        Private Function Multiary(ByVal target As Term, ByVal op As String) As String
             If target.Node.SubTerms.Count = 1 Then
                 Return ToSQL(target.Node.SubTerms(0))
             End If

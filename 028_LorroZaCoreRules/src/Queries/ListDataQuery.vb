@@ -63,7 +63,7 @@ Namespace Queries
         ''' <summary>
         ''' Replaces any earlier filter instead of combining with it.
         ''' </summary>
-        Friend Sub Where(ByVal root As Rules.Internals.Term)
+        Friend Sub Where(ByVal root As Term)
             ' Turns the where clause into sql appends via ToSQL
 
             Me.FilterSQL = New ListDataFilter(Me, Me.LexTable).ToSQL(root)
