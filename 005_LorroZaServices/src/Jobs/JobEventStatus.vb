@@ -20,6 +20,10 @@ Namespace Jobs
     ''' </summary>
     Failure
 
+    ' Other names that the callers use.
+    Alerted = Warning
+    Failed = Failure
+
   End Enum
 
 End Namespace

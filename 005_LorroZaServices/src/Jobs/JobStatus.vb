@@ -30,6 +30,14 @@ Namespace Jobs
     ''' </summary>
     Failure
 
+    ' Other names that the callers use.
+    Ready = Idle
+    OK = Idle
+    Working = Running
+    Completed = Success
+    Attention = Warning
+    Failed = Failure
+
   End Enum
 
 End Namespace

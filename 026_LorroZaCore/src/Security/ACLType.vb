@@ -10,6 +10,8 @@ Namespace Security
 		''' </summary>
 		Entity = 0
 		EntityType = 1
+		Exclusive = 2
+		Security = 3
 	End Enum
 
 End Namespace

@@ -167,7 +167,26 @@ Namespace Queries
 		#End Region
 
 		#Region "Create SQL"
-		Private Function CreateSQL() As String
+		''' <summary>
+		''' The IDs of the entities, in order. Where and OrderBy must run before this.
+		''' </summary>
+		Friend Function GetEntityIDs() As IList(Of Integer)
+			Dim sql As String = Me.CreateSQL()
+			If Log.IsDebugEnabled Then Log.DebugFormat("sql = [{1}{0}{1}]", sql, vbNewLine)
+
+			Dim q = Sydatra.Data.CurrentSession.CreateSQLQuery(sql, False)
+			q.SetParameterList("status", MyBase.GetStatuses(Me.IsActive))
+			If Not Me.IsGlobal Then q.SetInt32("parent", Me.EntityID)
+			If Me.EntTypes.Count > 0 Then q.SetParameterList("types", Me.EntTypes)
+			If Me.ACL_UserID.HasValue Then
+				q.SetInt32("uid", Me.ACL_UserID.Value)
+				' IN () is no SQL: a user in no group gets a group ID that no identity has.
+				q.SetParameterList("gids", If(Me.ACL_GroupIDs.Count > 0, Me.ACL_GroupIDs.ToList(), New List(Of Integer) From {0}))
+			End If
+			Return q.List(Of Integer)()
+		End Function
+
+		Friend Function CreateSQL() As String
 
 			' Parts are appended as SELECT, FROM, joins, WHERE, then ORDER BY. Reordering them
 			' produces invalid SQL.

@@ -78,7 +78,7 @@ Namespace Queries
         ''' </summary>
         Protected Overloads Function ToColumn(ByVal target As ColumnTerm, ByVal msl As Extensions.MultiSelectListColumn) As String
             If String.IsNullOrWhiteSpace(target.ItemID) Then
-                Throw New Rules.RuleException(target.Node, My.Resources.Resources.QUERY_ITEM_REQUIRED)
+                Throw New RuleException(target.Node, My.Resources.Resources.QUERY_ITEM_REQUIRED)
             End If
 
             Dim li = LoadListItem(target, msl)
@@ -125,20 +125,20 @@ Namespace Queries
                     ' DataSize and DataScale as precision and scale, e.g. 18 and 2 give
                     ' DECIMAL(18,2).
                     Select Case ssl.SelectionList.DataType
-                        Case Extensions.SelectionListDataType.DateTime
+                        Case Extensions.SelectionListDataType.Date
                             Return String.Format("CAST({0} AS DATETIME)", JoinColumn)
                         Case Extensions.SelectionListDataType.Decimal
                             Return String.Format("CAST({0} AS DECIMAL({1},{2}))", JoinColumn, ssl.SelectionList.DataSize, ssl.SelectionList.DataScale)
-                        Case Extensions.SelectionListDataType.Int
+                        Case Extensions.SelectionListDataType.Int32
                             Return String.Format("CAST({0} AS INT)", JoinColumn)
-                        Case Extensions.SelectionListDataType.Long
+                        Case Extensions.SelectionListDataType.Int64
                             Return String.Format("CAST({0} AS BIGINT)", JoinColumn)
                         Case Else
                             Return JoinColumn
                     End Select
 
                 Case Else
-                    Throw New Rules.RuleException(target.Node, My.Resources.Resources.QUERY_GET_INVALID, target.GetID)
+                    Throw New RuleException(target.Node, My.Resources.Resources.QUERY_GET_INVALID, target.GetID)
             End Select
         End Function
 
@@ -168,7 +168,7 @@ Namespace Queries
                 Case "type-name"
                     Return String.Format("{0}.[Name]", JoinEntityType())
                 Case Else
-                    Throw New Rules.RuleException(target.Node, My.Resources.Resources.QUERY_GET_INVALID, target.GetID)
+                    Throw New RuleException(target.Node, My.Resources.Resources.QUERY_GET_INVALID, target.GetID)
             End Select
         End Function
 
@@ -192,7 +192,7 @@ Namespace Queries
                 Case "title"
                     Return String.Format("{0}.[Title]", JoinID)
                 Case Else
-                    Throw New Rules.RuleException(target.Node, My.Resources.Resources.QUERY_GET_INVALID, target.GetID)
+                    Throw New RuleException(target.Node, My.Resources.Resources.QUERY_GET_INVALID, target.GetID)
             End Select
         End Function
 
@@ -202,7 +202,7 @@ Namespace Queries
         ''' </summary>
         Protected Sub CheckGetID(ByVal node As TreeNode, ByVal getID As String)
             If String.IsNullOrWhiteSpace(getID) Then
-                Throw New Rules.RuleException(node, My.Resources.Resources.QUERY_GET_REQUIRED)
+                Throw New RuleException(node, My.Resources.Resources.QUERY_GET_REQUIRED)
             End If
         End Sub
 
@@ -217,7 +217,7 @@ Namespace Queries
             End If
 
             'function not supported
-            Throw New Rules.RuleException(target.Node, My.Resources.Resources.QUERY_WHERE_NOT_SUPPORTED, target.Keyword)
+            Throw New RuleException(target.Node, My.Resources.Resources.QUERY_WHERE_NOT_SUPPORTED, target.Keyword)
         End Function
 
         Private Function ToAND(ByVal target As Term) As String
@@ -303,7 +303,7 @@ Namespace Queries
             End If
 
             Select Case target.GetDataType(Context)
-                Case DataType.Bool
+                Case DataType.Boolean
                     Return ToBool(target)
                 Case DataType.Date
                     Return ToDate(target)

@@ -22,7 +22,7 @@ Namespace Queries
         Protected Overrides Function ToColumn(ByVal target As ColumnTerm) As String
             ' Only direct columns are supported, so any reference depth above zero throws.
             If target.Depth > 0 Then 'Support references in future.
-                Throw New Rules.RuleException(target.Node, My.Resources.Resources.QUERY_DEPTH_NOT_SUPPORTED)
+                Throw New RuleException(target.Node, My.Resources.Resources.QUERY_DEPTH_NOT_SUPPORTED)
             End If
 
             ' Each column translation restarts the join path at the list table, e.g. lex5 and

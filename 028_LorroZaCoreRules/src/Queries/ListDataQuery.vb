@@ -80,7 +80,7 @@ Namespace Queries
             '  Column
 
             If target.Depth > 0 Then 'Support references in future.
-                Throw New Rules.RuleException(target.Node, My.Resources.Resources.QUERY_DEPTH_NOT_SUPPORTED)
+                Throw New RuleException(target.Node, My.Resources.Resources.QUERY_DEPTH_NOT_SUPPORTED)
             End If
 
             JoinID = String.Format("lex{0}", Me.LexTable.ID)
