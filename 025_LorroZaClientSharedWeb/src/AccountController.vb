@@ -275,7 +275,7 @@ Public Class AccountController : Inherits SharedAreaController
     ''' Determines if local registration requires approval.
     ''' </summary>
     Private Function RegistrationRequiresApproval() As Boolean
-        Return _registrationService.GetRegistrationMode.Data = Global.LorroZa.Services.Security.RegistrationMode.ApprovalRequired
+        Return _registrationService.GetRegistrationMode.Data = Global.LorroZa.Services.Security.RegistrationMode.RequiresApproval
     End Function
 
     Private Sub AddModelStateError(Of T)(err As Global.Sydatra.Services.ServiceError)

@@ -33,7 +33,7 @@ Public Class EntityStatusController
                 If response.HasError Then
                     RuleViolationManager.Throw(response.Error)
                 End If
-                Return JsonNetResult.GetResult(New TaskStart(response.Data))
+                Return JsonNetResult.GetResult(New TaskStart(response.Data.TaskID))
             Case Else
                 ' Every status other than 4 lands here. Only 1 activates, so 0, 2, 3 or any
                 ' unknown value deactivates the records.
@@ -45,7 +45,7 @@ Public Class EntityStatusController
                     RuleViolationManager.Throw(response.Error)
                 End If
 
-                Return JsonNetResult.GetResult(New TaskStart(response.Data))
+                Return JsonNetResult.GetResult(New TaskStart(response.Data.TaskID))
         End Select
 
     End Function

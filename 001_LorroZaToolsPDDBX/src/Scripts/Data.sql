@@ -90,8 +90,8 @@ WHERE NOT EXISTS (SELECT 1 FROM [dbo].[Identity] WHERE [IdentityType] = 0)
 GO
 
 INSERT INTO [dbo].[Group_Member] ([GroupId], [MemberId], [CreatedBy], [CreatedDate])
-SELECT g.[Id], u.[Id], 'system', GETDATE()
+SELECT g.[IdentityID], u.[IdentityID], 'system', GETDATE()
 FROM [dbo].[Identity] AS g, [dbo].[Identity] AS u
 WHERE g.[IdentityType] IN (3, 4) AND u.[IdentityType] = 0 AND u.[Name] = 'admin'
-	AND NOT EXISTS (SELECT 1 FROM [dbo].[Group_Member] m WHERE m.[GroupId] = g.[Id] AND m.[MemberId] = u.[Id])
+	AND NOT EXISTS (SELECT 1 FROM [dbo].[Group_Member] m WHERE m.[GroupId] = g.[IdentityID] AND m.[MemberId] = u.[IdentityID])
 GO

@@ -4,7 +4,7 @@ CREATE FUNCTION [dbo].[PurgeUserData](username NVARCHAR(256)) RETURNS void LANGU
 DECLARE
 	uid int;
 BEGIN
-	SELECT id INTO uid FROM "identity" WHERE identitytype = 0 AND lower(name) = lower(username);
+	SELECT identityid INTO uid FROM "identity" WHERE identitytype = 0 AND lower(name) = lower(username);
 	IF uid IS NULL THEN RETURN; END IF;
 	DELETE FROM group_member WHERE memberid = uid;
 	DELETE FROM ace WHERE identityid = uid;

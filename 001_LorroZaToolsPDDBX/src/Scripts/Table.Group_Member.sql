@@ -1,8 +1,8 @@
 -- The users of a group (LorroZa.Core.Security.GroupMember).
 CREATE TABLE [dbo].[Group_Member] (
-	[Id] INT IDENTITY(1,1) NOT NULL PRIMARY KEY,
-	[GroupId] INT NOT NULL REFERENCES [dbo].[Identity] ([Id]) ON DELETE CASCADE,
-	[MemberId] INT NOT NULL REFERENCES [dbo].[Identity] ([Id]),
+	[GroupMemberID] INT IDENTITY(1,1) NOT NULL PRIMARY KEY,
+	[GroupId] INT NOT NULL REFERENCES [dbo].[Identity] ([IdentityID]) ON DELETE CASCADE,
+	[MemberId] INT NOT NULL REFERENCES [dbo].[Identity] ([IdentityID]),
 	[CreatedBy] NVARCHAR(256) NULL,
 	[CreatedDate] DATETIME NULL,
 	[ChangedBy] NVARCHAR(256) NULL,

@@ -1,7 +1,7 @@
 -- Users and groups (LorroZa.Core.Security.Identity): IdentityType 0 is a user, 1 a group, 2 to 4 the built-in
 -- groups Everyone, Administrators and System Administrators.
 CREATE TABLE [dbo].[Identity] (
-	[Id] INT IDENTITY(1,1) NOT NULL PRIMARY KEY,
+	[IdentityID] INT IDENTITY(1,1) NOT NULL PRIMARY KEY,
 	[IdentityType] INT NOT NULL,
 	[Name] NVARCHAR(256) NOT NULL UNIQUE,
 	[Description] NVARCHAR(MAX) NULL,

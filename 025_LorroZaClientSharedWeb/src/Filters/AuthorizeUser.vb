@@ -38,7 +38,7 @@ Public Class AuthorizeUser
         Dim isUserNotFound As Boolean = currentUser Is Nothing AndAlso isAuthenticationRequired
         ' Not registered is a narrower case of not found, so it is tested first. Swapping the
         ' order would mean AccountRegistrationDisabledException is never thrown.
-        Dim isUserNotRegistered As Boolean = currentUser Is Nothing AndAlso isAuthenticationRequired AndAlso ClientEnvironment.RegistrationMode = RegistrationMode.RegistrationDisabled
+        Dim isUserNotRegistered As Boolean = currentUser Is Nothing AndAlso isAuthenticationRequired AndAlso ClientEnvironment.RegistrationMode = RegistrationMode.Disabled
         Dim isUserNotLicensed As Boolean = currentUser IsNot Nothing AndAlso currentUser.LicenseType = UserLicenseType.Unlicensed
 
 		If isUserNotRegistered Then

@@ -1,0 +1,70 @@
+Imports LorroZa.Client.Shared
+Imports LorroZa.Web.Hub.Controllers
+Imports LorroZa.Web.Manage.Controllers
+
+Public Class AccessTests
+
+    <Fact>
+    Public Sub AManageActionIsRefusedToAUserWithoutTheAdministratorRole()
+        Host.User("clerk", "Users")
+
+        Assert.Throws(Of RoleRequiredException)(Sub() Host.Invoke(New MaintenanceController(), "GetStatus", "clerk"))
+    End Sub
+
+    <Fact>
+    Public Sub AnAdministratorReachesTheManageAction()
+        Host.User("admin", "Users", "Administrators")
+
+        Assert.Equal("{""StartAt"":null}", Host.Invoke(New MaintenanceController(), "GetStatus", "admin"))
+    End Sub
+
+    <Fact>
+    Public Sub AHubActionIsRefusedWithoutAValidLicence()
+        Host.User("reader", "Users")
+
+        Dim ex = Assert.Throws(Of LicenseNotValidException)(Sub() Host.Invoke(New SearchController(), "Query", "reader", New With {.term = "invoice"}))
+        Assert.Equal("No licence is installed.", ex.MessageData.Message)
+    End Sub
+
+End Class
+
+Public Class HubUserTests
+
+    <Theory>
+    <InlineData("unapproved", GetType(AccountNotApprovedException))>
+    <InlineData("disabled", GetType(AccountDisabledException))>
+    <InlineData("locked", GetType(AccountLockedException))>
+    <InlineData("unverified", GetType(AccountUnverifiedException))>
+    <InlineData("unlicensed", GetType(AccountNotLicensedException))>
+    Public Sub AHubActionIsRefusedToAnAccountThatIsNotInGoodStanding(name As String, refusal As Type)
+        Dim user = Host.User(name, "Users")
+        Select Case name
+            Case "unapproved" : user.IsApproved = False
+            Case "disabled" : user.IsDisabled = True
+            Case "locked" : user.IsLocked = True
+            Case "unverified" : user.IsVerified = False
+            Case "unlicensed" : user.LicenseType = LorroZa.Services.Security.UserLicenseType.Unlicensed
+        End Select
+
+        Dim ex = Record.Exception(Sub() Host.Invoke(New SearchController(), "Query", name, New With {.term = "invoice"}))
+        Assert.IsType(refusal, ex)
+    End Sub
+
+    <Fact>
+    Public Sub WhileMaintenanceIsOnOnlyAdministratorsPassTheHubsFilters()
+        Host.User("clerk", "Users")
+        Host.User("admin", "Users", "Administrators")
+        Try
+            MaintenanceService.StartAt = Date.UtcNow.AddMinutes(-1)
+            MaintenanceSettings.Current.Refresh()
+            Assert.Throws(Of MaintenanceModeException)(Sub() Host.Invoke(New SearchController(), "Query", "clerk", New With {.term = "invoice"}))
+            ' The administrator goes on to the licence check, which points administrators at the licences page.
+            Dim ex = Assert.Throws(Of LicenseNotValidException)(Sub() Host.Invoke(New SearchController(), "Query", "admin", New With {.term = "invoice"}))
+            Assert.Contains("href=""/manage/#/module/licenses""", ex.MessageData.Message)
+        Finally
+            MaintenanceService.StartAt = Nothing
+            MaintenanceSettings.Current.Refresh()
+        End Try
+    End Sub
+
+End Class
