@@ -200,7 +200,7 @@ Namespace Jobs
       builder.WithIdentity(jobKey, GROUP_TRIGGERS)
       ' Start and end bounds apply only to recurring schedules; otherwise the expression alone
       ' decides.
-      If jobSchedule.Recurrence <> Recurrence.None Then
+      If jobSchedule.Recurrence <> Recurrence.Once Then
         ' A start time already past is not passed on, so the trigger starts from the current time.
         If jobSchedule.StartAt.HasValue AndAlso jobSchedule.StartAt.Value > DateTime.Now Then
           builder.StartAt(New DateTimeOffset(jobSchedule.StartAt.Value))

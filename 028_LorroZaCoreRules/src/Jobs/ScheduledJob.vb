@@ -157,7 +157,7 @@ Namespace Jobs
 				' NextFireTimeUtc is Nothing when the trigger will not fire again, which clears
 				' NextRunAt.
 				jobRecord.NextRunAt = context.NextFireTimeUtc?.LocalDateTime
-				jobRecord.SetStatus(JobStatus.Working)
+				jobRecord.SetStatus(LorroZa.Services.Jobs.JobStatus.Working)
 			End Using
 		End Sub
 
@@ -297,16 +297,16 @@ Namespace Jobs
 				If JobEvent.Status = JobEventStatus.Failed Then
 					' A failed run keeps Failed; a notification error only adds its details to the
 					' event.
-					jobRecord.SetStatus(JobStatus.Failed, JobEvent.Message)
+					jobRecord.SetStatus(LorroZa.Services.Jobs.JobStatus.Failed, JobEvent.Message)
 					If Not NotifyException Is Nothing Then
 						Me.JobEvent.NotificationDetails = Me.NotifyException.ToString()
 					End If
 					Log.InfoFormat("Job failed: {0}", Me.JobName)
 				Else
 					If NotifyException Is Nothing Then
-						jobRecord.SetStatus(JobStatus.Ready)
+						jobRecord.SetStatus(LorroZa.Services.Jobs.JobStatus.Ready)
 					Else
-						jobRecord.SetStatus(JobStatus.Attention, Me.NotifyException.Message)
+						jobRecord.SetStatus(LorroZa.Services.Jobs.JobStatus.Attention, Me.NotifyException.Message)
 						JobEvent.Status = JobEventStatus.Alerted
 						JobEvent.Message = Me.NotifyException.Message
 						' A JobException carries a configuration message, so only other exceptions
