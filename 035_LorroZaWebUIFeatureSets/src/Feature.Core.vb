@@ -6,6 +6,7 @@ Imports Sydatra.Client.Extensions
 ''' </summary>
 Public MustInherit Class Feature
     Implements IFeature, IValidatable
+    Implements LorroZa.Web.Binders.IModelBound
 
     Private _context As TargetContext
 
@@ -37,6 +38,15 @@ Public MustInherit Class Feature
     Protected ReadOnly Property Output As OutputCollection
         Get
             Return Context.Arbiter.Output
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The feature's own type, posted back with its values so that the binder rebuilds the same class.
+    ''' </summary>
+    Public ReadOnly Property Binding As String Implements LorroZa.Web.Binders.IModelBound.Binding
+        Get
+            Return Me.GetType.FullName
         End Get
     End Property
 
