@@ -491,8 +491,8 @@ Friend Class TdsSession
             Case &H26, &H68, &H6D, &H6E, &H6F, &H24
                 Dim max = r.Byte()
                 Dim size = r.Byte()
-                v = FixedValue(r, type, If(size = 0, max, size), db)
-                If size = 0 Then v = Nothing
+                ' A NULL (size 0) carries no value bytes.
+                v = FixedValue(r, type, size, db)
             Case &H6A, &H6C
                 r.Byte()
                 Dim precision = r.Byte(), scale = r.Byte()

@@ -4,6 +4,8 @@
 -- System settings. DataType: 0 internal, 1 string, 2 integer, 3 boolean, 4 markup (stored base64), 5 object (XML).
 -- The two unnamed settings hold the keys that Crypto.Init makes on the server's first start; database.version is set
 -- by PDDBX when the install or upgrade is done.
+-- The licence and statistics servers are this machine's (their stand-in refuses); the work directory and the file
+-- repository's root (below) are folders under /tmp/lorroza, which the start makes.
 INSERT INTO [dbo].[System_Setting] ([SettingId], [Category], [Name], [DataType], [DefaultValue], [IsHidden], [IsMarkup], [IsXML], [CreatedBy], [CreatedDate])
 SELECT v.[SettingId], v.[Category], v.[Name], v.[DataType], v.[DefaultValue], v.[IsHidden],
 	CASE WHEN v.[DataType] = 4 THEN 1 ELSE 0 END, CASE WHEN v.[DataType] = 5 THEN 1 ELSE 0 END, 'system', GETDATE()
@@ -14,7 +16,7 @@ FROM (VALUES
 	('sys.application.id', 'System', 'Application ID', 0, NULL, 1),
 	('sys.application.name', 'System', 'Application Name', 1, 'LorroZa', 0),
 	('sys.application.url', 'System', 'Application URL', 1, NULL, 0),
-	('sys.application.work.directory', 'System', 'Work Directory', 1, NULL, 0),
+	('sys.application.work.directory', 'System', 'Work Directory', 1, '/tmp/lorroza/work', 0),
 	('sys.audit.enabled', 'System', 'Audit Enabled', 3, 'False', 0),
 	('sys.flags', 'System', 'Flags', 5, NULL, 1),
 	('support.url', 'System', 'Support URL', 1, NULL, 0),
@@ -50,9 +52,11 @@ FROM (VALUES
 	('jobs.default.run.as', 'Jobs', 'Default Run As', 1, NULL, 0),
 	('jobs.notification.error.message', 'Jobs', 'Error Message', 4, NULL, 0),
 	('jobs.notification.success.message', 'Jobs', 'Success Message', 4, NULL, 0),
-	('licensing.settings', 'Licensing', 'Licensing', 5, NULL, 1),
+	('licensing.settings', 'Licensing', 'Licensing', 5, '<LicensingSettings xmlns="http://schemas.garvira.com/v5.2/Core"><Enabled>true</Enabled><ServerURL>http://127.0.0.1/site/plugins/elixir/v1</ServerURL><Interval>120</Interval><NotifyInterval>1440</NotifyInterval></LicensingSettings>', 1),
+	('licensing.client-id', 'Licensing', 'Client ID', 0, NULL, 1),
+	('licensing.instance-id', 'Licensing', 'Instance ID', 0, NULL, 1),
 	('licensing.notification.message', 'Licensing', 'Notification Message', 4, NULL, 0),
-	('statistics.settings', 'System', 'Statistics', 5, NULL, 1),
+	('statistics.settings', 'System', 'Statistics', 5, '<StatisticsSettings xmlns="http://schemas.garvira.com/v5.2/Core"><Enabled>true</Enabled><ServerURL>http://127.0.0.1/site/plugins/elixir/v1</ServerURL><Interval>1440</Interval></StatisticsSettings>', 1),
 	('maintenance.mode.settings', 'System', 'Maintenance Mode', 5, NULL, 0),
 	('theme.branding.colors', 'Web', 'Branding Colors', 0, NULL, 1),
 	('theme.custom.colors', 'Web', 'Custom Colors', 0, NULL, 1),
@@ -94,4 +98,43 @@ SELECT g.[IdentityID], u.[IdentityID], 'system', GETDATE()
 FROM [dbo].[Identity] AS g, [dbo].[Identity] AS u
 WHERE g.[IdentityType] IN (3, 4) AND u.[IdentityType] = 0 AND u.[Name] = 'admin'
 	AND NOT EXISTS (SELECT 1 FROM [dbo].[Group_Member] m WHERE m.[GroupId] = g.[IdentityID] AND m.[MemberId] = u.[IdentityID])
+GO
+
+-- The built-in rule scripts that the events run (LorroZa.Services.Rules.RuleEvent), without content until a user
+-- writes one.
+INSERT INTO [dbo].[Rule_Script] ([ScriptID], [Name], [Description], [Category], [IsBuiltIn], [CreatedBy], [CreatedDate])
+SELECT CAST(v.[ScriptID] AS UNIQUEIDENTIFIER), v.[Name], v.[Description], 'Events', 1, 'system', GETDATE()
+FROM (VALUES
+	('1AED632D-9134-47DD-8BE9-E0D5439A2A52', 'Decision.BeforeExecute', 'Runs before a process decision is executed'),
+	('94669768-D2C6-4430-874D-F434DB06B6D2', 'Decision.AfterExecute', 'Runs after a process decision is executed'),
+	('E4A538FA-FCEC-4FAE-ABB0-4A4F54F4DD6A', 'Entity.Create', 'Runs when an entity is created'),
+	('F2B0222B-716A-4D3A-9AF9-2F4BA8B55E87', 'Entity.Edit', 'Runs when an entity is edited'),
+	('E9019428-06F8-4274-A318-7955B33CEF4C', 'Entity.Delete', 'Runs when an entity is deleted'),
+	('91794449-2F45-47BA-94A9-A2491686078A', 'Entity.Restore', 'Runs when an entity is restored from the recycle bin'),
+	('97C067C2-62D1-4B1E-8201-7069032D733A', 'Entity.Activate', 'Runs when an entity is activated'),
+	('C590F8C8-330B-40D7-B794-E228F934E8AF', 'Entity.Deactivate', 'Runs when an entity is deactivated'),
+	('7BB7F9E4-DE01-4EFF-96FB-56205152A0F0', 'Entity.Reparent', 'Runs when an entity is moved to another parent'),
+	('CA2FA06E-A918-4A99-8643-FE8F81B3C7A2', 'File.Create', 'Runs when a file is added'),
+	('A432B443-C1BC-417F-B8C5-76A38F493E33', 'File.Edit', 'Runs when a file is edited'),
+	('F94F8A3A-37A4-44F4-9A10-18B5A5BD6F26', 'File.Delete', 'Runs when a file is deleted'),
+	('A7C70D7D-143D-4BF5-8F98-0AE96AD2F427', 'File.Restore', 'Runs when a file is restored from the recycle bin'),
+	('A09060C4-47FA-47AE-9D13-049212F1A6D1', 'File.Move', 'Runs when a file is moved'),
+	('56155F5D-9364-4FBA-9A44-0DE0288FA68D', 'ListItem.Create', 'Runs when a list item is created'),
+	('1E4A0E4F-31FA-499A-8121-68ADAAA96115', 'ListItem.Edit', 'Runs when a list item is edited'),
+	('AFB15CC6-5D30-4CA4-A65E-398AAE6C3E7F', 'ListItem.Delete', 'Runs when a list item is deleted'),
+	('9E148371-0C1E-4027-868C-97063741810E', 'Variable.Edit', 'Runs when a system variable is edited')
+) AS v ([ScriptID], [Name], [Description])
+WHERE NOT EXISTS (SELECT 1 FROM [dbo].[Rule_Script] s WHERE s.[ScriptID] = CAST(v.[ScriptID] AS UNIQUEIDENTIFIER))
+GO
+
+-- The file repository, its root under /tmp/lorroza with the work directory.
+INSERT INTO [dbo].[File_Repository] ([Name], [FilesPerContainer], [RecoveryAge], [RootPath], [CreatedBy], [CreatedDate])
+SELECT 'Default', 5000, 3, '/tmp/lorroza/files', 'system', GETDATE()
+WHERE NOT EXISTS (SELECT 1 FROM [dbo].[File_Repository])
+GO
+
+-- The built-in entity type of files (LorroZa.Core.Files.File.CUSTOM_ID).
+INSERT INTO [dbo].[Entity_Type] ([CustomID], [Name], [Description], [Icon], [IsBuiltIn], [IsExplorable], [CreatedBy], [CreatedDate])
+SELECT 'sys.file', 'File', 'Files stored in the file repository', 'file', 1, 1, 'system', GETDATE()
+WHERE NOT EXISTS (SELECT 1 FROM [dbo].[Entity_Type] WHERE [CustomID] = 'sys.file')
 GO
