@@ -11,7 +11,7 @@ Public Class ProcessManagerData
         ' Without a process, only EntityTypeName is filled in.
         If CurrentProcess IsNot Nothing Then
 
-            For Each key As Core.ProcessKey In CurrentProcess.Process.Children
+            For Each key As Core.Processes.ProcessKey In CurrentProcess.Process.Children
                 Keys.Add(New With {.Id = key.Id, .Icon = key.Icon, .Name = key.Name})
             Next
 
@@ -41,7 +41,7 @@ Public Class ProcessManagerData
 
     Private Property CurrentProcess As Core.EntityProcess
 
-    Private Function GetNextStageInfo(decision As Core.ProcessDecision) As Object
+    Private Function GetNextStageInfo(decision As Core.Processes.ProcessDecision) As Object
 
         Dim nextStage = decision.StageOnExecute
         Dim result As Object = Nothing
@@ -54,7 +54,7 @@ Public Class ProcessManagerData
         Return result
     End Function
 
-    Private Function GetNextStatusInfo(decision As Core.ProcessDecision) As Object
+    Private Function GetNextStatusInfo(decision As Core.Processes.ProcessDecision) As Object
 
         Dim nextStatus = decision.StatusOnExecute
 

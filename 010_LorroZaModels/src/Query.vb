@@ -40,7 +40,7 @@ Public Class QueryUtility
     ''' Finds the view by its custom id. Returns Nothing when no view matches.
     ''' </summary>
     Public Shared Function GetViewStateId(ByVal viewCustomId As String) As String
-        Dim view As View = ElementWithCustomId(Of View, Integer).Load(viewCustomId)
+        Dim view As Core.Queries.View = ElementWithCustomId(Of Core.Queries.View, Integer).Load(viewCustomId)
         Dim state As ViewStateId = Nothing
         Dim id As String = Nothing
 
@@ -74,7 +74,7 @@ Public Class QueryUtility
     ''' and id together with its state id.
     ''' </summary>
     Public Shared Function GetViewInfo(ByVal viewCustomId As String, Optional isEditor As Boolean = False) As ViewInfo
-        Dim view As View = ElementWithCustomId(Of View, Integer).Load(viewCustomId)
+        Dim view As Core.Queries.View = ElementWithCustomId(Of Core.Queries.View, Integer).Load(viewCustomId)
         Dim state As ViewStateId = Nothing
         Dim info As ViewInfo = Nothing
 

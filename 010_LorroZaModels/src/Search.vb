@@ -40,7 +40,7 @@ Public Class Search
         Dim query As Query = Nothing
         Dim results As QueryResult = Nothing
         Dim filters As New List(Of FilterModel)
-        Dim state As ViewState = New ViewStateId(View.Load("EntitySearch").Id).GetViewState
+        Dim state As ViewState = New ViewStateId(Core.Queries.View.Load("EntitySearch").Id).GetViewState
 
         state.Revert()
 
@@ -49,7 +49,7 @@ Public Class Search
         If info.Filter.HasValue Then
 
             ' Limits results to a single object type id.
-            query.Filters.Add(query.Palette.Column("ObjectTypeId").CreateFilter(Core.Queries.FilterOperator.EqualTo, info.Filter.Value))
+            query.Filters.Add(query.Palette.Column("ObjectTypeId").CreateFilter(Core.Queries.FilterOperator.EQ, info.Filter.Value))
 
         End If
 

@@ -36,7 +36,7 @@ Public Class ViewSettings
         ' Anchoring is allowed when either entity-type or document-type targets are editable.
         AllowAnchor = viewState.CanEditEntTypeTargets OrElse viewState.CanEditDocTypeTargets
         IsOwnedByUser = viewState.View.IsOwner
-        IsUserView = viewState.View.Type = ViewType.UserContext
+        IsUserView = viewState.View.Type = ViewType.User
         HasSourceView = viewState.View.Source IsNot Nothing
         IsEditor = viewState.IsEditor
     End Sub

@@ -75,7 +75,7 @@ Namespace EntityTypes
             Dim type As EntityType = Nothing
             ' Uniqueness is checked before anything is created, and the violation is attached to
             ' the CustomID field.
-            If Sydatra.Core.Internals.ElementWithCustomId(Of EntityType, Integer).Exists(CustomID) Then
+            If Sydatra.Data.Entities.ElementWithCustomId(Of EntityType, Integer).Exists(CustomID) Then
                 RuleViolationManager.Throw(Of EntityTypeModel, String)(Me, Function(model) model.CustomID, "The Custom ID is in use by another entity type.")
             End If
             type = EntityType.Create(CustomID, Icon, Name, Description)

@@ -25,7 +25,7 @@ Namespace EntityTypes
             If Me.HasTarget Then
                 Me.Data = New EntityTypeModel(Target)
                 Me.IsBuiltIn = Target.IsBuiltIn
-                Me.IsSystemAdministrator = User.GetCurrentUser().IsSystemAdministrator
+                Me.IsSystemAdministrator = User.GetCurrentUser().IsSysAdmin()
             End If
         End Sub
 

@@ -127,6 +127,14 @@ Public Class ExplorerContent(Of T As {Core.Explorer.Form})
     Public Property Form As T
 #End Region
 
+    ''' <summary>
+    ''' The folder's form, typed for the content class that the form type picks.
+    ''' </summary>
+    Sub New(entity As Core.EntityBase, folder As Core.Explorer.ExplorerFolder)
+        MyBase.New(entity, folder)
+        Me.Form = CType(folder.Form, T)
+    End Sub
+
 End Class
 
 

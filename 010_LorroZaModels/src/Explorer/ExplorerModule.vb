@@ -15,7 +15,7 @@ Public Class ExplorerModule
         End Get
     End Property
 
-    Private ReadOnly Property AncestorMode As Core.Personalization.UserPreferences.AncestorDisplayMode
+    Private ReadOnly Property AncestorMode As Services.Personalization.AncestorDisplayMode
         Get
             Return Me.CurrentUser.Preferences.ExplorerAncestorDisplayMode
         End Get

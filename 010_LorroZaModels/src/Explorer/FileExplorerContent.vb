@@ -92,7 +92,7 @@ Public Class FileExplorerContent
         Dim viewId As Integer = 0
 
         'Use view state processor to configure built-in views for entity type
-        viewId = If(Form.UseBuiltInView, View.Load(Form.BuiltInViewID).Id, Form.View.Id)
+        viewId = If(Form.UseBuiltInView, Core.Queries.View.Load(Form.BuiltInViewID).Id, Form.View.Id)
 
         ' The key joins view, entity and folder ids, so each folder of each entity keeps its own
         ' state.

@@ -78,7 +78,7 @@ Public Class FileFolderContent
         Dim viewId As Integer = 0
 
         'Use view state processor to configure built-in views for entity type
-        viewId = If(Form.UseBuiltInView, View.Load(Form.BuiltInViewID).Id, Form.View.Id)
+        viewId = If(Form.UseBuiltInView, Core.Queries.View.Load(Form.BuiltInViewID).Id, Form.View.Id)
 
         Return New ViewStateId(viewId, TargetEntity.Id, TargetFolder.Id)
     End Function

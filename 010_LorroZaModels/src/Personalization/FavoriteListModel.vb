@@ -22,7 +22,7 @@ Namespace Personalization
         ''' The loaded list goes to the constructor below, so an unknown id raises a rule violation.
         ''' </summary>
         Public Sub New(id As Integer)
-            Me.New(PersistableBase(Of FavoriteList).Load(id))
+            Me.New(PersistableBase(Of FavoriteList, Integer).Load(id))
         End Sub
 
         Public Sub New(list As FavoriteList)
@@ -72,7 +72,7 @@ Namespace Personalization
         End Function
 
         Public Shared Sub Add(listId As Integer, entityIds As List(Of Integer))
-            Dim list = PersistableBase(Of FavoriteList).Load(listId)
+            Dim list = PersistableBase(Of FavoriteList, Integer).Load(listId)
 
             ' A missing list or a Nothing id list makes this a no-op with no error.
             If list IsNot Nothing AndAlso entityIds IsNot Nothing Then
@@ -83,7 +83,7 @@ Namespace Personalization
         End Sub
 
         Public Shared Sub Delete(listId As Integer)
-            PersistableBase(Of FavoriteList).Load(listId).Delete()
+            PersistableBase(Of FavoriteList, Integer).Load(listId).Delete()
         End Sub
 
     End Class

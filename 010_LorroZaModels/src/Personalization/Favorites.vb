@@ -24,7 +24,7 @@ Namespace Personalization
         ''' </summary>
         Public ReadOnly Property CurrentUser As User
             Get
-                Return User.GetCurrentUser
+                Return Core.Security.User.GetCurrentUser
             End Get
         End Property
 
@@ -41,7 +41,7 @@ Namespace Personalization
 
         Private Sub Populate()
             ' The view state id comes from the view named "Favorites".
-            Me.ViewStateId = New Views.ViewStateId(View.Load("Favorites").Id).GetId
+            Me.ViewStateId = New Views.ViewStateId(Core.Queries.View.Load("Favorites").Id).GetId
         End Sub
 
     End Class

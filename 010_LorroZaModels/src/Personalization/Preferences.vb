@@ -83,9 +83,9 @@ Public Class PreferencesModel
     ''' </summary>
     Public Sub Save()
         With User.GetCurrentUser()
-            .Preferences.ExplorerAncestorDisplayMode = CType(AncestorMode, UserPreferences.AncestorDisplayMode)
-            .Preferences.GlobalDoubleClickBehavior = CType(GlobalBehavior, UserPreferences.DoubleClickBehavior)
-            .Preferences.ContentListDoubleClickBehavior = CType(ContentListBehavior, UserPreferences.DoubleClickBehavior)
+            .Preferences.ExplorerAncestorDisplayMode = CType(AncestorMode, Services.Personalization.AncestorDisplayMode)
+            .Preferences.GlobalDoubleClickBehavior = CType(GlobalBehavior, Services.Personalization.DoubleClickBehavior)
+            .Preferences.ContentListDoubleClickBehavior = CType(ContentListBehavior, Services.Personalization.DoubleClickBehavior)
             .Preferences.OpenLastViewedExplorerFolder = OpenLastViewedFolder
         End With
     End Sub

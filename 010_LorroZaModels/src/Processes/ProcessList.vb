@@ -26,7 +26,7 @@ Public Class ProcessList
     ''' </summary>
     Private Sub Populate()
         ' Setup ID
-        Dim id = New ViewStateId(ElementWithCustomId(Of View, Integer).Load("Processes").Id)
+        Dim id = New ViewStateId(Sydatra.Data.Entities.ElementWithCustomId(Of Core.Queries.View, Integer).Load("Processes").Id)
         ViewStateId = id.GetId()
 
         ' Setup the menu

@@ -51,7 +51,7 @@ Namespace Processes
 			' parent, its type follows the parent's type.
 			Dim newNode As ProcessNode = Nothing
 			Dim parent As ProcessNode = Nothing
-			Dim currentChildren As ProcessNodeCollection = Nothing
+			Dim currentChildren As ProcessNodeList = Nothing
 
 			'Save the db some trips by getting the parent if it was set.
 			If parentId.HasValue Then

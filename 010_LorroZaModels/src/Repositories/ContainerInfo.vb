@@ -13,6 +13,6 @@ Namespace Repositories
 
 		Public Property File As File
 		Public Property Entity As EntityBase
-		Public Property Folder As Explorer.ExplorerFolder
+		Public Property Folder As Core.Explorer.ExplorerFolder
 	End Class
 End Namespace

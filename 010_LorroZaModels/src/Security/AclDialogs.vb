@@ -42,7 +42,7 @@ Namespace Security
         ''' Reloads the entity from TargetID on every read of Target, so TargetID must be set first.
         ''' </summary>
         Private Sub EnsureTarget()
-            _target = PersistableBase(Of EntityBase).Load(Me.TargetID)
+            _target = PersistableBase(Of EntityBase, Integer).Load(Me.TargetID)
         End Sub
 
 #End Region

@@ -16,7 +16,7 @@ Namespace Security
 
         Public Shared ReadOnly Property HasFullControl As Boolean
             Get
-                Return User.GetCurrentUser.HasFullControl
+                Return Core.Security.User.GetCurrentUser.HasFullControl
             End Get
         End Property
 
@@ -81,7 +81,7 @@ Namespace Security
         ''' </summary>
         Public Shared Function IsAuthorized(entityTypeId As Integer, permission As Permissions.EntityType, Optional safe As Boolean = False) As Boolean
             ' A missing type always throws, even when safe is True.
-            Dim type = ElementBase(Of Core.EntityType).Load(entityTypeId)
+            Dim type = ElementBase(Of Core.EntityType, Integer).Load(entityTypeId)
             If type Is Nothing Then
                 Throw New ResourceNotFoundException
             End If
@@ -99,7 +99,7 @@ Namespace Security
         Public Shared Function GetSecurableEntity(entityId As Integer) As EntityBase
 
             ' lookup entity
-            Dim entity = ElementBase(Of EntityBase).Load(entityId)
+            Dim entity = ElementBase(Of EntityBase, Integer).Load(entityId)
 
             ' throw standard error
             If entity Is Nothing Then

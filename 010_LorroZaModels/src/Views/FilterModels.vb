@@ -145,7 +145,7 @@ Namespace Views
             If ViewState.View.Source Is Nothing Then Me.MenuItems = Me.MenuItems And Not Items.Reset
             ' Save, Properties and Share remain only for personal views where IsOwner is set.
             ' SaveAs is kept either way.
-            If ViewState.View.Type <> ViewType.Personal OrElse Not ViewState.View.IsOwner Then Me.MenuItems = Me.MenuItems And Not (Items.Save Or Items.Properties Or Items.Share)
+            If ViewState.View.Type <> ViewType.User OrElse Not ViewState.View.IsOwner Then Me.MenuItems = Me.MenuItems And Not (Items.Save Or Items.Properties Or Items.Share)
         End Sub
 
 

@@ -46,7 +46,7 @@ Namespace Views
         ''' </summary>
         Private ReadOnly Property IsUserView As Boolean
             Get
-                Return Me.ViewState.View.Type = ViewType.UserView
+                Return Me.ViewState.View.Type = ViewType.User
             End Get
         End Property
         Private ReadOnly Property IsOwnerAccessing As Boolean

@@ -31,7 +31,7 @@ Namespace Views
         Private Sub Populate()
 
             ' create system list and view state
-            Dim list = ElementWithCustomId(Of View).Load(If(Me.IsPersonalList, "ViewBrowserPersonal", "ViewBrowserGlobal"))
+            Dim list = Sydatra.Data.Entities.ElementWithCustomId(Of Core.Queries.View, Integer).Load(If(Me.IsPersonalList, "ViewBrowserPersonal", "ViewBrowserGlobal"))
 
             ' set view state id
             Dim stateId = New ViewStateId(list.Id)

@@ -29,13 +29,13 @@ Namespace Views
 
         End Sub
         ''' <summary>
-        ''' Data must be set before calling. The decoded list replaces the design filters as a
+        ''' Data must be set before calling. The decoded root condition replaces the design filters as a
         ''' whole, then the state is persisted.
         ''' </summary>
         Public Sub Save()
 
             ' decode data
-            Dim conditions = JsonNet.Decode(Of List(Of ConditionModel))(Me.Data)
+            Dim conditions = JsonNet.Decode(Of ConditionModel)(Me.Data)
 
             ' set conditions
             Me.ViewState.SetDesignFilters(conditions)
@@ -69,7 +69,7 @@ Namespace Views
         ''' </summary>
         Public Sub Save()
             ' decode data
-            Dim conditions = JsonNet.Decode(Of List(Of ConditionModel))(Me.Data)
+            Dim conditions = JsonNet.Decode(Of ConditionModel)(Me.Data)
 
             ' set conditions
             Me.ViewState.SetBoundsFilters(conditions)

@@ -35,7 +35,7 @@ Namespace Views
 			For Each template In QueryTemplate.ListCreatable()
 				Templates.Add(New KeyValuePair(Of Integer, String)(template.Id, template.Name))
 			Next
-			Categories.AddRange(View.GetCategories(ViewType.PublisherView, False))
+			Categories.AddRange(Core.Queries.View.GetCategories(ViewType.Source, False))
 		End Sub
 
 		''' <summary>
@@ -45,11 +45,11 @@ Namespace Views
 		Public Function CreateNewView() As String
 
 			'Checks that custom ID is unique.
-			If ElementWithCustomId(Of View, Integer).Exists(ViewProperties.CustomId) Then
+			If Sydatra.Data.Entities.ElementWithCustomId(Of Core.Queries.View, Integer).Exists(ViewProperties.CustomId) Then
 				LorroZa.Web.RuleViolationManager.Throw("The Custom ID is already in use by another view.")
 			End If
 
-			Dim newView As View = View.CreateSourceView(PersistableBase(Of QueryTemplate, Integer).Load(ViewProperties.ViewTemplateId.Value), ViewProperties.Name, ViewProperties.Description)
+			Dim newView As Core.Queries.View = Core.Queries.View.CreateSourceView(Sydatra.Data.Entities.PersistableBase(Of QueryTemplate, Integer).Load(ViewProperties.ViewTemplateId.Value), ViewProperties.Name, ViewProperties.Description)
 			newView.SetCustomId(ViewProperties.CustomId, False)
 			newView.Category = ViewProperties.Category
 			newView.IsPublic = ViewProperties.IsPublic

@@ -43,12 +43,12 @@ Namespace Views
 		''' </summary>
 		Private Function GetViewState(ByVal viewId As String) As ViewState
 
-			Dim loaded As View = Nothing
+			Dim loaded As Core.Queries.View = Nothing
 
 			If Integer.TryParse(viewId, Nothing) Then
-				loaded = View.Load(CInt(viewId))
+				loaded = Core.Queries.View.Load(CInt(viewId))
 			Else
-				loaded = ElementWithCustomId(Of View, Integer).Load(viewId)
+				loaded = Sydatra.Data.Entities.ElementWithCustomId(Of Core.Queries.View, Integer).Load(viewId)
 			End If
 
 			Return loaded.GetState(New ViewStateId(loaded.Id, True))

@@ -231,13 +231,13 @@ Public Class ViewModel
     <Required>
     Public Property ViewTemplateId As Integer?
 
-    Public Shared Function LoadView(id As String) As View
-        Dim loadedView As View = Nothing
+    Public Shared Function LoadView(id As String) As Core.Queries.View
+        Dim loadedView As Core.Queries.View = Nothing
         Dim i As Integer = 0
         If Int32.TryParse(id, i) Then
-            loadedView = PersistableBase(Of View, Integer).Load(CInt(id))
+            loadedView = PersistableBase(Of Core.Queries.View, Integer).Load(CInt(id))
         Else
-            loadedView = ElementWithCustomId(Of View, Integer).Load(id)
+            loadedView = ElementWithCustomId(Of Core.Queries.View, Integer).Load(id)
         End If
         If loadedView Is Nothing Then
             RuleViolationManager.Throw("The requested view no longer exists.")
@@ -247,13 +247,13 @@ Public Class ViewModel
 
     Public Shared Sub Delete(id As Integer, deleteLinked As Boolean)
         Dim currentUser = User.GetCurrentUser()
-        Dim loadedView = PersistableBase(Of View, Integer).Load(id)
+        Dim loadedView = PersistableBase(Of Core.Queries.View, Integer).Load(id)
         Select Case loadedView.Type
-            Case ViewType.DocumentView
+            Case Core.Queries.ViewType.Source
                 If Not currentUser.IsAdmin() Then
                     RuleViolationManager.Throw("This view may only be deleted by an administrator!")
                 End If
-            Case ViewType.UserView
+            Case Core.Queries.ViewType.User
                 If currentUser.Id <> loadedView.Owner.Id Then
                     RuleViolationManager.Throw("This view may only be deleted by its owner!")
                 End If
@@ -272,8 +272,8 @@ Public Class ViewModel
 
     Public Sub Create()
         Dim template = PersistableBase(Of QueryTemplate, Integer).Load(ViewTemplateId.Value)
-        Dim newView As View = Nothing
-        newView = View.CreateSourceView(template, Name, Description)
+        Dim newView As Core.Queries.View = Nothing
+        newView = Core.Queries.View.CreateSourceView(template, Name, Description)
         newView.Category = Category
         newView.IsPublic = IsPublic
         SetCustomId(newView)
@@ -282,7 +282,7 @@ Public Class ViewModel
     End Sub
 
     Public Sub Save()
-        Dim loadedView = PersistableBase(Of View, Integer).Load(ViewId.Value)
+        Dim loadedView = PersistableBase(Of Core.Queries.View, Integer).Load(ViewId.Value)
         loadedView.Category = Category
         loadedView.Description = Description
         loadedView.IsPublic = IsPublic
@@ -292,11 +292,11 @@ Public Class ViewModel
 
     Public Shared Sub Categorize(views As List(Of Integer), category As String)
         For Each id In views
-            PersistableBase(Of View, Integer).Load(id).Category = category
+            PersistableBase(Of Core.Queries.View, Integer).Load(id).Category = category
         Next
     End Sub
 
-    Private Sub SetCustomId(target As View)
+    Private Sub SetCustomId(target As Core.Queries.View)
         If target.SetCustomId(CustomId, True) Then
             RuleViolationManager.Throw(Of ViewModel, String)(Me, Function(o) o.CustomId, "The Custom ID is already in use by another view.")
         End If

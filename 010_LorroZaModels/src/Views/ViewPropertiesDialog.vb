@@ -90,9 +90,9 @@ Namespace Views
 		''' </summary>
 		Public Function GetCategories() As IList(Of String)
 			If IsPublisher Then
-				Return Queries.View.GetCategories(ViewType.PublisherView, False)
+				Return Queries.View.GetCategories(Core.Queries.ViewType.Source, False)
 			Else
-				Return Queries.View.GetCategories(ViewType.UserView, True)
+				Return Queries.View.GetCategories(Core.Queries.ViewType.User, True)
 			End If
 		End Function
 #End Region

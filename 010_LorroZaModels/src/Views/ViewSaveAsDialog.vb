@@ -76,9 +76,9 @@ Namespace Views
 			ViewProperties.IsPublic = False
 			ViewProperties.Category = If(IsPublisher, ViewProperties.Category, "")
 			If IsPublisher Then
-				Categories.AddRange(View.GetCategories(ViewType.PublisherView, False))
+				Categories.AddRange(Core.Queries.View.GetCategories(Core.Queries.ViewType.Source, False))
 			Else
-				Categories.AddRange(View.GetCategories(ViewType.UserView, True))
+				Categories.AddRange(Core.Queries.View.GetCategories(Core.Queries.ViewType.User, True))
 			End If
 		End Sub
 		''' <summary>
@@ -88,9 +88,9 @@ Namespace Views
 		''' </summary>
 		Public Function Save() As String
 
-			Dim newView As View = Nothing
+			Dim newView As Core.Queries.View = Nothing
 
-			If ElementWithCustomId(Of View, Integer).Exists(ViewProperties.CustomId) Then
+			If Sydatra.Data.Entities.ElementWithCustomId(Of Core.Queries.View, Integer).Exists(ViewProperties.CustomId) Then
 				LorroZa.Web.RuleViolationManager.Throw("The Custom ID is already in use by another view.")
 			End If
 

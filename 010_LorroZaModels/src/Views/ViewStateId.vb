@@ -48,7 +48,7 @@ Namespace Views
             AssembleId()
         End Sub
 
-        ReadOnly Property IsEditor() As Boolean
+        ReadOnly Property IsEditor() As Boolean Implements IViewStateIdProvider.IsEditor
             Get
                 ' The custom piece is always last, so the ID ends in ".editor" only when CUSTOM_ID
                 ' holds EDITOR, e.g. "5.*.*.12.editor".

@@ -453,14 +453,14 @@ Namespace Views
         ''' </summary>
         Private Sub ApplySortAndPageIndex(ByVal info As PageAndSortInfo)
 
-            Dim viewOrderCollection As ViewOrderCollection = ViewState.Design.OrderBy, order As OrderDirection = OrderDirection.Asc
+            Dim viewOrderCollection As ViewOrderCollection = ViewState.Design.OrderBy, order As OrderDirection = OrderDirection.Ascending
 
             viewOrderCollection.Clear()
 
             For Each sort In info.Sort
-                order = OrderDirection.Asc
+                order = OrderDirection.Ascending
 
-                If sort.dir = "desc" Then order = OrderDirection.Desc
+                If sort.dir = "desc" Then order = OrderDirection.Descending
 
                 viewOrderCollection.Add(New ViewOrder(sort.field, order))
             Next

@@ -84,11 +84,11 @@ Namespace Personalization
       })
       data.Add("onCreateBehaviorList", New EditorList() From {
         New EditorListItem("Default behavior", OnCreateBehavior.Default),
-        New EditorListItem("Prompt to open", OnCreateBehavior.PromptToOpen),
+        New EditorListItem("Prompt to open", OnCreateBehavior.Prompt),
         New EditorListItem("No prompt", OnCreateBehavior.NoPrompt)
         })
       data.Add("onOpenBehaviorList", New EditorList() From {
-        New EditorListItem("Open in current window", OnOpenBehavior.CurrentWindow),
+        New EditorListItem("Open in current window", OnOpenBehavior.Explorer),
         New EditorListItem("Open in new window", OnOpenBehavior.NewWindow)
         })
       Dim scrollBarSizeList As EditorList = New EditorList()

@@ -46,7 +46,7 @@ Public Class EntityModel
         Dim result As String = String.Empty
         Select Case True
             Case entity.Process IsNot Nothing
-                result = CType(entity.Process.Key, Core.ProcessNode).Icon
+                result = CType(entity.Process.Key, Core.Processes.ProcessNode).Icon
             Case entity.Icon IsNot Nothing
                 result = entity.Icon
             Case Else

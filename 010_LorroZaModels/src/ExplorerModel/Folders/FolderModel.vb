@@ -88,7 +88,7 @@ Namespace ExplorerModel.Folders
 
         Public Shared Sub Delete(folderId As Integer)
             Dim folder As ExplorerFolder = Nothing
-            folder = PersistableBase(Of ExplorerFolder).Load(folderId)
+            folder = PersistableBase(Of ExplorerFolder, Integer).Load(folderId)
 
             ' Deletion is refused while any file remains, and the check runs before Delete so
             ' nothing is removed.
@@ -119,7 +119,7 @@ Namespace ExplorerModel.Folders
         Public Overrides Sub Populate()
             If Me.HasTarget Then
                 Me.Data = New FolderModel(Me.Target)
-                Me.IsSystemAdministrator = User.GetCurrentUser.IsSystemAdministrator
+                Me.IsSystemAdministrator = User.GetCurrentUser.IsSysAdmin()
             End If
         End Sub
 

@@ -2,7 +2,7 @@ Imports System.Web
 Imports Sydatra
 Imports LorroZa.Client.Shared
 
-Namespace Framework
+Namespace Global.LorroZa.Web.Shared.Modules.Framework
 
 	''' <summary>
 	''' A class for storing information about the current web page
