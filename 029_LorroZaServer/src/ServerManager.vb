@@ -110,7 +110,7 @@ Partial Public NotInheritable Class ServerManager
             If Log.IsDebugEnabled Then
                 Dim mem As Long = GC.GetTotalMemory(True)
                 Log.Info(LogSep)
-                Log.InfoFormat("Estimated memory usage: ~{0:n0}", mem.FormatBytes)
+                Log.InfoFormat("Estimated memory usage: ~{0:n0}", FormatBytes(mem))
                 Log.InfoFormat("Initialization complete. ({0:n0} ms)", sw.ElapsedMilliseconds)
             End If
 
@@ -150,7 +150,7 @@ Partial Public NotInheritable Class ServerManager
 
                 If IsVerbose() Then
                     Log.Info(LogSep)
-                    Log.InfoFormat("Database Host: [{0}]", ServerInfo.GetSQLServerName())
+                    Log.InfoFormat("Database Host: [{0}]", ServerInfo.GetSQLServerHost())
                     Log.InfoFormat("Database Name: [{0}] (v{1})", Database.GetName, dbVer)
 
                     If Log.IsDebugEnabled Then

@@ -35,7 +35,7 @@ Namespace Licensing
             Assert(lic, UserLicenseType.ReadOnly)
         End Sub
 
-        Private Sub Assert(ByVal lic As License, ByVal type As UserLicenseType)
+        Private Overloads Sub Assert(ByVal lic As License, ByVal type As UserLicenseType)
             Dim Max As Integer = DefaultMax(type)
 
             ' An expired licence ignores its properties, so 3 full users then fail against the

@@ -11,6 +11,8 @@ Namespace Licensing
     ''' </summary>
     Friend NotInheritable Class Platform : Inherits Product
 
+        Friend Shared ReadOnly PRODUCT_ID As Guid = Application.ProductID
+
         ''' <summary>
         ''' Creates a new Platform instance.
         ''' </summary>
@@ -31,6 +33,10 @@ Namespace Licensing
         ''' <summary>
         ''' Gets the licensed properties for this product.
         ''' </summary>
+        Friend Shared Function GetLicense() As License
+            Return ProductRegistry.GetLicense(PRODUCT_ID, False)
+        End Function
+
         Overrides Function GetProperties() As LicensePropertyCollection
             ' Base properties come first, then the user licence counts and licensed modules are
             ' appended.

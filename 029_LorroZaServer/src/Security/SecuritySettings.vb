@@ -51,9 +51,9 @@ Namespace Security
         ''' Gets the configured registration mode.
         ''' </summary>
         Friend Shared Function GetRegistrationMode() As RegistrationMode
-            ' Reads key "security.registration.mode", passing RegistrationMode.None as the
+            ' Reads key "security.registration.mode", passing RegistrationMode.Disabled as the
             ' default.
-            Return SystemSetting.GetEnumValue("security.registration.mode", RegistrationMode.None)
+            Return SystemSetting.GetEnumValue("security.registration.mode", RegistrationMode.Disabled)
         End Function
 
     End Class

@@ -1521,5 +1521,23 @@ Namespace My.Resources
                 Return ResourceManager.GetString("VIEW_TEMPLATE_NOT_FOUND", resourceCulture)
             End Get
         End Property
+        Friend ReadOnly Property LICENSE_EXCEEDED_MAX_USERS_FULL() As String
+            Get
+                Return ResourceManager.GetString("LICENSE_EXCEEDED_MAX_USERS_FULL", resourceCulture)
+            End Get
+        End Property
+        
+        Friend ReadOnly Property LICENSE_EXCEEDED_MAX_USERS_READONLY() As String
+            Get
+                Return ResourceManager.GetString("LICENSE_EXCEEDED_MAX_USERS_READONLY", resourceCulture)
+            End Get
+        End Property
+        
+        Friend ReadOnly Property PERMISSION_REPARENT_ENTITY() As String
+            Get
+                Return ResourceManager.GetString("PERMISSION_REPARENT_ENTITY", resourceCulture)
+            End Get
+        End Property
+        
     End Module
 End Namespace

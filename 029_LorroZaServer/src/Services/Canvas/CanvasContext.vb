@@ -7,7 +7,7 @@ Imports LorroZa.Core.Extensions
 Imports LorroZa.Core.Security
 
 Namespace Services.Canvas
-    Friend NotInheritable Class CanvasContext
+    Partial Friend NotInheritable Class CanvasContext
         Implements ICanvasContext
 
         Friend Sub New(documentID As Guid,
@@ -51,7 +51,7 @@ Namespace Services.Canvas
                        entType As EntityType,
                        parent As EntityBase)
 
-            Me.New(documentID, Nothing, 0)
+            Me.New(documentID, CType(Nothing, Integer?), 0)
 
             _EntType = entType
             _Parent = parent
@@ -147,7 +147,7 @@ Namespace Services.Canvas
             End Get
         End Property
 
-        Friend ReadOnly Property EntCache As EntityCache Implements ICanvasContext.EntCache
+        Friend ReadOnly Property EntCache As EntityCache
 
         Friend Function GetEntity() As EntityBase Implements ICanvasContext.GetEntity
 
@@ -164,7 +164,7 @@ Namespace Services.Canvas
 
         End Function
 
-        Friend ReadOnly Property DAL As ExtensionDAL Implements ICanvasContext.DAL
+        Friend ReadOnly Property DAL As ExtensionDAL
 
         Friend Function GetDAO(ext As Extension) As ExtensionDAO Implements ICanvasContext.GetDAO
 
@@ -218,6 +218,8 @@ Namespace Services.Canvas
                 ' Cached for the life of this context and not reread. It is cached only once an
                 ' entity is found.
                 CachedPermissions = ent.ACL.GetPermissions(currentUser)
+                ' A guest user keeps the read bit alone (from CanvasContext.3.vb).
+                If currentUser.LicenseType = Global.LorroZa.Services.Security.UserLicenseType.GuestUser Then CachedPermissions = CachedPermissions And 1
             End If
 
             ' Every requested bit must be present. With perms 5, cached 7 passes but 6 fails.
@@ -227,7 +229,7 @@ Namespace Services.Canvas
         End Function
 
         Friend Function ReplaceTags(text As String,
-                                    ByRef result As String) As Boolean
+                                    ByRef result As String) As Boolean Implements ICanvasContext.ReplaceTags
 
             Dim errors As New List(Of String)
             ' Unlike the overload below, this one skips variables, and the error text is dropped;
@@ -254,7 +256,7 @@ Namespace Services.Canvas
 
             If errors.Count > 0 Then
                 e.AddError("{0} contains Data Tag errors:", prefix)
-                For Each err In errors
+                For Each err As String In errors
                     e.AddError(err)
                 Next
             End If

@@ -47,10 +47,10 @@ Namespace Services.Canvas
 #Region " Design-based Operations "
 
     <SessionOperation(CommitOnEntry:=True)>
-    Friend Function CreateDesignElements(req As CreateElementsRequest) As ServiceResponse(Of ElementCollection) Implements IElementService.CreateDesignElements
+    Friend Function CreateDesignElements(req As CreateElementsRequest) As ServiceResponse(Of LorroZa.Services.Canvas.ElementCollection) Implements IElementService.CreateDesignElements
 
       'Create the collection
-      Dim collection As New ElementCollection
+      Dim collection As New LorroZa.Services.Canvas.ElementCollection
 
       'Check if we need to persist a session
       Dim sess As CanvasSession = Nothing : Dim persist As Boolean = False
@@ -99,7 +99,7 @@ Namespace Services.Canvas
       If persist Then sess.Persist()
 
       'Create response
-      Return New ServiceResponse(Of ElementCollection)(collection)
+      Return New ServiceResponse(Of LorroZa.Services.Canvas.ElementCollection)(collection)
 
     End Function
 

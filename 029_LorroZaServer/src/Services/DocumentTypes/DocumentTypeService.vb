@@ -99,7 +99,7 @@ Friend NotInheritable Class DocumentTypeService
    End Function
 
    <Sydatra.Server.Services.SessionOperation>
-   Public Function LoadDocumentTypes(docTypeIDs As Sydatra.Services.Collections.IntegerCollection) As Sydatra.Services.ServiceResponse(Of PDDocTypes.DocumentTypeCollection)
+   Public Function LoadDocumentTypes(docTypeIDs As Sydatra.Services.Collections.IntegerCollection) As Sydatra.Services.ServiceResponse(Of PDDocTypes.DocumentTypeCollection) Implements PDDocTypes.IDocumentTypeService.LoadDocumentTypes
       Dim list As New PDDocTypes.DocumentTypeCollection()
       For Each id In docTypeIDs
          Dim src    = LoadDocType(id)

@@ -40,7 +40,7 @@ Namespace Services.Events
         .Details = src.Details,
         .URL = src.URL,
         .UserAgent = src.UserAgent,
-        .UserName = Security.CurrentUser.GetName()
+        .UserName = Sydatra.Core.Security.CurrentUser.GetName()
       })
       Return ServiceResponse.OK
 

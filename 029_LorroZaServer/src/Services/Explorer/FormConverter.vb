@@ -142,20 +142,20 @@ Namespace Services.Explorer
 			Return New ContextFilterCollection(id, "entityId", entID)
 		End Function
 
-		Private Shared Function GetFileExplorerFilters(entID As Integer, folderID As Integer, mode As Model.FileExplorerMode) As ContextFilterCollection
+		Private Shared Function GetFileExplorerFilters(entID As Integer, folderID As Integer, mode As FileExplorerMode) As ContextFilterCollection
 			Dim filters As New ContextFilterCollection
 
 			' A mode not handled here leaves the collection empty, so no context filter is sent.
 			Select Case mode
-				Case Model.FileExplorerMode.EntityAndDescendants
+				Case FileExplorerMode.EntityAndDescendants
 					filters.Add("EntityAndDescendants", "entityId", entID)
 
-				Case Model.FileExplorerMode.Entity
+				Case FileExplorerMode.Entity
 					filters.Add("EntityOnly", "entityId", entID)
 
 				' This mode needs two filters: the entity itself, and this folder with its
 				' descendants.
-				Case Model.FileExplorerMode.EntityAndFolder
+				Case FileExplorerMode.EntityAndFolder
 					filters.Add("EntityOnly", "entityId", entID)
 					filters.Add("FolderAndDescendants", "folderId", folderID)
 

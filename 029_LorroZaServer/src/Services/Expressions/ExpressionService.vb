@@ -254,7 +254,7 @@ Namespace Services.Expressions
 		Private Shared Function GetExpression(ByVal text As String) As Expression
 			Try
 				Return ExpressionEngine.Compile(text, True)
-			Catch ex As SyntaxException
+			Catch ex As LorroZa.Core.Expressions.SyntaxException
 				Throw New ServiceException(ServiceError.InvalidExpression, ex.Message)
 			End Try
 		End Function

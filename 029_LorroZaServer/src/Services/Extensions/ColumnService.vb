@@ -44,7 +44,7 @@ Namespace Services.Extensions
 						' An extension already holding MAX_COLUMNS (250) columns rejects any
 						' further column.
 						If ext.Columns.Count >= MAX_COLUMNS Then
-							Throw New ServiceException(ServiceStatus.TooManyColumns, Resources.EXT_TOO_MANY_COLUMNS, MAX_COLUMNS)
+							Throw New ServiceException(ServiceStatus.TooManyColumns, My.Resources.EXT_TOO_MANY_COLUMNS, MAX_COLUMNS)
 						End If
 
 						' Create the column
@@ -56,7 +56,7 @@ Namespace Services.Extensions
 
 						' Set the custom ID and properties
 						If col.SetCustomId(src.CustomID, True) = False Then
-							Throw New ServiceException(ServiceStatus.DuplicateCustomID, Resources.EXT_COL_DUPLICATE_CUSTOM_ID)
+							Throw New ServiceException(ServiceStatus.DuplicateCustomID, My.Resources.EXT_COL_DUPLICATE_CUSTOM_ID)
 						End If
 						Dim dropdownChanged As Boolean = False
 						col.SetProperties(src.Properties, True, dropdownChanged)
@@ -77,7 +77,7 @@ Namespace Services.Extensions
 				End Using
 
 			Catch ex As DatabaseException When ex.Code = 5
-				Throw New ServiceException(ServiceStatus.DuplicateDatabaseName, Resources.EXT_COL_DUPLICATE_DATABASE_NAME)
+				Throw New ServiceException(ServiceStatus.DuplicateDatabaseName, My.Resources.EXT_COL_DUPLICATE_DATABASE_NAME)
 
 			Catch ex As DatabaseException When ex.Code = 4
 				Throw New ServiceException(ServiceStatus.ColumnNotUnique, "The column cannot be unique.")
@@ -136,7 +136,7 @@ Namespace Services.Extensions
 						' no longer matches and confirmation is asked for again.
 						If Not (req.Confirmation.HasValue AndAlso req.Confirmation.Value = confirmation) Then
 							Dim names As String() = (From col In columnsWithData Select col.Name).ToArray
-							Throw New ServiceException(ServiceStatus.ConfirmationRequired, Resources.EXT_COL_HAS_DATA).
+							Throw New ServiceException(ServiceStatus.ConfirmationRequired, My.Resources.EXT_COL_HAS_DATA).
 								AddTag("confirmation", confirmation).
 								AddTag("names", names)
 						End If
@@ -200,7 +200,7 @@ Namespace Services.Extensions
 						extID = col.Extension.Id
 
 						If col.SetCustomId(src.CustomID, True) = False Then
-							Throw New ServiceException(ServiceStatus.DuplicateCustomID, Resources.EXT_COL_DUPLICATE_CUSTOM_ID)
+							Throw New ServiceException(ServiceStatus.DuplicateCustomID, My.Resources.EXT_COL_DUPLICATE_CUSTOM_ID)
 						End If
 						If Not String.Equals(col.Name, src.Name) Then
 							col.Name = src.Name
@@ -252,7 +252,7 @@ Namespace Services.Extensions
 				Return ServiceResponse.OK
 
 			Catch ex As DatabaseException When ex.Code = 5
-				Throw New ServiceException(ServiceStatus.DuplicateDatabaseName, Resources.EXT_COL_DUPLICATE_DATABASE_NAME)
+				Throw New ServiceException(ServiceStatus.DuplicateDatabaseName, My.Resources.EXT_COL_DUPLICATE_DATABASE_NAME)
 
 			Catch ex As DatabaseException When ex.Code = 4
 				' uniqueChanged is declared outside the Try so this handler can tell a failed
@@ -393,7 +393,7 @@ Namespace Services.Extensions
 		Private Shared Function GetColumnType(typeID As String) As ExtensionColumnType
 			Dim colType As ExtensionColumnType = ExtensionColumnType.Load(typeID)
 			If colType Is Nothing Then
-				Throw New ServiceException(ServiceStatus.ColumnTypeNotFound, Resources.EXT_COL_TYPE_NOT_FOUND)
+				Throw New ServiceException(ServiceStatus.ColumnTypeNotFound, My.Resources.EXT_COL_TYPE_NOT_FOUND)
 			End If
 			Return colType
 		End Function
@@ -401,7 +401,7 @@ Namespace Services.Extensions
 		Private Shared Function GetColumn(colID As Integer) As ExtensionColumn
 			Dim col As ExtensionColumn = ExtensionColumn.Load(colID)
 			If col Is Nothing Then
-				Throw New ServiceException(ServiceStatus.ColumnNotFound, Resources.EXT_COL_NOT_FOUND)
+				Throw New ServiceException(ServiceStatus.ColumnNotFound, My.Resources.EXT_COL_NOT_FOUND)
 			End If
 			Return col
 		End Function
@@ -409,7 +409,7 @@ Namespace Services.Extensions
 		Private Shared Function GetExtension(extID As Integer) As LorroZa.Core.Extensions.Extension
 			Dim ext As LorroZa.Core.Extensions.Extension = LorroZa.Core.Extensions.Extension.Load(extID)
 			If ext Is Nothing Then
-				Throw New ServiceException(ServiceStatus.ExtensionNotFound, Resources.EXT_NOT_FOUND)
+				Throw New ServiceException(ServiceStatus.ExtensionNotFound, My.Resources.EXT_NOT_FOUND)
 			End If
 			Return ext
 		End Function
@@ -418,7 +418,7 @@ Namespace Services.Extensions
 			' Name is required. Description, custom ID and database name are optional, and their
 			' limits apply only when they are not blank.
 			If String.IsNullOrWhiteSpace(col.Name) Then
-				Throw New ServiceException(ServiceStatus.NameRequired, Resources.EXT_COL_NAME_REQUIRED)
+				Throw New ServiceException(ServiceStatus.NameRequired, My.Resources.EXT_COL_NAME_REQUIRED)
 			ElseIf col.Name.Length > 50 Then
 				Throw New ServiceException(ServiceStatus.InvalidName, "Name must be 50 characters or less.")
 			ElseIf String.IsNullOrWhiteSpace(col.Description) = False AndAlso col.Description.Length > 1000 Then

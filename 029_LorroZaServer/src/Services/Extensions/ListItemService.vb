@@ -152,17 +152,17 @@ Friend NotInheritable Class ListItemService
     ''' </summary>
     ''' <param name="listID">The selection list ID.</param>
     <SessionOperation()>
-    Friend Function GetListItems(listID As Integer) As ServiceResponse(Of SelectionListItemCollection) _
+    Friend Function GetListItems(listID As Integer) As ServiceResponse(Of LorroZa.Services.Extensions.SelectionListItemCollection) _
     Implements ISelectionListItemService.GetListItems
 
         Dim list As SelectionList = GetList(listID)
-        Dim items As New SelectionListItemCollection
+        Dim items As New LorroZa.Services.Extensions.SelectionListItemCollection
 
         For Each item In list.Items
             items.Add(Convert(item))
         Next
 
-        Return New ServiceResponse(Of SelectionListItemCollection)(items)
+        Return New ServiceResponse(Of LorroZa.Services.Extensions.SelectionListItemCollection)(items)
 
     End Function
 

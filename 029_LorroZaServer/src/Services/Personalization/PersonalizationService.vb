@@ -61,7 +61,7 @@ Namespace Services.Personalization
 
         Private Shared Function LoadUser(userID As Integer) As User
 
-            Dim user = User.Load(userID)
+            Dim user = LorroZa.Core.Security.User.Load(userID)
             If user Is Nothing Then Throw New ServiceException(ServiceErrors.NotFound, "User not found.").AddTag("ID", userID)
             Return user
 

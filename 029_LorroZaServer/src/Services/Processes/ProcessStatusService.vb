@@ -95,10 +95,10 @@ Friend NotInheritable Class ProcessStatusService
     'ListStatuses
     '********************************************************************************************
     <SessionOperation()>
-    Friend Function ListStatuses(req As ListStatusesRequest) As ServiceResponse(Of ProcessStatusCollection) Implements IProcessStatusService.ListStatuses
+    Friend Function ListStatuses(req As ListStatusesRequest) As ServiceResponse(Of LorroZa.Services.Processes.ProcessStatusCollection) Implements IProcessStatusService.ListStatuses
         Dim parent As Process = LoadProcess(req.ProcessID)
 
-        Dim ret As New ProcessStatusCollection
+        Dim ret As New LorroZa.Services.Processes.ProcessStatusCollection
 
         For Each status As ProcessStatus In parent.Status
             ' A blank or whitespace keyword keeps every status. Otherwise the match is a
@@ -108,7 +108,7 @@ Friend NotInheritable Class ProcessStatusService
             End If
         Next
 
-        Return New ServiceResponse(Of ProcessStatusCollection)(ret)
+        Return New ServiceResponse(Of LorroZa.Services.Processes.ProcessStatusCollection)(ret)
 
     End Function
 

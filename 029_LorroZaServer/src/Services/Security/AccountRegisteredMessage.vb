@@ -11,6 +11,7 @@ Namespace Services.Security
   Friend NotInheritable Class AccountRegisteredMessage
     Inherits MailRequestHandler
 
+    Private Shared ReadOnly Log As ILog = LogManager.GetLogger(Of AccountRegisteredMessage)()
     Private Const EMAIL_LIST As String = "security.account.approval.email.list"
     Private Const REGISTERED_MSG As String = "security.account.registered.message"
     Private Const REQUIRES_APPROVAL_MSG As String = "security.account.requires.approval.message"

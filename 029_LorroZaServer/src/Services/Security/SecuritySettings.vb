@@ -11,7 +11,7 @@ Namespace Services.Security
 		End Function
 
 		Friend Shared Function GetRegistrationMode() As RegistrationMode
-			Return AppSetting.GetEnumValue(Of RegistrationMode)("security.registration.mode", RegistrationMode.Windows)
+			Return AppSetting.GetEnumValue(Of RegistrationMode)("security.registration.mode", RegistrationMode.Disabled)
 		End Function
 
 

@@ -38,7 +38,7 @@ Namespace Services.Storage
     'Creates a *.zip file of the specified files:
     Protected Sub CreatePackage(ByVal files As IEnumerable(Of LorroZa.Core.Files.File))
       If (Not files.Any()) Then
-        Me.AddWarn(Resources.PACK_NO_FILES_FOUND)
+        Me.AddWarn(My.Resources.PACK_NO_FILES_FOUND)
         Return
       End If
       'The package is saved in the repository shared folder:
@@ -59,7 +59,7 @@ Namespace Services.Storage
       'delete the zip file if no files were added
       If (count = 0) Then
         System.IO.File.Delete(zipPath)
-        Me.AddWarn(Resources.PACK_NO_FILES_FOUND)
+        Me.AddWarn(My.Resources.PACK_NO_FILES_FOUND)
         Return
       End If
       'add a task message with the number of files added
@@ -108,7 +108,7 @@ Namespace Services.Storage
         folder = SystemSetting.GetSharedFolder()
       End Using
       If String.IsNullOrWhiteSpace(folder) Then
-        Me.FailTask(Resources.PACK_WORK_DIR_NOT_SET)
+        Me.FailTask(My.Resources.PACK_WORK_DIR_NOT_SET)
       End If
       Return folder
     End Function

@@ -228,7 +228,7 @@ Namespace Services.Views
 #Region "Public Functions"
 
         <SessionOperation()>
-        Public Function CommitView(viewID As Integer) As ServiceResponse
+        Public Function CommitView(viewID As Integer) As ServiceResponse Implements IViewService.CommitView
             Dim queryView As View = GetView(viewID)
             Dim map As New ViewStateIDProvider With {.IsEditor = True, .UserID = User.GetCurrentUser.Id, .ViewID = queryView.Id}
 

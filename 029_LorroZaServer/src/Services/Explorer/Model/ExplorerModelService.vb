@@ -197,8 +197,8 @@ Namespace Services.Explorer.Model
     End Function
 
     <SessionOperation>
-    Friend Overloads Function GetFolders(parentID As Integer) As ServiceResponse(Of ExplorerFolderCollection) Implements IExplorerModelService.GetFolders
-      Dim folders As New ExplorerFolderCollection
+    Friend Overloads Function GetFolders(parentID As Integer) As ServiceResponse(Of LorroZa.Services.Explorer.Model.ExplorerFolderCollection) Implements IExplorerModelService.GetFolders
+      Dim folders As New LorroZa.Services.Explorer.Model.ExplorerFolderCollection
       Dim parent As ExplorerFolder = LoadFolderX(parentID)
 
       For Each folder As ExplorerFolder In parent.Children
@@ -206,7 +206,7 @@ Namespace Services.Explorer.Model
         folders.Add(Convert(folder, form:=False))
       Next folder
 
-      Return New ServiceResponse(Of ExplorerFolderCollection)(folders)
+      Return New ServiceResponse(Of LorroZa.Services.Explorer.Model.ExplorerFolderCollection)(folders)
     End Function
 
     <SessionOperation>

@@ -14,7 +14,7 @@ Namespace Services.Explorer.Model
     ''' <param name="folder">ExplorerFolder domain object from which you want to build DTO.</param>
     ''' <returns>Document Service DTO based on the given Core Domain Object.</returns>
     ''' <remarks></remarks>
-    Friend Shared Function Convert(ByVal folder As Core.Explorer.ExplorerFolder) As Services.Explorer.Model.FormDTO
+    Friend Shared Function Convert(ByVal folder As Core.Explorer.ExplorerFolder) As LorroZa.Services.Explorer.Model.FormDTO
       ' A folder with no form has nothing to show, so the caller gets Nothing, the same as for an
       ' unknown form class.
       Dim form As Core.Explorer.Form = folder.Form
@@ -29,7 +29,7 @@ Namespace Services.Explorer.Model
         Case "CanvasForm"
 
           Dim canvasForm As Core.Explorer.CanvasForm = CType(form, Core.Explorer.CanvasForm)
-          Dim retval As New Services.Explorer.Model.CanvasFormDTO
+          Dim retval As New LorroZa.Services.Explorer.Model.CanvasFormDTO
           retval.ID = canvasForm.Id
           retval.Type = Convert(canvasForm.FormType)
           retval.CanvasID = canvasForm.Document.Id
@@ -41,7 +41,7 @@ Namespace Services.Explorer.Model
           ' View state IDs are requested for the current user's Id, so the state returned is tied
           ' to that user.
           Dim user As Core.Security.User = Core.Security.User.GetCurrentUser
-          Dim retval As New Services.Explorer.Model.ContentListFormDTO
+          Dim retval As New LorroZa.Services.Explorer.Model.ContentListFormDTO
           retval.ID = contentListForm.Id
           retval.Type = Convert(contentListForm.FormType)
           retval.AllowCreateEntity = contentListForm.AllowCreateEntity
@@ -54,7 +54,7 @@ Namespace Services.Explorer.Model
         Case "CustomForm"
 
           Dim customForm As Core.Explorer.CustomForm = CType(form, Core.Explorer.CustomForm)
-          Dim retval As New Services.Explorer.Model.CustomFormDTO
+          Dim retval As New LorroZa.Services.Explorer.Model.CustomFormDTO
           retval.ID = customForm.Id
           retval.Type = Convert(customForm.FormType)
           retval.IsNavigationHidden = customForm.IsNavigationHidden
@@ -68,7 +68,7 @@ Namespace Services.Explorer.Model
           ' The stored BuiltInViewID is loaded as a view, and that view's Id is what goes to the
           ' client and to GetViewStateID.
           Dim builtInViewID As Integer = Core.Queries.View.Load(fileExpForm.BuiltInViewID).Id
-          Dim retval As New Services.Explorer.Model.FileExplorerFormDTO
+          Dim retval As New LorroZa.Services.Explorer.Model.FileExplorerFormDTO
           retval.ID = fileExpForm.Id
           retval.Type = Convert(fileExpForm.FormType)
           retval.BuiltInViewID = builtInViewID
@@ -86,7 +86,7 @@ Namespace Services.Explorer.Model
           Dim fileFolderForm As Core.Explorer.FileFolderForm = CType(form, Core.Explorer.FileFolderForm)
           Dim user As Core.Security.User = Core.Security.User.GetCurrentUser
           Dim builtInViewID As Integer = Core.Queries.View.Load(fileFolderForm.BuiltInViewID).Id
-          Dim retval As New Services.Explorer.Model.FileFolderFormDTO
+          Dim retval As New LorroZa.Services.Explorer.Model.FileFolderFormDTO
           retval.ID = fileFolderForm.Id
           retval.Type = Convert(fileFolderForm.FormType)
           retval.AllowUploads = fileFolderForm.AllowUploads
@@ -112,7 +112,7 @@ Namespace Services.Explorer.Model
         Case "HtmlTemplateForm"
 
           Dim canvasForm As Core.Explorer.HtmlTemplateForm = CType(form, Core.Explorer.HtmlTemplateForm)
-          Dim retval As New Services.Explorer.Model.HtmlTemplateFormDTO
+          Dim retval As New LorroZa.Services.Explorer.Model.HtmlTemplateFormDTO
           retval.ID = canvasForm.Id
           retval.Type = Convert(canvasForm.FormType)
           ' With no resource, ResourceID and ResourcePath are both Nothing. UpdateForm reads a
@@ -125,7 +125,7 @@ Namespace Services.Explorer.Model
 
           Dim listDataForm As Core.Explorer.ListDataForm = CType(form, Core.Explorer.ListDataForm)
           Dim user As Core.Security.User = Core.Security.User.GetCurrentUser
-          Dim retval As New Services.Explorer.Model.ListDataFormDTO
+          Dim retval As New LorroZa.Services.Explorer.Model.ListDataFormDTO
           retval.ID = listDataForm.Id
           retval.Type = Convert(listDataForm.FormType)
           retval.CanvasID = listDataForm.Document.Id
@@ -141,7 +141,7 @@ Namespace Services.Explorer.Model
         Case "TabbedForm"
 
           Dim tabbedForm As Core.Explorer.TabbedForm = CType(form, Core.Explorer.TabbedForm)
-          Dim retval As New Services.Explorer.Model.TabbedFormDTO
+          Dim retval As New LorroZa.Services.Explorer.Model.TabbedFormDTO
           retval.ID = tabbedForm.Id
           retval.Type = Convert(tabbedForm.FormType)
           Return retval
@@ -158,8 +158,8 @@ Namespace Services.Explorer.Model
     ''' <param name="src">Core domain object for a FormType</param>
     ''' <returns>DataTransferObject for FormType</returns>
     ''' <remarks></remarks>
-    Friend Shared Function Convert(src As Core.Explorer.FormType) As Services.Explorer.Model.FormTypeDTO
-      Return New Services.Explorer.Model.FormTypeDTO() With {
+    Friend Shared Function Convert(src As Core.Explorer.FormType) As LorroZa.Services.Explorer.Model.FormTypeDTO
+      Return New LorroZa.Services.Explorer.Model.FormTypeDTO() With {
           .ID = src.Id,
           .CustomID = src.CustomID,
           .Icon = src.Icon,
@@ -188,38 +188,38 @@ Namespace Services.Explorer.Model
     ''' <param name="folder">Folder object that needs to be updated.</param>
     ''' <param name="srcForm">Form DTO that contains the updated data for the Folder.  </param>
     ''' <remarks></remarks>
-    Friend Shared Sub UpdateForm(ByVal folder As Core.Explorer.ExplorerFolder, ByVal srcForm As Services.Explorer.Model.FormDTO)
+    Friend Shared Sub UpdateForm(ByVal folder As Core.Explorer.ExplorerFolder, ByVal srcForm As LorroZa.Services.Explorer.Model.FormDTO)
 
       Dim dstForm As Core.Explorer.Form = folder.Form
       Dim srcType As Type = srcForm.GetType()
 
       ' The match is on the exact DTO type, so a derived DTO matches no branch. DTO types with no
       ' branch, such as canvas and tabbed, leave the folder unchanged.
-      If (srcType = GetType(Services.Explorer.Model.ContentListFormDTO)) Then
+      If (srcType = GetType(LorroZa.Services.Explorer.Model.ContentListFormDTO)) Then
         ' The cast throws if the folder's stored form is a different kind from the DTO the client
         ' sent.
         Dim dm As Core.Explorer.ContentListForm = CType(dstForm, Core.Explorer.ContentListForm)
-        Dim dto As Services.Explorer.Model.ContentListFormDTO = CType(srcForm, Services.Explorer.Model.ContentListFormDTO)
+        Dim dto As LorroZa.Services.Explorer.Model.ContentListFormDTO = CType(srcForm, LorroZa.Services.Explorer.Model.ContentListFormDTO)
         dm.AllowCreateEntity = dto.AllowCreateEntity
         dm.DoubleClickMode = dto.DoubleClickMode
         dm.PromptAfterCreate = dto.PromptAfterCreate
         CommitView(dm, dto)
-      ElseIf (srcType = GetType(Services.Explorer.Model.CustomFormDTO)) Then
+      ElseIf (srcType = GetType(LorroZa.Services.Explorer.Model.CustomFormDTO)) Then
         Dim dm As Core.Explorer.CustomForm = CType(dstForm, Core.Explorer.CustomForm)
-        Dim dto As Services.Explorer.Model.CustomFormDTO = CType(srcForm, Services.Explorer.Model.CustomFormDTO)
+        Dim dto As LorroZa.Services.Explorer.Model.CustomFormDTO = CType(srcForm, LorroZa.Services.Explorer.Model.CustomFormDTO)
         dm.IsNavigationHidden = dto.IsNavigationHidden
         dm.URL = dto.URL
-      ElseIf (srcType = GetType(Services.Explorer.Model.FileExplorerFormDTO)) Then
+      ElseIf (srcType = GetType(LorroZa.Services.Explorer.Model.FileExplorerFormDTO)) Then
         Dim dm As Core.Explorer.FileExplorerForm = CType(dstForm, Core.Explorer.FileExplorerForm)
-        Dim dto As Services.Explorer.Model.FileExplorerFormDTO = CType(srcForm, Services.Explorer.Model.FileExplorerFormDTO)
+        Dim dto As LorroZa.Services.Explorer.Model.FileExplorerFormDTO = CType(srcForm, LorroZa.Services.Explorer.Model.FileExplorerFormDTO)
         dm.ExplorerMode = dto.ExplorerMode
         ' UseBuiltInView must be set before CommitView, because CommitView reads it to choose
         ' which view's state to commit.
         dm.UseBuiltInView = dto.UseBuiltInView
         CommitView(dm, dto)
-      ElseIf (srcType = GetType(Services.Explorer.Model.FileFolderFormDTO)) Then
+      ElseIf (srcType = GetType(LorroZa.Services.Explorer.Model.FileFolderFormDTO)) Then
         Dim dm As Core.Explorer.FileFolderForm = CType(dstForm, Core.Explorer.FileFolderForm)
-        Dim dto As Services.Explorer.Model.FileFolderFormDTO = CType(srcForm, Services.Explorer.Model.FileFolderFormDTO)
+        Dim dto As LorroZa.Services.Explorer.Model.FileFolderFormDTO = CType(srcForm, LorroZa.Services.Explorer.Model.FileFolderFormDTO)
         dm.AllowUploads = dto.AllowUploads
         dm.UseBuiltInView = dto.UseBuiltInView
         ' A missing DefaultDocTypeID clears the folder default. Convert then reports only the
@@ -244,17 +244,17 @@ Namespace Services.Explorer.Model
         End If
         ' Only view state is committed here. This method never calls Persist on the form itself.
         CommitView(dm, dto)
-      ElseIf (srcType = GetType(Services.Explorer.Model.HtmlTemplateFormDTO)) Then
+      ElseIf (srcType = GetType(LorroZa.Services.Explorer.Model.HtmlTemplateFormDTO)) Then
         Dim dm As Core.Explorer.HtmlTemplateForm = CType(dstForm, Core.Explorer.HtmlTemplateForm)
-        Dim dto As Services.Explorer.Model.HtmlTemplateFormDTO = CType(srcForm, Services.Explorer.Model.HtmlTemplateFormDTO)
+        Dim dto As LorroZa.Services.Explorer.Model.HtmlTemplateFormDTO = CType(srcForm, LorroZa.Services.Explorer.Model.HtmlTemplateFormDTO)
         If dto.ResourceID.HasValue Then
           dm.Resource = Core.Resources.Resource.Load(dto.ResourceID.Value)
         Else
           dm.Resource = Nothing
         End If
-      ElseIf (srcType = GetType(Services.Explorer.Model.ListDataFormDTO)) Then
+      ElseIf (srcType = GetType(LorroZa.Services.Explorer.Model.ListDataFormDTO)) Then
         Dim dm As Core.Explorer.ListDataForm = CType(dstForm, Core.Explorer.ListDataForm)
-        Dim dto As Services.Explorer.Model.ListDataFormDTO = CType(srcForm, Services.Explorer.Model.ListDataFormDTO)
+        Dim dto As LorroZa.Services.Explorer.Model.ListDataFormDTO = CType(srcForm, LorroZa.Services.Explorer.Model.ListDataFormDTO)
         dm.IsCreateAllowed = dto.AllowCreate
         dm.IsDeleteAllowed = dto.AllowDelete
         dm.IsUpdateAllowed = dto.AllowEdit
@@ -280,11 +280,11 @@ Namespace Services.Explorer.Model
     ''' The client sends back the ViewStateID that Convert gave it, and the state it names is
     ''' committed on the form's view.
     ''' </summary>
-    Private Shared Sub CommitView(ByVal dst As Core.Explorer.ViewForm, ByVal src As Services.Explorer.Model.ViewFormDTO)
+    Private Shared Sub CommitView(ByVal dst As Core.Explorer.ViewForm, ByVal src As LorroZa.Services.Explorer.Model.ViewFormDTO)
       GetViewState(dst.View, src.ViewStateID).Commit()
     End Sub
 
-    Private Shared Sub CommitView(ByVal dst As Core.Explorer.ViewFormBuiltInOptional, ByVal src As Services.Explorer.Model.BuiltinViewFormDTO)
+    Private Shared Sub CommitView(ByVal dst As Core.Explorer.ViewFormBuiltInOptional, ByVal src As LorroZa.Services.Explorer.Model.BuiltinViewFormDTO)
       ' The state goes to the view in use after the update: the built-in view when UseBuiltInView
       ' is set, otherwise the form's own view.
       If (dst.UseBuiltInView) Then
