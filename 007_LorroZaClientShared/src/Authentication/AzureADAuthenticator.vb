@@ -159,7 +159,7 @@ Namespace Authentication
             Return True
         End Function
         Protected Overrides Function IsAuthenticationModeAligned() As Boolean
-            Return ServiceAuthMode = AuthenticationMode.AzureAD AndAlso ClientEnvironment.AuthenticationMode = ClientEnvironment.AuthenticationModes.AzureAD
+            Return ServiceAuthMode = LorroZa.Services.Security.AuthenticationMode.AzureAD AndAlso ClientEnvironment.AuthenticationMode = ClientEnvironment.AuthenticationModes.AzureAD
         End Function
 
 #End Region
