@@ -36,6 +36,30 @@ Public NotInheritable Class ServiceException
 
   Public Property Code As Integer
 
+  ''' <summary>
+  ''' Codes that services of several kinds answer. INTERNAL_ERROR is the -1 that ServiceOperation
+  ''' answers for any other exception.
+  ''' </summary>
+  Public Const INTERNAL_ERROR As Integer = -1
+  Public Const EXECUTE_FAILED As Integer = -2
+  Public Const ENTITY_INACTIVE As Integer = 1
+  Public Const ENTITY_DELETED As Integer = 2
+
+  Public Enum Codes
+    NotFound = 1
+  End Enum
+
+  Public Enum ExceptionReason
+    ValidationError
+    PropertyValueRequired
+    PropertyValueTooLong
+    PropertyValueOutOfRange
+    PropertyValueNotUnique
+    DescriptionTooLong
+    RecordDoesNotExist
+    AssociationExists
+  End Enum
+
   Public Property Tags As Dictionary(Of String, Object)
 
   ''' <summary>

@@ -171,6 +171,26 @@ Public Class EntityProcess
         EntityProcessEvent.SetProcess(Me)
     End Sub
 
+    ''' <summary>
+    ''' Lists the current stage's decisions that can be taken now: a decision with an expression
+    ''' is listed when the expression holds for the entity; one without is listed unless it is
+    ''' hidden and the current user is no administrator.
+    ''' </summary>
+    Public Overridable Function GetDecisions() As IList(Of Processes.ProcessDecision)
+        Dim isAdmin As Boolean? = Nothing
+        Dim list As New List(Of Processes.ProcessDecision)
+        For Each d In Stage.ListDecisions()
+            If d.Expression IsNot Nothing Then
+                If Not d.Expression.Evaluate(New Expressions.ExpressionContext(Entity)) Then Continue For
+            ElseIf d.IsHidden Then
+                If isAdmin Is Nothing Then isAdmin = Security.User.GetCurrentUser().IsAdmin()
+                If Not isAdmin Then Continue For
+            End If
+            list.Add(d)
+        Next
+        Return list
+    End Function
+
 #End Region
 
 #Region "Friend Methods"

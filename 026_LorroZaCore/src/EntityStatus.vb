@@ -22,4 +22,18 @@ Public Enum EntityStatus
     ''' It denotes <see cref="EntityBase" /> element whose an ancestor is in the Recycle Bin status.
     ''' </summary>
     AncestorRecycleBin = 2 ^ 4
+    ''' <summary>
+    ''' The names the explorer checks: the entity's own inactive or Recycle Bin status, and the
+    ''' one it takes from an ancestor.
+    ''' </summary>
+    InactiveAdmin = Inactive
+    InactiveUser = AncestorInactive
+    RecycleBinAdmin = RecycleBin
+    RecycleBinUser = AncestorRecycleBin
+    ' Other names that the callers use.
+    Deleted = RecycleBin
+    Purged = AncestorRecycleBin
+    Obsolete = AncestorRecycleBin
+    ImplicitlyInactive = AncestorInactive
+    ParentInactive = AncestorInactive
 End Enum

@@ -14,6 +14,18 @@ Public Class ServerTests
     End Sub
 
     <Fact>
+    Public Sub ServerManagerInitRefusesASecondCall()
+        Dim dir = AppDomain.CurrentDomain.BaseDirectory
+        Dim config As New ServerManager.Configuration With {.AppPath = dir, .BinPath = dir, .VirtualPath = "/"}
+
+        ' Whether the first call starts the server or fails part way, it counts: no second start follows it.
+        Record.Exception(Sub() ServerManager.Init(config))
+
+        Dim ex = Assert.Throws(Of Sydatra.Server.ServerException)(Sub() ServerManager.Init(config))
+        Assert.Equal("Init called multiple times!", ex.Message)
+    End Sub
+
+    <Fact>
     Public Sub AFailingCallAnswersAnErrorResponseWithTheServicesCode()
         ' The installation's administrator, who holds a full licence seat.
         Using CurrentUser.AsUser("admin")

@@ -20,6 +20,21 @@ Namespace Personalization
     ''' </summary>
     Descending
 
+    ''' <summary>
+    ''' Shows the current entity alone, without its ancestors (as None).
+    ''' </summary>
+    Current = None
+
+    ''' <summary>
+    ''' Shows all ancestors from the base down to the current entity (as Descending).
+    ''' </summary>
+    All = Descending
+
+    ''' <summary>
+    ''' Shows the ancestors from the base down (as Descending).
+    ''' </summary>
+    FromBase = Descending
+
   End Enum
 
 End Namespace

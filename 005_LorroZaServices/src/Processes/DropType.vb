@@ -13,6 +13,9 @@ Namespace Processes
 
     After
 
+    ' Another name that the callers use.
+    Inside = [Over]
+
   End Enum
 
 End Namespace

@@ -247,6 +247,36 @@ Namespace Security
       ''' </summary>
       ReparentEntity = 16384
 
+      ''' <summary>
+      ''' Represents the ability to edit an entity (the explorer's edit check).
+      ''' </summary>
+      Write = EditFormData
+
+      ''' <summary>
+      ''' Represents the ability to delete list items of an entity.
+      ''' </summary>
+      Delete = DeleteListItem
+
+      ''' <summary>
+      ''' Represents the ability to replace files in an entity.
+      ''' </summary>
+      ReplaceFiles = ReplaceFile
+
+      ''' <summary>
+      ''' Represents the ability to delete files from an entity.
+      ''' </summary>
+      DeleteFiles = DeleteFile
+
+      ''' <summary>
+      ''' Represents the ability to open an entity in the explorer.
+      ''' </summary>
+      Access = Read
+
+      ''' <summary>
+      ''' Represents the ability to view an entity.
+      ''' </summary>
+      View = Read
+
     End Enum
 
     ''' <summary>
@@ -320,6 +350,11 @@ Namespace Security
       ''' Represents the ability to manage entities.
       ''' </summary>
       ManageEntities = 131072
+
+      ''' <summary>
+      ''' Represents the ability to view an entity type.
+      ''' </summary>
+      View = Read
 
     End Enum
 

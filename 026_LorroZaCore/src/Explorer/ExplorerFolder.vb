@@ -31,6 +31,13 @@ Namespace Explorer
         End Property
         Private _entType As EntityType
 
+        ''' <summary>
+        ''' Gets the ID of the entity type this folder belongs to.
+        ''' </summary>
+        Public Overridable Function GetEntityTypeID() As Integer
+            Return Me.EntityType.Id
+        End Function
+
         <Auditable("parentID")>
         Public Overridable Property Parent As ExplorerFolder
             Get

@@ -7,6 +7,11 @@ Namespace Explorer
     EntityRollup = 1
     DescendantsRollup = 2
     ListAndDetails = FolderRollup
+    ' The explorer's names for the rollups: the entity's files within this folder and its
+    ' subfolders, all of the entity's files, and the files of the entity and its descendants.
+    EntityAndFolder = FolderRollup
+    EntityOnly = EntityRollup
+    EntityAndDescendants = DescendantsRollup
   End Enum
 
   Public Enum DoubleClickMode

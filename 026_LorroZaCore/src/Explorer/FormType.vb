@@ -11,6 +11,7 @@ Public Class FormType : Inherits PersistableBase(Of FormType, Integer)
     Private _customID, _name, _desc, _icon As String
     Private _Sequence As Integer
     Private _FormClassName As String
+    Private _ViewURL, _ModelClassName As String
 
     ''' <summary>
     ''' Gets the Custom ID of this Form Type.
@@ -85,6 +86,30 @@ Public Class FormType : Inherits PersistableBase(Of FormType, Integer)
         End Set
     End Property
 
+    ''' <summary>
+    ''' Gets the URL of the client view that shows this type of form.
+    ''' </summary>
+    Public Overridable Property ViewURL As String
+        Get
+            Return Me._ViewURL
+        End Get
+        Protected Set(value As String)
+            Me._ViewURL = value
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' The assembly-qualified name of the explorer content class that GetModelType resolves.
+    ''' </summary>
+    Protected Overridable Property ModelClassName As String
+        Get
+            Return Me._ModelClassName
+        End Get
+        Set(value As String)
+            Me._ModelClassName = value
+        End Set
+    End Property
+
     Protected Friend Overridable ReadOnly Property ViewCustomID As String
         Get
             ' e.g. CustomID "canvas" gives "sys$form.canvas". ViewForm uses this as the custom ID
@@ -120,6 +145,15 @@ Public Class FormType : Inherits PersistableBase(Of FormType, Integer)
         ' Type.GetType with a name that is not assembly-qualified searches only the calling
         ' assembly and mscorlib, and returns Nothing when not found.
         Return Type.GetType(Me.FormClassName)
+    End Function
+
+    ''' <summary>
+    ''' Returns the explorer content class that shows this Form Type, or Nothing when none is set
+    ''' or its name does not resolve.
+    ''' </summary>
+    Public Overridable Function GetModelType() As Type
+        If String.IsNullOrEmpty(Me.ModelClassName) Then Return Nothing
+        Return Type.GetType(Me.ModelClassName)
     End Function
 
     ''' <inheritdoc cref="IsFormType(Type)"/>

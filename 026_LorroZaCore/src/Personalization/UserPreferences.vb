@@ -23,6 +23,9 @@ Namespace Personalization
     <DataMember(Order:=3)> _
     Public Property ExplorerAncestorDisplayMode As Services.Personalization.AncestorDisplayMode = Services.Personalization.AncestorDisplayMode.None
 
+    <DataMember(Order:=4)> _
+    Public Property ContentListDoubleClickBehavior As Services.Personalization.DoubleClickBehavior = Services.Personalization.DoubleClickBehavior.Explorer
+
     <DataMember(Order:=5)> _
     Public Property GlobalDoubleClickBehavior As Services.Personalization.OnOpenBehavior = Services.Personalization.OnOpenBehavior.Explorer
 

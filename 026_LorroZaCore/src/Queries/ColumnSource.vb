@@ -3,6 +3,19 @@ Namespace Queries
     ''' Pairs a column with the name it appears under, what uses it and where it was found.
     ''' </summary>
     Public NotInheritable Class ColumnSource
+
+        ''' <summary>
+        ''' The parts a column search matches keywords against, one bit each (the user's
+        ''' QuerySearchColumnMatch, see ColumnSearch): the column name, its source's name and
+        ''' its source's path.
+        ''' </summary>
+        <Flags()>
+        Public Enum SearchColumn
+            Name = 1
+            UsedBy = 2
+            FoundIn = 4
+        End Enum
+
         Private _Column As QueryColumn
         Private _Name As String
         Private _UsedBy As String

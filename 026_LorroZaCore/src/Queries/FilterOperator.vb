@@ -24,6 +24,9 @@ Namespace Queries
         NotInList = OperatorFlags.NotInList
 		IsNull = OperatorFlags.IsNull
 		NotNull = OperatorFlags.NotNull
+		' Other names that the callers use.
+		[Like] = Contains
+		[Equals] = EQ
 
 		' Operators that take no value.
 		EmptyOperators = OperatorFlags.NullOps

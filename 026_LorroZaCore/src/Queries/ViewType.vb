@@ -16,6 +16,8 @@ Namespace Queries
         ' Other names that the callers use.
         Entity = Management
         Report = 2
+        [Default] = Source
+        Standard = User
     End Enum
 
 End Namespace

@@ -143,7 +143,7 @@ Namespace Security
             End Get
         End Property
 
-        Public Overridable Shadows Property Type As ACLType?
+        Public Overridable Shadows Property Type As ACLType? Implements IACL.Type
             Get
                 Return _type
             End Get
@@ -312,7 +312,7 @@ Namespace Security
 
         Private _Entity As EntityBase
 
-        Property Type As ACLType?
+        Property Type As ACLType? Implements IACL.Type
             Get
                 ' Always reports Entity. Assignments are ignored.
                 Return ACLType.Entity
@@ -434,6 +434,27 @@ Namespace Security
         Public Function HasPermissions(ByVal perms As Integer, Optional ByVal user As User = Nothing) As Boolean Implements IACL.HasPermissions
             Return ((GetPermissions(user) And perms) = perms)
         End Function
+
+        ''' <summary>
+        ''' Hands this entity's own entries down to each of its descendants. An identity that a
+        ''' descendant lacks is added; one it holds is overwritten only with updateMatching; the
+        ''' descendant's entries for identities this list lacks are removed only with
+        ''' deleteConflicting.
+        ''' </summary>
+        Public Overridable Sub Cascade(ByVal updateMatching As Boolean, ByVal deleteConflicting As Boolean)
+            Dim own = GetACEs().ToList()
+            For Each id In Entity.GetDescendantIDs()
+                Dim acl = EntityBase.Load(id).ACL
+                For Each ace In own
+                    If updateMatching OrElse Not acl.Contains(ace.Identity) Then acl.Add(ace.Identity, ace.Allowed, ace.Denied)
+                Next
+                If deleteConflicting Then
+                    For Each ace In acl.GetACEs().ToList()
+                        If Not own.Any(Function(o) o.Identity.Id = ace.Identity.Id) Then acl.Remove(ace.Identity)
+                    Next
+                End If
+            Next
+        End Sub
 
         Private Function GetEnumerator() As IEnumerator(Of ACE) Implements IEnumerable(Of ACE).GetEnumerator
             'this is everything.

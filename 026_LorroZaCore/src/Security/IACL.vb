@@ -19,6 +19,11 @@ Namespace Security
 		ReadOnly Property InheritedACL As IACL
 
 		''' <summary>
+		''' The kind of securable this list belongs to (entity, entity type...).
+		''' </summary>
+		ReadOnly Property Type As ACLType?
+
+		''' <summary>
 		''' Adds the specified user as a permission holder.
 		''' </summary>
 		''' <param name="identity">The user or group for the ACE to add.</param>

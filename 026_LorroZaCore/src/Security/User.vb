@@ -270,6 +270,15 @@ Namespace Security
             Return IsSysAdmin(ids) ' Sys Admins are still admins
         End Function
 
+        ''' <summary>
+        ''' Administrators hold every permission (see ACL.GetPermissions).
+        ''' </summary>
+        Public Overridable ReadOnly Property HasFullControl As Boolean
+            Get
+                Return IsAdmin()
+            End Get
+        End Property
+
         Public Overridable Function IsSysAdmin(Optional ids As ISet(Of Int32) = Nothing) As Boolean
             ' Check if member of system administrators group.
             If ids Is Nothing Then ids = Me.GetGroupIDs()

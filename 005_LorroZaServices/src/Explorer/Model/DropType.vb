@@ -20,6 +20,10 @@ Namespace Explorer.Model
     ''' </summary>
     After
 
+    ' Other names that the callers use.
+    INTO_FOLDER = [Over]
+    AFTER_FOLDER = After
+
   End Enum
 
 End Namespace
