@@ -51,9 +51,12 @@ Public MustInherit Class ReportBase
     End Function
 
     ''' <summary>
-    ''' A template without a file, or with an unsupported extension, throws NotSupportedException.
+    ''' A rule script report runs its script; any other template without a file, or with an
+    ''' unsupported extension, throws NotSupportedException.
     ''' </summary>
     Public Shared Function CreateReport(report As ReportTemplate) As IReport
+        If report.ReportType = LorroZa.Services.Reports.ReportType.RuleScript Then Return New RulesReport(report)
+
         Dim ext = If(Path.GetExtension(report.TemplateName), String.Empty)
         Dim create As Func(Of ReportTemplate, ReportBase) = Nothing
 

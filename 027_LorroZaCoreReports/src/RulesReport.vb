@@ -132,9 +132,9 @@ Public NotInheritable Class RulesReport
             Case Internals.DataType.Decimal
                 Return "decimal"
 
-            ' DataType.All is reported as "integer".
+            ' Long is reported as "integer" too.
             Case Internals.DataType.Integer,
-                Internals.DataType.All
+                Internals.DataType.Long
                 Return "integer"
 
             Case Internals.DataType.String

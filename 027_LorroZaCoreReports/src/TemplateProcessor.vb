@@ -2,6 +2,8 @@ Imports HandlebarsDotNet
 Imports HandlebarsDotNet.Extension.NewtonsoftJson
 Imports HandlebarsDotNet.Helpers
 
+Namespace Global.LorroZa.Core.Templating
+
 Public NotInheritable Class TemplateProcessor
 
     Private Shared ReadOnly Compiler As IHandlebars
@@ -38,3 +40,5 @@ Public NotInheritable Class TemplateProcessor
     End Function
 
 End Class
+
+End Namespace

@@ -73,7 +73,7 @@ Public NotInheritable Class FormButton
 
          ' A missing script adds an error and leaves ScriptName unset.
          If rscr Is Nothing Then
-            AddError(Errors.ObjectNotFound, "Rule Script not found.")
+            AddError(Services.Canvas.Forms.FormButtonDTO.Error.ScriptID, "Rule Script not found.")
             Return
          End If
 

@@ -91,13 +91,13 @@ Public NotInheritable Class DecisionButton
    ''' </summary>
    Private Function LoadDecision() As ProcessDecision
       If String.IsNullOrWhiteSpace(Me.Decision) Then
-         MyBase.AddError(Errors.ObjectNotFound, "Process Decision is required.")
+         MyBase.AddError(Services.Canvas.Process.DecisionButtonDTO.Error.Decision, "Process Decision is required.")
 
          Return Nothing
       End If
 
       Dim d = ProcessDecision.Load(Me.Decision)
-      If d Is Nothing Then MyBase.AddError(Errors.ObjectNotFound, "Process Decision not found.")
+      If d Is Nothing Then MyBase.AddError(Services.Canvas.Process.DecisionButtonDTO.Error.Decision, "Process Decision not found.")
 
       Return d
    End Function

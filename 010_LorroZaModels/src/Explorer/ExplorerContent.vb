@@ -108,7 +108,7 @@ Public Class ExplorerContent
     ''' unauthorized, the second shows a content-unavailable message.
     ''' </summary>
     Private Sub Validate()
-        If TargetEntity.ACL.HasPermissions(Services.Security.Permission.Access, Nothing) = False Then
+        If TargetEntity.ACL.HasPermissions(Services.Security.Permissions.Entity.Access, Nothing) = False Then
             Throw New Client.Shared.ResourceUnauthorizedException
         End If
 

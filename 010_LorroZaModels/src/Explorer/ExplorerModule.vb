@@ -115,7 +115,7 @@ Public Class ExplorerModule
     End Sub
 
     Private Sub Validate()
-        If Me.Target.ACL.HasPermissions(Services.Security.Permission.Access, Nothing) = False Then
+        If Me.Target.ACL.HasPermissions(Services.Security.Permissions.Entity.Access, Nothing) = False Then
             Throw New Client.Shared.ResourceUnauthorizedException
         End If
     End Sub
