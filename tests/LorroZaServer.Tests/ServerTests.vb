@@ -6,6 +6,7 @@ Imports LorroZa.Server.Licensing
 Imports LorroZa.Services.DataLoader
 Imports LorroZa.Services.Notifications
 Imports LorroZa.Services.Security
+Imports LorroZa.Services.Tags
 
 Public Class ServerTests
 
@@ -33,6 +34,23 @@ Public Class ServerTests
 
             Assert.True(resp.HasError)
             Assert.Equal(CInt(LorroZa.Server.Services.DataLoader.CoreDirectorCodes.DATA_LOADER_INVALID_EXTENSION), resp.Error.Code)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ASucceedingCallCommitsAndAFailingOneAnswersItsOwnTypeAndStoresNothing()
+        Using CurrentUser.AsUser("admin")
+            Dim name = "Tag_" & Guid.NewGuid().ToString("N")
+            Dim added = New TagServiceClient().AddTag(New TagDTO With {.Name = name, .Description = "first"})
+            Assert.False(added.HasError, added.Error?.Message)
+
+            ' Read back by a later call, in a session of its own: the first call's work was committed.
+            Assert.Equal("first", New TagServiceClient().LoadTag(added.Data.Value).Data.Description)
+
+            Dim again = New TagServiceClient().AddTag(New TagDTO With {.Name = name, .Description = "second"})
+            Assert.IsType(Of Sydatra.Services.ServiceResponse(Of Guid?))(again)
+            Assert.True(again.HasError)
+            Assert.Equal("first", New TagServiceClient().LoadTag(name).Data.Description)
         End Using
     End Sub
 
