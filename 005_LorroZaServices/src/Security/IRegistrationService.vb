@@ -54,6 +54,9 @@ Namespace Security
       Disabled
       RequiresApproval
       Enabled
+      ' Other names that the callers use.
+      AutoApprove = Enabled
+      AwaitApproval = RequiresApproval
    End Enum
 
 End Namespace

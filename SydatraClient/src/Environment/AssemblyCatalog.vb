@@ -29,10 +29,22 @@ Namespace Environment
         ''' Every type that T is assignable from, T itself, interfaces and abstract types
         ''' included.
         ''' </summary>
+        ''' <summary>
+        ''' Whether the type is a T; a type whose own dependencies the runtime lacks (Mono has no
+        ''' WebSockets in System.Web) is none.
+        ''' </summary>
+        Private Function IsAssignable(target As Type, type As Type) As Boolean
+            Try
+                Return target.IsAssignableFrom(type)
+            Catch ex As TypeLoadException
+                Return False
+            End Try
+        End Function
+
         Public Function GetTypes(Of T)() As IList(Of Type)
             Dim result As New List(Of Type)
             For Each asm In All
-                result.AddRange(GetLoadableTypes(asm).Where(Function(type) GetType(T).IsAssignableFrom(type)))
+                result.AddRange(GetLoadableTypes(asm).Where(Function(type) IsAssignable(GetType(T), type)))
             Next
             Return result
         End Function
