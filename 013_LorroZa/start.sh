@@ -1,6 +1,6 @@
 #!/bin/bash
 # Starts the web application from a clean checkout: builds every part, starts PostgreSQL and the SQL Server
-# stand-in, installs the database VELDEMEX with PDDBX when it isn't there, and runs the site (013_LorroZa/src)
+# stand-in, installs (or upgrades) the database VELDEMEX with PDDBX, and runs the site (013_LorroZa/src)
 # on http://127.0.0.1:8080/ in the xsp4 stand-in (stubs/WebHost) until Ctrl+C; then stops the database.
 # PORT (8080) may be set.
 set -e
@@ -16,15 +16,10 @@ mkdir -p /tmp/lorroza/files /tmp/lorroza/work
 stubs/SqlServer/db.sh start
 trap 'stubs/SqlServer/db.sh stop' EXIT
 
-# PDDBX tells an existing database by sys.databases and refuses /install on one that holds tables
-# ("must be empty"): install only when VELDEMEX has no tables (the stand-in keeps it as PostgreSQL's veldemex).
-tables=$(/usr/lib/postgresql/15/bin/psql -h 127.0.0.1 -p "${PGPORT:-54329}" -U postgres -d veldemex -tAc \
-  "SELECT count(*) FROM information_schema.tables WHERE table_schema = 'public'" 2>/dev/null || echo 0)
+# PDDBX installs VELDEMEX when it is missing or empty, else upgrades it (the objects added since are installed).
 # The tool loads its mapping assemblies from the current directory: it runs in its own folder.
-if [ "${tables:-0}" = 0 ]; then
-  (cd 001_LorroZaToolsPDDBX/src/bin/Debug/net48 && MONO_IOMAP=all mono LorroZaToolsPDDBX.exe /install /q \
-    /sv:127.0.0.1,1433 /un:sa /pw:sa /db:VELDEMEX /log:/tmp/lorroza/logs/pddbx.txt)
-fi
+(cd 001_LorroZaToolsPDDBX/src/bin/Debug/net48 && MONO_IOMAP=all mono LorroZaToolsPDDBX.exe /q \
+  /sv:127.0.0.1,1433 /un:sa /pw:sa /db:VELDEMEX /log:/tmp/lorroza/logs/pddbx.txt)
 
 PATH=$root/stubs/vbnc:$PATH MONO_PATH=$root/stubs/WebHost/bin/Debug/net48 MONO_IOMAP=all \
   mono stubs/WebHost/bin/Debug/net48/WebHost.exe --address 127.0.0.1 --port "$port" --root 013_LorroZa/src

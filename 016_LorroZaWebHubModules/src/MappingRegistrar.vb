@@ -27,7 +27,7 @@ Public Class MappingRegistrar
 
         ' Recent items map straight to and from ItemCollectionUIO.
         Mapper.CreateMap(Of ItemCollectionUIO, RecentItem).ReverseMap
-        Mapper.CreateMap(Of ReportDTO, ReportUIO).ReverseMap
+        Mapper.CreateMap(Of Services.Reports.ReportDTO, ReportUIO).ReverseMap
         Mapper.CreateMap(Of ReportValueDTO, ReportValueUIO).ReverseMap
     End Sub
 End Class

@@ -40,7 +40,7 @@ Public Class ExplorerContentController
 
         Dim fileController As New FileController()
 
-        Dim file As Core.File = Core.File.Load(ids.FirstOrDefault())
+        Dim file As Core.Files.File = Core.Files.File.Load(ids.FirstOrDefault())
 
         fileController.Delete(ids)
 

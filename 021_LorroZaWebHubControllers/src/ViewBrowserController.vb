@@ -30,10 +30,10 @@ Public Class ViewBrowserController
     Public Function Index(ByVal viewId As String) As ActionResult
         Dim response = _service.Load(viewId)
 
-        ' An Unauthorized code is raised as ResourceUnauthorizedException. Every other error
-        ' code goes to RuleViolationManager.Throw.
+        ' A view the user may not open (ViewNotAccessible) is raised as
+        ' ResourceUnauthorizedException. Every other error code goes to RuleViolationManager.Throw.
         If (response.HasError) Then
-            If (response.Error.Code = [Error].ErrorEnums.Unauthorized) Then
+            If (response.Error.Code = IPersonalViewService.[Error].ViewNotAccessible) Then
                 Throw New ResourceUnauthorizedException
             Else
                 RuleViolationManager.Throw(response.Error)

@@ -57,4 +57,13 @@ Public Class ViewControllerBase
         ' Paging and sort are bound on every action, whether or not the action uses them.
         _pageAndSort = PageAndSortInfoModelBinder.Bind(filterContext.Controller.ValueProvider, Nothing)
     End Sub
+
+    ''' <summary>
+    ''' JSON of the data as JsonNet writes it, but with dates in the older Microsoft form
+    ''' ("\/Date(ms)\/") that the framework's own JSON results give.
+    ''' </summary>
+    Protected Function JsonNetWithLegacyFormatting(data As Object) As ActionResult
+        Dim settings As New Newtonsoft.Json.JsonSerializerSettings With {.DateFormatHandling = Newtonsoft.Json.DateFormatHandling.MicrosoftDateFormat}
+        Return Content(Newtonsoft.Json.JsonConvert.SerializeObject(data, settings), "application/json")
+    End Function
 End Class

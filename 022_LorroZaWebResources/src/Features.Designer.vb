@@ -25,4 +25,10 @@ Public Class Features
             Return resourceMan
         End Get
     End Property
+
+    Public Shared ReadOnly Property ViewPersonal() As String
+        Get
+            Return ResourceManager.GetString("ViewPersonal")
+        End Get
+    End Property
 End Class

@@ -69,7 +69,7 @@ Public Class CanvasController
 		' Every returned element has its ID set to Nothing, whatever the service assigned, so
 		' callers receive elements without that value.
 		For Each el In dto.[Elements]
-			el.ID = Nothing
+			el.ComponentID = Nothing
 		Next
 
 		Return JsonNetResult.GetResult(dto.Elements)

@@ -18,8 +18,8 @@ Public Class ViewController
 
 #Region " Fields "
 
-    Private _searchGroupService As Extensions.ISearchGroupService = _
-        New Extensions.SearchGroupServiceClient
+    Private _searchGroupService As LorroZa.Services.Extensions.ISearchGroupService = _
+        New LorroZa.Services.Extensions.SearchGroupServiceClient
     Private _viewService As Views.IViewService = _
         New Views.ViewServiceClient
 

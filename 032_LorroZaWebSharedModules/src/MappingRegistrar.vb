@@ -113,5 +113,6 @@ Namespace Security
 Public Enum AclType
     Entity = 0
     EntityType = 1
+    Security = 3
 End Enum
 End Namespace

@@ -33,6 +33,9 @@ Public Class CanvasMapping
             ForMember(Function(m) m.CanvasType, Sub(o) o.MapFrom(Function(m) m.Type)).
             AfterMap(Of MapFromAttributes(Of DocumentDTO, Document))()
 
+        'Save response: what the service answers to a saved design
+        CreateMap(Of LorroZa.Services.Canvas.SaveResponse, SaveResponse)()
+
         'Element
         CreateMap(Of Element, ElementDTO).
             IncludeBase(Of Component, ComponentDTO).

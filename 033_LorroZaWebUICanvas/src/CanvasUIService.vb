@@ -6,12 +6,12 @@ Public Class CanvasUIService
    Public Shared Function LoadDocument(ByVal id As Guid) As Document
 		Dim lService As mscorlib.ICanvasService = New mscorlib.CanvasServiceClient
 
-     Dim lResponse As Sydatra.Services.ServiceResponse(Of mscorlib.DocumentDTO) = lService.LoadDesignDocument(id)
+     Dim lResponse As Sydatra.Services.ServiceResponse(Of mscorlib.DesignerDTO) = lService.LoadDesignDocument(id)
 
 		' Service errors are raised as rule violations before the response data is mapped.
 		If lResponse.HasError Then RuleViolationManager.Throw(lResponse.Error)
 
-		Return Mapper.Map(Of Document)(lResponse.Data)
+		Return Mapper.Map(Of Document)(lResponse.Data.Document)
 
    End Function
 	Public Shared Function SaveDocument(ByVal document As Document) As SaveResponse

@@ -56,7 +56,7 @@ Public MustInherit Class Arbiter
     Public ReadOnly Property Attributes As New ArbiterAttributes Implements IArbiter.Attributes
 
     <Newtonsoft.Json.JsonIgnore>
-    Public ReadOnly Property Errors As New ErrorCodeCollection
+    Public ReadOnly Property Errors As New ErrorCodeCollection Implements IArbiter.Errors
 
     Public Overridable Sub Load() Implements IArbiter.Load
     End Sub

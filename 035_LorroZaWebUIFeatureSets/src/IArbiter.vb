@@ -12,6 +12,7 @@ Public Interface IArbiter
   ReadOnly Property Type() As String
   ReadOnly Property Properties() As ArbiterProperties
   ReadOnly Property Output() As OutputCollection
+  ReadOnly Property Errors() As ErrorCodeCollection
 
   Sub Load()
   Sub Loaded()

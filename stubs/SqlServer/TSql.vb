@@ -77,6 +77,9 @@ Friend Module TSql
                     ' The date part is a bare word in T-SQL; the stand-in's functions (Compat.sql) take it as text.
                     Dim a = If(nextIsParen, NextSig(t, n), -1)
                     If a >= 0 AndAlso t(a).Kind = TokKind.Word Then t(a).Text = "'" & t(a).Text.ToLowerInvariant() & "'"
+                Case "like"
+                    ' SQL Server's collation (Latin1_General, case-insensitive) compares patterns ignoring case.
+                    w.Text = "ILIKE"
                 Case "top"
                     Top(t, i)
                 Case "exec", "execute"

@@ -22,8 +22,6 @@ Public Class TaskTests
     End Class
 
     Shared Sub New()
-        ' The server's task service, which ServiceManager registers for the contract at start.
-        ServiceLocator.RegisterService(GetType(ITaskService), GetType(ServiceTask).Assembly.GetType("Sydatra.Server.Services.Tasks.TaskService"))
         Host.User("clerk", "Users")
     End Sub
 
@@ -31,12 +29,15 @@ Public Class TaskTests
     Public Sub AStartedTaskIsPolledUntilItReportsCompletion()
         Dim id = New ExportTask().Start()
 
+        ' Each message of the task reaches one poll only: keep what every poll answered.
         Dim status As String = Nothing
+        Dim polled As New Text.StringBuilder
         Assert.True(SpinWait.SpinUntil(Function()
                                            status = Host.Invoke(New TaskController(), "Status", "clerk", New With {id})
+                                           polled.Append(status)
                                            Return status.Contains("""Complete"":true")
                                        End Function, 15000))
-        Assert.Contains("Exported 3 files.", status)
+        Assert.Contains("Exported 3 files.", polled.ToString())
         Assert.Contains("""PercentComplete"":100", status)
     End Sub
 

@@ -12,13 +12,13 @@ Public Class EntityTests
         Installed.Init()
     End Sub
 
-    <Fact(Skip:="Saving after EntityType.Load fails: NHibernate finds EntityType.Links.Items no longer referenced (the links' mapping, to be mended).")>
+    <Fact>
     Public Sub AnEntityIsCreatedUnderItsParentWithItsTagsAndHistory()
         Using CurrentUser.AsSystem()
             Dim parentID As Integer, childID As Integer
             Using New DataSession
                 ' The entity type as the designer would have made it (its forms and views are not needed here).
-                CurrentSession.CreateSQLQuery("INSERT INTO [dbo].[Entity_Type] ([CustomID], [Name], [IsExplorable]) VALUES ('test.customer', 'Customer', 1)").ExecuteUpdate()
+                CurrentSession.CreateSQLQuery("INSERT INTO [dbo].[Entity_Type] ([CustomID], [Name], [Icon], [IsExplorable]) VALUES ('test.customer', 'Customer', 'customer', 1)").ExecuteUpdate()
                 Dim type = EntityType.Load("test.customer")
                 Dim parent = type.CreateEntity("Acme")
                 Dim child = type.CreateEntity("Acme Europe")

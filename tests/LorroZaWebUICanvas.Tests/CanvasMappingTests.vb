@@ -10,10 +10,17 @@ Imports LorroZa.Web.UI.FeatureSets
 Public Class CanvasMappingTests
 
     Private Shared ReadOnly Gate As New Object
+    Private Shared Configured As Boolean
 
-    Private Shared Sub Configure()
-        Mapper.Reset()
-        Mapper.AddProfile(New CanvasMapping)
+    ''' <summary>
+    ''' The client's maps, added once beside the server's (CanvasDesignTests), as in the web application's one process.
+    ''' </summary>
+    Friend Shared Sub Configure()
+        SyncLock Gate
+            If Configured Then Return
+            Mapper.AddProfile(New CanvasMapping)
+            Configured = True
+        End SyncLock
     End Sub
 
     <Fact>

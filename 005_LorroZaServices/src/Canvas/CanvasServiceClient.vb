@@ -47,6 +47,22 @@ Namespace Canvas
 			Return Invoke(Of ServiceResponse)(Function(service As ICanvasService) service.CloseDesignSession(sessionID))
 		End Function
 
+		''' <summary>
+		''' Makes the designer's saved draft of a Document the Document itself.
+		''' </summary>
+		''' <returns>The result of the commit.</returns>
+		Function CommitDesignDocument(ByVal docID As Guid) As ServiceResponse Implements ICanvasService.CommitDesignDocument
+			Return Invoke(Of ServiceResponse)(Function(service As ICanvasService) service.CommitDesignDocument(docID))
+		End Function
+
+		''' <summary>
+		''' Drops the designer's uncommitted draft of a Document, back to the Document as last committed.
+		''' </summary>
+		''' <returns>The result of the revert.</returns>
+		Function RevertDesignDocument(ByVal docID As Guid) As ServiceResponse Implements ICanvasService.RevertDesignDocument
+			Return Invoke(Of ServiceResponse)(Function(service As ICanvasService) service.RevertDesignDocument(docID))
+		End Function
+
 
 	End Class
 End Namespace

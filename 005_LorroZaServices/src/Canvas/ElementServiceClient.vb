@@ -22,6 +22,10 @@ Namespace Canvas
             Return Me.Invoke(Function(service) service.CreateDesignElements(req))
         End Function
 
+        Public Function InitDesignElements(elements As ElementCollection) As ServiceResponse(Of ElementCollection) Implements IElementService.InitDesignElements
+            Return Me.Invoke(Function(service) service.InitDesignElements(elements))
+        End Function
+
         ''' <summary>
         ''' Delete returns a plain ServiceResponse with no payload. Create returns the resulting
         ''' ElementCollection.

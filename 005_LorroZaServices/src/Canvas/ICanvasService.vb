@@ -24,6 +24,12 @@ Namespace Canvas
     <OperationContract()>
     Function CloseDesignSession(sessionID As Guid) As ServiceResponse
 
+    <OperationContract()>
+    Function CommitDesignDocument(docID As Guid) As ServiceResponse
+
+    <OperationContract()>
+    Function RevertDesignDocument(docID As Guid) As ServiceResponse
+
     ''' <summary>
     ''' Specifies canvas service errors.
     ''' </summary>

@@ -18,6 +18,12 @@ Namespace Canvas
     <OperationContract()>
     Function CreateDesignElements(req As CreateElementsRequest) As ServiceResponse(Of ElementCollection)
 
+    ''' <summary>
+    ''' Elements placed in the designer come back with their design defaults loaded.
+    ''' </summary>
+    <OperationContract()>
+    Function InitDesignElements(elements As ElementCollection) As ServiceResponse(Of ElementCollection)
+
     <OperationContract()>
     Function DeleteDesignElements(req As DeleteElementsRequest) As ServiceResponse
 

@@ -15,6 +15,11 @@ Namespace Extensions
 
     [String]
 
+    ''' <summary>
+    ''' The selection list screen's name for Date.
+    ''' </summary>
+    [DateTime] = [Date]
+
   End Enum
 
 End Namespace

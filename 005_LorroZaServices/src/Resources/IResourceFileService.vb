@@ -56,6 +56,9 @@ Namespace Resources
       Fail
       Skip
       Replace
+      ' Other names that the callers use.
+      Ignore = Skip
+      Overwrite = Replace
    End Enum
 
 End Namespace

@@ -11,6 +11,8 @@ Namespace Resources
       Cancel
       Skip
       Replace
+      ' Other name that the callers use.
+      Overwrite = Replace
     End Enum
 
     Public Enum FolderAction

@@ -6,6 +6,7 @@ Namespace Security
    Public Enum ACL_Type
       Entity
       EntityType
+      Security = 3
    End Enum
 
 End Namespace

@@ -57,6 +57,8 @@ Namespace Security
       ' Other names that the callers use.
       AutoApprove = Enabled
       AwaitApproval = RequiresApproval
+      Immediate = Enabled
+      Approval = RequiresApproval
    End Enum
 
 End Namespace

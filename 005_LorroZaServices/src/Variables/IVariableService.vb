@@ -47,12 +47,16 @@ Namespace Variables
     End Interface
 
     ''' <summary>
-    ''' No member is 0, so a default VariableType value names no type.
+    ''' Of the value types none is 0: System, the default value, is the type of a new system
+    ''' variable before one is chosen. DateTime and Decimal are the Manage screens' other names.
     ''' </summary>
     Public Enum VariableType
+        System = 0
         [Boolean] = 1
         [Date] = 2
         Number = 3
         [String] = 4
+        DateTime = [Date]
+        [Decimal] = Number
     End Enum
 End Namespace

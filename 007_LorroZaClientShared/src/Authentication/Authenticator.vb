@@ -97,6 +97,8 @@ Namespace Authentication
                 HttpContext.Current.Response.Cookies(SESSION_ID_COOKIE_NAME).Value = String.Empty
             End If
             Dim sessionIDMgr = New System.Web.SessionState.SessionIDManager
+            ' Reads the sessionState configuration, which Mono's manager needs before SaveSessionID.
+            sessionIDMgr.Initialize()
             Dim sessionID = sessionIDMgr.CreateSessionID(HttpContext.Current)
             Dim redirected, IsAdded As Boolean
             sessionIDMgr.SaveSessionID(HttpContext.Current, sessionID, redirected, IsAdded)

@@ -11,6 +11,7 @@ Public Class FeaturedObjectEditor
         Sidebar
         Tabbed
         NoGroups
+        PopupListProperties
     End Enum
 
     Public Property FeaturedObject As FeaturedObject

@@ -28,7 +28,7 @@ Namespace Canvas
       If resp.HasError Then RuleViolationManager.Throw(resp.Error)
 
       Dim formResp = Mapper.Map(Of EntityResponseUIO)(resp.Data)
-      formResp.Document = GetDocument(document.ID, resp.Data.EntityID, resp.Data.EventName, resp.Data.Context)
+      formResp.Document = GetDocument(document.ComponentID, resp.Data.EntityID, resp.Data.EventName, resp.Data.Context)
 
       Return JsonNet(formResp)
     End Function

@@ -31,7 +31,7 @@ Namespace Canvas
             If resp.HasError Then RuleViolationManager.Throw(resp.Error)
 
             Dim listDataResp = Mapper.Map(Of ListDataResponseUIO)(resp.Data)
-            listDataResp.Document = GetDocument(document.ID, entityId)
+            listDataResp.Document = GetDocument(document.ComponentID, entityId)
 
             Return JsonNet(listDataResp)
         End Function
@@ -67,7 +67,7 @@ Namespace Canvas
             If resp.HasError Then RuleViolationManager.Throw(resp.Error)
 
             Dim listDataResp = Mapper.Map(Of ListDataResponseUIO)(resp.Data)
-            listDataResp.Document = GetDocument(document.ID, entityId)
+            listDataResp.Document = GetDocument(document.ComponentID, entityId)
 
             Return JsonNet(listDataResp)
         End Function

@@ -24,6 +24,15 @@ Namespace Extensions
             Return value.Split(separators).Select(Function(s) s.Trim()).Where(Function(s) s.Length > 0).ToList()
         End Function
 
+        ''' <summary>
+        ''' The same, splitting at any of the separator strings (such as the line breaks).
+        ''' </summary>
+        <Extension()>
+        Public Function Splitter(value As String, separators As String()) As IEnumerable(Of String)
+            If value Is Nothing Then Return Enumerable.Empty(Of String)()
+            Return value.Split(separators, StringSplitOptions.None).Select(Function(s) s.Trim()).Where(Function(s) s.Length > 0).ToList()
+        End Function
+
         Private ReadOnly Markup As New Regex("<[A-Za-z/!?]", RegexOptions.Compiled)
 
         ''' <summary>

@@ -89,7 +89,7 @@ Namespace Expressions
 
     End Function
 
-    Public Shared Function Load(name As String) As NamedExpression
+    Public Overloads Shared Function Load(name As String) As NamedExpression
 
       Return GetQuery("NamedExpression.Load") _
           .SetString("name", name) _

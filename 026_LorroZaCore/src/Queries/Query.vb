@@ -109,7 +109,7 @@ Namespace Queries
         ''' </summary>
         ''' <param name="id">The id of the filter as defined in the client</param>
         ''' <param name="values">The collection of values to add when instantiating the filter</param>
-        Public Sub AddContextFilter(id As String, values As IDictionary(Of String, Object))
+        Public Sub AddContextFilter(id As String, Optional values As IDictionary(Of String, Object) = Nothing)
 
             Dim fac As ContextFilterFactory = Palette.Filter(id)
             If fac Is Nothing Then

@@ -53,7 +53,7 @@ Public Class Resource
 	Public Overridable Property Parent As Resource
 
 	Protected Overridable Property Blob As Blob
-	Protected Overridable Property FileType As FileType
+	Protected Overridable Property FileType As Files.FileType
 #End Region
 	
 #Region "Cached Properties"

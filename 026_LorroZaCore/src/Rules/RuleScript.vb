@@ -41,6 +41,8 @@ Namespace Rules
             RuleScript = 1
             Canvas = 2
             Report = 4
+            ' Other name that the callers use.
+            Script = RuleScript
         End Enum
 
 #End Region

@@ -31,6 +31,28 @@ Namespace Rules
       Return GetQuery("RuleScriptTag.List").List(Of RuleScriptTag)()
     End Function
 
+    Public Overloads Shared Function Load(name As String) As RuleScriptTag
+      Return List().FirstOrDefault(Function(t) String.Equals(t.Name, name, StringComparison.OrdinalIgnoreCase))
+    End Function
+
+    ''' <summary>
+    ''' Renames the tag on every rule script that carries it.
+    ''' </summary>
+    Public Shared Sub Rename(oldName As String, newName As String)
+      For Each script In RuleScript.List()
+        If script.Tags.Remove(oldName) Then script.Tags.Add(newName)
+      Next
+    End Sub
+
+    ''' <summary>
+    ''' Takes the tag off every rule script that carries it.
+    ''' </summary>
+    Public Shared Sub Remove(name As String)
+      For Each script In RuleScript.List()
+        script.Tags.Remove(name)
+      Next
+    End Sub
+
   End Class
 
 End Namespace

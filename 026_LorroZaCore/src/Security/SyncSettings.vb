@@ -216,7 +216,7 @@ Namespace Security
                 .Exists()
         End Function
 
-        Public Shared Function Load(domainName As String) As SyncSettings
+        Public Overloads Shared Function Load(domainName As String) As SyncSettings
             Return GetQuery("SyncSettings.Load") _
                 .SetString("domain", domainName) _
                 .Result(Of SyncSettings)()

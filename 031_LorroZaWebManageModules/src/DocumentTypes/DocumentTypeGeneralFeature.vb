@@ -11,7 +11,7 @@ Imports LorroZa.Web.UI.FeatureSets.Editors
 Imports LorroZa.Web.UI.FeatureSets.ResourceResolvers
 
 Namespace DocumentTypes
-  <ResourceAssignment(GetType(Resources.Features), "DocumentType")>
+  <ResourceAssignment(GetType(Web.Resources.Features), "DocumentType")>
   Public Class DocumentTypeGeneralFeature
     Inherits Feature(Of DocumentTypeUIO)
 

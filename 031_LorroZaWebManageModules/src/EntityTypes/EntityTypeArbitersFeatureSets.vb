@@ -150,7 +150,7 @@ Namespace EntityTypes
   End Class
 
 
-  <ResourceAssignment(GetType(Resources.Features), "EntityTypeSecurity")>
+  <ResourceAssignment(GetType(Web.Resources.Features), "EntityTypeSecurity")>
   Public Class EntityTypeSecurityFeature
     Inherits Feature(Of EntityTypeUIO)
 
@@ -238,7 +238,7 @@ Namespace EntityTypes
 
   End Class
 
-  <ResourceAssignment(GetType(Resources.Features), "EntityType")>
+  <ResourceAssignment(GetType(Web.Resources.Features), "EntityType")>
   Public Class EntityTypeGeneralFeature
     Inherits Feature(Of EntityTypeUIO)
 

@@ -5,6 +5,7 @@ Namespace ExplorerModel
 	Public Enum DoubleClickMode
 		OpenEntity
 		OpenProperties
+		OpenEntityProperties = OpenProperties
 	End Enum
 
 End Namespace

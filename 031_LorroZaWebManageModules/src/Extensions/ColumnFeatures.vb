@@ -151,7 +151,7 @@ Namespace Extensions
 
         <Editors.Modifiers.Order(1)>
         <Editors.Modifiers.Required>
-        <Editors.IntegerEditor(MinValue:=0, MaxValue:=28)>
+        <IntegerEditor(MinValue:=0, MaxValue:=28)>
         Property DecimalPlaces As Integer
 
 
@@ -171,7 +171,7 @@ Namespace Extensions
 
     End Class
 
-    <ResourceAssignmentAttribute(GetType(Web.Resources.Features), "ColumnFormat")>
+    <ResourceAssignment(GetType(Web.Resources.Features), "ColumnFormat")>
     Public Class ColumnFormatFeature
         Inherits Feature(Of ColumnUIO)
 
@@ -276,7 +276,7 @@ Namespace Extensions
 
 #Region "General Info Features"
 
-    <ResourceAssignmentAttribute(GetType(Web.Resources.Features), "Column")>
+    <ResourceAssignment(GetType(Web.Resources.Features), "Column")>
     Public Class ColumnGeneralFeature
         Inherits Feature(Of ColumnUIO)
 
@@ -411,7 +411,7 @@ Namespace Extensions
 
     End Class
 
-    <ResourceAssignmentAttribute(GetType(Web.Resources.Features), "ColumnList")>
+    <ResourceAssignment(GetType(Web.Resources.Features), "ColumnList")>
     Public Class ColumnListFeature
         Inherits Feature(Of ColumnUIO)
 
@@ -456,7 +456,7 @@ Namespace Extensions
 
     End Class
 
-    <ResourceAssignmentAttribute(GetType(Web.Resources.Features), "ColumnMinMax")>
+    <ResourceAssignment(GetType(Web.Resources.Features), "ColumnMinMax")>
     Public Class ColumnMinMaxFeature
         Inherits Feature(Of ColumnUIO)
 

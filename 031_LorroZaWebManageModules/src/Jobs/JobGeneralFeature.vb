@@ -5,7 +5,7 @@ Imports LorroZa.Web.UI.FeatureSets.ResourceResolvers
 
 Namespace Jobs
 
-<ResourceAssignment(GetType(Resources.Features), "Job")>
+<ResourceAssignment(GetType(Web.Resources.Features), "Job")>
 Public Class JobGeneralFeature
     Inherits Feature(Of JobUIO)
 

@@ -5,7 +5,7 @@ Imports LorroZa.Web.UI.FeatureSets.ResourceResolvers
 
 Namespace Jobs
 
-<ResourceAssignment(GetType(Resources.Features), "JobSchedule")>
+<ResourceAssignment(GetType(Web.Resources.Features), "JobSchedule")>
 Public Class JobScheduleFeature
     Inherits Feature(Of JobUIO)
 

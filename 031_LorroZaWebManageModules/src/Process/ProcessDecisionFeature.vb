@@ -12,7 +12,7 @@ Namespace Process
     ''' Edits a single decision step. Only the id-bearing fields are written back in save. The names
     ''' and icons exist only for display.
     ''' </summary>
-    <ResourceResolvers.ResourceAssignment(GetType(Resources.Features), "ProcessDecision")>
+    <ResourceResolvers.ResourceAssignment(GetType(Web.Resources.Features), "ProcessDecision")>
     Public Class ProcessDecisionFeature
         Inherits Feature(Of ProcessDecisionUIO)
 

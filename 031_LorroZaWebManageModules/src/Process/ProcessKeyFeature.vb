@@ -9,7 +9,7 @@ Namespace Process
     ''' <summary>
     ''' Edits the basic fields of a process key. Each field is copied one to one in Load and save.
     ''' </summary>
-    <ResourceResolvers.ResourceAssignment(GetType(Resources.Features), "ProcessKey")>
+    <ResourceResolvers.ResourceAssignment(GetType(Web.Resources.Features), "ProcessKey")>
     Public Class ProcessKeyFeature
         Inherits Feature(Of ProcessKeyUIO)
 

@@ -10,7 +10,7 @@ Namespace Settings
     ''' Edits the login page's colours and background image on the target. Both colours are
     ''' required.
     ''' </summary>
-    <ResourceAssignment(GetType(Resources.Features), "LoginTheme")>
+    <ResourceAssignment(GetType(Web.Resources.Features), "LoginTheme")>
     Public Class LoginThemeFeature
         Inherits UI.FeatureSets.Feature(Of LoginThemeUIO)
 

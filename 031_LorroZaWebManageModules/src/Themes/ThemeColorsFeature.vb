@@ -36,7 +36,7 @@ Public MustInherit Class ThemeColorsFeature
     Public Overrides Sub OnRegisterFlexHandlers(e As RegisterFlexHandlerArgs)
         IterateColors(
             Sub(color)
-                e.AddEditor(color.Id, GetEditor(color), GetModifiers(color))
+                e.AddEditor(Of String)(color.Id, GetEditor(color), GetModifiers(color))
             End Sub)
     End Sub
 

@@ -12,6 +12,8 @@ Namespace Entities
 			Me.Script = "PDJS.Shared.Entity.AncestorsEditor"
 		End Sub
 
+		Public Property Order As Integer
+
 	End Class
 
 End Namespace

@@ -5,11 +5,10 @@ Namespace Security
 	''' and denied permission bits. MappingRegistrar maps it to and from the service's ACE_DTO.
 	''' </summary>
 	Public Class AceUIO
+		Inherits PrivilegeUIO
 
 		Public Property ID As Integer
 		Public Property Name As String
-		Public Property Allow As Integer
-		Public Property Deny As Integer
 
 	End Class
 

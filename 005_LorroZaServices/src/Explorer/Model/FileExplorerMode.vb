@@ -18,5 +18,11 @@ Namespace Explorer.Model
     ''' Indicates that file entities should roll up into their owning file entity.
     ''' </summary>
     DescendantsRollup
+
+    ' The document explorer's names for the rollups: files within this folder and its subfolders,
+    ' the entity's files only, and the files of the entity and its descendants.
+    Subfolders = FolderRollup
+    This = EntityRollup
+    All = DescendantsRollup
   End Enum
 End Namespace

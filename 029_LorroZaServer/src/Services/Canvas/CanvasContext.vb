@@ -10,6 +10,9 @@ Namespace Services.Canvas
     Partial Friend NotInheritable Class CanvasContext
         Implements ICanvasContext
 
+        Friend Sub New()
+        End Sub
+
         Friend Sub New(documentID As Guid,
                        entityID As Integer?,
                        Optional rowID As Integer = 0)

@@ -92,7 +92,8 @@ Namespace Services.Canvas
             Dim doc = LoadDocument(docID)
             Dim dto = doc.GetDesigner()
 
-            Dim state As CanvasState = New CanvasState(doc)
+            ' The designer works on the user's draft where one is saved (CommitDesignDocument).
+            Dim state As CanvasState = New CanvasState(doc, True)
             state.Content.LoadDesign()
             ' A new SessionID on every designer load. SaveDesignDocument and CloseDesignSession
             ' use it to find the CanvasSession.
@@ -130,7 +131,7 @@ Namespace Services.Canvas
                 rsp.Document = CanvasConverter.Convert(doc)
             Else
                 'Update & save values
-                Dim state As CanvasState = New CanvasState(LoadDocument(src.ID))
+                Dim state As CanvasState = New CanvasState(LoadDocument(src.ID), True)
                 ' Compares the stored document with the submitted one, and HasChanged reports the
                 ' result of Save.
                 rsp.HasChanged = state.Save(doc)
@@ -163,6 +164,35 @@ Namespace Services.Canvas
                 Next
                 session.Delete()
             End If
+
+            Return ServiceResponse.OK
+
+        End Function
+
+        ''' <summary>
+        ''' The user's draft becomes the document's content; the draft then equals it.
+        ''' </summary>
+        <SessionOperation()>
+        Friend Function CommitDesignDocument(ByVal docID As Guid) As ServiceResponse Implements ICanvasService.CommitDesignDocument
+
+            Dim state As CanvasState = New CanvasState(LoadDocument(docID), True)
+            If state.Document.SetContent(state.Content) Then
+                ReportReferenceCache.Instance.ClearReferencesFromCanvas()
+                ScriptReferenceCache.Instance.ClearReferencesFromCanvas()
+            End If
+
+            Return ServiceResponse.OK
+
+        End Function
+
+        ''' <summary>
+        ''' The user's draft goes back to the document's content as last committed.
+        ''' </summary>
+        <SessionOperation()>
+        Friend Function RevertDesignDocument(ByVal docID As Guid) As ServiceResponse Implements ICanvasService.RevertDesignDocument
+
+            Dim doc = LoadDocument(docID)
+            Call New CanvasState(doc, True).Save(DocumentContent.FromXML(doc.ContentXML))
 
             Return ServiceResponse.OK
 

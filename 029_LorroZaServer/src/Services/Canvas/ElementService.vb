@@ -103,6 +103,21 @@ Namespace Services.Canvas
 
     End Function
 
+    <SessionOperation(CommitOnEntry:=True)>
+    Friend Function InitDesignElements(elements As LorroZa.Services.Canvas.ElementCollection) As ServiceResponse(Of LorroZa.Services.Canvas.ElementCollection) Implements IElementService.InitDesignElements
+
+      'Load the design of each element placed in the designer
+      Dim collection As New LorroZa.Services.Canvas.ElementCollection
+      For Each dto As ElementDTO In elements
+        Dim e As Element = CanvasConverter.Convert(dto)
+        e.LoadDesign()
+        collection.Add(CanvasConverter.Convert(e))
+      Next
+
+      Return New ServiceResponse(Of LorroZa.Services.Canvas.ElementCollection)(collection)
+
+    End Function
+
     <SessionOperation()>
     Friend Function DeleteDesignElements(req As DeleteElementsRequest) As ServiceResponse Implements IElementService.DeleteDesignElements
 

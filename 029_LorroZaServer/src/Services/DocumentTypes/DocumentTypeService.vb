@@ -71,11 +71,11 @@ Friend NotInheritable Class DocumentTypeService
 
    <Sydatra.Server.Services.SessionOperation>
    Friend Function LoadDefault(parentID As Integer, folderID As Integer) As Sydatra.Services.ServiceResponse(Of PDDocTypes.DocumentTypeDTO) Implements PDDocTypes.IDocumentTypeService.LoadDefault
-      LorroZa.Server.Security.SecurityManager.CheckReadOnly(PD_Core.SecurityKeys.Files, Nothing)
+      LorroZa.Server.Security.SecurityManager.CheckReadOnly(ServiceError.NotAuthorized, Nothing)
 
       ' Check permissions on parent
       Dim entity = LoadEntity(parentID)
-      If Not entity.ACL.HasPermissions(PD_Core.PermissionType.Add, Nothing) Then
+      If Not entity.ACL.HasPermissions(Global.LorroZa.Services.Security.Permissions.Entity.AddFiles, Nothing) Then
          Throw New Sydatra.Server.Services.ServiceException(10, "You do not have permissions to add files.")
       End If
       Dim folder = LoadFolder(folderID)

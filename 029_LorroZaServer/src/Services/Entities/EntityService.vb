@@ -328,7 +328,7 @@ Namespace Services.Entities
             Dim tags As TagSet = Nothing
 
             'Run all tasks.
-            For Each id In Request.EntityIDs
+            For Each id As Integer In Request.EntityIDs
                 'Prepare transaction
                 Using New CoreTransaction()
                     'Load Entity

@@ -23,7 +23,7 @@ Namespace Services.Entities
 
     Friend Shared Function Run(req As SetStatusRequest) As TaskDTO
       Dim task = New EntityStatusTask(req)
-      task.RunTask(AddressOf task.SetStatusTask)
+      task.RunTask(AddressOf task.SetStatusTask, Nothing)
       Return New TaskDTO(task.Id)
     End Function
 
@@ -42,7 +42,7 @@ Namespace Services.Entities
 
     Private Sub ChangeStatus()
       Dim notAllowedCount As Integer
-      For Each id In Request.EntityIds
+      For Each id As Integer In Request.EntityIds
         Try
           Using New CoreTransaction
             Dim ent = EntityBase.Load(id)
@@ -54,7 +54,7 @@ Namespace Services.Entities
                 SetInfo("Deactivating '{0}' ...", ent.Name)
               End If
 
-              If ent.ACL.HasPermissions(SystemPermissionType.ChangeStatus) Then
+              If ent.ACL.HasPermissions(Global.LorroZa.Services.Security.Permissions.Entity.ChangeEntityStatus) Then
                 ChangeStatus(ent)
               Else
                 ' Denied entities get no message of their own. They are counted and reported once

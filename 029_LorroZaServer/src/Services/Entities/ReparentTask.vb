@@ -33,7 +33,7 @@ Namespace Services.Entities
 
     Friend Shared Function Run(req As ReparentRequest) As TaskDTO
       Dim sts = New ReparentTask(req)
-      sts.RunTask(AddressOf sts.Reparent)
+      sts.RunTask(AddressOf sts.Reparent, Nothing)
       Return New TaskDTO(sts.Id)
     End Function
 
@@ -57,7 +57,7 @@ Namespace Services.Entities
       '
       AddSteps(Request.EntityIDs.Count)
       '
-      For Each id In Request.EntityIDs
+      For Each id As Integer In Request.EntityIDs
         Try
           Using New CoreTransaction()
             Dim ent = EntityBase.Load(id)
@@ -85,7 +85,7 @@ Namespace Services.Entities
 
     Private Sub ReparentEntity(ent As EntityBase, parent As EntityBase)
       AddInfo("Moving '{0}' ...", ent.Name)
-      If Not ent.ACL.HasPermissions(SystemPermissionType.ManageEntity) Then
+      If Not ent.ACL.HasPermissions(Global.LorroZa.Services.Security.Permissions.Entity.ReparentEntity) Then
         Skip(ent, "You are not allowed to move this entity.")
         Return
       End If
@@ -160,7 +160,7 @@ Namespace Services.Entities
         ' Both the parent and the permission to add children are checked before any entity is
         ' touched.
         If par Is Nothing Then FailTask("Parent not found.")
-        If Not par.ACL.HasPermissions(SystemPermissionType.CreateChildren) Then FailTask("You do not have permissions to add children to the selected parent.")
+        If Not par.ACL.HasPermissions(Global.LorroZa.Services.Security.Permissions.Entity.AddChildren) Then FailTask("You do not have permissions to add children to the selected parent.")
 
         Return par
       End Using

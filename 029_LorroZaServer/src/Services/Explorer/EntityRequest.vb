@@ -90,14 +90,14 @@ Namespace Services.Explorer
 #Region " Private Methods "
 
     Private Sub CheckPermissions()
-      If Not Me.HasPermissions(Permission.View) Then Throw New ServiceException(ExplorerErr.NotAccessible, "Target entity not accessible.").AddTag("Type", Me.Entity.Type.Name)
+      If Not Me.HasPermissions(Global.LorroZa.Services.Security.Permissions.Entity.View) Then Throw New ServiceException(ExplorerErr.NotAccessible, "Target entity not accessible.").AddTag("Type", Me.Entity.Type.Name)
 
       ' The walk goes up to the top ancestor, and any ancestor without View denies access even
       ' when the entity itself grants it.
       Dim parent = Me.Entity.GetParent
       Do While parent IsNot Nothing
         parent.ACL.GetPermissions(Me.User)
-        If Not parent.ACL.HasPermissions(Permission.View, Me.User) Then Throw New ServiceException(ExplorerErr.NotAccessible, "Ancestor entity not accessible.").AddTag("Type", parent.Type.Name)
+        If Not parent.ACL.HasPermissions(Global.LorroZa.Services.Security.Permissions.Entity.View, Me.User) Then Throw New ServiceException(ExplorerErr.NotAccessible, "Ancestor entity not accessible.").AddTag("Type", parent.Type.Name)
         parent = parent.GetParent
       Loop
     End Sub

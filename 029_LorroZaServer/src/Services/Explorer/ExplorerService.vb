@@ -100,18 +100,18 @@ Namespace Services.Explorer
           folder = tmpfolder
 
         ElseIf folder.Id = req.Entity.Type.RootFolder.Id Then
-          dto.Error = New ContentErrorDTO With {.Code = ContentErrorDTO.ErrorCodes.NoContent, .Message = $"'{req.Entity.Name}' has no accessible content."}
+          dto.Error = New ContentErrorDTO With {.Code = ContentError.NoAccessibleContent, .Message = $"'{req.Entity.Name}' has no accessible content."}
 
         Else
-          dto.Error = New ContentErrorDTO With {.Code = ContentErrorDTO.ErrorCodes.FolderNotAccessible, .Message = $"The '{folder.Name}' folder is not accessible."}
+          dto.Error = New ContentErrorDTO With {.Code = ContentError.NotAccessible, .Message = $"The '{folder.Name}' folder is not accessible."}
 
         End If
 
       ElseIf Not folder.HasForm Then
-        dto.Error = New ContentErrorDTO With {.Code = ContentErrorDTO.ErrorCodes.FolderNotSelectable, .Message = $"The '{folder.Name}' folder is not selectable."}
+        dto.Error = New ContentErrorDTO With {.Code = ContentError.NotSelectable, .Message = $"The '{folder.Name}' folder is not selectable."}
 
       ElseIf Not folder.IsAccessible(req, True) Then
-        dto.Error = New ContentErrorDTO With {.Code = ContentErrorDTO.ErrorCodes.FolderNotAccessible, .Message = $"The '{folder.Name}' folder is not accessible."}
+        dto.Error = New ContentErrorDTO With {.Code = ContentError.NotAccessible, .Message = $"The '{folder.Name}' folder is not accessible."}
 
       End If
 
@@ -133,7 +133,7 @@ Namespace Services.Explorer
         If IsEnabled(folder.Form.FormType, req) Then
           dto.Properties = FormConverter.Convert(folder, req)
         Else
-          dto.Error = New ContentErrorDTO With {.Code = ContentErrorDTO.ErrorCodes.FolderNotCompatible, .Message = $"The '{folder.Name}' folder uses a deprecated form type."}
+          dto.Error = New ContentErrorDTO With {.Code = ContentError.Deprecated, .Message = $"The '{folder.Name}' folder uses a deprecated form type."}
         End If
 
       End If

@@ -83,7 +83,7 @@ Namespace Services.Explorer
 
 			' AllowAddChildren reflects only the Add permission. The list of entity types is sent
 			' only when the form also allows creation.
-			Dim allowAdds As Boolean = req.HasPermissions(Security.ACL.Permissions.Add)
+			Dim allowAdds As Boolean = req.HasPermissions(Global.LorroZa.Services.Security.Permissions.Entity.AddChildren)
 			map(ALLOW_ADD_CHILDREN) = allowAdds
 			If form.AllowCreateEntity AndAlso allowAdds Then
 				map(ENTITY_TYPES) = GetEntityTypes(req, form.View)
@@ -110,10 +110,10 @@ Namespace Services.Explorer
 			map(CONTEXT_FILTERS) = GetFileFolderFilters(req.Entity.ID, folder.ID)
 			map(VIEW_STATE_ID) = GetViewStateID(req, folder.ID, GetViewID(form))
 			map(ALLOW_UPLOADS) = form.AllowUploads
-			map(ALLOW_ADD_FILES) = req.HasPermissions(Security.ACL.Permissions.AddFiles)
-			map(ALLOW_DELETE_FILES) = req.HasPermissions(Security.ACL.Permissions.DeleteFiles)
-			map(ALLOW_EDIT) = req.HasPermissions(Security.ACL.Permissions.Edit)
-			map(ALLOW_REPLACE_FILE) = req.HasPermissions(Security.ACL.Permissions.ReplaceFile)
+			map(ALLOW_ADD_FILES) = req.HasPermissions(Global.LorroZa.Services.Security.Permissions.Entity.AddFiles)
+			map(ALLOW_DELETE_FILES) = req.HasPermissions(Global.LorroZa.Services.Security.Permissions.Entity.DeleteFiles)
+			map(ALLOW_EDIT) = req.HasPermissions(Global.LorroZa.Services.Security.Permissions.Entity.EditFormData)
+			map(ALLOW_REPLACE_FILE) = req.HasPermissions(Global.LorroZa.Services.Security.Permissions.Entity.ReplaceFile)
 		End Sub
 
 		Private Shared Sub ConvertHtml(folder As ExplorerFolder, req As EntityRequest, map As PropertyCollection)
@@ -130,8 +130,8 @@ Namespace Services.Explorer
 			map(EXTENSION_ID) = form.Extension.ID
 			map(VIEW_STATE_ID) = GetViewStateID(req, folder.ID, form.View.ID)
 			map(CONTEXT_FILTERS) = GetContextFilters("EntityOnly", req.Entity.ID)
-			map(LIST_DATA_ALLOW_EDIT) = req.HasPermissions(Security.ACL.Permissions.Edit)
-			map(LIST_DATA_ALLOW_DELETE) = req.HasPermissions(Security.ACL.Permissions.Delete)
+			map(LIST_DATA_ALLOW_EDIT) = req.HasPermissions(Global.LorroZa.Services.Security.Permissions.Entity.EditFormData)
+			map(LIST_DATA_ALLOW_DELETE) = req.HasPermissions(Global.LorroZa.Services.Security.Permissions.Entity.Delete)
 			map(LIST_DATA_ENABLE_CREATE) = form.IsCreateAllowed
 			map(LIST_DATA_ENABLE_DELETE) = form.IsDeleteAllowed
 			map(LIST_DATA_ENABLE_UPDATE) = form.IsUpdateAllowed
@@ -150,7 +150,7 @@ Namespace Services.Explorer
 				Case FileExplorerMode.EntityAndDescendants
 					filters.Add("EntityAndDescendants", "entityId", entID)
 
-				Case FileExplorerMode.Entity
+				Case FileExplorerMode.EntityOnly
 					filters.Add("EntityOnly", "entityId", entID)
 
 				' This mode needs two filters: the entity itself, and this folder with its
@@ -193,13 +193,13 @@ Namespace Services.Explorer
 			If view.HasEntTypeTargets Then
 				For Each id As Integer In view.Bounds.Anchor(0)
 					et = Nothing
-					If dict.TryGetValue(id, et) AndAlso et.ACL.HasPermissions(Security.ACL.Permissions.CreateEntity, req.User) Then
+					If dict.TryGetValue(id, et) AndAlso et.ACL.HasPermissions(Global.LorroZa.Services.Security.Permissions.EntityType.CreateEntity, req.User) Then
 						children.Add(ConvertEntityType(et))
 					End If
 				Next
 			Else
 				For Each type As EntityType In dict.Values
-					If type.ACL.HasPermissions(Security.ACL.Permissions.CreateEntity, req.User) Then
+					If type.ACL.HasPermissions(Global.LorroZa.Services.Security.Permissions.EntityType.CreateEntity, req.User) Then
 						children.Add(ConvertEntityType(type))
 					End If
 				Next

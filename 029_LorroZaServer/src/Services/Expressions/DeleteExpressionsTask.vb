@@ -56,7 +56,7 @@ Namespace Services.Expressions
         If ExplorerFolder.IsExpressionReferenced(id) OrElse _
            ProcessDecision.IsExpressionReferenced(id) Then
 
-          Dim ex = Expressions.NamedExpression.Load(id)
+          Dim ex = NamedExpression.Load(id)
           ' A referenced rule that no longer loads is left out, and if none load, nothing is
           ' thrown.
           If ex IsNot Nothing Then names.Add(ex.Name)
@@ -107,7 +107,7 @@ Namespace Services.Expressions
 
     Private Sub DeleteExpression(id As Guid)
 
-      Dim ex = Expressions.NamedExpression.Load(id)
+      Dim ex = NamedExpression.Load(id)
 
       If ex IsNot Nothing Then
 

@@ -91,19 +91,19 @@ Namespace Services.Extensions
 				' format and decimals.
 				Dim stateFlag As Constrainable.Status = c.SetConstraints(min, max)
 				Select Case stateFlag
-					Case Constrainable.Status.InvalidMin
+					Case Constrainable.Status.InvalidFormatMin
 						Throw New ServiceException(ErrorCode.InvalidParameter, "Invalid {0} format.", c.ColumnType.Name)
 
-					Case Constrainable.Status.InvalidMax
+					Case Constrainable.Status.InvalidFormatMax
 						Throw New ServiceException(ErrorCode.InvalidParameterFormat, "Invalid {0} format.", c.ColumnType.Name)
 
-					Case Constrainable.Status.MinOutOfBounds
+					Case Constrainable.Status.InvalidRangeMin
 						Throw New ServiceException(ErrorCode.InvalidParameter, "Min must be between {0} and {1} (inclusive).", c.ToString(c.AbsoluteMin), c.ToString(c.AbsoluteMax))
 
-					Case Constrainable.Status.MaxOutOfBounds
+					Case Constrainable.Status.InvalidRangeMax
 						Throw New ServiceException(ErrorCode.InvalidParameterFormat, "Max must be between {0} and {1} (inclusive).", c.ToString(c.AbsoluteMin), c.ToString(c.AbsoluteMax))
 
-					Case Constrainable.Status.MinGreaterThanMax
+					Case Constrainable.Status.InvalidRange
 						Throw New ServiceException(ErrorCode.InvalidParameter, "Min must be less than or equal to Max.")
 					Case Else
 						If TypeOf col Is Formattable Then

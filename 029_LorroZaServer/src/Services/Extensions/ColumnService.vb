@@ -59,7 +59,7 @@ Namespace Services.Extensions
 							Throw New ServiceException(ServiceStatus.DuplicateCustomID, My.Resources.EXT_COL_DUPLICATE_CUSTOM_ID)
 						End If
 						Dim dropdownChanged As Boolean = False
-						col.SetProperties(src.Properties, True, dropdownChanged)
+						ColumnExtensions.SetProperties(col, src.Properties, True, dropdownChanged)
 
 						' Set column unique setting, if needed
 						If col.IsUniqueAllowed Then col.SetUnique(src.IsUnique)

@@ -262,7 +262,9 @@ Friend NotInheritable Class ListItemService
 
             ' - table cache
             Dim extIDs As IEnumerable(Of Integer) = SelectionList.ListExtIDs(listID)
-            TableCache.Instance.Clear(extIDs)
+            For Each extID As Integer In extIDs
+                TableCache.Instance.Clear(extID)
+            Next
 
             ' - palette cache
             Dim searchGroups As IEnumerable(Of SearchGroup) = SearchGroup.ListByListID(listID)
@@ -363,7 +365,7 @@ Friend NotInheritable Class ListItemService
     Private Shared Sub Validate(list As SelectionList, value As String)
 
         Select Case list.DataType
-            Case SelectionListDataType.DateTime
+            Case SelectionListDataType.Date
                 ValidateDate(value)
             Case SelectionListDataType.Decimal
                 ValidateDecimal(list, value)

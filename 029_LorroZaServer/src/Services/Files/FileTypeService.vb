@@ -15,7 +15,7 @@ Namespace Services.Files
         Friend Function LoadType(ext As String) As ServiceResponse(Of FileTypeDTO) Implements IFileTypeService.LoadType
             Using s As New CoreSession()
                 Using t As New CoreTransaction()
-                    Dim ft As FileType = FileType.Load(ext)
+                    Dim ft As Global.LorroZa.Core.Files.FileType = Global.LorroZa.Core.Files.FileType.Load(ext)
                     Dim dto As FileTypeDTO
                     ' An unknown extension gets a generic entry. The extension is expected to
                     ' start with a dot, e.g. ".xyz" gives "XYZ File"; an empty or null value

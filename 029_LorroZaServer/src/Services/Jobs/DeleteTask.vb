@@ -38,7 +38,7 @@ Namespace Services.Jobs
                             SetInfo("Deleting '{0}' ...", item.Name)
 
                             ' Unscheduled before the row is deleted.
-                            JobManager.Instance.UnScheduleJob(item)
+                            JobManager.UnScheduleJob(item)
                             item.Delete()
 
                             NextStep(1)

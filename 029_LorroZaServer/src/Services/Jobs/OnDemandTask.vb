@@ -134,7 +134,7 @@ Namespace Services.Jobs
                 Dim currentJob As Job = LoadJob()
 
                 currentJob.LastRunAt = JobEvent.DateStarted
-                currentJob.SetStatus(JobStatus.Running)
+                currentJob.SetStatus(LorroZa.Services.Jobs.JobStatus.Running)
                 Log.InfoFormat("Job started: {0} ...", currentJob.Name)
 
             End Using
@@ -147,9 +147,9 @@ Namespace Services.Jobs
                 Dim currentJob As Job = LoadJob()
 
                 If JobEvent.Status = JobEventStatus.Failure Then
-                    currentJob.SetStatus(JobStatus.Failed, JobEvent.Message)
+                    currentJob.SetStatus(LorroZa.Services.Jobs.JobStatus.Failed, JobEvent.Message)
                 Else
-                    currentJob.SetStatus(JobStatus.Success)
+                    currentJob.SetStatus(LorroZa.Services.Jobs.JobStatus.Success)
                 End If
 
                 JobEvent.DateCompleted = DateTime.Now
@@ -213,7 +213,7 @@ Namespace Services.Jobs
             rules.Execute(context)
 
             If context.HasErrors Then
-                For Each err In context.Errors
+                For Each err As String In context.Errors
                     AddError(err)
                 Next
                 JobEvent.SetErrors(context.Errors)

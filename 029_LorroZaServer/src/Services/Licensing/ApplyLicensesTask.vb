@@ -45,7 +45,10 @@ Namespace Services.Licensing
     End Sub
 
     Private Sub ApplyLicenses()
-      Dim settings = LicensingSettings.Load()
+      Dim settings As LicensingSettings
+      Using New DataSession()
+        settings = LicensingSettings.Load()
+      End Using
       If settings.Released Then
         AddError("Licenses cannot be applied.")
         FailTask("Licenses have not been reserved.")

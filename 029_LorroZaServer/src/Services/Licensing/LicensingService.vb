@@ -144,7 +144,7 @@ Namespace Services.Licensing
             Dim dto As New LicensingEventDTO With {
                 .EventID = evt.Id,
                 .EventDate = evt.EventDate,
-                .Success = (evt.Level <> LogLevel.Fatal),
+                .Success = (evt.Level <> LorroZa.Services.Events.EventLevel.Error),
                 .Message = evt.Message,
                 .Details = evt.Details,
                 .URL = evt.URL

@@ -46,6 +46,11 @@ Namespace Services.Licensing
       Task.Context?.Change(Task.GetPeriod())
     End Sub
 
+    ' The timer's callback.
+    Private Sub LicensingTask(state As Object)
+      UpdateLicenses()
+    End Sub
+
     Private Sub UpdateLicenses()
       Dim exception As Exception = Nothing
       Try

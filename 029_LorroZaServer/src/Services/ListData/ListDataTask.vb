@@ -114,7 +114,7 @@ Namespace Services.ListData
                 If ent Is Nothing Then
                     AddError("Entity '{0}' not found.", req.EntityId.Value)
                     Return Nothing
-                ElseIf Not ent.ACL.HasPermissions(AccessRights.Delete, Nothing) Then
+                ElseIf Not ent.ACL.HasPermissions(Global.LorroZa.Services.Security.Permissions.Entity.Delete, Nothing) Then
                     AddError(My.Resources.Resources.LIST_DATA_DELETE_NOT_ALLOWED)
                     Return Nothing
                 End If
@@ -160,9 +160,7 @@ Namespace Services.ListData
                 Return
             End If
 
-            Dim context As EntityContext = New EntityContext(ent.Id, rowId, Nothing)
-            context.SetServiceTask(Me)
-            context.SetObject("RuleEvent.Context.ListExtensionID", lex)
+            Dim context As EntityContext = New EntityContext(New EntityContextArgs(Me) With {.EntityID = ent.Id, .RowID = rowId, .ListExtension = lex})
 
             rs.Execute(context)
 
@@ -186,7 +184,7 @@ Namespace Services.ListData
             End If
 
             ' Rule changes are written before the row itself is deleted.
-            ExtensionSession.GetCurrent.Flush(Nothing)
+            ExtensionSession.GetCurrent.Flush()
         End Sub
     End Class
 End Namespace

@@ -105,9 +105,9 @@ Namespace Services.Processes
 
                 ' See if the user has permission to execute process decisions.
                 Dim usr As User = User.GetCurrentUser
-                Security.SecurityManager.CheckReadOnly(ServiceError.NotAuthorized, usr)
+                LorroZa.Server.Security.SecurityManager.CheckReadOnly(ServiceError.NotAuthorized, usr)
                 Dim ent As EntityBase = LoadEntity(req.EntityID)
-                If ((Not ent.ACL.HasPermissions(ObjectPermissions.Execute, usr))) Then
+                If ((Not ent.ACL.HasPermissions(Global.LorroZa.Services.Security.Permissions.Entity.ExecuteProcess, usr))) Then
                     Throw New ServiceException(ServiceError.NotAuthorized, "You do not have permission to execute process decisions.")
                 End If
                 Dim process As EntityProcess = ent.Process
@@ -387,7 +387,7 @@ Namespace Services.Processes
         End Function
 
         Private Shared Sub SaveTags(dst As TagSet, src As StringCollection)
-            dst.Clear()
+            DirectCast(dst, HashSet(Of String)).Clear()
             For Each tag As String In src
                 dst.Add(tag)
             Next

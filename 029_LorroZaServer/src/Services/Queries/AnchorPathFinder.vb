@@ -10,7 +10,7 @@ Namespace Services.Queries
 
     Friend Shared Function Find(ByVal req As FindAnchorPathsRequest) As FindAnchorPathsDTO
 
-      ' Unrecognised sort columns fall back to Name, so the search always gets a usable order
+      ' Unrecognised sort columns fall back to Target, so the search always gets a usable order
       ' list.
       Dim orders As List(Of AnchorSearch.Order) = AnchorPathFinder.Convert(req.Orders)
 
@@ -59,9 +59,9 @@ Namespace Services.Queries
         o.Ascending = order.Ascending
 
         ' Matched by name, ignoring case. A request column with no AnchorSearch.Column of the same
-        ' name sorts by Name instead.
+        ' name sorts by Target instead.
         If Not [Enum].TryParse(Of AnchorSearch.Column)(order.Column.ToString, True, o.Column) Then
-          o.Column = AnchorSearch.Column.Name
+          o.Column = AnchorSearch.Column.Target
         End If
 
         orders.Add(o)

@@ -20,7 +20,7 @@ Namespace Services.Queries
 
       Select Case req.Category
 
-        Case FindColumnsRequest.ColumnCategory.None
+        Case FindColumnsRequest.ColumnCategory.All
           ' -97 is Not 96, so this is every bit outside the default exclude mask. With references,
           ' -97 Or 96 = -1 and exclude becomes Not -1 = 0.
           include = -97
@@ -31,14 +31,14 @@ Namespace Services.Queries
             exclude = Not include
           End If
 
-        Case FindColumnsRequest.ColumnCategory.Property
+        Case FindColumnsRequest.ColumnCategory.Common
           include = 3846
           If req.References Then
             include = include Or 96
             exclude = Not include
           End If
 
-        Case FindColumnsRequest.ColumnCategory.Contact
+        Case FindColumnsRequest.ColumnCategory.SingleSelect
           include = 12
           If req.References Then
             ' For example, 12 Or 32 = 44, so exclude = Not 44 = -45.
@@ -46,7 +46,7 @@ Namespace Services.Queries
             exclude = Not include
           End If
 
-        Case FindColumnsRequest.ColumnCategory.Document
+        Case FindColumnsRequest.ColumnCategory.MultiSelect
           include = 1040
           If req.References Then
             include = include Or 32
@@ -70,7 +70,7 @@ Namespace Services.Queries
         ColumnSearch.Search(cols, _
                             req.Depth, _
                             req.Keywords, _
-                            ColumnSearch.Role.Unspecified, _
+                            ColumnSearch.Column.Name Or ColumnSearch.Column.UsedBy Or ColumnSearch.Column.FoundIn, _
                             include, _
                             exclude, _
                             req.Include, _

@@ -407,7 +407,7 @@ Namespace Services.Queries
         Private Shared Function GetScalarFunctions(dataType As Type) As List(Of FunctionDTO)
             Dim r As New List(Of FunctionDTO)
 
-            For Each func As QueryFunction In QueryFunction.GetFunctions(QueryFunctionType.ScalarFunction, _
+            For Each func As QueryFunction In QueryFunction.GetFunctions(QueryFunctionType.Scalar, _
                                                                          dataType)
                 Dim f As New FunctionDTO With {.Id = func.Id,
                                                .Name = func.Name,
@@ -447,9 +447,9 @@ Namespace Services.Queries
             If (target Is Nothing) Then
                 ' With no target, all aggregate functions are returned whatever type they apply
                 ' to.
-                funcs = QueryFunction.GetFunctions(QueryFunctionType.AggregateFunction)
+                funcs = QueryFunction.GetFunctions(QueryFunctionType.Aggregate)
             Else
-                funcs = QueryFunction.GetFunctions(QueryFunctionType.AggregateFunction, target)
+                funcs = QueryFunction.GetFunctions(QueryFunctionType.Aggregate, target)
             End If
 
             Dim r As New List(Of FunctionDTO)
@@ -502,7 +502,7 @@ Namespace Services.Queries
 
             ' The lookup is limited to scalar functions for the column's FilterType; an id that
             ' exists only for another type gives QueryFunctionNotFound.
-            Dim func = QueryFunction.GetFunction(functionID, QueryFunctionType.ScalarFunction, _
+            Dim func = QueryFunction.GetFunction(functionID, QueryFunctionType.Scalar, _
                                                  src.FilterType, False)
             If (func Is Nothing) Then _
                 Throw New ServiceException(SvcErr.QueryFunctionNotFound, _

@@ -96,14 +96,14 @@ Namespace Services.RecycleBin
             CheckStatus(parent)
             If String.Equals(ent.Type.CustomId, "sys.file") Then
                 'File is a component of an entity - check entity 'Update' rights against parent entity
-                If parent.ACL.HasPermissions(AccessLevel.Update, Nothing) Then
+                If parent.ACL.HasPermissions(Global.LorroZa.Services.Security.Permissions.Basic.Entity.Write, Nothing) Then
                     ChangeStatus(ent, EntityStatus.Deleted)
                     Deleted.Add(ent.Id)
                     Return True
                 End If
             Else
                 'Entity is not a file - check entity 'Delete' rights
-                If ent.ACL.HasPermissions(AccessLevel.Delete, Nothing) Then
+                If ent.ACL.HasPermissions(Global.LorroZa.Services.Security.Permissions.Basic.Entity.Delete, Nothing) Then
                     ChangeStatus(ent, EntityStatus.Deleted)
                     Deleted.Add(ent.Id)
                     Return True

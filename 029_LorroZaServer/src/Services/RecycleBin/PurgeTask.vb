@@ -57,7 +57,7 @@ Namespace Services.RecycleBin
                         Dim ent As EntityBase = EntityBase.Load(entId)
                         If ent IsNot Nothing Then
                             entName = ent.Name
-                            If ent.ACL.HasPermissions(AccessLevel.Delete, Nothing) Then
+                            If ent.ACL.HasPermissions(Global.LorroZa.Services.Security.Permissions.Basic.Entity.Delete, Nothing) Then
                                 ' References are cleared before the delete so the delete does not
                                 ' trip over them. When RemoveActiveReferences is false, the
                                 ' procedure gets recycleBinOnly = true.

@@ -18,21 +18,21 @@ Namespace Services.RecycleBin
         Friend Function DeleteEntities(req As Svc.DeleteRequest) As Sydatra.Services.ServiceResponse(Of Sydatra.Services.Tasks.TaskDTO) Implements Svc.IRecycleBinService.DeleteEntities
             ' The read-only check runs before the task is created, so a refused call starts no
             ' background work at all.
-            SecurityManager.CheckReadOnly()
+            SecurityManager.CheckReadOnly(ServiceError.NotAuthorized)
             Dim task As Sydatra.Services.Tasks.TaskDTO = DeleteTask.Run(req)
             Return New Sydatra.Services.ServiceResponse(Of Sydatra.Services.Tasks.TaskDTO)(task)
         End Function
 
         <ServiceOperation()> _
         Friend Function PurgeEntities(req As Svc.PurgeRequest) As Sydatra.Services.ServiceResponse(Of Sydatra.Services.Tasks.TaskDTO) Implements Svc.IRecycleBinService.PurgeEntities
-            SecurityManager.CheckReadOnly()
+            SecurityManager.CheckReadOnly(ServiceError.NotAuthorized)
             Dim task As Sydatra.Services.Tasks.TaskDTO = PurgeTask.Run(req)
             Return New Sydatra.Services.ServiceResponse(Of Sydatra.Services.Tasks.TaskDTO)(task)
         End Function
 
         <ServiceOperation()> _
         Friend Function RestoreEntities(req As Svc.RestoreRequest) As Sydatra.Services.ServiceResponse(Of Sydatra.Services.Tasks.TaskDTO) Implements Svc.IRecycleBinService.RestoreEntities
-            SecurityManager.CheckReadOnly()
+            SecurityManager.CheckReadOnly(ServiceError.NotAuthorized)
             Dim task As Sydatra.Services.Tasks.TaskDTO = RestoreTask.Run(req)
             Return New Sydatra.Services.ServiceResponse(Of Sydatra.Services.Tasks.TaskDTO)(task)
         End Function

@@ -51,7 +51,7 @@ Namespace Services.RecycleBin
                                 SetAction("Processing '{0}' ...", ent.Name)
                                 ' Restoring needs the same Delete permission as moving an entity
                                 ' to the bin.
-                                If ent.ACL.HasPermissions(AccessLevel.Delete, Nothing) Then
+                                If ent.ACL.HasPermissions(Global.LorroZa.Services.Security.Permissions.Basic.Entity.Delete, Nothing) Then
                                     RestoreEntity(ent)
                                 Else
                                     cntr += 1

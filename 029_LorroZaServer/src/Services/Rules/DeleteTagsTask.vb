@@ -38,7 +38,7 @@ Friend NotInheritable Class DeleteTagsTask
         Next
 
         ' The cache is invalidated once after all deletes, not once per tag.
-        TagCache.Invalidate()
+        RuleScriptTagCache.Invalidate()
         NextStep()
     End Sub
 

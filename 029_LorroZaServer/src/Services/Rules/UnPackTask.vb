@@ -226,10 +226,10 @@ Namespace Services.Rules
                 If script.HasContent Then
                     Try
                         Dim content As String = script.GetStringContent()
-                        Dim source As New RuleSource(script.Id, script.Name, content)
+                        Dim source As New Sydatra.Rules.RuleSource(script.Id, script.Name, content)
                         ' The rule set is compiled from the content as unpacked. Only the stored
                         ' content is formatted afterwards.
-                        Dim ruleSet As RuleSet = EntityRuleEngine.Instance.Compile(source, Nothing)
+                        Dim ruleSet As Sydatra.Rules.RuleSet = EntityRuleEngine.Instance.Compile(source, Nothing)
 
                         'Normalize the Content so the output document doesnt vary
                         script.SetStringContent(ScriptFormatter.Format(content, False, False, False))
@@ -237,7 +237,7 @@ Namespace Services.Rules
                         'Update the Script Cache
                         RuleSetCache.Instance.Update(script, ruleSet)
 
-                    Catch ex As RuleException
+                    Catch ex As Sydatra.Rules.RuleException
                         'Ensure we have a fresh cache so we dont cache a stale script
                         RuleSetCache.Instance.Clear()
                         Dim error1 As TaskMessageDTO = CreateError(ex.Message)

@@ -60,7 +60,7 @@ Namespace Services.Security
       Dim task = RunTask(ctx)
       PollTask(etx, task.TaskID)
 
-      Return Control.Stop
+      Return Control.Continue
 
     End Function
 
@@ -69,7 +69,7 @@ Namespace Services.Security
 #Region " Private Methods "
 
     Private Shared Function GetAuthMode() As AuthenticationMode
-      Return Settings.SystemSetting.GetAuthMode()
+      Return Core.Settings.SystemSetting.GetAuthMode()
     End Function
 
     Private Shared Function IsWindowsAuth() As Boolean

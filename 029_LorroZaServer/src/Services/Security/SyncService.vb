@@ -106,7 +106,7 @@ Namespace Services.Security
 
 			' Nothing is deleted until every ID has been checked, so one in-use domain aborts the
 			' request with no partial deletes. IDs that no longer load are skipped silently.
-			For Each settings In canDelete
+			For Each settings As SyncSettings In canDelete
 				settings.Delete()
 			Next
 

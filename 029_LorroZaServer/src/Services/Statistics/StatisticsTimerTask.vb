@@ -50,6 +50,11 @@ Namespace Services.Statistics
       End If
     End Sub
 
+    'timer callback
+    Private Sub StatisticsTask(ByVal state As Object)
+      Me.PushStatistics()
+    End Sub
+
     'data callback
     Private Sub PushStatistics()
       Try

@@ -123,7 +123,7 @@ Namespace Services.Themes
         End Sub
 
         Private Function GetMaxVersion() As Version
-            Dim current As Version = GetVersion()
+            Dim current As Version = Application.GetVersion()
 
             Return New Version(current.Major, current.Minor, current.Build + 1, 0)
         End Function

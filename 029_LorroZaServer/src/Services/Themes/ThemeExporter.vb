@@ -78,7 +78,7 @@ Namespace Services.Themes
 
         Private Shared Function SetVersion(xml As String) As String
             Dim source As XDocument = XDocument.Parse(xml)
-            Dim ver As Version = GetVersion()
+            Dim ver As Version = Application.GetVersion()
 
             ' A build older than VER_MIN still stamps VER_MIN, so its files pass the import
             ' version check.
@@ -137,7 +137,7 @@ Namespace Services.Themes
 
             Using New DataSession()
 
-                sharedFolder = Settings.SystemSetting.GetSharedFolder()
+                sharedFolder = Core.Settings.SystemSetting.GetSharedFolder()
 
             End Using
 

@@ -222,6 +222,7 @@ Namespace Editors
         End Sub
 
         Public Property Height As Integer
+        Public Property ValueType As ListViewEditorValueType
 
         Public ReadOnly Property List As List(Of ListViewItem)
             Get

@@ -1,47 +1,61 @@
-Imports System.Transactions
 Imports System.Web.Mvc
+Imports Sydatra.Data
 
 Namespace Web.Filters
 
     ''' <summary>
-    ''' Runs each action and its result in one transaction (an ambient TransactionScope, which the
-    ''' service calls made meanwhile join), completed when neither throws. Actions and controllers
-    ''' marked HandleTransactionless run without.
+    ''' Runs each action and its result in one data session and transaction (CoreSession, CoreTransaction),
+    ''' which the service calls made meanwhile join; committed when neither throws, else rolled back.
+    ''' Actions and controllers marked HandleTransactionless run without.
     ''' </summary>
     Public Class HandleTransaction
         Inherits ActionFilterAttribute
 
-        Private Shared ReadOnly ScopeKey As String = GetType(HandleTransaction).FullName
+        Private Shared ReadOnly SessionKey As String = GetType(HandleTransaction).FullName
+        Private Shared ReadOnly TransactionKey As String = SessionKey & ".Transaction"
 
         Public Overrides Sub OnActionExecuting(filterContext As ActionExecutingContext)
             Dim action = filterContext.ActionDescriptor
-            If action.IsDefined(GetType(HandleTransactionless), True) OrElse
+            ' A child action runs inside its parent's session.
+            If filterContext.IsChildAction OrElse action.IsDefined(GetType(HandleTransactionless), True) OrElse
                action.ControllerDescriptor.IsDefined(GetType(HandleTransactionless), True) Then Exit Sub
 
-            filterContext.HttpContext.Items(ScopeKey) = New TransactionScope(TransactionScopeOption.Required, TransactionScopeAsyncFlowOption.Enabled)
+            Dim items = filterContext.HttpContext.Items
+            items(SessionKey) = New CoreSession()
+            items(TransactionKey) = CoreTransaction.Begin()
         End Sub
 
         Public Overrides Sub OnActionExecuted(filterContext As ActionExecutedContext)
             ' No result follows an unhandled error: the transaction ends here, rolled back.
-            If filterContext.Exception IsNot Nothing AndAlso Not filterContext.ExceptionHandled Then EndScope(filterContext.HttpContext, False)
+            If filterContext.Exception IsNot Nothing AndAlso Not filterContext.ExceptionHandled AndAlso Not filterContext.IsChildAction Then
+                EndSession(filterContext.HttpContext, False)
+            End If
         End Sub
 
         Public Overrides Sub OnResultExecuted(filterContext As ResultExecutedContext)
-            EndScope(filterContext.HttpContext, filterContext.Exception Is Nothing OrElse filterContext.ExceptionHandled)
+            If filterContext.IsChildAction Then Exit Sub
+            EndSession(filterContext.HttpContext, filterContext.Exception Is Nothing OrElse filterContext.ExceptionHandled)
         End Sub
 
-        Private Shared Sub EndScope(context As HttpContextBase, complete As Boolean)
-            Dim scope = TryCast(context.Items(ScopeKey), TransactionScope)
-            If scope Is Nothing Then Exit Sub
-            context.Items.Remove(ScopeKey)
-            If complete Then scope.Complete()
-            scope.Dispose()
+        Private Shared Sub EndSession(context As HttpContextBase, complete As Boolean)
+            Dim session = TryCast(context.Items(SessionKey), CoreSession)
+            If session Is Nothing Then Exit Sub
+            Dim began = CBool(context.Items(TransactionKey))
+            context.Items.Remove(SessionKey)
+            context.Items.Remove(TransactionKey)
+            Try
+                If began Then
+                    If complete Then CoreTransaction.Commit() Else CoreTransaction.Rollback()
+                End If
+            Finally
+                session.Dispose()
+            End Try
         End Sub
 
     End Class
 
     ''' <summary>
-    ''' Marks an action or controller that HandleTransaction leaves without a transaction.
+    ''' Marks an action or controller that HandleTransaction leaves without a session and transaction.
     ''' </summary>
     <AttributeUsage(AttributeTargets.Class Or AttributeTargets.Method, Inherited:=True, AllowMultiple:=False)>
     Public Class HandleTransactionless

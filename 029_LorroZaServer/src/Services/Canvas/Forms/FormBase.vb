@@ -15,13 +15,13 @@ Namespace Services.Canvas.Forms
     Friend MustInherit Class FormBase
         Private Shared ReadOnly Log As ILog = LogManager.GetLogger(Of FormBase)()
 
-        Private Shared ReadOnly BuiltinTypes As Dictionary(Of FieldType, System.Type) = _
-            New Dictionary(Of FieldType, System.Type) From {
-                {FieldType.Icon, GetType(EntityIconField)},
-                {FieldType.Name, GetType(EntityNameField)},
-                {FieldType.Description, GetType(EntityDescriptionField)},
-                {FieldType.ParentID, GetType(EntityParentField)},
-                {FieldType.ProcessID, GetType(EntityProcessField)}
+        Private Shared ReadOnly BuiltinTypes As Dictionary(Of Global.LorroZa.Core.Rules.Internals.Validation.FieldType, System.Type) = _
+            New Dictionary(Of Global.LorroZa.Core.Rules.Internals.Validation.FieldType, System.Type) From {
+                {Global.LorroZa.Core.Rules.Internals.Validation.FieldType.Icon, GetType(EntityIconField)},
+                {Global.LorroZa.Core.Rules.Internals.Validation.FieldType.Name, GetType(EntityNameField)},
+                {Global.LorroZa.Core.Rules.Internals.Validation.FieldType.Description, GetType(EntityDescriptionField)},
+                {Global.LorroZa.Core.Rules.Internals.Validation.FieldType.Parent, GetType(EntityParentField)},
+                {Global.LorroZa.Core.Rules.Internals.Validation.FieldType.Process, GetType(EntityProcessField)}
             }
 
         Protected Shared Sub CheckStatus(ent As EntityBase)
@@ -200,13 +200,13 @@ Namespace Services.Canvas.Forms
             ' field has no message yet. Errors that match no field become general script errors.
             For Each item As ErrorList.Item In etx.ValidationErrors.Value
                 Dim hasError As Boolean = False
-                If item.Type = FieldType.Extension Then
+                If item.Type = Global.LorroZa.Core.Rules.Internals.Validation.FieldType.Extension Then
                     For Each field As ExtensionField In doc.GetElements(Of ExtensionField)(Function(f As ExtensionField) f.InForm(formID) AndAlso f.ColumnID = item.ColumnID.Value)
                         If Not rsp.ValidationErrors.ContainsKey(field.ID) Then rsp.ValidationErrors(field.ID) = item.Message
                         hasError = True
                         Exit For
                     Next
-                ElseIf item.Type = FieldType.Context Then
+                ElseIf item.Type = Global.LorroZa.Core.Rules.Internals.Validation.FieldType.Context Then
                     For Each field As ContextField In doc.GetElements(Of ContextField)(Function(f As ContextField) f.InForm(formID) AndAlso String.Equals(f.ContextID, item.ContextID))
                         If Not rsp.ValidationErrors.ContainsKey(field.ID) Then rsp.ValidationErrors(field.ID) = item.Message
                         hasError = True

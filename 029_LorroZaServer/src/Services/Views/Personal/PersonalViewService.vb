@@ -24,7 +24,7 @@ Namespace Services.Views.Personal
 		<SessionOperation()>
 		Friend Function Commit(ByVal viewID As Integer) As ServiceResponse Implements IPersonalViewService.Commit
 			Dim v = LoadView(viewID)
-			v.GetState(ViewCache.GetViewStateID(v.Id, Nothing), False).Commit()
+			v.GetState(ViewCache.GetViewStateID(v.Id), False).Commit()
 			Return ServiceResponse.OK
 		End Function
 
@@ -83,7 +83,7 @@ Namespace Services.Views.Personal
 		<SessionOperation()>
 		Friend Function Reset(ByVal viewID As Integer) As ServiceResponse Implements IPersonalViewService.Reset
 			Dim v = LoadView(viewID)
-			v.GetState(ViewCache.GetViewStateID(v.Id, Nothing), False).RevertToSource()
+			v.GetState(ViewCache.GetViewStateID(v.Id), False).RevertToSource()
 			Return ServiceResponse.OK
 		End Function
 

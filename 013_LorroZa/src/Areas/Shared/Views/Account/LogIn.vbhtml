@@ -5,7 +5,10 @@
 <body>
 <h1>Log In</h1>
 @Using Html.BeginForm()
-    @Html.ValidationSummary()
+    @* The services' messages are markup. *@
+    For Each e In ViewData.ModelState.Values.SelectMany(Function(m) m.Errors)
+        @Html.Raw(e.ErrorMessage)
+    Next
     @<label>User name @Html.TextBoxFor(Function(m) m.UserName)</label>
     @<label>Password @Html.PasswordFor(Function(m) m.Password)</label>
     @<button type="submit">Log In</button>

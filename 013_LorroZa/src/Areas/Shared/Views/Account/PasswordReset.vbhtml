@@ -6,7 +6,10 @@
 <h1>Password Reset</h1>
 <p>@Model.Description</p>
 @Using Html.BeginForm()
-    @Html.ValidationSummary()
+    @* The services' messages are markup. *@
+    For Each e In ViewData.ModelState.Values.SelectMany(Function(m) m.Errors)
+        @Html.Raw(e.ErrorMessage)
+    Next
     @Html.HiddenFor(Function(m) m.Code)
     @<label>New password @Html.PasswordFor(Function(m) m.NewPassword)</label>
     @<button type="submit">OK</button>

@@ -5,7 +5,10 @@
 <body>
 <h1>Password Reset</h1>
 @Using Html.BeginForm()
-    @Html.ValidationSummary()
+    @* The services' messages are markup. *@
+    For Each e In ViewData.ModelState.Values.SelectMany(Function(m) m.Errors)
+        @Html.Raw(e.ErrorMessage)
+    Next
     @Html.EditorForModel()
     @<button type="submit">OK</button>
 End Using

@@ -3,11 +3,11 @@ Imports Sydatra.Core.Security
 Imports Newtonsoft.Json
 Imports System.Xml.Linq
 
-Namespace Licensing
+Namespace Elixir
 
 	<CollectionDataContract([Namespace]:="http://schemas.garvira.com/v5.3.0/services", Name:="ProductLicenseCollection", ItemName:="Item")> _
-	Public NotInheritable Class ProductLicenseCollection
-		Inherits List(Of ProductLicense)
+	Public NotInheritable Class ElixirLicenseCollection
+		Inherits List(Of ElixirLicense)
 
 #Region "Class Variables"
 
@@ -38,7 +38,7 @@ LICENSE_SALT_PLACEHOLDER
 		Public Sub New()
 		End Sub
 
-		Public Sub New(items As IEnumerable(Of ProductLicense))
+		Public Sub New(items As IEnumerable(Of ElixirLicense))
 
 			MyBase.New(items)
 
@@ -57,9 +57,9 @@ LICENSE_SALT_PLACEHOLDER
 
 		End Function
 
-		Public Shared Function Decode(text As String) As ProductLicenseCollection
+		Public Shared Function Decode(text As String) As ElixirLicenseCollection
 
-			Return JsonConvert.DeserializeObject(Of ProductLicenseCollection)(Crypto.Decrypt(text, SALT))
+			Return JsonConvert.DeserializeObject(Of ElixirLicenseCollection)(Crypto.Decrypt(text, SALT))
 
 		End Function
 

@@ -1,12 +1,12 @@
 Imports System.Runtime.Serialization
 
-Namespace Licensing
+Namespace Elixir
 
 	''' <summary>
 	''' Changing this namespace or a member name changes the serialized contract seen by peers.
 	''' </summary>
 	<DataContract([Namespace]:="http://schemas.garvira.com/v5.3.0/services")> _
-	Public NotInheritable Class ProductLicense
+	Public NotInheritable Class ElixirLicense
 
 #Region "Public Properties"
 

@@ -1,0 +1,70 @@
+Imports System.Threading
+Imports Sydatra.Core.Security
+Imports Sydatra.Server.Services.Tasks
+Imports Sydatra.Services.Tasks
+Imports LorroZa.Core.Settings
+Imports LorroZa.Services.Security
+Imports PC = LorroZa.Core.Security
+
+''' <summary>
+''' Self-registration and group administration through the clients of 005, on the installed database.
+''' </summary>
+Public Class SecurityServiceTests
+
+    Public Sub New()
+        Server.Init()
+    End Sub
+
+    <Fact>
+    Public Sub InApprovalModeARegisteredUserWaitsForApproval()
+        Dim name = "reg" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Using CurrentUser.AsSystem()
+            Using New DataSession
+                SystemSetting.SetEnumValue("security.registration.mode", RegistrationMode.Approval)
+            End Using
+
+            Dim resp = New RegistrationServiceClient().RegisterUser(New RegisterDTO With {
+                .Username = name, .Password = "Secret-Pass-1234", .Email = name & "@example.com", .FirstName = "Reg"})
+            Assert.False(resp.HasError, resp.Error?.Message)
+
+            Dim code As String
+            Using New DataSession
+                Dim user = PC.User.LoadByName(name)
+                Assert.False(user.IsApproved)
+                code = user.Properties.ApprovalCode
+            End Using
+            Assert.False(String.IsNullOrEmpty(code))
+
+            Dim approved = New RegistrationServiceClient().ApproveUser(code)
+            Assert.False(approved.HasError, approved.Error?.Message)
+            Using New DataSession
+                Assert.True(PC.User.LoadByName(name).IsApproved)
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DeletingGroupsRemovesThemAndKeepsTheBuiltInOnes()
+        Using CurrentUser.AsUser("admin")
+            Dim added = New GroupServiceClient().AddGroup(New GroupDTO With {.Name = "grp" & Guid.NewGuid().ToString("N").Substring(0, 8)})
+            Assert.False(added.HasError, added.Error?.Message)
+            Dim everyone As Integer
+            Using New DataSession
+                everyone = PC.Group.GetEveryone().Id
+            End Using
+
+            Dim req As New DeleteGroupsRequest
+            req.GroupIDs.Add(added.Data.Value)
+            req.GroupIDs.Add(everyone)
+            Dim id = New GroupServiceClient().DeleteGroups(req).Data.TaskID
+            Assert.True(SpinWait.SpinUntil(Function() Not ServiceTask.IsTaskActive(id), 15000))
+            Dim status = ServiceTask.GetTask(id).GetTaskStatus()
+
+            Assert.False(status.Failed)
+            Assert.True(status.Messages.Any(Function(m) m.Level = TaskMessageLevel.WARN))
+            Assert.True(New GroupServiceClient().LoadGroup(added.Data.Value).HasError)
+            Assert.False(New GroupServiceClient().LoadGroup(everyone).HasError)
+        End Using
+    End Sub
+
+End Class

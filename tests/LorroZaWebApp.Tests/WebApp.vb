@@ -1,0 +1,117 @@
+Imports System.Data.SqlClient
+Imports System.Diagnostics
+Imports System.Net.Sockets
+
+''' <summary>
+''' The web application as the README's start runs it: its database installed with PDDBX (here LorroZaWebAppTests
+''' on the SQL Server stand-in, stubs/SqlServer/db.sh start), then 013_LorroZa/src served by the web host on a free
+''' port of 127.0.0.1. The site is copied so that its Web.config names this database. Stopped when the tests end.
+''' </summary>
+Public NotInheritable Class WebApp
+    Implements IDisposable
+
+    Private Const DbName As String = "LorroZaWebAppTests"
+    Private ReadOnly Root As String = FindRoot()
+    Private ReadOnly Site As String = Path.Combine(Path.GetTempPath(), DbName)
+    Private ReadOnly Host As Process
+    Public ReadOnly Url As String
+
+    Public Sub New()
+        ' A new database each run: PDDBX installs only into a missing or empty one.
+        Dim server = "127.0.0.1," & If(Environment.GetEnvironmentVariable("SQLSERVER_PORT"), "1433")
+        Using con As New SqlConnection("Data Source=" & server & ";Initial Catalog=master;User ID=sa;Password=sa;Encrypt=False")
+            con.Open()
+            Dim cmd As New SqlCommand("SELECT COUNT(*) FROM sys.databases WHERE [name] = @name;", con)
+            cmd.Parameters.AddWithValue("@name", DbName)
+            If CInt(cmd.ExecuteScalar()) = 1 Then
+                cmd = New SqlCommand("DECLARE @sql NVARCHAR(MAX); SET @sql = N'DROP DATABASE ' + QUOTENAME(@name); EXEC(@sql);", con)
+                cmd.Parameters.AddWithValue("@name", DbName)
+                cmd.ExecuteNonQuery()
+            End If
+        End Using
+        Run(Path.Combine(Root, "001_LorroZaToolsPDDBX/src/bin/Debug/net48"), "mono",
+            "LorroZaToolsPDDBX.exe /install /q /sv:" & server & " /un:sa /pw:sa /db:" & DbName)
+        If Directory.Exists(Site) Then Directory.Delete(Site, True)
+        Run(Root, "cp", "-r 013_LorroZa/src " & Site)
+        Dim config = Path.Combine(Site, "Web.config")
+        File.WriteAllText(config, File.ReadAllText(config).Replace("Initial Catalog=VELDEMEX", "Initial Catalog=" & DbName))
+
+        Dim listener As New TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        Dim port = CType(listener.LocalEndpoint, IPEndPoint).Port
+        listener.Stop()
+        Url = "http://127.0.0.1:" & port
+        Dim hostDir = Path.Combine(Root, "stubs/WebHost/bin/Debug/net48")
+        Dim start As New ProcessStartInfo("mono", String.Format("""{0}"" --address 127.0.0.1 --port {1} --root ""{2}""", Path.Combine(hostDir, "WebHost.exe"), port, Site)) With {.UseShellExecute = False}
+        start.EnvironmentVariables("PATH") = Path.Combine(Root, "stubs/vbnc") & ":" & Environment.GetEnvironmentVariable("PATH")
+        start.EnvironmentVariables("MONO_PATH") = hostDir
+        start.EnvironmentVariables("MONO_IOMAP") = "all"
+        Host = Process.Start(start)
+        ' Application_Start runs with the first request.
+        Dim until = DateTime.Now.AddMinutes(3)
+        Do
+            Try
+                Request("/Shared/Account/LogIn", Nothing, New CookieContainer)
+                Exit Do
+            Catch ex As WebException When DateTime.Now < until
+                Threading.Thread.Sleep(1000)
+            End Try
+        Loop
+    End Sub
+
+    ''' <summary>
+    ''' A browser's GET (form Nothing) or POST of a form, without following redirects.
+    ''' </summary>
+    Public Function Request(path As String, form As String, cookies As CookieContainer) As Response
+        Dim req = CType(WebRequest.Create(Url & path), HttpWebRequest)
+        req.AllowAutoRedirect = False
+        req.Accept = "text/html, */*"
+        req.CookieContainer = cookies
+        req.Timeout = 300000
+        If form IsNot Nothing Then
+            req.Method = "POST"
+            req.ContentType = "application/x-www-form-urlencoded"
+            Using w As New StreamWriter(req.GetRequestStream())
+                w.Write(form)
+            End Using
+        End If
+        Dim answer As WebResponse
+        Try
+            answer = req.GetResponse()
+        Catch ex As WebException When ex.Response IsNot Nothing
+            answer = ex.Response
+        End Try
+        Using resp = CType(answer, HttpWebResponse), r As New StreamReader(resp.GetResponseStream())
+            Return New Response With {.StatusCode = resp.StatusCode, .Location = resp.Headers("Location"), .Body = r.ReadToEnd()}
+        End Using
+    End Function
+
+    Public Class Response
+        Public StatusCode As HttpStatusCode
+        Public Location As String
+        Public Body As String
+    End Class
+
+    Private Shared Sub Run(dir As String, file As String, args As String)
+        Using p = Process.Start(New ProcessStartInfo(file, args) With {.UseShellExecute = False, .WorkingDirectory = dir})
+            p.WaitForExit()
+            If p.ExitCode <> 0 Then Throw New InvalidOperationException(file & " " & args & " failed: " & p.ExitCode)
+        End Using
+    End Sub
+
+    Private Shared Function FindRoot() As String
+        Dim dir = AppDomain.CurrentDomain.BaseDirectory
+        Do Until File.Exists(Path.Combine(dir, "LorroZa.sln"))
+            dir = Path.GetDirectoryName(dir.TrimEnd("/"c))
+        Loop
+        Return dir
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If Not Host.HasExited Then Host.Kill()
+        Host.WaitForExit()
+        Host.Dispose()
+        Directory.Delete(Site, True)
+    End Sub
+
+End Class
