@@ -55,7 +55,7 @@ Public Class LicensingTests
     End Sub
 
     <Fact>
-    Public Sub UpdatingTheLicencesWithoutALicenceKeyFailsBeforeAskingTheServer()
+    Public Sub UpdatingTheLicencesWithoutALicenceKeyIsRefused()
         Using CurrentUser.AsSystem()
             Dim status = WaitForTask(UpdateLicensesTask.Run().TaskID)
 

@@ -38,7 +38,7 @@ Public Class CanvasDesignTests
         End Using
     End Function
 
-    <Fact(Skip:="Waits for 029's CanvasService (Services\Canvas), which waits for ReportElement (027), Attributes.Add (026), ListMap as a collection (023) and the Extension table (001).")>
+    <Fact>
     Public Sub ARevertedDraftLeavesTheDocumentAsCommitted()
         Using CurrentUser.AsUser("admin")
             Dim id = NewDocument()
@@ -52,7 +52,7 @@ Public Class CanvasDesignTests
         End Using
     End Sub
 
-    <Fact(Skip:="Waits for 029's CanvasService (Services\Canvas), which waits for ReportElement (027), Attributes.Add (026), ListMap as a collection (023) and the Extension table (001).")>
+    <Fact>
     Public Sub ACommittedDraftBecomesTheDocument()
         Using CurrentUser.AsUser("admin")
             Dim id = NewDocument()

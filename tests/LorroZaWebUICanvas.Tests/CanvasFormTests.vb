@@ -19,7 +19,7 @@ Public Class CanvasFormTests
     Private Shared Function NewEntity(name As String) As Integer
         Dim customID = "test." & Guid.NewGuid().ToString("N")
         Using New DataSession
-            CurrentSession.CreateSQLQuery("INSERT INTO [dbo].[Entity_Type] ([CustomID], [Name], [IsExplorable], [IsRoot]) VALUES (:id, 'Customer', 1, 1)") _
+            CurrentSession.CreateSQLQuery("INSERT INTO [dbo].[Entity_Type] ([CustomID], [Name], [Icon], [IsExplorable], [IsRoot]) VALUES (:id, 'Customer', 'customer', 1, 1)") _
                 .SetString("id", customID).ExecuteUpdate()
             CurrentSession.CreateSQLQuery("INSERT INTO [dbo].[Entity] ([EntityTypeID], [Name], [Status]) SELECT [EntityTypeID], :name, 1 FROM [dbo].[Entity_Type] WHERE [CustomID] = :id") _
                 .SetString("name", name).SetString("id", customID).ExecuteUpdate()
@@ -39,7 +39,7 @@ Public Class CanvasFormTests
         End Using
     End Function
 
-    <Fact(Skip:="Waits for 029's FormService and CanvasService (Services\Canvas), which wait for ReportElement (027), Attributes.Add and SecurityPermission.Update/Write (026), ListMap as a collection (023) and the Extension table (001); and for EntityType.Links' mapping: an entity's type fails to load (all-delete-orphan collection Links.Items no longer referenced).")>
+    <Fact>
     Public Sub AnEntityFormOpensWithTheEntitysNameAndSubmitsTheNewOne()
         Using CurrentUser.AsUser("admin")
             Dim entityID = NewEntity("Acme")

@@ -6,9 +6,10 @@ Namespace Collections
     ''' A list that keeps its items in order and also finds them by key. The key of an item is
     ''' taken by the selector given to the constructor; a derived class built with no selector
     ''' keys its items by their Id property. Items are reached by key or in order, not by index.
+    ''' A collection, so that a mapper (AutoMapper) fills it.
     ''' </summary>
     Public Class ListMap(Of TKey, TValue)
-        Implements IEnumerable(Of TValue)
+        Implements ICollection(Of TValue)
 
         Private ReadOnly _keySelector As Func(Of TValue, TKey)
         Private ReadOnly _items As New List(Of TValue)
@@ -23,7 +24,7 @@ Namespace Collections
             _keySelector = AddressOf GetIdKey
         End Sub
 
-        Public ReadOnly Property Count As Integer
+        Public ReadOnly Property Count As Integer Implements ICollection(Of TValue).Count
             Get
                 Return _items.Count
             End Get
@@ -32,21 +33,35 @@ Namespace Collections
         ''' <summary>
         ''' Adds the item at the end; a second item under the same key is refused.
         ''' </summary>
-        Public Sub Add(item As TValue)
+        Public Sub Add(item As TValue) Implements ICollection(Of TValue).Add
             _map.Add(_keySelector(item), item)
             _items.Add(item)
         End Sub
 
-        Public Function Remove(item As TValue) As Boolean
+        Public Function Remove(item As TValue) As Boolean Implements ICollection(Of TValue).Remove
             If Not _items.Remove(item) Then Return False
             _map.Remove(_keySelector(item))
             Return True
         End Function
 
-        Public Sub Clear()
+        Public Sub Clear() Implements ICollection(Of TValue).Clear
             _items.Clear()
             _map.Clear()
         End Sub
+
+        Public Function Contains(item As TValue) As Boolean Implements ICollection(Of TValue).Contains
+            Return _items.Contains(item)
+        End Function
+
+        Public Sub CopyTo(array As TValue(), arrayIndex As Integer) Implements ICollection(Of TValue).CopyTo
+            _items.CopyTo(array, arrayIndex)
+        End Sub
+
+        Private ReadOnly Property IsReadOnly As Boolean Implements ICollection(Of TValue).IsReadOnly
+            Get
+                Return False
+            End Get
+        End Property
 
         ''' <summary>
         ''' Returns the item stored under the key, or Nothing when there is none.

@@ -16,6 +16,16 @@ Namespace Security
         ''' </summary>
         AddChildren = Global.LorroZa.Services.Security.Permissions.Entity.AddChildren
 
+        ''' <summary>
+        ''' The ability to edit an entity's form data.
+        ''' </summary>
+        Update = Global.LorroZa.Services.Security.Permissions.Entity.EditFormData
+
+        ''' <summary>
+        ''' The ability to add files to an entity.
+        ''' </summary>
+        Write = Global.LorroZa.Services.Security.Permissions.Entity.AddFiles
+
     End Enum
 
 End Namespace

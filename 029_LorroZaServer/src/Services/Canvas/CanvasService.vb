@@ -132,8 +132,8 @@ Namespace Services.Canvas
             Else
                 'Update & save values
                 Dim state As CanvasState = New CanvasState(LoadDocument(src.ID), True)
-                ' Compares the stored document with the submitted one, and HasChanged reports the
-                ' result of Save.
+                ' Saves to the user's draft, compared with the draft (or the document where there is
+                ' none yet); HasChanged reports the result of Save.
                 rsp.HasChanged = state.Save(doc)
 
                 'From AddNewMode "ok"
