@@ -52,8 +52,13 @@ CREATE OR REPLACE VIEW sys.objects AS
   UNION ALL
   SELECT p.oid::int, p.proname::sys.citext, CASE WHEN p.prorettype = 'void'::regtype THEN 'P' ELSE 'FN' END
   FROM pg_proc p WHERE p.pronamespace = 'public'::regnamespace;
+-- A name in another schema than dbo (schema.name) is looked up as PostgreSQL names it.
 CREATE OR REPLACE FUNCTION object_id(text) RETURNS int LANGUAGE sql STABLE
-  AS $$ SELECT o.object_id FROM sys.objects o WHERE o.name::text = regexp_replace(lower($1), '^\[?dbo\]?\.|[\[\]]', '', 'g') LIMIT 1 $$;
+  AS $$ SELECT coalesce((SELECT o.object_id FROM sys.objects o WHERE o.name::text = regexp_replace(lower($1), '^\[?dbo\]?\.|[\[\]]', '', 'g') LIMIT 1),
+    to_regclass(regexp_replace(lower($1), '[\[\]]', '', 'g'))::oid::int) $$;
+-- The indexes (and the unique constraints' indexes) of the tables, by table and name.
+CREATE OR REPLACE VIEW sys.indexes AS
+  SELECT i.indrelid::int AS object_id, c.relname::sys.citext AS name FROM pg_index i JOIN pg_class c ON c.oid = i.indexrelid;
 CREATE OR REPLACE VIEW sys.information_schema_tables AS
   SELECT CASE table_schema WHEN 'public' THEN 'dbo' ELSE table_schema END::sys.citext AS table_schema,
          table_name::sys.citext AS table_name, table_type::text AS table_type
@@ -72,3 +77,17 @@ CREATE OR REPLACE VIEW sys.assembly_types AS SELECT NULL::int AS assembly_id, NU
 CREATE OR REPLACE FUNCTION assemblyproperty(text, text) RETURNS text LANGUAGE sql IMMUTABLE AS 'SELECT NULL::text';
 CREATE OR REPLACE VIEW sys.types AS SELECT NULL::text AS name, NULL::boolean AS is_nullable, NULL::smallint AS max_length,
   NULL::boolean AS is_table_type WHERE false;
+
+-- SQL Server lets a column under a view be altered or dropped, PostgreSQL refuses: before that the stand-in drops the
+-- views over the table (TSql.AlterColumn), which the program makes again.
+CREATE OR REPLACE FUNCTION tds_drop_views(tbl text) RETURNS void LANGUAGE plpgsql AS $$
+DECLARE
+  v text;
+BEGIN
+  FOR v IN SELECT DISTINCT format('%I.%I', n.nspname, c.relname) FROM pg_depend d JOIN pg_rewrite r ON r.oid = d.objid
+    JOIN pg_class c ON c.oid = r.ev_class JOIN pg_namespace n ON n.oid = c.relnamespace
+    WHERE d.classid = 'pg_rewrite'::regclass AND d.refobjid = tbl::regclass AND c.oid <> tbl::regclass AND c.relkind = 'v'
+  LOOP
+    EXECUTE 'DROP VIEW IF EXISTS ' || v || ' CASCADE';
+  END LOOP;
+END $$;

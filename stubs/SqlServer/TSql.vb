@@ -82,6 +82,8 @@ Friend Module TSql
                     w.Text = "ILIKE"
                 Case "top"
                     Top(t, i)
+                Case "alter"
+                    AlterColumn(t, i)
                 Case "exec", "execute"
                     Dim p = PrevSig(t, i)
                     If p < 0 OrElse t(p).IsSym(";") Then Exec(t, i)
@@ -357,6 +359,38 @@ Friend Module TSql
             Return
         End If
         t.Insert(StatementEnd(t, last + 1), New Tok(TokKind.Word, " LIMIT " & arg & " "))
+    End Sub
+
+    ''' <summary>
+    ''' ALTER TABLE t ALTER COLUMN c type becomes ALTER COLUMN c TYPE type USING CAST(c AS type). SQL Server lets a column
+    ''' under a view be altered or dropped (the view keeps its old shape until it is made again), PostgreSQL refuses: the
+    ''' views over the table go first (tds_drop_views, Compat.sql).
+    ''' </summary>
+    Private Sub AlterColumn(t As List(Of Tok), i As Integer)
+        Dim n = NextSig(t, i)
+        If n < 0 OrElse Not t(n).Is("table") Then Return
+        Dim j = NextSig(t, n)
+        Dim name = ""
+        While j >= 0 AndAlso (t(j).Kind = TokKind.Ident OrElse t(j).IsSym(".") OrElse (t(j).Kind = TokKind.Word AndAlso Not t(j).Is("alter", "drop", "add")))
+            name &= t(j).Text
+            j = NextSig(t, j)
+        End While
+        If j < 0 OrElse Not t(j).Is("alter", "drop") Then Return
+        Dim c = NextSig(t, j)
+        If c < 0 OrElse Not t(c).Is("column") Then Return
+        t(i).Text = "SELECT tds_drop_views('" & name.Replace("'", "''") & "'); " & t(i).Text
+        If t(j).Is("drop") Then Return
+        Dim col = NextSig(t, c)
+        If col < 0 Then Return
+        Dim e = StatementEnd(t, col)
+        Dim type = t.Skip(col + 1).Take(e - col - 1).Select(Function(x) New Tok(x.Kind, x.Text)).ToList()
+        Dim cast As New List(Of Tok) From {New Tok(TokKind.Space, " "), New Tok(TokKind.Word, "USING"), New Tok(TokKind.Space, " "),
+            New Tok(TokKind.Word, "CAST"), New Tok(TokKind.Sym, "("), New Tok(t(col).Kind, t(col).Text), New Tok(TokKind.Space, " "),
+            New Tok(TokKind.Word, "AS")}
+        cast.AddRange(type)
+        cast.Add(New Tok(TokKind.Sym, ")"))
+        t.InsertRange(e, cast)
+        t.InsertRange(col + 1, {New Tok(TokKind.Space, " "), New Tok(TokKind.Word, "TYPE")})
     End Sub
 
     ''' <summary>EXEC proc @a = x, ... becomes SELECT * FROM proc(a => x, ...); EXEC sp_rename becomes ALTER TABLE.</summary>

@@ -36,22 +36,23 @@ Public Class LicensingTests
 
     <Fact>
     Public Sub AnUnsignedLicenceIsRefusedAndThePlatformStaysUnlicensed()
-        Dim file = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".lic")
+        Dim licFile = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".lic")
         Dim doc = <license>
                       <issued>2026-01-01T00:00:00</issued>
                       <client id="client"/>
                       <instance id="instance"/>
                       <product id=<%= Platform.PRODUCT_ID.ToString() %> name="Platform"/>
                   </license>
-        doc.Save(file)
+        doc.Save(licFile)
 
         Using CurrentUser.AsSystem()
-            Dim status = WaitForTask(New LicenseServiceClient().ApplyLicenses(New ImportRequest With {.FilePath = file}).Data.TaskID)
+            Dim status = WaitForTask(New LicenseServiceClient().ApplyLicenses(New ImportRequest With {.FilePath = licFile}).Data.TaskID)
 
             Assert.True(status.Failed)
             Assert.Contains("The license is not signed.", status.Messages.Select(Function(m) m.Message))
             Assert.Null(ProductRegistry.GetProduct(Platform.PRODUCT_ID).License)
         End Using
+        File.Delete(licFile)
     End Sub
 
     <Fact>

@@ -138,3 +138,39 @@ INSERT INTO [dbo].[Entity_Type] ([CustomID], [Name], [Description], [Icon], [IsB
 SELECT 'sys.file', 'File', 'Files stored in the file repository', 'file', 1, 1, 'system', GETDATE()
 WHERE NOT EXISTS (SELECT 1 FROM [dbo].[Entity_Type] WHERE [CustomID] = 'sys.file')
 GO
+
+-- The kinds of extension column (LorroZa.Core.Extensions.ExtensionColumnType), by the custom IDs that the Manage
+-- screens, the data loader and the configuration import name.
+INSERT INTO [dbo].[Extension_Column_Type] ([CustomID], [Name], [Description], [Icon], [ClassName], [Sequence])
+SELECT v.[CustomID], v.[Name], v.[Description], v.[Icon], 'LorroZa.Core.Extensions.' + v.[ClassName] + ', LorroZaCore', v.[Sequence]
+FROM (VALUES
+	('string', 'Text', 'Text of any length', 'font', 'StringColumn', 1),
+	('int32', 'Integer', 'A whole number (32-bit)', 'hashtag', 'Int32Column', 2),
+	('int64', 'Long Integer', 'A whole number (64-bit)', 'hashtag', 'Int64Column', 3),
+	('decimal', 'Decimal', 'A number with decimal places', 'calculator', 'DecimalColumn', 4),
+	('datetime', 'Date/Time', 'A date and time', 'calendar', 'DateTimeColumn', 5),
+	('boolean', 'Yes/No', 'A check box', 'check-square', 'BooleanColumn', 6),
+	('single', 'Single Selection', 'One item of a selection list', 'list', 'SingleSelectListColumn', 7),
+	('multi', 'Multiple Selection', 'Any items of a selection list', 'list-ul', 'MultiSelectListColumn', 8),
+	('entity', 'Entity', 'A reference to an entity', 'cube', 'EntityColumn', 9),
+	('user', 'User', 'A reference to a user', 'user', 'UserColumn', 10)
+) AS v ([CustomID], [Name], [Description], [Icon], [ClassName], [Sequence])
+WHERE NOT EXISTS (SELECT 1 FROM [dbo].[Extension_Column_Type] AS t WHERE t.[CustomID] = v.[CustomID])
+GO
+
+-- The kinds of explorer forms (LorroZa.Core.Explorer.FormType), by the custom IDs that the code asks for, with the
+-- form class each one builds and the icon a new folder of the kind takes.
+INSERT INTO [dbo].[Form_Type] ([CustomID], [Name], [Description], [Icon], [Sequence], [FormClassName])
+SELECT v.[CustomID], v.[Name], v.[Description], v.[Icon], v.[Sequence], v.[FormClassName]
+FROM (VALUES
+	('tabbed', 'Tabbed', 'Shows the folder''s tabs', 'folder_window.png', 1, 'LorroZa.Core.Explorer.TabbedForm, LorroZaCore'),
+	('canvas', 'Canvas', 'A form designed on a canvas', 'text_rich_colored.png', 2, 'LorroZa.Core.Explorer.CanvasForm, LorroZaCore'),
+	('content.list', 'Content List', 'The entities below the entity', 'folder_cubes.png', 3, 'LorroZa.Core.Explorer.ContentListForm, LorroZaCore'),
+	('list.data', 'List Data', 'The rows of a list extension', 'text_rich_colored.png', 4, 'LorroZa.Core.Explorer.ListDataForm, LorroZaCore'),
+	('file.folder', 'File Folder', 'The files put in the folder', 'folder.png', 5, 'LorroZa.Core.Explorer.FileFolderForm, LorroZaCore'),
+	('file.explorer', 'File Explorer', 'The entity''s files', 'folder_view.png', 6, 'LorroZa.Core.Explorer.FileExplorerForm, LorroZaCore'),
+	('html.template', 'HTML Template', 'A page made from an HTML template resource', 'text_rich_colored.png', 7, 'LorroZa.Core.Explorer.HtmlTemplateForm, LorroZaCore'),
+	('custom', 'Custom', 'A page at a URL', 'symbol_at.png', 8, 'LorroZa.Core.Explorer.CustomForm, LorroZaCore')
+) AS v ([CustomID], [Name], [Description], [Icon], [Sequence], [FormClassName])
+WHERE NOT EXISTS (SELECT 1 FROM [dbo].[Form_Type] t WHERE t.[CustomID] = v.[CustomID])
+GO

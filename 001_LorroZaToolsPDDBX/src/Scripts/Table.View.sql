@@ -1,4 +1,4 @@
--- Views (LorroZa.Core.Queries.View): a query template with its bounds and design (XML); Type a ViewType, SourceID
+-- Views (LorroZa.Core.Queries.View): a query template with its bounds and design (XML); ViewType a ViewType, SourceID
 -- the view that a linked view derives from, OwnerID the user that owns it; entity types name theirs (ViewID).
 CREATE TABLE [dbo].[View] (
 	[ViewID] INT IDENTITY(1,1) NOT NULL PRIMARY KEY,
@@ -6,7 +6,7 @@ CREATE TABLE [dbo].[View] (
 	[Name] NVARCHAR(256) NOT NULL,
 	[Description] NVARCHAR(MAX) NULL,
 	[Category] NVARCHAR(256) NULL,
-	[Type] INT NOT NULL,
+	[ViewType] INT NOT NULL,
 	[TemplateID] INT NOT NULL REFERENCES [dbo].[Query_Template] ([TemplateID]),
 	[OwnerID] INT NULL REFERENCES [dbo].[Identity] ([IdentityID]),
 	[SourceID] INT NULL REFERENCES [dbo].[View] ([ViewID]),

@@ -317,7 +317,7 @@ Namespace Explorer
             Return GetQuery("ExplorerFolder.IsExpressionReferenced").SetGuid("exp", expID).Result(Of Integer) = 1
         End Function
 
-        Public Shared Function Load(id As String) As ExplorerFolder
+        Public Overloads Shared Function Load(id As String) As ExplorerFolder
             ' The expected form is "entityType:customID", e.g. "3:Leads", with spaces trimmed
             ' around each part. Any string without exactly one colon returns Nothing, so a custom
             ' ID containing a colon cannot be loaded this way.
@@ -328,7 +328,7 @@ Namespace Explorer
             Return Load(entTypeID, folderCID)
         End Function
 
-        Public Shared Function Load(entTypeID As String, folderCID As String) As ExplorerFolder
+        Public Overloads Shared Function Load(entTypeID As String, folderCID As String) As ExplorerFolder
             Return GetQuery("ExplorerFolder.Load").SetString("ent", entTypeID).SetString("cid", folderCID).Result(Of ExplorerFolder)
         End Function
 

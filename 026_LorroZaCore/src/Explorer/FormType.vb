@@ -188,7 +188,7 @@ Public Class FormType : Inherits PersistableBase(Of FormType, Integer)
     ''' <param name="customId">The identifier of the Form Type to load.</param>
     ''' <returns>The Form Type that matches the identifier specified; otherwise,
     ''' Nothing.</returns>
-    Public Shared Function Load(customId As String) As FormType
+    Public Overloads Shared Function Load(customId As String) As FormType
         Return CustomX.Load(Of FormType)(customId)
     End Function
 

@@ -250,7 +250,7 @@ Public MustInherit Class ExtensionColumn
         Return GetQuery("ExtensionColumn.Exists").SetAnsiString("ext", extID).SetAnsiString("col", colID).Exists()
     End Function
 
-    Public Shared Function Load(ByVal id As String) As ExtensionColumn
+    Public Overloads Shared Function Load(ByVal id As String) As ExtensionColumn
         Dim parts = id.Split(":"c)
         If (parts.Length <> 2) Then Return Nothing
         Dim extID = parts(0).Trim()
@@ -258,7 +258,7 @@ Public MustInherit Class ExtensionColumn
         Return Load(extID, colID)
     End Function
 
-    Public Shared Function Load(ByVal extID As String, ByVal colID As String) As ExtensionColumn
+    Public Overloads Shared Function Load(ByVal extID As String, ByVal colID As String) As ExtensionColumn
         Return GetQuery("ExtensionColumn.Load").SetAnsiString("ext", extID).SetAnsiString("col", colID).Result(Of ExtensionColumn)()
     End Function
 

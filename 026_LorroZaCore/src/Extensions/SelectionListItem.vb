@@ -76,9 +76,18 @@ Namespace Extensions
         ''' <summary>
         ''' Joins the item to the list, taking the list's next bit index.
         ''' </summary>
-        Friend Overridable Sub SetParent(list As SelectionList)
+        Protected Friend Overridable Sub SetParent(list As SelectionList)
             Me.SelectionList = list
             Me.Index = list.GetNextIndex()
+        End Sub
+
+        ''' <summary>
+        ''' The item leaves its list first (the list's Delete comes back here), so the others keep their
+        ''' places.
+        ''' </summary>
+        Public Overrides Sub Delete()
+            If Me.SelectionList IsNot Nothing AndAlso Me.SelectionList.Items.Delete(Me) Then Return
+            MyBase.Delete()
         End Sub
 
         ''' <summary>
