@@ -14,7 +14,10 @@ dotnet build LorroZa.sln
 mkdir -p /tmp/lorroza/files /tmp/lorroza/work
 
 stubs/SqlServer/db.sh start
-trap 'stubs/SqlServer/db.sh stop' EXIT
+# The licence server stand-in (refuses everything) on the licensing settings' ServerURL (PDDBX's Data.sql).
+mono stubs/LicenseServer/bin/Debug/net48/LicenseServer.exe http://127.0.0.1:8090/site/plugins/elixir/v1 &
+licence=$!
+trap 'kill $licence 2>/dev/null; stubs/SqlServer/db.sh stop' EXIT
 
 # PDDBX installs VELDEMEX when it is missing or empty, else upgrades it (the objects added since are installed).
 # The tool loads its mapping assemblies from the current directory: it runs in its own folder.

@@ -149,9 +149,11 @@ Public Class EntityType
     Next
     If Me.CreateCanvas IsNot Nothing Then
       Me.CreateCanvas.Destroy()
+      Me.CreateCanvas = Nothing
     End If
     If Me.PropertiesCanvas IsNot Nothing Then
       Me.PropertiesCanvas.Destroy()
+      Me.PropertiesCanvas = Nothing
     End If
   End Sub
 

@@ -2,7 +2,7 @@
 ' had. It answers every request (inquire, issue, confirm, statistics, and the links the user follows) with 403 Forbidden:
 ' it issues no licence and takes no key, so the program runs unlicensed.
 ' Usage: mono LicenseServer.exe [URL], URL being the licensing settings' ServerURL (PDDBX's Data.sql seeds
-' http://127.0.0.1/site/plugins/elixir/v1); it listens on that URL's host and port.
+' http://127.0.0.1:8090/site/plugins/elixir/v1); it listens on that URL's host and port.
 Imports System.Net
 Imports System.Text
 Imports System.Threading
@@ -38,7 +38,7 @@ Public NotInheritable Class LicenseServer
     End Sub
 
     Public Shared Sub Main(args As String())
-        Dim url As String = If(args.Length > 0, args(0), "http://127.0.0.1/site/plugins/elixir/v1")
+        Dim url As String = If(args.Length > 0, args(0), "http://127.0.0.1:8090/site/plugins/elixir/v1")
         Using New LicenseServer(url)
             Console.WriteLine("Licence server stand-in refusing every request on {0}", url)
             Thread.Sleep(Timeout.Infinite)

@@ -6,6 +6,9 @@ Imports Sydatra.Core.Security
 Imports Sydatra.Data
 Imports Sydatra.Server.Services.Tasks
 Imports Sydatra.Services.Tasks
+Imports LorroZa.Core
+Imports LorroZa.Core.Explorer
+Imports LorroZa.Core.Settings
 Imports LorroZa.Core.Tags
 Imports LorroZa.Core.Variables
 Imports LorroZa.Server.Configuration
@@ -14,39 +17,54 @@ Imports LorroZa.Services.Variables
 ''' <summary>
 ''' The configuration's export and import (006) on a database of their own, installed through the install tool's
 ''' DBX on the SQL Server stand-in (stubs/SqlServer/db.sh start): the package written by ExportTask from the
-''' database's export functions, read back by ImportTask's handlers.
+''' database's export functions, read back by ImportTask's handlers into the database installed anew.
 ''' </summary>
 Public Class ConfigurationTests
 
     Private Const DbName As String = "LorroZaConfigurationTests"
+    Private Shared ReadOnly Port As String = If(Environment.GetEnvironmentVariable("SQLSERVER_PORT"), "1433")
     Private Shared ReadOnly Lock As New Object
     Private Shared Installed As Boolean
 
     Public Sub New()
         SyncLock Lock
             If Installed Then Return
-            Dim port = If(Environment.GetEnvironmentVariable("SQLSERVER_PORT"), "1433")
-            Dim connection = String.Format("Data Source=127.0.0.1,{0};Initial Catalog={{0}};User ID=sa;Password=sa;Encrypt=False", port)
-            SqlConnection.ClearAllPools()
-            Using cn As New SqlConnection(String.Format(connection, "master"))
-                cn.Open()
-                Dim exists As New SqlCommand("SELECT COUNT(*) FROM sys.databases WHERE [name] = @name", cn)
-                exists.Parameters.AddWithValue("@name", DbName)
-                If CInt(exists.ExecuteScalar()) > 0 Then Call New SqlCommand("DROP DATABASE [" & DbName & "]", cn).ExecuteNonQuery()
-            End Using
-            Dim tool = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "LorroZaToolsPDDBX.exe")
-            Dim start As New ProcessStartInfo("mono", String.Format("""{0}"" /install /q /sv:127.0.0.1,{1} /un:sa /pw:sa /db:{2}", tool, port, DbName)) With {
-                .UseShellExecute = False, .RedirectStandardOutput = True}
-            start.EnvironmentVariables("MONO_IOMAP") = "all"
-            Using p = Process.Start(start)
-                Dim output = p.StandardOutput.ReadToEnd()
-                p.WaitForExit()
-                If p.ExitCode <> 0 Then Throw New InvalidOperationException("The install failed: " & output)
-            End Using
+            Install()
             AssemblyLoader.Init(AppDomain.CurrentDomain.BaseDirectory)
-            SessionManager.InitFactory(String.Format(connection, DbName))
+            SessionManager.InitFactory(ConnectionString(DbName))
             Installed = True
         End SyncLock
+    End Sub
+
+    Private Shared Function ConnectionString(db As String) As String
+        Return String.Format("Data Source=127.0.0.1,{0};Initial Catalog={1};User ID=sa;Password=sa;Encrypt=False", Port, db)
+    End Function
+
+    ''' <summary>Installs the database anew, as the README's start installs it.</summary>
+    Private Shared Sub Install()
+        SqlConnection.ClearAllPools()
+        Using cn As New SqlConnection(ConnectionString("master"))
+            cn.Open()
+            Dim exists As New SqlCommand("SELECT COUNT(*) FROM sys.databases WHERE [name] = @name", cn)
+            exists.Parameters.AddWithValue("@name", DbName)
+            If CInt(exists.ExecuteScalar()) > 0 Then Call New SqlCommand("DROP DATABASE [" & DbName & "]", cn).ExecuteNonQuery()
+        End Using
+        Dim tool = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "LorroZaToolsPDDBX.exe")
+        Dim start As New ProcessStartInfo("mono", String.Format("""{0}"" /install /q /sv:127.0.0.1,{1} /un:sa /pw:sa /db:{2}", tool, Port, DbName)) With {
+            .UseShellExecute = False, .RedirectStandardOutput = True}
+        start.EnvironmentVariables("MONO_IOMAP") = "all"
+        Using p = Process.Start(start)
+            Dim output = p.StandardOutput.ReadToEnd()
+            p.WaitForExit()
+            If p.ExitCode <> 0 Then Throw New InvalidOperationException("The install failed: " & output)
+        End Using
+    End Sub
+
+    ''' <summary>The keys of the installed database, as the server's start loads them.</summary>
+    Private Shared Sub LoadKeys()
+        Using New DataSession
+            SystemSetting.Init()
+        End Using
     End Sub
 
     Private Shared Function Finish(task As TaskDTO) As (Failed As Boolean, Messages As String(), Path As String)
@@ -63,26 +81,30 @@ Public Class ConfigurationTests
     End Function
 
     <Fact>
-    Public Sub ATagAndAVariableExportedAreImportedBackIntoTheClearedDatabase()
+    Public Sub ATagAVariableAndAnEntityTypeWithItsFolderAndFormComeBackIntoANewDatabase()
         Using CurrentUser.AsUser("admin")
+            LoadKeys()
             Using New DataSession
-                CurrentSession.CreateSQLQuery("DELETE FROM [dbo].[Tag]").ExecuteUpdate()
                 Call New Tag("urgent", "Needs an answer today").Persist()
                 Call New SystemVariable("region", VariableType.String, "EU") With {.Description = "Sales region"}.Persist()
+                Dim contracts As New ExplorerFolder("Contracts", Nothing) With {.Form = TabbedForm.Create()}
+                EntityType.Create("test.customer", "customer", "Customer").RootFolder.Children.Add(contracts)
             End Using
             Dim file = Export()
 
-            Using New DataSession
-                CurrentSession.CreateSQLQuery("DELETE FROM [dbo].[Tag]").ExecuteUpdate()
-                CurrentSession.CreateSQLQuery("DELETE FROM [dbo].[System_Variable]").ExecuteUpdate()
-            End Using
+            Install()
+            LoadKeys()
             Dim result = Finish(ImportTask.Run(file))
+            IO.File.Delete(file)
             Assert.False(result.Failed, String.Join(vbLf, result.Messages))
 
             Using New DataSession
                 Assert.Equal("Needs an answer today", Tag.Load("urgent").Description)
                 Dim variable = SystemVariable.Load("region")
                 Assert.Equal(("EU", VariableType.String, "Sales region"), (variable.Value, variable.Type, variable.Description))
+                Dim type = Sydatra.Data.Entities.ElementWithCustomId(Of EntityType, Integer).Load("test.customer")
+                Dim folder = type.RootFolder.Children.Single()
+                Assert.Equal(("Contracts", "TabbedForm"), (folder.Name, folder.Form.FormClass))
             End Using
         End Using
     End Sub
@@ -93,7 +115,9 @@ Public Class ConfigurationTests
             Using New DataSession
                 If Tag.Load("pending") Is Nothing Then Call New Tag("pending").Persist()
             End Using
-            Dim result = Finish(ImportTask.Run(Export()))
+            Dim file = Export()
+            Dim result = Finish(ImportTask.Run(file))
+            IO.File.Delete(file)
 
             Assert.True(result.Failed)
             Assert.Contains("Found Tags.", result.Messages)

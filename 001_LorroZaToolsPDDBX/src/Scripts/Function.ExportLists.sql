@@ -1,6 +1,6 @@
--- The configuration export (ExportTask of 006) of report templates (content as base64) and of the processes of the
--- exported entity types, as ReportHandler and ProcessHandler read them back, and of the areas whose tables the
--- install does not hold yet (extensions, selection lists, search groups), which export nothing.
+-- The configuration export (ExportTask of 006) of report templates (content as base64), the processes of the
+-- exported entity types, selection lists, extensions with their columns (a reference column's view as its bounds and
+-- design) and search groups, as their import handlers read them back; NULL when the area holds nothing.
 CREATE FUNCTION [dbo].[ExportReports]() RETURNS text LANGUAGE sql STABLE AS $$
 	SELECT xmlelement(name reports, xmlagg(
 		xmlelement(name report, xmlattributes(r.reportid AS id, r.isenabled AS enabled, r.isthemed AS themed,
@@ -10,11 +10,39 @@ CREATE FUNCTION [dbo].[ExportReports]() RETURNS text LANGUAGE sql STABLE AS $$
 	FROM report_template r LEFT JOIN blob b ON b.blobid = r.blobid HAVING count(*) > 0
 $$
 GO
-CREATE FUNCTION [dbo].[ExportExtensions]() RETURNS text LANGUAGE sql STABLE AS $$ SELECT NULL::text $$
+CREATE FUNCTION [dbo].[ExportSelectionLists]() RETURNS text LANGUAGE sql STABLE AS $$
+	SELECT xmlelement(name "selectionLists", xmlagg(
+		xmlelement(name list, xmlattributes(l.listid AS id, l.datatype AS type, l.datascale AS scale, l.customid AS cid),
+			xmlforest(l.name AS name, l.description AS "desc"),
+			(SELECT xmlagg(xmlelement(name item, xmlattributes(i.listitemid AS id, i.value AS value, i.icon AS icon,
+					i.isdisabled AS disabled, i.customid AS cid), xmlforest(i.name AS name)) ORDER BY i.sequence, i.listitemid)
+			 FROM selection_list_item i WHERE i.listid = l.listid)) ORDER BY l.listid))::text
+	FROM selection_list l HAVING count(*) > 0
+$$
 GO
-CREATE FUNCTION [dbo].[ExportSelectionLists]() RETURNS text LANGUAGE sql STABLE AS $$ SELECT NULL::text $$
+CREATE FUNCTION [dbo].[ExportExtensions]() RETURNS text LANGUAGE sql STABLE AS $$
+	SELECT xmlelement(name extensions, xmlagg(
+		xmlelement(name ext, xmlattributes(x.extensionid AS id, x.tablename AS dbn, x.islist AS list, x.customid AS cid),
+			xmlforest(x.name AS name, x.description AS "desc"),
+			(SELECT xmlagg(xmlelement(name col, xmlattributes(c.columnid AS id, t.customid AS type, c.columnname AS dbn,
+					c.isreadonly AS readonly, c.icon AS icon, c.label AS label, c.minconstraint AS min, c.maxconstraint AS max,
+					c.format AS format, c.datascale AS scale, c.listid AS list, c.customid AS cid, c.isunique AS "unique"),
+				xmlforest(c.name AS name, c.description AS "desc", c.tooltip AS tip,
+					exportunicode(v.bounds) AS bounds, exportunicode(v.design) AS design)) ORDER BY c.columnindex, c.columnid)
+			 FROM extension_column c JOIN extension_column_type t ON t.columntypeid = c.columntypeid
+			 LEFT JOIN "view" v ON v.viewid = c.viewid
+			 WHERE c.extensionid = x.extensionid)) ORDER BY x.extensionid))::text
+	FROM extension x HAVING count(*) > 0
+$$
 GO
-CREATE FUNCTION [dbo].[ExportSearchGroups]() RETURNS text LANGUAGE sql STABLE AS $$ SELECT NULL::text $$
+CREATE FUNCTION [dbo].[ExportSearchGroups]() RETURNS text LANGUAGE sql STABLE AS $$
+	SELECT xmlelement(name search, xmlagg(
+		xmlelement(name "group", xmlattributes(g.doctypeid AS dt, g.enttypeid AS et), xmlforest(g.name AS name),
+			(SELECT xmlagg(xmlelement(name item, xmlattributes(i.columnid AS col)) ORDER BY i.columnid)
+			 FROM search_group_item i WHERE i.groupid = g.groupid)) ORDER BY g.name))::text
+	FROM search_group g LEFT JOIN entity_type t ON t.entitytypeid = g.enttypeid
+	WHERE g.enttypeid IS NULL OR NOT t.isbuiltin HAVING count(*) > 0
+$$
 GO
 CREATE FUNCTION [dbo].[ExportProcesses]() RETURNS text LANGUAGE sql STABLE AS $$
 	SELECT xmlelement(name processes, xmlagg(

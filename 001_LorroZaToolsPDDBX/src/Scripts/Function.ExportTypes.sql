@@ -1,11 +1,20 @@
 -- The configuration export (ExportTask of 006) of the entity types that are not built in (the list, then each type
 -- with its links, canvases, view and explorer folders) and of the document types, as EntityTypeHandler and
 -- DocumentTypeHandler read them back. Links go only to exported types, as the import resolves them among those.
+-- A folder's form goes with its type, list extension, default document type, template path, canvas and view; the
+-- settings kept in its extended properties are not exported.
 CREATE FUNCTION [dbo].[ExportFolders](parent INT) RETURNS xml LANGUAGE plpgsql STABLE AS $$
 BEGIN
 	RETURN (SELECT xmlagg(xmlelement(name folder, xmlattributes(f.folderid AS id, f.customid AS cid, f.icon AS icon,
 			f.isactive AS active, f.ishidden AS hidden, f.istab AS tab, x.name AS nex),
-			xmlforest(f.name AS name, f.description AS "desc"), exportfolders(f.folderid)) ORDER BY f.sequence, f.folderid)
+			xmlforest(f.name AS name, f.description AS "desc"),
+			(SELECT xmlelement(name form, xmlattributes(t.customid AS type, m.extensionid AS ext, m.doctypeid AS doc),
+				xmlforest(getresourcepath(m.resourceid, '/') AS path, exportunicode(d.content) AS doc,
+					exportunicode(v.bounds) AS bounds, exportunicode(v.design) AS design))
+			 FROM form m JOIN form_type t ON t.formtypeid = m.formtypeid
+			 LEFT JOIN canvas_document d ON d.documentid = m.documentid LEFT JOIN "view" v ON v.viewid = m.viewid
+			 WHERE m.formid = f.formid),
+			exportfolders(f.folderid)) ORDER BY f.sequence, f.folderid)
 		FROM explorer_folder f LEFT JOIN named_expression x ON x.expressionid = f.expressionid
 		WHERE f.parentid = parent);
 END

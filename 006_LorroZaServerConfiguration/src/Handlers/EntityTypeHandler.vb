@@ -42,7 +42,7 @@ Namespace Handlers
             entType.Links.Add(Task.LoadEntityType(Integer.Parse(link.@type)))
           Next
         End Using
-        ImportFolders(Task.LoadExplorerFolder(Integer.Parse(e.@folder)).Id, e)
+        ImportFolders(Task.ResolveID(Of ExplorerFolder)(Integer.Parse(e.@folder)), e)
       Next
     End Sub
 
@@ -61,8 +61,8 @@ Namespace Handlers
           UpdateCanvas(entType.CreateCanvas, e.<createDoc>)
           UpdateCanvas(entType.PropertiesCanvas, e.<propsDoc>)
           If e.<view>.Any() Then UpdateView(entType.View, e.<view>.First())
+          UpdateFolders(e)
         End Using
-        UpdateFolders(e)
       Next
     End Sub
 

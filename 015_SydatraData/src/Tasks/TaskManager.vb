@@ -123,9 +123,9 @@ Namespace Global.Sydatra.Core.Internals
             TimerCallbackContext.StartTimer(task, state, dueTime, period)
         End Sub
 
-        Public Shared Sub StartTimer(task As TimerCallback, state As Object, dueTime As TimeSpan, period As TimeSpan)
-            TimerCallbackContext.StartTimer(task, state, dueTime, period)
-        End Sub
+        Public Shared Function StartTimer(task As TimerCallback, state As Object, dueTime As TimeSpan, period As TimeSpan) As Sydatra.Core.Tasks.ITimerCallbackContext
+            Return TimerCallbackContext.StartTimer(task, state, dueTime, period)
+        End Function
 
         ''' <summary>
         ''' The timer is one-shot and is re-armed after each run. Runs never overlap, and the period
@@ -133,7 +133,7 @@ Namespace Global.Sydatra.Core.Internals
         ''' </summary>
         Private NotInheritable Class TimerCallbackContext
             Inherits ContextBase
-            Implements IDisposable
+            Implements IDisposable, Sydatra.Core.Tasks.ITimerCallbackContext
 
             Private ReadOnly Task As TimerCallback
 
@@ -141,7 +141,7 @@ Namespace Global.Sydatra.Core.Internals
 
             Private Timer As Timer
 
-            Private ReadOnly Period As TimeSpan
+            Private Period As TimeSpan
 
             Private ReadOnly Lock As New Object
 
@@ -183,18 +183,29 @@ Namespace Global.Sydatra.Core.Internals
                 End SyncLock
             End Sub
 
+            ''' <summary>
+            ''' Sets the period that the timer is re-armed with after each run, and the next run one
+            ''' period from now.
+            ''' </summary>
+            Private Sub Change(period As TimeSpan) Implements Sydatra.Core.Tasks.ITimerCallbackContext.Change
+                SyncLock Lock
+                    Me.Period = period
+                    Me.Timer?.Change(period, Timeout.InfiniteTimeSpan)
+                End SyncLock
+            End Sub
+
             Private Sub DisposeHandler(sender As Object, args As EventArgs)
                 Dispose()
             End Sub
 
-            Friend Shared Function StartTimer(task As TimerCallback, state As Object, dueTime As TimeSpan, period As TimeSpan) As Timer
+            Friend Shared Function StartTimer(task As TimerCallback, state As Object, dueTime As TimeSpan, period As TimeSpan) As TimerCallbackContext
                 Dim context As New TimerCallbackContext(task, state, period)
                 ' The period is infinite here. Repetition comes only from the Change call after
                 ' each run.
                 context.Timer = New Timer(AddressOf context.RunTask, context, dueTime, Timeout.InfiniteTimeSpan)
                 ' Disposes the timer if the AppDomain unloads while it is still scheduled.
                 AddHandler AppDomain.CurrentDomain.DomainUnload, AddressOf context.DisposeHandler
-                Return context.Timer
+                Return context
             End Function
 
         End Class
