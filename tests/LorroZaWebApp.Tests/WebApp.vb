@@ -5,7 +5,7 @@ Imports System.Net.Sockets
 ''' <summary>
 ''' The web application as the README's start runs it: its database installed with PDDBX (here LorroZaWebAppTests
 ''' on the SQL Server stand-in, stubs/SqlServer/db.sh start), then 013_LorroZa/src served by the web host on a free
-''' port of 127.0.0.1. The site is copied so that its Web.config names this database. Stopped when the tests end.
+''' port of 127.0.0.1. The site is copied so that its Web.config names this database and server. Stopped when the tests end.
 ''' </summary>
 Public NotInheritable Class WebApp
     Implements IDisposable
@@ -34,7 +34,7 @@ Public NotInheritable Class WebApp
         If Directory.Exists(Site) Then Directory.Delete(Site, True)
         Run(Root, "cp", "-r 013_LorroZa/src " & Site)
         Dim config = Path.Combine(Site, "Web.config")
-        File.WriteAllText(config, File.ReadAllText(config).Replace("Initial Catalog=VELDEMEX", "Initial Catalog=" & DbName))
+        File.WriteAllText(config, File.ReadAllText(config).Replace("Data Source=127.0.0.1,1433;Initial Catalog=VELDEMEX", "Data Source=" & server & ";Initial Catalog=" & DbName))
 
         Dim listener As New TcpListener(IPAddress.Loopback, 0)
         listener.Start()
