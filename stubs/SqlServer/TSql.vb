@@ -433,7 +433,7 @@ Friend Module TSql
                                         Dim toks = a.Where(Function(x) Not x.Is("output", "out")).ToList()
                                         Dim s = String.Concat(toks.Select(Function(x) x.Text)).Trim()
                                         Dim m = Text.RegularExpressions.Regex.Match(s, "^@(\w+)\s*=\s*(.*)$", Text.RegularExpressions.RegexOptions.Singleline)
-                                        Return If(m.Success, m.Groups(1).Value.ToLowerInvariant() & " => " & m.Groups(2).Value, s)
+                                        Return If(m.Success, """" & m.Groups(1).Value.ToLowerInvariant() & """ => " & m.Groups(2).Value, s)
                                     End Function)
             sql = "SELECT * FROM " & name & "(" & String.Join(", ", parts) & ")"
         End If

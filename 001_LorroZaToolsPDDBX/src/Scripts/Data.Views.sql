@@ -45,7 +45,8 @@ FROM (VALUES
 	('file', 'Files', 'File.xml', 1, 35, 1),
 	('ListData', 'List Data', 'ListData.xml', 0, 36, 0),
 	('EventHistory', 'Event History', 'EventHistory.xml', 0, 37, 0),
-	('Favorites', 'Favorites', 'Favorites.xml', 0, 38, 0)
+	('Favorites', 'Favorites', 'Favorites.xml', 0, 38, 0),
+	('RuleScriptHistory', 'Rule Script History', 'RuleScriptHistory.xml', 0, 39, 0)
 ) AS v ([CustomID], [Name], [FileName], [IsCreatable], [Sequence], [IsFileBased])
 WHERE NOT EXISTS (SELECT 1 FROM [dbo].[Query_Template] t WHERE t.[CustomID] = v.[CustomID])
 GO
@@ -109,6 +110,8 @@ FROM (VALUES
 		'<ViewDesign xmlns="http://schemas.datacontract.org/2004/07/LorroZa.Core.Queries"><ColumnFilters><Items /></ColumnFilters><Columns><Items><Column><Id>ObjectName</Id></Column><Column><Id>d0_general_TypeName</Id></Column><Column><Id>d0_general_ChangedBy</Id></Column><Column><Id>d0_general_ChangedDate</Id></Column></Items><WordWrap>false</WordWrap></Columns><Condition><Conditions><Items /></Conditions><Filters><Items /></Filters><IsEnabled>false</IsEnabled><Operator>AND</Operator></Condition><OrderBy><Items /></OrderBy></ViewDesign>'),
 	('Resources', 'Resources', 'Resources',
 		'<ViewDesign xmlns="http://schemas.datacontract.org/2004/07/LorroZa.Core.Queries"><ColumnFilters><Items /></ColumnFilters><Columns><Items><Column><Id>ObjectName</Id></Column><Column><Id>Description</Id></Column><Column><Id>FileType</Id></Column><Column><Id>ChangedDate</Id></Column></Items><WordWrap>false</WordWrap></Columns><Condition><Conditions><Items /></Conditions><Filters><Items /></Filters><IsEnabled>false</IsEnabled><Operator>AND</Operator></Condition><OrderBy><Items /></OrderBy></ViewDesign>'),
+	('RuleScriptHistory', 'Rule Script History', 'RuleScriptHistory',
+		'<ViewDesign xmlns="http://schemas.datacontract.org/2004/07/LorroZa.Core.Queries"><ColumnFilters><Items /></ColumnFilters><Columns><Items><Column><Id>ObjectName</Id></Column><Column><Id>AuditEvent</Id></Column><Column><Id>AuditDate</Id></Column><Column><Id>UserName</Id></Column></Items><WordWrap>false</WordWrap></Columns><Condition><Conditions><Items /></Conditions><Filters><Items /></Filters><IsEnabled>false</IsEnabled><Operator>AND</Operator></Condition><OrderBy><Items /></OrderBy></ViewDesign>'),
 	('RuleScriptTagSelection', 'Rule Script Tag Selection', 'RuleScriptTags',
 		'<ViewDesign xmlns="http://schemas.datacontract.org/2004/07/LorroZa.Core.Queries"><ColumnFilters><Items /></ColumnFilters><Columns><Items><Column><Id>ObjectName</Id></Column><Column><Id>Description</Id></Column></Items><WordWrap>false</WordWrap></Columns><Condition><Conditions><Items /></Conditions><Filters><Items /></Filters><IsEnabled>false</IsEnabled><Operator>AND</Operator></Condition><OrderBy><Items /></OrderBy></ViewDesign>'),
 	('RuleScriptTags', 'Rule Script Tags', 'RuleScriptTags',

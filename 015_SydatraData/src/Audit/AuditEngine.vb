@@ -39,8 +39,8 @@ Namespace Audit
         Public Const AUDIT_EVENT As String = "[AuditEvent]"
 
         ''' <summary>
-        ''' These are used as Auditable names on AuditInfoBase. AddParameter prefixes "@" to them
-        ''' exactly as written, brackets included.
+        ''' These are used as Auditable names on AuditInfoBase. AddParameter drops the brackets and
+        ''' prefixes "@", so the procedures take @RowCreatedBy and so on.
         ''' </summary>
         Public Const CREATED_BY As String = "[RowCreatedBy]"
         Public Const CREATED_DATE As String = "[RowCreatedDate]"
@@ -287,7 +287,7 @@ Namespace Audit
         ''' <param name="paramName">Name of the parameter.</param>
         ''' <param name="paramValue">The parameter value.</param>
         Private Shared Sub AddParameter( cmd As IDbCommand, paramName As String, paramValue As Object )
-            cmd.Parameters.Add( New SqlParameter( "@" & paramName, paramValue ) )
+            cmd.Parameters.Add( New SqlParameter( "@" & paramName.Trim( "["c, "]"c ), paramValue ) )
         End Sub
 
         ''' <summary>
