@@ -309,9 +309,9 @@ Namespace Services.Processes
             End If
 
             Dim destination As ProcessKey = LoadProcessKey(req.TargetID)
-            ' A non-inside drop makes the key a sibling of the target. True places it before the
-            ' target; any other drop type places it after.
-            source.MoveTo(destination, req.DropType = DropType.Before)
+            ' A non-inside drop makes the key a sibling of the target: a Before drop places it before
+            ' the target, any other drop type after (MoveTo's True means after).
+            source.MoveTo(destination, req.DropType <> DropType.Before)
 
         End Sub
 
@@ -327,7 +327,7 @@ Namespace Services.Processes
             End If
 
             Dim destination2 As ProcessStage = LoadProcessStage(req.TargetID)
-            source.MoveTo(destination2, req.DropType = DropType.Before)
+            source.MoveTo(destination2, req.DropType <> DropType.Before)
 
         End Sub
 
@@ -343,7 +343,7 @@ Namespace Services.Processes
             End If
 
             Dim destination2 As ProcessDecision = LoadProcessDecision(req.TargetID)
-            source.MoveTo(destination2, req.DropType = DropType.Before)
+            source.MoveTo(destination2, req.DropType <> DropType.Before)
 
         End Sub
 
