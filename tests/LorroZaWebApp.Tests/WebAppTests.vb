@@ -51,6 +51,17 @@ Public Class WebAppTests
     End Sub
 
     ''' <summary>
+    ''' A posted arbiter names only its own type: the engine finds the feature set that a part's registrar
+    ''' registered for the target it loads, and builds that set's editors.
+    ''' </summary>
+    <Fact>
+    Public Sub TargetEditorBuildsTheRegisteredFeatureSet()
+        Dim edit = App.Request("/Hub/Target/Edit", "arbiter.Type=LorroZa.Web.Manage.Modules.Security.GroupArbiter", SignIn())
+        Assert.Equal(HttpStatusCode.OK, edit.StatusCode)
+        Assert.Contains("""Editors"":{""general"":[", edit.Body)
+    End Sub
+
+    ''' <summary>
     ''' The hub's pages stay behind the licence check: with no licence the check answers.
     ''' </summary>
     <Fact>

@@ -53,13 +53,13 @@ Public Class TileTests
     <Fact>
     Public Sub QueuedMessagesRaiseTheNoticeAndAnEmptyQueueNone()
         FakeMailService.Count = 0
-        Dim tile As New MailQueueTile
+        Dim tile As New MailTile
         tile.UpdateState()
-        Assert.False(tile.Attributes.ContainsKey("notify"))
+        Assert.Empty(tile.Notifications)
 
         FakeMailService.Count = 3
         tile.UpdateState()
-        Assert.Equal("There are messages in the mail queue which failed delivery.", tile.Attributes("notify"))
+        Assert.Equal({"There are messages in the mail queue which failed delivery."}, tile.Notifications)
     End Sub
 
 End Class

@@ -16,22 +16,20 @@ Public Class FeatureSetEngine
     ''' </summary>
     Public Shared Function Process(context As TargetContext, action As FeatureSetEngineAction, validate As Boolean) As TargetContext
         If context Is Nothing OrElse context.Arbiter Is Nothing Then Return context
-        Dim definition = Configuration.Current.GetFeatureSet(context.Arbiter.GetTargetType)
+        context.Arbiter.Load()
+        context.Arbiter.Loaded()
+        ' Arbiters that name no resolvable TargetType (the generic ones, those naming a short name) are
+        ' known by the type of the target they load.
+        Dim definition = Configuration.Current.GetFeatureSet(If(context.Arbiter.GetTargetType, context.Arbiter.Target?.GetType))
         Dim modules As New List(Of IFeatureSetModule) From {New ValidateFeaturesModule, New FeatureModifierValidation}
         If definition IsNot Nothing Then modules.AddRange(definition.Modules)
 
         Select Case action
             Case FeatureSetEngineAction.Load
-                context.Arbiter.Load()
-                context.Arbiter.Loaded()
                 Run(New Engine.EngineRun(context, definition, modules, action, FeatureSetEngineAction.Load, validate))
             Case FeatureSetEngineAction.Save, FeatureSetEngineAction.Commit
-                context.Arbiter.Load()
-                context.Arbiter.Loaded()
                 Run(New Engine.EngineRun(context, definition, modules, action, FeatureSetEngineAction.Save, validate))
             Case FeatureSetEngineAction.Refresh
-                context.Arbiter.Load()
-                context.Arbiter.Loaded()
                 Dim saveRun As New Engine.EngineRun(context, definition, modules, action, FeatureSetEngineAction.Save, validate)
                 EngineSave(saveRun, False)
                 saveRun.Args.SwitchContext()
