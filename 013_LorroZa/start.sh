@@ -17,7 +17,11 @@ stubs/SqlServer/db.sh start
 # The licence server stand-in (refuses everything) on the licensing settings' ServerURL (PDDBX's Data.sql).
 mono stubs/LicenseServer/bin/Debug/net48/LicenseServer.exe http://127.0.0.1:8090/site/plugins/elixir/v1 &
 licence=$!
-trap 'kill $licence 2>/dev/null; stubs/SqlServer/db.sh stop' EXIT
+# The SMTP server that the mail server setting names (PDDBX's Data.sql): Debian's python3-aiosmtpd on
+# 127.0.0.1:2525, each message kept as a file in the Maildir /tmp/lorroza/mail (new/).
+/usr/bin/python3 -m aiosmtpd -n -l 127.0.0.1:2525 -c aiosmtpd.handlers.Mailbox /tmp/lorroza/mail &
+smtp=$!
+trap 'kill $licence $smtp 2>/dev/null; stubs/SqlServer/db.sh stop' EXIT
 
 # PDDBX installs VELDEMEX when it is missing or empty, else upgrades it (the objects added since are installed).
 # The tool loads its mapping assemblies from the current directory: it runs in its own folder.

@@ -9,6 +9,7 @@ Imports LorroZa.Services.Canvas
 Imports LorroZa.Web.UI.Canvas
 Imports LorroZa.Web.UI.Canvas.Design
 Imports LorroZa.Web.Manage.Modules
+Namespace Canvas
 Public Class CanvasController
 	Inherits ManageAreaController
 #Region "Fields"
@@ -96,3 +97,4 @@ Public Class CanvasController
 	End Function
 #End Region
 End Class
+End Namespace

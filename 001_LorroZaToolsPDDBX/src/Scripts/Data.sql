@@ -3,8 +3,10 @@
 
 -- System settings. DataType: 0 internal, 1 string, 2 integer, 3 boolean, 4 markup (stored base64), 5 object (XML).
 -- The two unnamed settings hold the keys that Crypto.Init makes on the server's first start; database.version is set
--- by PDDBX when the install or upgrade is done.
--- The licence and statistics servers are this machine's (their stand-in refuses); the work directory and the file
+-- by PDDBX when the install or upgrade is done. The security mails' bodies (markup, base64) name the tags that their
+-- handlers set.
+-- The licence and statistics servers are this machine's (their stand-in refuses), and so is the mail server (an SMTP
+-- server on 127.0.0.1:2525 that the start runs); the work directory and the file
 -- repository's root (below) are folders under /tmp/lorroza, which the start makes.
 INSERT INTO [dbo].[System_Setting] ([SettingId], [Category], [Name], [DataType], [DefaultValue], [IsHidden], [IsMarkup], [IsXML], [CreatedBy], [CreatedDate])
 SELECT v.[SettingId], v.[Category], v.[Name], v.[DataType], v.[DefaultValue], v.[IsHidden],
@@ -27,17 +29,17 @@ FROM (VALUES
 	('security.verification.expiration', 'Security', 'Verification Code Expiration (minutes)', 2, '1440', 0),
 	('security.email.domain.whitelist', 'Security', 'E-mail Domain Whitelist', 1, NULL, 0),
 	('security.account.approval.email.list', 'Security', 'Account Approval E-mail List', 1, NULL, 0),
-	('security.account.approved.message', 'Security', 'Account Approved Message', 4, NULL, 0),
-	('security.account.created.message', 'Security', 'Account Created Message', 4, NULL, 0),
-	('security.account.registered.message', 'Security', 'Account Registered Message', 4, NULL, 0),
-	('security.account.requires.approval.message', 'Security', 'Account Requires Approval Message', 4, NULL, 0),
-	('security.email.changed.message', 'Security', 'E-mail Changed Message', 4, NULL, 0),
-	('security.password.changed.message', 'Security', 'Password Changed Message', 4, NULL, 0),
-	('security.password.reset.message', 'Security', 'Password Reset Message', 4, NULL, 0),
-	('security.password.reset.error.message', 'Security', 'Password Reset Error Message', 4, NULL, 0),
-	('security.verification.message', 'Security', 'Verification Message', 4, NULL, 0),
-	('security.verification.error.message', 'Security', 'Verification Error Message', 4, NULL, 0),
-	('mail.server.settings', 'Mail', 'Mail Server', 5, NULL, 0),
+	('security.account.approved.message', 'Security', 'Account Approved Message', 4, 'PHA+SGVsbG8gW2Rpc3BsYXktbmFtZV0sPC9wPjxwPllvdXIgYWNjb3VudCBbdXNlci1uYW1lXSBmb3IgW2FwcC1uYW1lXSBpcyBhcHByb3ZlZC4gVmVyaWZ5IHlvdXIgZS1tYWlsIGFkZHJlc3MgZnJvbSB0aGUgbWFpbCBzZW50IHRvIHlvdSwgb3IgYXNrIGZvciBhIG5ldyBvbmUgYXQgPGEgaHJlZj0iW2FjY291bnQtdmVyaWZpY2F0aW9uLXJlc2VuZC11cmxdIj5bYWNjb3VudC12ZXJpZmljYXRpb24tcmVzZW5kLXVybF08L2E+LjwvcD4=', 0),
+	('security.account.created.message', 'Security', 'Account Created Message', 4, 'PHA+SGVsbG8gW2Rpc3BsYXktbmFtZV0sPC9wPjxwPkFuIGFjY291bnQgd2FzIGNyZWF0ZWQgZm9yIHlvdSBvbiBbYXBwLW5hbWVdICg8YSBocmVmPSJbYXBwLXVybF0iPlthcHAtdXJsXTwvYT4pOiB1c2VyIG5hbWUgW3VzZXItbmFtZV0sIHBhc3N3b3JkIFtwYXNzd29yZF0uIENoYW5nZSB0aGUgcGFzc3dvcmQgd2hlbiB5b3UgZmlyc3Qgc2lnbiBpbi48L3A+', 0),
+	('security.account.registered.message', 'Security', 'Account Registered Message', 4, 'PHA+QSBuZXcgYWNjb3VudCBbdXNlci1uYW1lXSAoW2Rpc3BsYXktbmFtZV0sIFtlbWFpbF0pIHJlZ2lzdGVyZWQgb24gW2FwcC1uYW1lXS4gTWFuYWdlIHVzZXJzIGF0IDxhIGhyZWY9IlttYW5hZ2UtdXNlcnMtdXJsXSI+W21hbmFnZS11c2Vycy11cmxdPC9hPi48L3A+', 0),
+	('security.account.requires.approval.message', 'Security', 'Account Requires Approval Message', 4, 'PHA+QSBuZXcgYWNjb3VudCBbdXNlci1uYW1lXSAoW2Rpc3BsYXktbmFtZV0sIFtlbWFpbF0pIHJlZ2lzdGVyZWQgb24gW2FwcC1uYW1lXSBhbmQgd2FpdHMgZm9yIGFwcHJvdmFsLiBBcHByb3ZlIGl0IGF0IDxhIGhyZWY9IlthY2NvdW50LWFwcHJvdmFsLXVybF0iPlthY2NvdW50LWFwcHJvdmFsLXVybF08L2E+LCBvciBtYW5hZ2UgdXNlcnMgYXQgPGEgaHJlZj0iW21hbmFnZS11c2Vycy11cmxdIj5bbWFuYWdlLXVzZXJzLXVybF08L2E+LjwvcD4=', 0),
+	('security.email.changed.message', 'Security', 'E-mail Changed Message', 4, 'PHA+SGVsbG8gW2Rpc3BsYXktbmFtZV0sPC9wPjxwPlRoZSBlLW1haWwgYWRkcmVzcyBvZiB5b3VyIGFjY291bnQgW3VzZXItbmFtZV0gb24gW2FwcC1uYW1lXSB3YXMgY2hhbmdlZCBmcm9tIFtvbGQtZW1haWwtYWRkcmVzc10gdG8gW25ldy1lbWFpbC1hZGRyZXNzXS48L3A+', 0),
+	('security.password.changed.message', 'Security', 'Password Changed Message', 4, 'PHA+SGVsbG8gW2Rpc3BsYXktbmFtZV0sPC9wPjxwPlRoZSBwYXNzd29yZCBvZiB5b3VyIGFjY291bnQgW3VzZXItbmFtZV0gb24gW2FwcC1uYW1lXSB3YXMgY2hhbmdlZC48L3A+', 0),
+	('security.password.reset.message', 'Security', 'Password Reset Message', 4, 'PHA+SGVsbG8gW2Rpc3BsYXktbmFtZV0sPC9wPjxwPlRvIHJlc2V0IHRoZSBwYXNzd29yZCBvZiB5b3VyIGFjY291bnQgW3VzZXItbmFtZV0gb24gW2FwcC1uYW1lXSwgb3BlbiA8YSBocmVmPSJbcGFzc3dvcmQtcmVzZXQtdXJsXSI+W3Bhc3N3b3JkLXJlc2V0LXVybF08L2E+IChjb2RlIFtjb2RlXSkuPC9wPg==', 0),
+	('security.password.reset.error.message', 'Security', 'Password Reset Error Message', 4, 'PHA+QSBwYXNzd29yZCByZXNldCB3YXMgYXNrZWQgb24gW2FwcC1uYW1lXSBmb3IgW2VtYWlsXSwgYnV0IG5vIGFjdGl2ZSwgdmVyaWZpZWQgYWNjb3VudCBoYXMgdGhhdCBhZGRyZXNzLjwvcD4=', 0),
+	('security.verification.message', 'Security', 'Verification Message', 4, 'PHA+SGVsbG8gW2Rpc3BsYXktbmFtZV0sPC9wPjxwPlRvIHZlcmlmeSB0aGUgZS1tYWlsIGFkZHJlc3Mgb2YgeW91ciBhY2NvdW50IFt1c2VyLW5hbWVdIG9uIFthcHAtbmFtZV0sIG9wZW4gPGEgaHJlZj0iW2FjY291bnQtdmVyaWZpY2F0aW9uLXVybF0iPlthY2NvdW50LXZlcmlmaWNhdGlvbi11cmxdPC9hPiAoY29kZSBbY29kZV0pLjwvcD4=', 0),
+	('security.verification.error.message', 'Security', 'Verification Error Message', 4, 'PHA+QSB2ZXJpZmljYXRpb24gd2FzIGFza2VkIG9uIFthcHAtbmFtZV0gZm9yIFtlbWFpbF0sIGJ1dCBubyBhY2NvdW50IHdhaXRzIGZvciB0aGF0IGFkZHJlc3MgdG8gYmUgdmVyaWZpZWQuPC9wPg==', 0),
+	('mail.server.settings', 'Mail', 'Mail Server', 5, '<MailServerSettings xmlns="http://schemas.garvira.com/v5.2/Core"><Server>127.0.0.1</Server><Port>2525</Port><UseSSL>false</UseSSL><From>lorroza@localhost</From><Timeout>90</Timeout><MaxRecipients>50</MaxRecipients></MailServerSettings>', 0),
 	('mail.notifications.enabled', 'Mail', 'Notifications Enabled', 3, 'False', 0),
 	('mail.notifications.whitelist', 'Mail', 'Notifications Whitelist', 1, NULL, 0),
 	('core.query.page.size', 'Queries', 'Page Size', 2, '50', 0),
@@ -173,4 +175,32 @@ FROM (VALUES
 	('custom', 'Custom', 'A page at a URL', 'symbol_at.png', 8, 'LorroZa.Core.Explorer.CustomForm, LorroZaCore')
 ) AS v ([CustomID], [Name], [Description], [Icon], [Sequence], [FormClassName])
 WHERE NOT EXISTS (SELECT 1 FROM [dbo].[Form_Type] t WHERE t.[CustomID] = v.[CustomID])
+GO
+
+-- The built-in file type's ACL, root folder (a tabbed form) and management view (the "EntityManager" view anchored on
+-- the type), as EntityType.Create gives a new type; made while the type has none. The script runs alone, so the newest
+-- row is the one just made.
+INSERT INTO [dbo].[ACL] ([Type], [CreatedBy], [CreatedDate])
+SELECT 1, 'system', GETDATE() FROM [dbo].[Entity_Type] WHERE [CustomID] = 'sys.file' AND [AclID] IS NULL
+GO
+UPDATE [dbo].[Entity_Type] SET [AclID] = (SELECT MAX([AclID]) FROM [dbo].[ACL]) WHERE [CustomID] = 'sys.file' AND [AclID] IS NULL
+GO
+INSERT INTO [dbo].[Form] ([FormTypeID], [FormClass], [CreatedBy], [CreatedDate])
+SELECT t.[FormTypeID], 'TabbedForm', 'system', GETDATE() FROM [dbo].[Form_Type] AS t, [dbo].[Entity_Type] AS e
+WHERE t.[CustomID] = 'tabbed' AND e.[CustomID] = 'sys.file' AND e.[RootFolderID] IS NULL
+GO
+INSERT INTO [dbo].[Explorer_Folder] ([Name], [EntityTypeID], [FormID], [Icon], [IsActive], [IsHidden], [IsTab], [Sequence], [CreatedBy], [CreatedDate])
+SELECT e.[Name], e.[EntityTypeID], (SELECT MAX([FormID]) FROM [dbo].[Form]), e.[Icon], 1, 0, 0, 0, 'system', GETDATE()
+FROM [dbo].[Entity_Type] AS e WHERE e.[CustomID] = 'sys.file' AND e.[RootFolderID] IS NULL
+GO
+UPDATE [dbo].[Entity_Type] SET [RootFolderID] = (SELECT MAX([FolderID]) FROM [dbo].[Explorer_Folder]) WHERE [CustomID] = 'sys.file' AND [RootFolderID] IS NULL
+GO
+INSERT INTO [dbo].[View] ([Name], [ViewType], [TemplateID], [Bounds], [Design], [CreatedBy], [CreatedDate])
+SELECT 'entity.type:' + CAST(e.[EntityTypeID] AS NVARCHAR(16)), 3, m.[TemplateID],
+	'<ViewBounds xmlns="http://schemas.datacontract.org/2004/07/LorroZa.Core.Queries"><Anchor><DocTypes /><Nodes><Node><Types>'
+	+ CAST(e.[EntityTypeID] AS NVARCHAR(16)) + '</Types></Node></Nodes></Anchor><Columns><Items /></Columns><Condition><Conditions><Items /></Conditions><Filters><Items /></Filters><IsEnabled>false</IsEnabled><Operator>AND</Operator></Condition><SearchColumns><Items /></SearchColumns></ViewBounds>',
+	m.[Design], 'system', GETDATE()
+FROM [dbo].[Entity_Type] AS e, [dbo].[View] AS m WHERE e.[CustomID] = 'sys.file' AND e.[ViewID] IS NULL AND m.[CustomID] = 'EntityManager'
+GO
+UPDATE [dbo].[Entity_Type] SET [ViewID] = (SELECT MAX([ViewID]) FROM [dbo].[View]) WHERE [CustomID] = 'sys.file' AND [ViewID] IS NULL
 GO

@@ -39,11 +39,14 @@ Namespace Notifications
         End Sub
 
         ''' <summary>
-        ''' Stores the request and queues it for sending.
+        ''' Stores the request and queues it for sending. The caller's work is committed first (and a
+        ''' new transaction begun), so the send task finds the request's row to delete or mark failed.
         ''' </summary>
         Protected Sub Enqueue()
             If Not InitRequest() Then Return
             CurrentSession.Persist(Request)
+            CoreTransaction.Commit()
+            CoreTransaction.Begin()
             MailQueue.Enqueue(Request)
         End Sub
 
