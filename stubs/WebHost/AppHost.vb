@@ -54,7 +54,9 @@ Friend Class WorkerRequest
     End Function
 
     Public Overrides Function GetHttpVersion() As String
-        Return _request.Version
+        ' The host buffers the whole answer and sends it with its length, so ASP.NET must not chunk it (as it
+        ' does for HTTP/1.1 when a handler flushes).
+        Return "HTTP/1.0"
     End Function
 
     Public Overrides Function GetRawUrl() As String

@@ -15,6 +15,7 @@ Public NotInheritable Class WebApp
     Private ReadOnly Site As String = Path.Combine(Path.GetTempPath(), DbName)
     Private ReadOnly Host As Process
     Public ReadOnly Url As String
+    Private ReadOnly ConnectionString As String
 
     Public Sub New()
         ' A new database each run: PDDBX installs only into a missing or empty one.
@@ -29,6 +30,7 @@ Public NotInheritable Class WebApp
                 cmd.ExecuteNonQuery()
             End If
         End Using
+        ConnectionString = "Data Source=" & server & ";Initial Catalog=" & DbName & ";User ID=sa;Password=sa;Encrypt=False"
         Run(Path.Combine(Root, "001_LorroZaToolsPDDBX/src/bin/Debug/net48"), "mono",
             "LorroZaToolsPDDBX.exe /install /q /sv:" & server & " /un:sa /pw:sa /db:" & DbName)
         If Directory.Exists(Site) Then Directory.Delete(Site, True)
@@ -83,6 +85,39 @@ Public NotInheritable Class WebApp
         End Try
         Using resp = CType(answer, HttpWebResponse), r As New StreamReader(resp.GetResponseStream())
             Return New Response With {.StatusCode = resp.StatusCode, .Location = resp.Headers("Location"), .Body = r.ReadToEnd()}
+        End Using
+    End Function
+
+    ''' <summary>
+    ''' A browser's upload: the file posted as multipart/form-data.
+    ''' </summary>
+    Public Function Upload(path As String, fileName As String, content As Byte(), cookies As CookieContainer) As Response
+        Dim req = CType(WebRequest.Create(Url & path), HttpWebRequest)
+        req.Method = "POST"
+        req.CookieContainer = cookies
+        Dim boundary = Guid.NewGuid().ToString("N")
+        req.ContentType = "multipart/form-data; boundary=" & boundary
+        Using s = req.GetRequestStream()
+            Dim head = Text.Encoding.UTF8.GetBytes("--" & boundary & vbCrLf & "Content-Disposition: form-data; name=""file""; filename=""" & fileName & """" & vbCrLf & "Content-Type: application/octet-stream" & vbCrLf & vbCrLf)
+            Dim tail = Text.Encoding.UTF8.GetBytes(vbCrLf & "--" & boundary & "--" & vbCrLf)
+            s.Write(head, 0, head.Length)
+            s.Write(content, 0, content.Length)
+            s.Write(tail, 0, tail.Length)
+        End Using
+        Using resp = CType(req.GetResponse(), HttpWebResponse), r As New StreamReader(resp.GetResponseStream())
+            Return New Response With {.StatusCode = resp.StatusCode, .Body = r.ReadToEnd()}
+        End Using
+    End Function
+
+    ''' <summary>
+    ''' A system setting's value in the site's database.
+    ''' </summary>
+    Public Function Setting(id As String) As String
+        Using con As New SqlConnection(ConnectionString)
+            con.Open()
+            Dim cmd As New SqlCommand("SELECT COALESCE([CurrentValue], [DefaultValue]) FROM [dbo].[System_Setting] WHERE [SettingId] = @id;", con)
+            cmd.Parameters.AddWithValue("@id", id)
+            Return CStr(cmd.ExecuteScalar())
         End Using
     End Function
 

@@ -71,4 +71,34 @@ Public Class WebAppTests
         Assert.Equal(HttpStatusCode.OK, home.StatusCode)
     End Sub
 
+    ''' <summary>
+    ''' An upload is stored in the uploads folder of the work directory that the settings name, under the id it answers.
+    ''' </summary>
+    <Fact>
+    Public Sub UploadIsStoredUnderItsId()
+        Dim answer = App.Upload("/Uploads.ashx", "notes.txt", Text.Encoding.UTF8.GetBytes("uploaded"), SignIn())
+        Assert.Equal(HttpStatusCode.OK, answer.StatusCode)
+        Dim uid = Text.RegularExpressions.Regex.Match(answer.Body, "^{""name"":""notes.txt"",""uid"":""(\w+)""}$").Groups(1).Value
+        Dim stored = Path.Combine(App.Setting("sys.application.work.directory"), "Uploads", uid & ".txt")
+        Assert.Equal("uploaded", File.ReadAllText(stored))
+    End Sub
+
+    ''' <summary>
+    ''' A resource file added from an upload is served under ~/resources by the resource path provider.
+    ''' </summary>
+    <Fact>
+    Public Sub AddedResourceIsServed()
+        Dim cookies = SignIn()
+        Dim upload = App.Upload("/Uploads.ashx", "logo.png", Text.Encoding.UTF8.GetBytes("resource bytes"), cookies)
+        Dim uid = Text.RegularExpressions.Regex.Match(upload.Body, """uid"":""(\w+)""").Groups(1).Value
+        ' Named anew each run: the served files are cached in the work directory, which every run shares.
+        Dim name = "logo-" & uid & ".png"
+        Dim added = App.Request("/Manage/Resources/AddFile", "uploadId=" & uid & ".png&file.Name=" & name & "&fileMode=Fail", cookies)
+        Assert.Equal(HttpStatusCode.OK, added.StatusCode)
+        Assert.Contains("""id"":", added.Body)
+        Dim served = App.Request("/resources/" & name, Nothing, New CookieContainer)
+        Assert.Equal(HttpStatusCode.OK, served.StatusCode)
+        Assert.Equal("resource bytes", served.Body)
+    End Sub
+
 End Class

@@ -373,7 +373,7 @@ Namespace Resources
 			End If
 
 			diskPath = RootPath & ROOT_DIRECTORY & path
-			diskPath = diskPath.Replace("/", "\")
+			diskPath = diskPath.Replace("/"c, IO.Path.DirectorySeparatorChar)
 
 			Return EnsureWithinDirectory(ResourceDirectory, diskPath)
 		End Function
@@ -470,7 +470,7 @@ Namespace Resources
 		''' </summary>
 		Private Function ConvertToResourcesPath(ByVal virtualPath As String) As String
 			Dim pathValue As String = virtualPath.ToLower
-			Dim rootValue As String = "/" & Sydatra.Client.Environment.ClientEnvironment.VirtualDirectory.ToLower & "/" & ResourceProvider.VirtualRoot.ToLower
+			Dim rootValue As String = Sydatra.Client.Environment.ClientEnvironment.ResolveUrl("~/" & ResourceProvider.VirtualRoot).ToLower
 
 			If pathValue.StartsWith(rootValue) Then
 				pathValue = pathValue.Replace(rootValue, String.Empty)
