@@ -178,8 +178,9 @@ WHERE NOT EXISTS (SELECT 1 FROM [dbo].[Form_Type] t WHERE t.[CustomID] = v.[Cust
 GO
 
 -- The built-in file type's ACL, root folder (a tabbed form) and management view (the "EntityManager" view anchored on
--- the type), as EntityType.Create gives a new type; made while the type has none. The script runs alone, so the newest
--- row is the one just made.
+-- the type), as EntityType.Create gives a new type; made while the type has none. The view ships with the install, so
+-- it is built-in (ViewType 1), as the configuration import expects of a new database. The script runs alone, so the
+-- newest row is the one just made.
 INSERT INTO [dbo].[ACL] ([Type], [CreatedBy], [CreatedDate])
 SELECT 1, 'system', GETDATE() FROM [dbo].[Entity_Type] WHERE [CustomID] = 'sys.file' AND [AclID] IS NULL
 GO
@@ -196,7 +197,7 @@ GO
 UPDATE [dbo].[Entity_Type] SET [RootFolderID] = (SELECT MAX([FolderID]) FROM [dbo].[Explorer_Folder]) WHERE [CustomID] = 'sys.file' AND [RootFolderID] IS NULL
 GO
 INSERT INTO [dbo].[View] ([Name], [ViewType], [TemplateID], [Bounds], [Design], [CreatedBy], [CreatedDate])
-SELECT 'entity.type:' + CAST(e.[EntityTypeID] AS NVARCHAR(16)), 3, m.[TemplateID],
+SELECT 'entity.type:' + CAST(e.[EntityTypeID] AS NVARCHAR(16)), 1, m.[TemplateID],
 	'<ViewBounds xmlns="http://schemas.datacontract.org/2004/07/LorroZa.Core.Queries"><Anchor><DocTypes /><Nodes><Node><Types>'
 	+ CAST(e.[EntityTypeID] AS NVARCHAR(16)) + '</Types></Node></Nodes></Anchor><Columns><Items /></Columns><Condition><Conditions><Items /></Conditions><Filters><Items /></Filters><IsEnabled>false</IsEnabled><Operator>AND</Operator></Condition><SearchColumns><Items /></SearchColumns></ViewBounds>',
 	m.[Design], 'system', GETDATE()
