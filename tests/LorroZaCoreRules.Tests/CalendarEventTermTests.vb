@@ -11,7 +11,7 @@ Public Class CalendarEventTermTests
     Public Sub New()
         If SessionManager.GetFactory() Is Nothing Then
             AssemblyLoader.Init(AppDomain.CurrentDomain.BaseDirectory)
-            SessionManager.InitFactory()
+            SessionManager.InitFactory(Installed.ConnectionString)
         End If
     End Sub
 

@@ -14,7 +14,7 @@ Public Class EntityRuleTests
     Public Sub New()
         If SessionManager.GetFactory() Is Nothing Then
             AssemblyLoader.Init(AppDomain.CurrentDomain.BaseDirectory)
-            SessionManager.InitFactory()
+            SessionManager.InitFactory(Installed.ConnectionString)
         End If
     End Sub
 

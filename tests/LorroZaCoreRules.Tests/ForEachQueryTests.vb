@@ -12,7 +12,7 @@ Public Class ForEachQueryTests
     Public Sub New()
         If SessionManager.GetFactory() Is Nothing Then
             AssemblyLoader.Init(AppDomain.CurrentDomain.BaseDirectory)
-            SessionManager.InitFactory()
+            SessionManager.InitFactory(Installed.ConnectionString)
         End If
     End Sub
 

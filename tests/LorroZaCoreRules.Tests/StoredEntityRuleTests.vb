@@ -14,7 +14,7 @@ Public Class StoredEntityRuleTests
         Installed.Init()
         If SessionManager.GetFactory() Is Nothing Then
             AssemblyLoader.Init(AppDomain.CurrentDomain.BaseDirectory)
-            SessionManager.InitFactory()
+            SessionManager.InitFactory(Installed.ConnectionString)
         End If
     End Sub
 

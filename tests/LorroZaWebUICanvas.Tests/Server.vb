@@ -12,11 +12,12 @@ Imports Sydatra.Server.Services
 Friend Module Server
 
     Private Const DbName As String = "LorroZaWebUICanvasTests"
+    Private ReadOnly Port As String = If(Environment.GetEnvironmentVariable("SQLSERVER_PORT"), "1433")
     Private ReadOnly Lock As New Object
     Private Done As Boolean
 
     Private Function ConnectionString(db As String) As String
-        Return String.Format("Data Source=127.0.0.1,1433;Initial Catalog={0};User ID=sa;Password=sa;Encrypt=False", db)
+        Return String.Format("Data Source=127.0.0.1,{0};Initial Catalog={1};User ID=sa;Password=sa;Encrypt=False", Port, db)
     End Function
 
     Friend Sub Init()
@@ -31,7 +32,7 @@ Friend Module Server
             End Using
 
             Dim tool = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "LorroZaToolsPDDBX.exe")
-            Dim args = String.Format("""{0}"" /install /q /sv:127.0.0.1,1433 /un:sa /pw:sa /db:{1}", tool, DbName)
+            Dim args = String.Format("""{0}"" /install /q /sv:127.0.0.1,{1} /un:sa /pw:sa /db:{2}", tool, Port, DbName)
             Using install = Process.Start(New ProcessStartInfo("mono", args) With {.UseShellExecute = False})
                 install.WaitForExit()
                 If install.ExitCode <> 0 Then Throw New InvalidOperationException("The install failed: " & install.ExitCode)
