@@ -1,5 +1,3 @@
-Imports System.Data.SqlClient
-Imports System.Diagnostics
 Imports Sydatra.Core.Internals
 Imports Sydatra.Server.Services
 
@@ -13,36 +11,13 @@ Imports Sydatra.Server.Services
 Friend Module Server
 
     Private Const DbName As String = "LorroZaServerTests"
-    Private ReadOnly Port As String = If(Environment.GetEnvironmentVariable("SQLSERVER_PORT"), "1433")
     Private ReadOnly Lock As New Object
     Private Done As Boolean
-
-    Private Function ConnectionString(db As String) As String
-        Return String.Format("Data Source=127.0.0.1,{0};Initial Catalog={1};User ID=sa;Password=sa;Encrypt=False", Port, db)
-    End Function
 
     Friend Sub Init()
         SyncLock Lock
             If Done Then Return
-            SqlConnection.ClearAllPools()
-            Using con As New SqlConnection(ConnectionString("master"))
-                con.Open()
-                Dim cmd As New SqlCommand("SELECT CASE WHEN EXISTS (SELECT * FROM sys.databases WHERE [name] = @name) THEN 1 ELSE 0 END;", con)
-                cmd.Parameters.AddWithValue("@name", DbName)
-                If CInt(cmd.ExecuteScalar()) = 1 Then
-                    cmd = New SqlCommand("DECLARE @sql NVARCHAR(MAX); SET @sql = N'DROP DATABASE ' + QUOTENAME(@dbname); EXEC(@sql);", con)
-                    cmd.Parameters.AddWithValue("@dbname", DbName)
-                    cmd.ExecuteNonQuery()
-                End If
-            End Using
-
-            ' The install tool as it is run: mono LorroZaToolsPDDBX.exe /install ...
-            Dim tool = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "LorroZaToolsPDDBX.exe")
-            Dim args = String.Format("""{0}"" /install /q /sv:127.0.0.1,{1} /un:sa /pw:sa /db:{2}", tool, Port, DbName)
-            Using install = Process.Start(New ProcessStartInfo("mono", args) With {.UseShellExecute = False})
-                install.WaitForExit()
-                If install.ExitCode <> 0 Then Throw New InvalidOperationException("The install failed: " & install.ExitCode)
-            End Using
+            TestDatabase.Install(DbName)
 
             AssemblyLoader.Init(AppDomain.CurrentDomain.BaseDirectory)
             SessionManager.InitFactory(ConnectionString(DbName))
