@@ -91,3 +91,22 @@ BEGIN
     EXECUTE 'DROP VIEW IF EXISTS ' || v || ' CASCADE';
   END LOOP;
 END $$;
+
+-- CAST(varbinary AS XML): the bytes are an XML document in UTF-8.
+CREATE OR REPLACE FUNCTION tds_bytea_xml(bytea) RETURNS xml LANGUAGE sql IMMUTABLE AS $$ SELECT convert_from($1, 'UTF8')::xml $$;
+DO $$ BEGIN
+  IF NOT EXISTS (SELECT 1 FROM pg_cast WHERE castsource = 'bytea'::regtype AND casttarget = 'xml'::regtype) THEN
+    CREATE CAST (bytea AS xml) WITH FUNCTION tds_bytea_xml(bytea);
+  END IF;
+END $$;
+
+-- FORMAT(date, pattern) with .NET's date patterns (TSql renames it: PostgreSQL's format is another function).
+CREATE OR REPLACE FUNCTION tds_format(d timestamp, pattern text) RETURNS text LANGUAGE sql IMMUTABLE
+  AS $$ SELECT to_char(d, replace(replace(replace(replace(replace(replace(pattern, 'yyyy', 'YYYY'), 'dd', 'DD'), 'HH', 'HH24'),
+    'mm', 'MI'), 'ss', 'SS'), 'fff', 'MS')) $$;
+
+-- The registry value that the install tool reads with xp_instance_regread: the server's backup folder, beside
+-- PostgreSQL's data folder (BACKUP DATABASE writes its files there).
+CREATE OR REPLACE FUNCTION xp_instance_regread(rootkey text, key text, value_name text, options text DEFAULT NULL) RETURNS text
+  LANGUAGE sql STABLE AS $$ SELECT CASE WHEN lower(value_name) = 'backupdirectory'
+    THEN regexp_replace(current_setting('data_directory'), '/[^/]+/?$', '') || '/backup' END $$;

@@ -1,8 +1,8 @@
 ' Part of the SQL Server stand-in (hands everything on to PostgreSQL): rewrites the T-SQL that the program and
 ' NHibernate's MsSql2012Dialect send into PostgreSQL's, token by token. Names in brackets or quotes become
 ' lower-case quoted names (PostgreSQL folds the bare ones the same way), the schema dbo goes (everything lives
-' in public), and the T-SQL functions, TOP, EXEC, sp_rename, N'..' and the T-SQL types in DDL get their
-' PostgreSQL forms. Statements that T-SQL runs together without a semicolon get one.
+' in public), and the T-SQL functions, TOP, EXEC, sp_rename, FOR XML PATH, N'..' and the T-SQL types in DDL get
+' their PostgreSQL forms. Statements that T-SQL runs together without a semicolon get one.
 Friend Module TSql
 
     Private Enum TokKind
@@ -46,6 +46,7 @@ Friend Module TSql
         If sig.Count > 0 AndAlso sig.All(Function(x) x.Kind = TokKind.Ident OrElse x.IsSym(".")) Then
             Return "SELECT * FROM " & String.Concat(sig.Select(Function(x) x.Text)) & "()"
         End If
+        ForXml(t)
         SplitStatements(t)
         Dim i = -1
         While i + 1 < t.Count
@@ -57,8 +58,8 @@ Friend Module TSql
             Dim n = NextSig(t, i)
             Dim nextIsParen = n >= 0 AndAlso t(n).IsSym("(")
             Select Case lw
-                Case "count_big", "isnull", "newid", "scope_identity", "len"
-                    If nextIsParen Then w.Text = If(lw = "count_big", "count", If(lw = "isnull", "coalesce", If(lw = "newid", "gen_random_uuid", If(lw = "len", "length", "lastval"))))
+                Case "count_big", "isnull", "newid", "scope_identity", "len", "format"
+                    If nextIsParen Then w.Text = If(lw = "count_big", "count", If(lw = "isnull", "coalesce", If(lw = "newid", "gen_random_uuid", If(lw = "len", "length", If(lw = "format", "tds_format", "lastval")))))
                 Case "getdate", "sysdatetime", "getutcdate"
                     If nextIsParen Then
                         w.Text = If(lw = "getutcdate", "(now() at time zone 'utc')", "localtimestamp")
@@ -189,6 +190,25 @@ Friend Module TSql
             End If
         Next
         Return branches
+    End Function
+
+    ''' <summary>
+    ''' A batch that declares variables and uses them (DECLARE @v ...; EXEC proc ..., @v OUTPUT; SELECT ... @v ...), as
+    ''' the install tool sends to read the server's backup folder: its statements, split at the semicolons, else Nothing.
+    ''' </summary>
+    Public Function DeclareBatch(sql As String) As List(Of String)
+        Dim t = Tokenize(sql)
+        Dim i = NextSig(t, -1)
+        If i < 0 OrElse Not t(i).Is("declare") Then Return Nothing
+        Dim statements As New List(Of String) From {""}
+        Dim depth = 0
+        For Each x In t
+            If x.IsSym("(") Then depth += 1
+            If x.IsSym(")") Then depth -= 1
+            If depth = 0 AndAlso x.IsSym(";") Then statements.Add("") Else statements(statements.Count - 1) &= x.Text
+        Next
+        statements.RemoveAll(Function(s) String.IsNullOrWhiteSpace(s))
+        Return statements
     End Function
 
     Private Function Tokenize(s As String) As List(Of Tok)
@@ -342,6 +362,76 @@ Friend Module TSql
         End While
     End Sub
 
+    ''' <summary>
+    ''' SELECT ... FROM ... [ORDER BY ...] FOR XML PATH('row'), ROOT('root'), TYPE: the rows as one XML value, an element
+    ''' row each, whose columns named [@x] are its attributes, other named columns its child elements and unnamed ones
+    ''' its content; PostgreSQL's xmlagg joins the rows in the order asked for, under the root element if one is named.
+    ''' </summary>
+    Private Sub ForXml(t As List(Of Tok))
+        Dim depth = 0, s = -1, from = -1, order = -1, f = -1
+        For j = 0 To t.Count - 1
+            If t(j).IsSym("(") Then depth += 1
+            If t(j).IsSym(")") Then depth -= 1
+            If depth <> 0 Then Continue For
+            If t(j).IsSym(";") Then s = -1 : from = -1 : order = -1
+            If t(j).Is("select") AndAlso s < 0 Then s = j
+            If t(j).Is("from") AndAlso from < 0 Then from = j
+            If t(j).Is("order") AndAlso order < 0 Then order = j
+            If t(j).Is("for") AndAlso NextSig(t, j) > 0 AndAlso t(NextSig(t, j)).Is("xml") Then f = j : Exit For
+        Next
+        If f < 0 OrElse s < 0 OrElse from < 0 Then Return
+        Dim e = StatementEnd(t, f)
+        Dim rowName = "row", rootName As String = Nothing
+        For j = f To e - 1
+            If t(j).Is("path", "root") Then
+                Dim a = NextSig(t, j)
+                Dim name = If(a > 0 AndAlso t(a).IsSym("("), t(NextSig(t, a)).Text.Trim("'"c).Replace("''", "'"), If(t(j).Is("path"), "row", "root"))
+                If t(j).Is("path") Then rowName = name Else rootName = name
+            End If
+        Next
+        ' The columns, split at the commas of the top level.
+        Dim items As New List(Of List(Of Tok)) From {New List(Of Tok)}
+        depth = 0
+        For j = s + 1 To from - 1
+            If t(j).IsSym("(") Then depth += 1
+            If t(j).IsSym(")") Then depth -= 1
+            If depth = 0 AndAlso t(j).IsSym(",") Then items.Add(New List(Of Tok)) Else items.Last().Add(t(j))
+        Next
+        ' The new text goes in as string tokens, which the rest of the rewrite leaves as they are; the columns' own
+        ' tokens are rewritten as elsewhere.
+        Dim raw = Function(x As String) New Tok(TokKind.Str, x)
+        Dim quoted = Function(x As String) """" & x.Replace("""", """""") & """"
+        Dim attrs As New List(Of Tok), content As New List(Of Tok)
+        For Each item In items
+            Dim sig = item.Where(Function(x) x.Kind <> TokKind.Space).ToList()
+            Dim named = sig.Count > 2 AndAlso sig(sig.Count - 2).Is("as")
+            Dim name = If(named, sig.Last().Text.Trim(""""c), Nothing)
+            Dim expr = If(named, item.Take(item.IndexOf(sig(sig.Count - 2))).ToList(), item)
+            If named AndAlso name.StartsWith("@") Then
+                attrs.Add(raw(If(attrs.Count = 0, "", ", ")))
+                attrs.AddRange(expr)
+                attrs.Add(raw(" AS " & quoted(name.Substring(1))))
+            Else
+                content.Add(raw(", " & If(named, "xmlelement(name " & quoted(name) & ", ", "")))
+                content.AddRange(expr)
+                If named Then content.Add(raw(")"))
+            End If
+        Next
+        Dim result As New List(Of Tok) From {t(s), raw(" " & If(rootName Is Nothing, "", "xmlelement(name " & quoted(rootName) & ", ") & "xmlagg(xmlelement(name " & quoted(rowName))}
+        If attrs.Count > 0 Then
+            result.Add(raw(", xmlattributes("))
+            result.AddRange(attrs)
+            result.Add(raw(")"))
+        End If
+        result.AddRange(content)
+        result.Add(raw(") "))
+        If order >= 0 Then result.AddRange(t.Skip(order).Take(f - order))
+        result.Add(raw(If(rootName Is Nothing, ") ", ")) ")))
+        result.AddRange(t.Skip(from).Take(If(order >= 0, order, f) - from))
+        t.RemoveRange(s, e - s)
+        t.InsertRange(s, result)
+    End Sub
+
     ''' <summary>SELECT TOP (n) ... becomes SELECT ... LIMIT n.</summary>
     Private Sub Top(t As List(Of Tok), i As Integer)
         Dim p = PrevSig(t, i)
@@ -417,6 +507,8 @@ Friend Module TSql
             End If
         Next
         args.RemoveAll(Function(a) a.All(Function(x) x.Kind = TokKind.Space))
+        ' An OUTPUT argument is none of the function's: the session gives the function's result to its variable.
+        args.RemoveAll(Function(a) a.Any(Function(x) x.Is("output", "out")))
         Dim sql As String
         If name.Trim(""""c).ToLowerInvariant() = "sp_rename" Then
             Dim lit = args.Select(Function(a) a.First().Text.Trim("'"c).Replace("''", "'")).ToList()
@@ -430,8 +522,7 @@ Friend Module TSql
             End If
         Else
             Dim parts = args.Select(Function(a)
-                                        Dim toks = a.Where(Function(x) Not x.Is("output", "out")).ToList()
-                                        Dim s = String.Concat(toks.Select(Function(x) x.Text)).Trim()
+                                        Dim s = String.Concat(a.Select(Function(x) x.Text)).Trim()
                                         Dim m = Text.RegularExpressions.Regex.Match(s, "^@(\w+)\s*=\s*(.*)$", Text.RegularExpressions.RegexOptions.Singleline)
                                         Return If(m.Success, """" & m.Groups(1).Value.ToLowerInvariant() & """ => " & m.Groups(2).Value, s)
                                     End Function)

@@ -1,7 +1,7 @@
 ' Part of the SQL Server stand-in (hands everything on to PostgreSQL): one client connection. It answers the
 ' pre-login and login, runs SQL batches, RPC calls (sp_executesql and stored procedures) and transaction
-' requests on its own PostgreSQL connection, and sends back results with SQL Server column types and
-' PostgreSQL's errors as SQL Server error numbers.
+' requests on its own PostgreSQL connection (backups with PostgreSQL's pg_dump and pg_restore), and sends back
+' results with SQL Server column types and PostgreSQL's errors as SQL Server error numbers.
 Imports System.Data.SqlTypes
 Imports System.Net.Sockets
 Imports System.Text.RegularExpressions
@@ -254,6 +254,49 @@ Friend Class TdsSession
             sql = dynamicSql
             prms = New List(Of NpgsqlParameter)
         End If
+        ' BACKUP DATABASE [db] TO DISK = 'file' ... and RESTORE DATABASE [db] FROM DISK = 'file'.
+        Dim backup = Regex.Match(sql, "^\s*(BACKUP|RESTORE)\s+DATABASE\s+\[?([^\]\s]+)\]?\s+(?:TO|FROM)\s+DISK\s*=\s*N?'((?:[^']|'')*)'", RegexOptions.IgnoreCase)
+        If backup.Success Then
+            Try
+                BackupOrRestore(backup.Groups(1).Value.ToUpperInvariant() = "RESTORE", PgDatabase(backup.Groups(2).Value), backup.Groups(3).Value.Replace("''", "'"))
+                Return True
+            Catch ex As Exception
+                WriteError(w, ex)
+                Return False
+            End Try
+        End If
+        ' A batch with variables: its statements run in turn, the variables handed on as parameters. DECLARE and SET
+        ' give a variable its value, and EXEC proc ..., @v OUTPUT the first column of the procedure's result.
+        Dim statements = TSql.DeclareBatch(sql)
+        If statements IsNot Nothing Then
+            Dim vars = prms.Select(Function(p) p.Clone()).ToList()
+            For Each s In statements
+                Dim assign = Regex.Match(s, "^\s*(?:DECLARE|SET)\s+@(\w+)[^=]*(?:=(.*))?$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+                Dim output = Regex.Match(s, "@(\w+)\s+OUT(?:PUT)?\b", RegexOptions.IgnoreCase)
+                If assign.Success OrElse output.Success Then
+                    Dim value As Object = DBNull.Value
+                    If Not assign.Success OrElse assign.Groups(2).Success Then
+                        Try
+                            Using cmd As New NpgsqlCommand(TSql.Rewrite(If(assign.Success, "SELECT " & assign.Groups(2).Value, s)), _pg)
+                                For Each p In vars
+                                    cmd.Parameters.Add(p.Clone())
+                                Next
+                                value = If(cmd.ExecuteScalar(), DBNull.Value)
+                            End Using
+                        Catch ex As Exception
+                            WriteError(w, ex)
+                            Return False
+                        End Try
+                    End If
+                    Dim name = If(assign.Success, assign, output).Groups(1).Value.ToLowerInvariant()
+                    vars.RemoveAll(Function(p) p.ParameterName = name)
+                    vars.Add(New NpgsqlParameter(name, value))
+                ElseIf Not Execute(w, s, vars, doneToken, dml) Then
+                    Return False
+                End If
+            Next
+            Return True
+        End If
         ' IF ... ELSE: the first branch whose condition holds runs.
         Dim branches = TSql.IfBranches(sql)
         If branches IsNot Nothing Then
@@ -318,6 +361,34 @@ Friend Class TdsSession
         Next
         Return False
     End Function
+
+    ''' <summary>
+    ''' BACKUP DATABASE writes a copy of the database into the file with PostgreSQL's pg_dump; RESTORE DATABASE makes
+    ''' the database anew from the file with pg_restore. SQL Server's path may take backslashes.
+    ''' </summary>
+    Private Sub BackupOrRestore(restore As Boolean, db As String, file As String)
+        file = file.Replace("\"c, "/"c)
+        Dim cs As New NpgsqlConnectionStringBuilder(_pgBase)
+        Dim target = String.Format("-h {0} -p {1} -U {2} -d ""{3}"" ", cs.Host, cs.Port, cs.Username, db)
+        If Not restore Then
+            Directory.CreateDirectory(Path.GetDirectoryName(file))
+            Tool("pg_dump", target & "-Fc -f """ & file & """")
+            Return
+        End If
+        ' As SQL Server, this fails while others use the database. The new database has the objects of Compat.sql,
+        ' which the file holds too: they go first.
+        Pg("DROP DATABASE """ & db & """")
+        Pg("CREATE DATABASE """ & db & """")
+        Tool("pg_restore", target & "--clean --if-exists --exit-on-error """ & file & """")
+    End Sub
+
+    Private Shared Sub Tool(name As String, args As String)
+        Using p = Diagnostics.Process.Start(New Diagnostics.ProcessStartInfo(name, args) With {.UseShellExecute = False, .RedirectStandardError = True})
+            Dim errors = p.StandardError.ReadToEnd()
+            p.WaitForExit()
+            If p.ExitCode <> 0 Then Throw New Exception(name & ": " & errors.Trim())
+        End Using
+    End Sub
 
     ''' <summary>PostgreSQL's error as the SQL Server error that the program's DatabaseException maps.</summary>
     Private Sub WriteError(w As TdsWriter, ex As Exception)

@@ -1,4 +1,6 @@
 Imports System.Data.SqlClient
+Imports System.IO
+Imports System.Text.RegularExpressions
 Imports log4net.Appender
 Imports Sydatra.Core.CLI
 
@@ -115,6 +117,67 @@ Public Class DbxTests
         Dim ex = Assert.Throws(Of InvalidOperationException)(
             Sub() target.ExecuteScript("Test", "SELECT 1" & vbLf & "GO" & vbLf & "SELECT 2"))
         Assert.Equal("Missing 'GO' in Test script.", ex.Message)
+    End Sub
+
+    <Fact>
+    Public Sub ANewDatabaseIsInstalledWithEveryObjectAtThisToolsVersion()
+        TestDatabase.Install(DbName)
+
+        Dim target As New DAL(ConnectionString(DbName))
+        Assert.Equal(Main.GetVersion().ToString(), target.GetDatabaseVersion())
+        Assert.Equal(DbxObject.LoadDocument().Root.Elements("object").Count(), CInt(target.ExecuteScalar("SELECT COUNT(*) FROM [dbo].[Object]")))
+    End Sub
+
+    <Fact>
+    Public Sub AnOlderDatabaseIsUpgradedWithTheObjectsItLacks()
+        TestDatabase.Install(DbName)
+        ' As a database of 6.2.0.0 that has no function GetTheme yet.
+        Dim target As New DAL(ConnectionString(DbName))
+        target.SetDatabaseVersion("6.2.0.0")
+        target.ExecuteNonQuery("DROP FUNCTION [dbo].[GetTheme]")
+        target.ExecuteNonQuery("DELETE FROM [dbo].[Object] WHERE [Name] = 'GetTheme'")
+
+        Dim output As String = Nothing
+        Assert.Equal(0, TestDatabase.Run(DbName, "/upgrade", output))
+        Assert.Contains("Adding Function GetTheme v1 ...", output)
+        Assert.Contains("Database [PDDBXTests] successfully upgraded.", output)
+        Assert.Equal(Main.GetVersion().ToString(), target.GetDatabaseVersion())
+        Assert.True(target.QueryBoolean("SELECT COUNT(*) FROM [dbo].[Object] WHERE [Name] = 'GetTheme'"))
+    End Sub
+
+    <Fact>
+    Public Sub HistoryListsTheObjectsByTypeWithTheirVersionsAndHistory()
+        TestDatabase.Install(DbName)
+
+        Dim output As String = Nothing
+        Assert.Equal(0, TestDatabase.Run(DbName, "/history", output))
+        Dim objects = XElement.Parse(output.Substring(output.IndexOf("<Objects>")))
+        Assert.Equal({"Schema", "Table", "View", "Function", "Procedure"}, objects.Elements().Select(Function(o) o.@type).Distinct().Take(5))
+        Dim table = objects.Elements().Single(Function(o) o.@name = "Object")
+        Assert.Equal({"Table", "1"}, {table.@type, table.@version})
+        Assert.Equal("install", table.Element("History").Element("Entry").Element("Type").Value)
+    End Sub
+
+    <Fact>
+    Public Sub AFailedUpgradeIsUndoneFromTheBackupTakenBeforeIt()
+        TestDatabase.Install(DbName)
+        ' A database of 6.2.0.0 that has lost the record of its function GetTheme and a setting: the upgrade seeds the
+        ' setting again, then cannot add the function, which is there.
+        Dim target As New DAL(ConnectionString(DbName))
+        target.SetDatabaseVersion("6.2.0.0")
+        target.ExecuteNonQuery("DELETE FROM [dbo].[Object] WHERE [Name] = 'GetTheme'")
+        target.ExecuteNonQuery("DELETE FROM [dbo].[System_Setting] WHERE [SettingId] = 'support.url'")
+        SqlConnection.ClearAllPools()
+
+        Dim output As String = Nothing
+        Assert.Equal(1, TestDatabase.Run(DbName, "/upgrade /backup", output))
+        Assert.Contains("Failed to upgrade database.", output)
+        Assert.Contains("Database [PDDBXTests] successfully restored.", output)
+        Assert.Equal("6.2.0.0", target.GetDatabaseVersion())
+        Assert.False(target.QueryBoolean("SELECT COUNT(*) FROM [dbo].[System_Setting] WHERE [SettingId] = 'support.url'"))
+        Dim backup = Regex.Match(output, "Backup File: (\S+)").Groups(1).Value.Replace("\", "/")
+        Assert.True(File.Exists(backup))
+        File.Delete(backup)
     End Sub
 
 End Class

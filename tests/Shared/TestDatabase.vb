@@ -24,16 +24,26 @@ Friend Module TestDatabase
             If CInt(exists.ExecuteScalar()) > 0 Then Call New SqlCommand("DROP DATABASE [" & db & "]", cn).ExecuteNonQuery()
         End Using
 
+        Dim output As String = Nothing
+        If Run(db, "/install", output) <> 0 Then Throw New InvalidOperationException("The install failed: " & output)
+    End Sub
+
+    ''' <summary>
+    ''' Runs the install tool quietly on the database with the switches, as the README runs it: its exit code, and
+    ''' what it wrote.
+    ''' </summary>
+    Friend Function Run(db As String, switches As String, ByRef output As String) As Integer
         Dim tool = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "LorroZaToolsPDDBX.exe")
-        Dim start As New ProcessStartInfo("mono", String.Format("""{0}"" /install /q /sv:127.0.0.1,{1} /un:sa /pw:sa /db:{2}", tool, Port, db)) With {
+        Dim start As New ProcessStartInfo("mono", String.Format("""{0}"" {3} /q /sv:127.0.0.1,{1} /un:sa /pw:sa /db:{2}", tool, Port, db, switches)) With {
             .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
         start.EnvironmentVariables("MONO_IOMAP") = "all"
         Using p = Process.Start(start)
-            Dim output = p.StandardOutput.ReadToEndAsync()
+            Dim stdout = p.StandardOutput.ReadToEndAsync()
             Dim errors = p.StandardError.ReadToEnd()
             p.WaitForExit()
-            If p.ExitCode <> 0 Then Throw New InvalidOperationException("The install failed: " & output.Result & errors)
+            output = stdout.Result & errors
+            Return p.ExitCode
         End Using
-    End Sub
+    End Function
 
 End Module
