@@ -52,6 +52,11 @@ Namespace LorroZa
             SetRequestURL(HttpContext.Current.Request)
         End Sub
 
+        Public Sub Application_EndRequest(ByVal sender As Object, ByVal e As EventArgs)
+            ' The request's data session is ended here when its action never ran (HandleTransaction).
+            Sydatra.Client.Web.Filters.HandleTransaction.EndRequest(New HttpContextWrapper(Context))
+        End Sub
+
         Private Shared Function GetCurrentUserName() As String
             ' Returns Nothing when there is no current context, user or identity.
             Return HttpContext.Current?.User?.Identity?.Name

@@ -6,15 +6,17 @@ Namespace Web.Filters
     ''' <summary>
     ''' Runs each action and its result in one data session and transaction (CoreSession, CoreTransaction),
     ''' which the service calls made meanwhile join; committed when neither throws, else rolled back.
-    ''' Actions and controllers marked HandleTransactionless run without.
+    ''' Both open at authorization, before the action's parameters are bound, since binding may read the
+    ''' database. Actions and controllers marked HandleTransactionless run without.
     ''' </summary>
     Public Class HandleTransaction
         Inherits ActionFilterAttribute
+        Implements IAuthorizationFilter
 
         Private Shared ReadOnly SessionKey As String = GetType(HandleTransaction).FullName
         Private Shared ReadOnly TransactionKey As String = SessionKey & ".Transaction"
 
-        Public Overrides Sub OnActionExecuting(filterContext As ActionExecutingContext)
+        Public Sub OnAuthorization(filterContext As AuthorizationContext) Implements IAuthorizationFilter.OnAuthorization
             Dim action = filterContext.ActionDescriptor
             ' A child action runs inside its parent's session.
             If filterContext.IsChildAction OrElse action.IsDefined(GetType(HandleTransactionless), True) OrElse
@@ -35,6 +37,14 @@ Namespace Web.Filters
         Public Overrides Sub OnResultExecuted(filterContext As ResultExecutedContext)
             If filterContext.IsChildAction Then Exit Sub
             EndSession(filterContext.HttpContext, filterContext.Exception Is Nothing OrElse filterContext.ExceptionHandled)
+        End Sub
+
+        ''' <summary>
+        ''' Called at the request's end: a session that no action or result ended (the request was refused
+        ''' before its action, or its parameters failed to bind) is rolled back and closed.
+        ''' </summary>
+        Public Shared Sub EndRequest(context As HttpContextBase)
+            EndSession(context, False)
         End Sub
 
         Private Shared Sub EndSession(context As HttpContextBase, complete As Boolean)
