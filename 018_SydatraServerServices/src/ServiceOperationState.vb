@@ -12,14 +12,17 @@ Friend NotInheritable Class ServiceOperationState
   Private Log As ILog
   Private Session As CoreSession
   Private Transaction As Boolean
+  Private ResumesCaller As Boolean
 
 #End Region
 
 #Region " Methods "
 
   Friend Sub BeginSession(transaction As Boolean, commitOnEntry As Boolean)
-    ' Commits any transaction already open before the new session starts.
+    ' Commits any transaction already open before the new session starts. Its caller (a request or
+    ' another operation) goes on in a new one when this operation ends.
     If commitOnEntry Then
+      ResumesCaller = CoreTransaction.IsActive()
       CoreTransaction.Commit()
     End If
     Session = New CoreSession()
@@ -41,6 +44,7 @@ Friend NotInheritable Class ServiceOperationState
       Session.Dispose()
       Session = Nothing
     End If
+    ResumeCaller()
   End Sub
 
   Friend Sub RollbackSession()
@@ -51,6 +55,17 @@ Friend NotInheritable Class ServiceOperationState
     If Session IsNot Nothing Then
       Session.Dispose()
       Session = Nothing
+    End If
+    ResumeCaller()
+  End Sub
+
+  ''' <summary>
+  ''' Begins the transaction that the caller had open on entry, committed there.
+  ''' </summary>
+  Private Sub ResumeCaller()
+    If ResumesCaller Then
+      ResumesCaller = False
+      CoreTransaction.Begin()
     End If
   End Sub
 
