@@ -70,10 +70,13 @@ Public Class MailQueueTests
 
                 Dim email = RequestReset(port)
 
+                ' A mail that another test left queued may arrive first: the queue's task sends every queued mail.
                 Dim newDir = Path.Combine(box, "new")
-                Assert.True(SpinWait.SpinUntil(Function() Directory.Exists(newDir) AndAlso Directory.GetFiles(newDir).Length > 0, 15000), "No mail arrived.")
-                Dim text = File.ReadAllText(Directory.GetFiles(newDir).Single())
-                Assert.Contains("X-RcptTo: " & email, text)
+                Dim text As String = Nothing
+                Assert.True(SpinWait.SpinUntil(Function()
+                                                   text = If(Directory.Exists(newDir), Directory.GetFiles(newDir).Select(Function(f) File.ReadAllText(f)).FirstOrDefault(Function(t) t.Contains("X-RcptTo: " & email)), Nothing)
+                                                   Return text IsNot Nothing
+                                               End Function, 15000), "No mail arrived.")
                 Assert.Contains("Subject: Password Reset", text)
                 Assert.True(SpinWait.SpinUntil(Function() Queued(email) Is Nothing, 15000), "The sent mail stayed queued.")
             Finally
