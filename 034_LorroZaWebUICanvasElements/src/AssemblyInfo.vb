@@ -1,0 +1,2 @@
+' The designer's toolbox lists the ToolBoxItem types of the assemblies that carry this marker (ToolBox).
+<Assembly: CanvasElementAssembly>
