@@ -198,9 +198,9 @@ Public Class MapToAttributes(Of TSource, TDestination As Services.Canvas.IHasAtt
 
         IterateProperties(source, Sub(info, value)
                                       If IsPrimitiveOrString(info) Then
-                                          destination.Attributes.Add(info.Name, ConvertPrimitiveValueToString(value))
+                                          destination.Attributes(info.Name) = ConvertPrimitiveValueToString(value)
                                       Else
-                                          destination.Attributes.Add(info.Name, ConvertObjectValueToString(value))
+                                          destination.Attributes(info.Name) = ConvertObjectValueToString(value)
                                       End If
                                   End Sub)
     End Sub
