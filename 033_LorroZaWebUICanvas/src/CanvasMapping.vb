@@ -23,13 +23,8 @@ Public Class CanvasMapping
             ForMember(Function(m) m.Type, Sub(o) o.MapFrom(Function(m) m.CanvasType)).
             AfterMap(Of MapToAttributes(Of Document, DocumentDTO))()
 
-        ' Script, DynamicHash and SessionId are not taken from the DTO, so a mapped document
-        ' keeps Nothing for them until they are set separately.
         CreateMap(Of DocumentDTO, Document).
             IncludeBase(Of ComponentDTO, Component).
-            ForMember(Function(m) m.Script, Sub(o) o.Ignore()).
-            ForMember(Function(m) m.DynamicHash, Sub(o) o.Ignore()).
-            ForMember(Function(m) m.SessionId, Sub(o) o.Ignore()).
             ForMember(Function(m) m.CanvasType, Sub(o) o.MapFrom(Function(m) m.Type)).
             AfterMap(Of MapFromAttributes(Of DocumentDTO, Document))()
 
