@@ -40,6 +40,11 @@ Public Class CanvasController
 		CanvasUIService.RevertDocument(documentId)
 		Return New HttpStatusCodeResult(HttpStatusCode.OK)
 	End Function
+
+	<HttpPost>
+	Public Function SaveDocument(document As Document) As ActionResult
+		Return JsonNet(CanvasUIService.SaveDocument(document))
+	End Function
 #End Region
 
 #Region "Element"
