@@ -1,10 +1,16 @@
+Imports System.Web.Mvc
+Imports Sydatra.Client.Web.Serialization
 Imports Sydatra.Core.Security
 Imports LorroZa.Core.Canvas
 Imports LorroZa.Services.Canvas
+Imports LorroZa.Web.Manage.Controllers.Canvas
+Imports LorroZa.Web.UI.Canvas.Design
+Imports WebForms = LorroZa.Web.UI.Canvas.Elements.Forms
 
 ''' <summary>
 ''' A canvas document designed through the UI service, as the designer's controller and the folder's form
-''' feature call it: the user's saved draft is dropped by a revert and becomes the document by a commit.
+''' feature call it: the user's saved draft is dropped by a revert, and the fields that the designer places become the
+''' document by a commit.
 ''' </summary>
 <Collection("AutoMapper")>
 Public Class CanvasDesignTests
@@ -25,8 +31,6 @@ Public Class CanvasDesignTests
     Private Shared Sub SaveDraft(id As Guid, width As String)
         Dim doc = CanvasUIService.LoadDocument(id)
         doc.Width = width
-        ' The design session, which the mapping leaves to the caller.
-        doc.SessionId = Guid.NewGuid()
         Assert.False(CanvasUIService.SaveDocument(doc).HasSaveErrors)
     End Sub
 
@@ -52,16 +56,42 @@ Public Class CanvasDesignTests
         End Using
     End Sub
 
+    Private Shared Function Answer(result As ActionResult) As Object
+        Return DirectCast(result, JsonNetResult).Data
+    End Function
+
+    ''' <summary>
+    ''' The designer as its controller serves it: the entity's name and description fields taken from the toolbox's form
+    ''' fields and set up by the server, the description made required and validated, both placed on the loaded draft and
+    ''' saved with it; the commit stores them in the document.
+    ''' </summary>
     <Fact>
-    Public Sub ACommittedDraftBecomesTheDocument()
+    Public Sub FieldsPlacedFromTheToolboxAreCommittedWithTheDocument()
         Using CurrentUser.AsUser("admin")
             Dim id = NewDocument()
-            SaveDraft(id, "640px")
-            Assert.Null(StoredWidth(id))
+            Dim designer As New CanvasController()
+            Dim toolbox = DirectCast(Answer(designer.LoadToolBox()), List(Of ToolBoxItem))
+            Dim fields = DirectCast(toolbox.OfType(Of WebForms.FormFieldAction)().Single().Parameters("FieldMap"), Dictionary(Of String, Element))
 
-            CanvasUIService.CommitDocument(id)
+            Dim placed = DirectCast(Answer(designer.InitDesignElements(New List(Of Element) From {fields("name"), fields("description")})), List(Of Element))
+            Assert.Equal("Entity Description", DirectCast(placed(1), WebForms.EntityDescriptionField).DefaultLabel)
+            ' The client names the elements that it places.
+            For Each element In placed
+                element.ComponentID = Guid.NewGuid().ToString()
+            Next
+            DirectCast(placed(1), WebForms.EntityDescriptionField).IsRequired = True
+            placed(1) = DirectCast(Answer(designer.ValidateElement(placed(1))), Element)
 
-            Assert.Equal("640px", StoredWidth(id))
+            Dim draft = DirectCast(Answer(designer.LoadDocument(id)), Document)
+            draft.Elements.AddRange(placed)
+            Assert.False(DirectCast(Answer(designer.SaveDocument(draft)), SaveResponse).HasSaveErrors)
+            designer.CommitDocument(id)
+
+            Using New DataSession
+                Dim stored = CanvasDocument.Load(id).Content.Elements
+                Assert.Equal(placed.Select(Function(e) Guid.Parse(e.ComponentID)), stored.Select(Function(e) e.ID))
+                Assert.True(stored.OfType(Of LorroZa.Core.Canvas.Forms.EntityDescriptionField)().Single().IsRequired)
+            End Using
         End Using
     End Sub
 

@@ -1,63 +1,190 @@
+Imports System.IO
+Imports System.Web.Mvc
+Imports Sydatra.Client.Environment
+Imports Sydatra.Client.Web.Serialization
 Imports Sydatra.Core.Security
+Imports LorroZa.Client.Shared.Environment
 Imports LorroZa.Core
 Imports LorroZa.Core.Canvas
-Imports LorroZa.Core.Canvas.Forms
+Imports LorroZa.Core.Explorer
+Imports LorroZa.Core.Extensions
+Imports LorroZa.Core.Files
 Imports LorroZa.Services.Canvas
-Imports LorroZa.Services.Canvas.Forms
+Imports LorroZa.Services.Explorer.Model
+Imports LorroZa.Services.Extensions
+Imports LorroZa.Web.Hub.Controllers.Canvas
+Imports LorroZa.Web.Shared.Modules.Rules
+Imports CoreForms = LorroZa.Core.Canvas.Forms
+Imports WebForms = LorroZa.Web.UI.Canvas.Elements.Forms
 
 ''' <summary>
-''' An entity's form as the hub's document and form controllers reach it: the canvas service loads it with
-''' the entity's values, and the form service saves what the user filled in when the form's button submits it.
+''' Forms as the hub's canvas controllers serve them: the document loaded with the values of what it edits goes back
+''' to the browser and is posted again; the form's own error comes back for a required field left empty, and what
+''' the user filled in is stored.
 ''' </summary>
 <Collection("AutoMapper")>
 Public Class CanvasFormTests
 
     Public Sub New()
         Server.Init()
+        CanvasMappingTests.Configure()
     End Sub
 
-    Private Shared Function NewEntity(name As String) As Integer
+    ''' <summary>
+    ''' An entity of a new type; its type's root folder comes back in rootID.
+    ''' </summary>
+    Private Shared Function NewEntity(name As String, Optional ByRef rootID As Integer = 0) As Integer
         Dim customID = "test." & Guid.NewGuid().ToString("N")
         Using New DataSession
-            CurrentSession.CreateSQLQuery("INSERT INTO [dbo].[Entity_Type] ([CustomID], [Name], [Icon], [IsExplorable], [IsRoot]) VALUES (:id, 'Customer', 'customer', 1, 1)") _
-                .SetString("id", customID).ExecuteUpdate()
-            CurrentSession.CreateSQLQuery("INSERT INTO [dbo].[Entity] ([EntityTypeID], [Name], [Status]) SELECT [EntityTypeID], :name, 1 FROM [dbo].[Entity_Type] WHERE [CustomID] = :id") _
-                .SetString("name", name).SetString("id", customID).ExecuteUpdate()
+            Dim type = EntityType.Create(customID, "customer", "Customer")
+            rootID = type.RootFolder.Id
+            CurrentSession.CreateSQLQuery("INSERT INTO [dbo].[Entity] ([EntityTypeID], [Name], [Status]) VALUES (:type, :name, 1)") _
+                .SetInt32("type", type.Id).SetString("name", name).ExecuteUpdate()
             Return EntityBase.Find(customID, name).Single()
         End Using
     End Function
 
-    Private Shared Function NewForm(button As Guid) As Guid
-        Using New DataSession
-            Dim doc As New CanvasDocument(CanvasType.Form)
-            Dim content = doc.Content
-            content.Elements.Add(New EntityNameField With {.ID = Guid.NewGuid()})
-            content.Elements.Add(New FormButton With {.ID = button})
-            doc.SetContent(content)
-            doc.Persist()
-            Return doc.Id
-        End Using
+    Private Shared Sub SetElements(doc As CanvasDocument, ParamArray elements As LorroZa.Core.Canvas.Element())
+        Dim content = doc.Content
+        For Each element In elements
+            element.ID = Guid.NewGuid()
+            content.Elements.Add(element)
+        Next
+        doc.SetContent(content)
+    End Sub
+
+    Private Shared Function Answer(result As ActionResult) As Object
+        Return DirectCast(result, JsonNetResult).Data
     End Function
 
     <Fact>
-    Public Sub AnEntityFormOpensWithTheEntitysNameAndSubmitsTheNewOne()
+    Public Sub AnEntityFormAnswersItsRequiredFieldThenSubmitsTheFilledValues()
         Using CurrentUser.AsUser("admin")
             Dim entityID = NewEntity("Acme")
-            Dim button = Guid.NewGuid()
-            Dim documentID = NewForm(button)
+            Dim button As New CoreForms.FormButton
+            Dim documentID As Guid
+            Using New DataSession
+                Dim doc As New CanvasDocument(CanvasType.Form)
+                SetElements(doc, New CoreForms.EntityNameField, New CoreForms.EntityDescriptionField With {.IsRequired = True}, button)
+                doc.Persist()
+                documentID = doc.Id
+            End Using
 
-            Dim loaded = New CanvasServiceClient().LoadActualDocument(New DocumentRequest With {.DocumentID = documentID, .EntityID = entityID})
-            Assert.False(loaded.HasError, loaded.Error?.Message)
-            Dim name = loaded.Data.Elements.OfType(Of EntityNameFieldDTO)().Single()
+            Dim form = DirectCast(Answer(New DocumentController().Load(entityID, documentID)), Document)
+            Dim name = form.Elements.OfType(Of WebForms.EntityNameField)().Single()
+            Dim description = form.Elements.OfType(Of WebForms.EntityDescriptionField)().Single()
             Assert.Equal("Acme", name.Value)
 
+            Dim empty = Answer(New FormController().Validate(form))
+            Assert.True(empty.hasValidationErrors)
+            Assert.Equal({Guid.Parse(description.ComponentID)}, DirectCast(empty.validationErrors, IDictionary(Of Guid, String)).Keys)
+
             name.Value = "Acme Ltd"
-            Dim submitted = New FormServiceClient().SubmitForm(New SubmitFormRequest With {.Document = loaded.Data, .EntityID = entityID, .FormButtonID = button})
-            Assert.False(submitted.HasError, submitted.Error?.Message)
-            Assert.False(submitted.Data.HasValidationErrors)
+            description.Value = "Key account"
+            Assert.False(Answer(New FormController().Validate(form)).hasValidationErrors)
+            Dim saved = DirectCast(Answer(New FormController().Save(form, entityID, button.ID)), EntityResponseUIO)
+            Assert.False(saved.HasValidationErrors)
 
             Using New DataSession
-                Assert.Equal("Acme Ltd", EntityBase.Load(entityID).Name)
+                Dim stored = EntityBase.Load(entityID)
+                Assert.Equal("Acme Ltd", stored.Name)
+                Assert.Equal("Key account", stored.Description)
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AListDataRowIsAddedOnceItsRequiredFieldIsFilledAndEdited()
+        Using CurrentUser.AsUser("admin")
+            Dim rootID As Integer
+            Dim entityID = NewEntity("Acme", rootID)
+            Dim ext = New ExtensionServiceClient().AddExtension(New ExtensionDTO With {.Name = "Orders", .DatabaseName = "Orders_" & Guid.NewGuid().ToString("N").Substring(0, 8), .IsListData = True})
+            Dim item = New ColumnServiceClient().AddColumn(New ColumnDTO With {.ExtensionID = ext.Data, .TypeID = "string", .Name = "Item", .Properties = New ColumnProperties})
+            Dim quantity = New ColumnServiceClient().AddColumn(New ColumnDTO With {.ExtensionID = ext.Data, .TypeID = "int32", .Name = "Quantity", .Properties = New ColumnProperties})
+            Dim folder = New ExplorerModelServiceClient().AddFolder(New AddFolderRequest With {.ParentID = rootID, .Name = "Orders", .IsActive = True, .FormTypeID = "list.data", .ExtensionID = ext.Data})
+            Assert.False(folder.HasError, folder.Error?.Message)
+            Dim documentID As Guid
+            Using New DataSession
+                Dim doc = DirectCast(ExplorerFolder.Load(folder.Data.Value).Form, ListDataForm).Document
+                SetElements(doc, New CoreForms.StringField With {.ColumnID = item.Data.Value, .IsRequired = True}, New CoreForms.Int32Field With {.ColumnID = quantity.Data.Value})
+                documentID = doc.Id
+            End Using
+
+            Dim form = DirectCast(Answer(New DocumentController().Load(entityID, documentID)), Document)
+            Dim itemField = form.Elements.OfType(Of WebForms.StringField)().Single()
+            form.Elements.OfType(Of WebForms.Int32Field)().Single().Value = 12
+            Dim rows As New ListItemController()
+
+            Dim refused = DirectCast(Answer(rows.Create(form, entityID, folder.Data.Value, ext.Data.Value)), ListDataResponseUIO)
+            Assert.Equal({Guid.Parse(itemField.ComponentID)}, refused.ValidationErrors.Keys)
+
+            itemField.Value = "Widgets"
+            Dim added = DirectCast(Answer(rows.Create(form, entityID, folder.Data.Value, ext.Data.Value)), ListDataResponseUIO)
+            Assert.False(added.HasValidationErrors)
+            itemField.Value = "Gadgets"
+            rows.Edit(form, entityID, folder.Data.Value, ext.Data.Value, New List(Of Integer) From {added.RowID})
+
+            Using New DataSession
+                Dim target = Extension.Load(ext.Data.Value)
+                Assert.Equal({added.RowID}, ExtensionDAO.ListRowIDs(target, entityID))
+                Dim row As New ExtensionDAO(target, entityID, added.RowID)
+                Assert.Equal("Gadgets", row.GetObject(item.Data.Value))
+                Assert.Equal(12, CInt(row.GetObject(quantity.Data.Value)))
+            End Using
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' The application's working folder, from the installation's setting, with its uploads folder under it, as the
+    ''' application binds them at its start.
+    ''' </summary>
+    Private Shared Sub InitUploads()
+        Dim package As New BindingPackage
+        package.Globals.AddBinding(New WorkingDirectoryBinder)
+        package.Globals.AddBinding(New UploadsDirectoryBinder)
+        ClientEnvironment.Initialize(Function() New Hashtable, package)
+    End Sub
+
+    <Fact>
+    Public Sub AnUploadedFileIsStoredWithItsFormAndItsFormEdited()
+        Using CurrentUser.AsUser("admin")
+            InitUploads()
+            Dim rootID As Integer
+            Dim entityID = NewEntity("Acme", rootID)
+            Dim docType As Integer
+            Dim documentID As Guid
+            Using New DataSession
+                Dim type = DocumentType.InitDefault()
+                SetElements(type.Canvas, New CoreForms.EntityNameField, New CoreForms.EntityDescriptionField With {.IsRequired = True})
+                docType = type.Id
+                documentID = type.Canvas.Id
+            End Using
+            ' As the upload handler keeps an upload: under its id in the uploads folder.
+            Dim upload = Guid.NewGuid().ToString("N") & ".txt"
+            Dim uploads = LorroZa.Client.Shared.ClientEnvironment.UploadsDirectory
+            Directory.CreateDirectory(uploads)
+            IO.File.WriteAllText(Path.Combine(uploads, upload), "minutes")
+            Dim files As New FileController()
+
+            Dim opened = Answer(files.GetCanvasDocument(documentID.ToString()))
+            Dim form = DirectCast(opened.document, Document)
+            Dim description = form.Elements.OfType(Of WebForms.EntityDescriptionField)().Single()
+            Assert.Contains(Guid.Parse(description.ComponentID), DirectCast(opened.validateResponse, ValidateResponseUIO).ValidationErrors.Keys)
+
+            form.Elements.OfType(Of WebForms.EntityNameField)().Single().Value = "minutes.txt"
+            description.Value = "Meeting"
+            Dim created = DirectCast(Answer(files.Create(form, entityID, rootID, docType, "minutes.txt", upload)), FileResponseUIO)
+            Assert.False(created.HasValidationErrors)
+
+            form = DirectCast(Answer(files.GetCanvasDocument(documentID.ToString(), created.FileID)).document, Document)
+            form.Elements.OfType(Of WebForms.EntityDescriptionField)().Single().Value = "Minutes of the meeting"
+            files.Edit(form, created.FileID, Nothing)
+
+            Using New DataSession
+                Dim stored = EntityBase.Load(created.FileID)
+                Assert.Equal("minutes.txt", stored.Name)
+                Assert.Equal("Minutes of the meeting", stored.Description)
+                Assert.Equal(entityID, stored.GetParentID())
             End Using
         End Using
     End Sub

@@ -13,12 +13,14 @@ Public Class CanvasMappingTests
     Private Shared Configured As Boolean
 
     ''' <summary>
-    ''' The client's maps, added once beside the server's (CanvasDesignTests), as in the web application's one process.
+    ''' The client's maps, added once beside the server's (CanvasDesignTests), as in the web application's one process:
+    ''' the parts of its bin folder loaded, then every part's maps registered at the application's start.
     ''' </summary>
     Friend Shared Sub Configure()
         SyncLock Gate
             If Configured Then Return
-            Mapper.AddProfile(New CanvasMapping)
+            Sydatra.Core.Internals.AssemblyLoader.Init(AppDomain.CurrentDomain.BaseDirectory)
+            Sydatra.Client.Mapping.RegisterAll()
             Configured = True
         End SyncLock
     End Sub
@@ -61,6 +63,42 @@ Public Class CanvasMappingTests
             Assert.Equal("40", dto.Attributes("Height"))
             Assert.False(dto.Attributes.ContainsKey("Errors"))
         End SyncLock
+    End Sub
+
+    ''' <summary>
+    ''' Loads the parts in the order given, then registers their maps as the application's start does; the maps then
+    ''' carry a text field's id to its DTO. Runs in a domain of its own, whose mapper has no maps yet.
+    ''' </summary>
+    Public Class PartsLoadedInOrder
+        Inherits MarshalByRefObject
+
+        Public Sub Load(ParamArray parts As String())
+            For Each part In parts
+                Reflection.Assembly.Load(part)
+            Next
+        End Sub
+
+        Public Function MappedId(id As String) As Guid
+            Sydatra.Client.Mapping.RegisterAll()
+            Return Mapper.Map(Of ElementDTO)(New Elements.Forms.TextField With {.ComponentID = id}).ID
+        End Function
+    End Class
+
+    ''' <summary>
+    ''' The web application may load the elements' part (034) before the canvas part (033) whose element map the
+    ''' elements' maps include: an element's id still reaches its DTO.
+    ''' </summary>
+    <Fact>
+    Public Sub AnElementKeepsItsIdWhenTheElementsPartLoadsFirst()
+        Dim domain = AppDomain.CreateDomain("elements-first", Nothing, AppDomain.CurrentDomain.SetupInformation)
+        Try
+            Dim parts = DirectCast(domain.CreateInstanceAndUnwrap(GetType(PartsLoadedInOrder).Assembly.FullName, GetType(PartsLoadedInOrder).FullName), PartsLoadedInOrder)
+            parts.Load("LorroZaWebUICanvasElements", "LorroZaWebUICanvas")
+            Dim id = Guid.NewGuid()
+            Assert.Equal(id, parts.MappedId(id.ToString()))
+        Finally
+            AppDomain.Unload(domain)
+        End Try
     End Sub
 
     <Fact>
