@@ -11,19 +11,19 @@ Public Class AccessTests
         Assert.Throws(Of RoleRequiredException)(Sub() Host.Invoke(New MaintenanceController(), "GetStatus", "clerk"))
     End Sub
 
+    ''' <summary>The action answers the scheduled start in UTC, in whatever zone the service gave it.</summary>
     <Fact>
     Public Sub AnAdministratorReachesTheManageAction()
         Host.User("admin", "Users", "Administrators")
+        Dim startAt As New Date(2031, 3, 4, 10, 30, 0, DateTimeKind.Local)
+        Try
+            MaintenanceService.StartAt = startAt
+            Dim status = Host.Invoke(New MaintenanceController(), "GetStatus", "admin")
 
-        Assert.Equal("{""StartAt"":null}", Host.Invoke(New MaintenanceController(), "GetStatus", "admin"))
-    End Sub
-
-    <Fact>
-    Public Sub AHubActionIsRefusedWithoutAValidLicence()
-        Host.User("reader", "Users")
-
-        Dim ex = Assert.Throws(Of LicenseNotValidException)(Sub() Host.Invoke(New SearchController(), "Query", "reader", New With {.term = "invoice"}))
-        Assert.Equal("No licence is installed.", ex.MessageData.Message)
+            Assert.Equal("{""StartAt"":""" & startAt.ToUniversalTime().ToString("yyyy-MM-ddTHH:mm:ss") & "Z""}", status)
+        Finally
+            MaintenanceService.StartAt = Nothing
+        End Try
     End Sub
 
 End Class

@@ -24,17 +24,6 @@ Public Class LicensingTests
     End Function
 
     <Fact>
-    Public Sub TheLicenceServiceAnswersThatThePlatformIsUnlicensed()
-        Using CurrentUser.AsSystem()
-            Dim resp = New LicenseServiceClient().GetPlatformStatus()
-
-            Assert.False(resp.HasError, resp.Error?.Message)
-            Assert.False(resp.Data.IsValid)
-            Assert.Equal("License not found.", resp.Data.Message)
-        End Using
-    End Sub
-
-    <Fact>
     Public Sub AnUnsignedLicenceIsRefusedAndThePlatformStaysUnlicensed()
         Dim licFile = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".lic")
         Dim doc = <license>

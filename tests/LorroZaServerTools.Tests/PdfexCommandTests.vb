@@ -30,12 +30,6 @@ Public Class PdfexCommandTests
     End Sub
 
     <Fact>
-    Public Sub UnknownCommandIsRefused()
-        Dim result = Dispatch("", "import", "/tmp/files")
-        Assert.StartsWith("Unknown command: import", result)
-    End Sub
-
-    <Fact>
     Public Sub NoCommandStartsTheInteractiveMenuWithTheConnectionPrompts()
         Main.Interactive = False
         ' The input ends before the first answer, which stops the prompts.

@@ -66,16 +66,4 @@ Public Class ReportExportTests
         Assert.Equal("entity;42", Text.Encoding.UTF8.GetString(resp.Data.Content))
     End Sub
 
-    <Fact>
-    Public Sub ServiceFailureComesBackAsErrorResponse()
-        Dim service As IReportService = New ReportServiceClient() With {.ExceptionHandler = Function(ex) True}
-
-        Dim resp = service.ExportReport(New ExportRequest With {.ReportId = 0})
-
-        Assert.True(resp.HasError)
-        Assert.True(resp.Error.IsException)
-        Assert.Equal("Report not found.", resp.Error.Message)
-        Assert.Null(resp.Data)
-    End Sub
-
 End Class

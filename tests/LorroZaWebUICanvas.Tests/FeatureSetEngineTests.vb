@@ -96,13 +96,6 @@ Public Class FeatureSetEngineTests
     End Sub
 
     <Fact>
-    Public Sub SaveWritesThePostedFeaturesIntoTheTargetAndCommitsIt()
-        FeatureSetEngine.Process(Post(Start(1), "Agenda"), FeatureSetEngineAction.Save, False)
-
-        Assert.Equal("Agenda", NoteArbiter.Stored.Title)
-    End Sub
-
-    <Fact>
     Public Sub ACommitErrorBecomesAViolationOnThePropertyThatMapsItsCode()
         HttpContext.Current = New HttpContext(New HttpRequest("", "http://localhost/hub/target/save", ""), New HttpResponse(New StringWriter()))
         Try

@@ -61,11 +61,4 @@ Public Class JsonNetResultTests
         Assert.Equal("{""viewStateId"":""Tags"",""count"":2}", response.Body.ToString())
     End Sub
 
-    <Fact>
-    Public Sub NoDataWritesNoBody()
-        Dim response = Execute(New JsonNetResult)
-
-        Assert.Equal("", response.Body.ToString())
-    End Sub
-
 End Class

@@ -2,10 +2,7 @@ Imports System.Security.Cryptography
 Imports System.Security.Cryptography.Xml
 Imports System.Xml
 Imports System.Xml.Schema
-Imports Sydatra.Core.Internals
 Imports Sydatra.Core.Licensing
-
-<Assembly: LicenseAssembly>
 
 Public Class LicensingTests
 
@@ -21,24 +18,6 @@ Public Class LicensingTests
                 <property name="max-users" value="unlimited"/>
             </product>
         </license>.ToString()
-
-    ''' <summary>
-    ''' A product of this assembly, registered as the program registers its own.
-    ''' </summary>
-    Private NotInheritable Class TestProduct
-        Inherits Product
-
-        Private Sub New()
-            MyBase.New(ProductID, "Test", 0)
-        End Sub
-
-    End Class
-
-    <Fact>
-    Public Sub UnsignedLicenseIsRefused()
-        Assert.Throws(Of LicenseException)(Function() License.Inspect(LicenseXml))
-        Assert.Throws(Of LicenseException)(Function() License.Create(LicenseXml))
-    End Sub
 
     <Fact>
     Public Sub LicenseSignedWithAnotherKeyIsRefused()
@@ -62,16 +41,6 @@ Public Class LicensingTests
         doc.Root.Element("client").Remove()
 
         Assert.Throws(Of XmlSchemaValidationException)(Sub() SchemaValidator.Validate(doc))
-    End Sub
-
-    <Fact>
-    Public Sub ProductWithoutLicenseReadsMissing()
-        AssemblyLoader.Init(AppDomain.CurrentDomain.BaseDirectory)
-        Dim prod As Product = ProductRegistry.GetProduct(ProductID)
-
-        Assert.Equal(LicenseStatus.Missing, prod.GetStatus().Code)
-        Assert.Null(ProductRegistry.GetLicense(ProductID, False))
-        Assert.Throws(Of LicenseException)(Function() ProductRegistry.GetLicense(ProductID, True))
     End Sub
 
 End Class

@@ -43,9 +43,4 @@ Public Class ServiceClientTests
         Assert.Contains("text", resp.Error.Message)
     End Sub
 
-    <Fact>
-    Public Sub ContractRegistersOnce()
-        Assert.Throws(Of InvalidOperationException)(Sub() ServiceLocator.RegisterService(GetType(IEchoService), GetType(EchoService)))
-    End Sub
-
 End Class

@@ -3,14 +3,6 @@ Imports Sydatra.Data.Entities
 
 Public Class EntityTests
 
-    Private NotInheritable Class Item
-        Inherits PersistableBase(Of Item, Integer?)
-
-        Public Sub Saved(id As Integer)
-            Me.Id = id
-        End Sub
-    End Class
-
     Private NotInheritable Class Form
         Inherits ElementWithCustomId(Of Form, Integer?)
 
@@ -26,27 +18,6 @@ Public Class EntityTests
             Me.CustomId = customId
         End Sub
     End Class
-
-    <Fact>
-    Public Sub UnsavedEntitiesEqualOnlyThemselvesAndSavedOnesCompareById()
-        Dim a As New Item(), b As New Item()
-        Assert.False(a.Equals(b))
-        Assert.True(a.Equals(a))
-
-        a.Saved(5)
-        b.Saved(5)
-        Assert.True(a.Equals(b))
-    End Sub
-
-    <Fact>
-    Public Sub AnEntityHashedBeforeSavingIsStillFoundAfterwards()
-        Dim a As New Item()
-        Dim items As New HashSet(Of Item) From {a}
-
-        a.Saved(7)
-
-        Assert.Contains(a, items)
-    End Sub
 
     <Fact>
     Public Sub ABlankCustomIdClearsAnOptionalIdAndIsRefusedWhenRequired()

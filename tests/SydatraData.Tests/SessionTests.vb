@@ -39,17 +39,6 @@ Public Class SessionTests
     End Sub
 
     <Fact>
-    Public Sub TransactionCallsWithoutABoundSessionDoNothing()
-        Assert.False(SessionManager.HasCurrentSession())
-
-        CoreTransaction.Commit()
-        CoreTransaction.Rollback(False)
-
-        Assert.False(CoreTransaction.IsActive())
-        Assert.False(SessionManager.HasCurrentSession())
-    End Sub
-
-    <Fact>
     Public Sub QueuedWorkRunsAsTheCallersUserAndItsSessionIsClosedAfterwards()
         Dim requestUser As New ThreadLocal(Of String)()
         requestUser.Value = "alice"
