@@ -14,15 +14,18 @@ Public Class ServerTests
         Server.Init()
     End Sub
 
+    ''' <summary>
+    ''' The start (Server.Init) ran ServerManager.Init to its end: the services it registered answer from the
+    ''' database, the platform product is registered, and a second start is refused.
+    ''' </summary>
     <Fact>
-    Public Sub ServerManagerInitRefusesASecondCall()
-        Dim dir = AppDomain.CurrentDomain.BaseDirectory
-        Dim config As New ServerManager.Configuration With {.AppPath = dir, .BinPath = dir, .VirtualPath = "/"}
+    Public Sub ServerManagerInitRunsToItsEndAndRefusesASecondCall()
+        Using CurrentUser.AsUser("admin")
+            Assert.Equal("LorroZa", New LorroZa.Services.Settings.SettingServiceClient().GetString("sys.application.name").Data)
+        End Using
+        Assert.IsType(Of Platform)(ProductRegistry.GetProduct(Platform.PRODUCT_ID))
 
-        ' Whether the first call starts the server or fails part way, it counts: no second start follows it.
-        Record.Exception(Sub() ServerManager.Init(config))
-
-        Dim ex = Assert.Throws(Of Sydatra.Server.ServerException)(Sub() ServerManager.Init(config))
+        Dim ex = Assert.Throws(Of Sydatra.Server.ServerException)(Sub() ServerManager.Init(Server.Config))
         Assert.Equal("Init called multiple times!", ex.Message)
     End Sub
 
