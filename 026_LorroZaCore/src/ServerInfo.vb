@@ -170,9 +170,11 @@ Public NotInheritable Class ServerInfo
 
     ''' <summary>
     ''' Returns the property of the first WMI instance, or Nothing when the class has no
-    ''' instances. Both the collection and the class are disposed.
+    ''' instances or the host has no WMI (only Windows has it). Both the collection and the class
+    ''' are disposed.
     ''' </summary>
     Private Shared Function GetProperty(path As String, propertyName As String) As Object
+        If Environment.OSVersion.Platform <> PlatformID.Win32NT Then Return Nothing
         Using mc As New ManagementClass(path)
             Using instances As ManagementObjectCollection = mc.GetInstances()
                 For Each mo As ManagementObject In instances

@@ -139,7 +139,7 @@ Namespace Services.Statistics
     Private Sub OnException(ByVal ex As Exception, ByVal message As String, ByVal url As String)
       Dim [event] As EventLogEntry = New EventLogEntry()
       [event].EventDate = DateTime.Now()
-      [event].Level = TraceLevel.Error
+      [event].Level = LorroZa.Services.Events.EventLevel.Error
       [event].Category = "Statistics"
       [event].Message = message
       [event].Details = ex.ToString()
