@@ -1,0 +1,179 @@
+Imports System.Data.SqlClient
+Imports System.Text.RegularExpressions
+Imports System.Threading
+
+''' <summary>
+''' Jobs of the started web application, each as the browser's client runs it with the administrator signed in:
+''' the Manage actions, the Target editor's arbiters and the views' queries that list what they store.
+''' </summary>
+Partial Public Class WebAppTests
+
+    Private Shared Function Form(ParamArray pairs As String()) As String
+        Return String.Join("&", Enumerable.Range(0, pairs.Length \ 2).Select(Function(i) pairs(2 * i) & "=" & Uri.EscapeDataString(pairs(2 * i + 1))))
+    End Function
+
+    Private Shared Function Match(body As String, pattern As String) As String
+        Dim found = Regex.Match(body, pattern)
+        Assert.True(found.Success, pattern & " not in " & body)
+        Return found.Groups(1).Value
+    End Function
+
+    ''' <summary>The rows of the view whose state the page's Index action names, as the page's grid asks for them.</summary>
+    Private Function Rows(indexPath As String) As String
+        Dim viewStateId = Match(App.Request(indexPath, Nothing, SignIn()).Body, """viewStateId"":""([^""]+)""")
+        Return App.Request("/Hub/View/Query", Form("viewStateId", viewStateId, "skip", "0", "take", "100", "page", "1", "pageSize", "100"), SignIn()).Body
+    End Function
+
+    ''' <summary>Saves a new target through the Target editor: the arbiter and its one feature's posted values.</summary>
+    Private Function SaveTarget(arbiter As String, feature As String, ParamArray values As String()) As String
+        Const f = "context.FeatureSet.Groups[0].Features[0]."
+        Dim posted As New List(Of String) From {"context.Arbiter.Type", arbiter, "context.FeatureSet.Groups[0].ID", "general", f & "Binding", feature}
+        For i = 0 To values.Length - 1 Step 2
+            posted.AddRange({f & values(i), values(i + 1)})
+        Next
+        Dim saved = App.Request("/Hub/Target/Save", Form(posted.ToArray()), SignIn())
+        Assert.Equal(HttpStatusCode.OK, saved.StatusCode)
+        Return saved.Body
+    End Function
+
+    Private Function Send(path As String, setup As Action(Of HttpWebRequest)) As HttpWebResponse
+        Dim req = CType(WebRequest.Create(App.Url & path), HttpWebRequest)
+        req.AllowAutoRedirect = False
+        setup(req)
+        Try
+            Return CType(req.GetResponse(), HttpWebResponse)
+        Catch ex As WebException When ex.Response IsNot Nothing
+            Return CType(ex.Response, HttpWebResponse)
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' The first session records the site's URL as its request named it, and the resources' links start with it (with
+    ''' none recorded they would name the machine).
+    ''' </summary>
+    <Fact>
+    Public Sub TheFirstSessionRecordsTheSiteUrlForTheApplication()
+        Dim upload = App.Upload("/Uploads.ashx", "mark.png", Text.Encoding.UTF8.GetBytes("mark"), SignIn())
+        Dim uid = Match(upload.Body, """uid"":""(\w+)""")
+        Dim id = Match(App.Request("/Manage/Resources/AddFile", Form("uploadId", uid & ".png", "file.Name", "mark-" & uid & ".png", "fileMode", "Fail"), SignIn()).Body, """id"":""([^""]+)""")
+
+        Dim file = App.Request("/Hub/Target/Edit", Form("arbiter.Type", "LorroZa.Web.Manage.Modules.Resources.FileArbiter", "arbiter.ID", id), SignIn())
+        Assert.Equal(App.Url & "/", Match(file.Body, """URL"":""(.+?)/resources/mark-"))
+    End Sub
+
+    ''' <summary>
+    ''' The Error route's page; a refused request of the client's answered with the message screen's address, whose
+    ''' page shows the refusal; and an unhandled error (an action called without its id) shown and kept in the event log.
+    ''' </summary>
+    <Fact>
+    Public Sub MessagesAndErrorsAreShownAndAnErrorIsLogged()
+        Dim notFound = App.Request("/Error/404/Page%20not%20found", Nothing, New CookieContainer)
+        Assert.Equal(HttpStatusCode.NotFound, notFound.StatusCode)
+        Assert.Contains("<p>Page not found</p>", notFound.Body)
+
+        Dim redirect As String
+        Using refused = Send("/Hub/Search/Query?term=x", Sub(req)
+                                                              req.CookieContainer = SignIn()
+                                                              req.Accept = "application/json"
+                                                              req.Headers("X-Requested-With") = "XMLHttpRequest"
+                                                          End Sub)
+            Assert.Equal(HttpStatusCode.BadRequest, refused.StatusCode)
+            redirect = refused.Headers("Http-Redirect")
+        End Using
+        Assert.StartsWith("/Shared/Messaging/Message/", redirect)
+        Assert.Contains("License not found.", App.Request(redirect, Nothing, New CookieContainer).Body)
+
+        Dim mistake = App.Request("/Manage/ViewPublisher/Duplicate", Form("X-HTTP-Method-Override", "PUT"), SignIn())
+        Assert.Contains("<title>Application Warning</title>", mistake.Body)
+        Assert.Contains("ArgumentException: The parameters dictionary contains a null entry for parameter &#39;viewId&#39;", Rows("/Manage/EventLog/Index"))
+    End Sub
+
+    <Fact>
+    Public Sub TheIdentityPickerFindsUsersAndGroups()
+        Assert.Matches("^{""viewStateId"":""\d+\.\*\.\*\.\d+\.\*""}$", App.Request("/Shared/Identity/Find", Nothing, SignIn()).Body)
+
+        Dim found = App.Request("/Shared/Identity/Query?term=adm", Nothing, SignIn()).Body
+        Assert.Contains("""IdentityName"":""admin""", found)
+        Assert.Contains("""IdentityName"":""Administrators""", found)
+    End Sub
+
+    <Fact>
+    Public Sub ASystemVariableIsCreatedListedAndDeleted()
+        Const Module_ = "LorroZa.Web.Manage.Modules.SystemVariables."
+        Dim name = "Rate" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim saved = SaveTarget(Module_ & "SystemVariableArbiter", Module_ & "SystemVariableFeature", "Type", "3", "Name", name, "Value", "21")
+        Dim id = Match(saved, """Target"":{""ID"":""([^""]+)""")
+        Assert.Contains("""ObjectName"":""" & name & """,""Description"":null,""Value"":""21""", Rows("/Manage/SystemVariables/Index"))
+
+        Dim started = App.Request("/Manage/SystemVariables/Delete", Form("X-HTTP-Method-Override", "DELETE", "ids[0]", id), SignIn())
+        Dim task = Match(started.Body, """TaskID"":""([^""]+)""")
+        Assert.True(SpinWait.SpinUntil(Function() App.Request("/Shared/Task/Status?id=" & task, Nothing, SignIn()).Body.Contains("""Complete"":true"), 15000))
+        Assert.DoesNotContain(name, Rows("/Manage/SystemVariables/Index"))
+    End Sub
+
+    ''' <summary>A shared view made in the Target editor, then listed, duplicated, its users' states reset, and deleted.</summary>
+    <Fact>
+    Public Sub ASharedViewIsPublishedDuplicatedResetAndDeleted()
+        Const Module_ = "LorroZa.Web.Manage.Modules.Views."
+        Dim name = "Open " & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim editor = App.Request("/Hub/Target/Edit", Form("arbiter.Type", Module_ & "ViewArbiter"), SignIn()).Body
+        Dim template = Match(editor, "{""Name"":""Entities"",""Value"":(\d+)}")
+        SaveTarget(Module_ & "ViewArbiter", Module_ & "ViewGeneralFeature", "TemplateId", template, "Name", name, "IsPublic", "true")
+        Dim viewId = Match(Rows("/Manage/ViewPublisher/Index"), "{""ObjectId"":(\d+),""ObjectName"":""" & name & """")
+
+        Dim copy = App.Request("/Manage/ViewPublisher/Duplicate", Form("X-HTTP-Method-Override", "PUT", "viewId", viewId), SignIn())
+        Dim copyId = Match(copy.Body, "^{""viewId"":(\d+)}$")
+        Assert.Contains("{""ObjectId"":" & copyId & ",""ObjectName"":""Copy of " & name & """", Rows("/Manage/ViewPublisher/Index"))
+
+        ' The administrator's state of the view, kept once the view is queried, goes with the reset.
+        Const States = "SELECT COUNT(*) FROM [dbo].[Transient_State] WHERE [ViewStateID] = @value;"
+        Dim userId = Match(App.Request("/Manage/ViewPublisher/Index", Nothing, SignIn()).Body, """viewStateId"":""(\d+)\.")
+        Dim state = userId & ".*.*." & viewId & ".*"
+        App.Request("/Hub/View/Query", Form("viewStateId", state, "skip", "0", "take", "10", "page", "1", "pageSize", "10"), SignIn())
+        Assert.Equal(1, CInt(Sql(States, state)))
+        Assert.Equal(HttpStatusCode.OK, App.Request("/Manage/ViewPublisher/Reset", Form("viewIds[0]", viewId), SignIn()).StatusCode)
+        Assert.Equal(0, CInt(Sql(States, state)))
+
+        App.Request("/Manage/ViewPublisher/Delete", Form("X-HTTP-Method-Override", "DELETE", "viewId", viewId, "deleteLinked", "false"), SignIn())
+        Dim left = Rows("/Manage/ViewPublisher/Index")
+        Assert.DoesNotContain("""ObjectName"":""" & name & """", left)
+        Assert.Contains("""ObjectName"":""Copy of " & name & """", left)
+    End Sub
+
+    ''' <summary>A statement with one value (@value) run on the site's database; its first value.</summary>
+    Private Shared Function Sql(statement As String, value As String) As Object
+        Dim server = "127.0.0.1," & If(Environment.GetEnvironmentVariable("SQLSERVER_PORT"), "1433")
+        Using con As New SqlConnection("Data Source=" & server & ";Initial Catalog=LorroZaWebAppTests;User ID=sa;Password=sa;Encrypt=False")
+            con.Open()
+            Dim cmd As New SqlCommand(statement, con)
+            cmd.Parameters.AddWithValue("@value", value)
+            Return cmd.ExecuteScalar()
+        End Using
+    End Function
+
+    ''' <summary>
+    ''' A domain's directory sync settings saved in the Target editor, listed, and loaded back into it (the password is
+    ''' not sent back), then deleted, which a user of the domain makes ask for a confirmation first. The sync itself
+    ''' needs a directory, which there is none of here: the settings stay disabled.
+    ''' </summary>
+    <Fact>
+    Public Sub ActiveDirectorySettingsAreSavedLoadedAndDeleted()
+        Const Module_ = "LorroZa.Web.Manage.Modules.Security."
+        Dim domain = "CORP" & Guid.NewGuid().ToString("N").Substring(0, 8).ToUpperInvariant()
+        SaveTarget(Module_ & "SyncSettingsArbiter", Module_ & "ActiveDirectoryFeature", "DomainName", domain, "IsEnabled", "false",
+                   "HostName", "dc1.corp.example", "HostPort", "389", "Username", "svc-sync", "Password", "Secret-1",
+                   "GroupFilter", "(&(objectClass=group)(cn=[name]))", "GroupMember", "member",
+                   "UserFilter", "(&(objectClass=user)(sAMAccountName=[name]))", "UserAccount", "sAMAccountName", "UserEmail", "mail")
+        Dim id = Match(Rows("/Manage/ActiveDirectory/Index"), "{""ObjectId"":""([^""]+)"",""ObjectName"":""" & domain & """")
+
+        Dim loaded = App.Request("/Hub/Target/Edit", Form("arbiter.Type", Module_ & "SyncSettingsArbiter", "arbiter.ID", id), SignIn()).Body
+        Assert.Contains("""Target"":{""ID"":""" & id & """,""DomainName"":""" & domain & """,""BaseDN"":null,""IsEnabled"":false,""HostName"":""dc1.corp.example"",""HostPort"":389,""Username"":""svc-sync"",""Password"":null,""GroupFilter"":""(&(objectClass=group)(cn=[name]))""", loaded)
+
+        Sql("INSERT INTO [dbo].[Identity] ([IdentityType], [Name], [CreatedBy], [CreatedDate]) VALUES (0, @value, 'system', GETDATE());", domain & "\jdoe")
+        Dim delete = Form("X-HTTP-Method-Override", "DELETE", "ids[0]", id)
+        Assert.Equal("{""requiresConfirmation"":true}", App.Request("/Manage/ActiveDirectory/DeleteDomain", delete, SignIn()).Body)
+        Assert.Equal(HttpStatusCode.OK, App.Request("/Manage/ActiveDirectory/DeleteDomain", delete & "&confirmed=true", SignIn()).StatusCode)
+        Assert.DoesNotContain(domain, Rows("/Manage/ActiveDirectory/Index"))
+    End Sub
+
+End Class
