@@ -127,7 +127,7 @@ Namespace Security
           Exists()
     End Function
 
-    Public Shared Function Load(ByVal name As String) As Identity
+    Public Overloads Shared Function Load(ByVal name As String) As Identity
       Return GetQuery("Identity.Load").
           SetString("name", name).
           Result(Of Identity)()

@@ -93,8 +93,9 @@ Namespace Security
             list.Add(New Permission(My.Resources.PERMISSION_CHANGE_STATUS, 8192, False))
             list.Add(New Permission(My.Resources.PERMISSION_MOVE_ENTITY, 16384, False))
 
-            ' Registered under ACLType.Entity.
+            ' Registered under ACLType.Entity, and under ACLType.Security for an entity's security.
             Permission.Register(ACLType.Entity, list)
+            Permission.Register(ACLType.Security, list)
         End Sub
 
         ''' <summary>
