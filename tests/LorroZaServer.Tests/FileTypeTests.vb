@@ -1,5 +1,4 @@
 Imports Sydatra.Core.Security
-Imports LorroZa.Services.EntityTypes
 Imports LorroZa.Services.Explorer.Model
 
 ''' <summary>
@@ -12,14 +11,17 @@ Public Class FileTypeTests
     End Sub
 
     <Fact>
-    Public Sub TheFileTypeIsListedWithItsViewAndItsExplorerTreeLoads()
+    Public Sub TheFileTypeLoadsWithItsViewAndItsExplorerTree()
         Using CurrentUser.AsUser("admin")
-            Dim types = New EntityTypeServiceClient().ListManageable()
-            Assert.False(types.HasError, types.Error?.Message)
-            Dim file = types.Data.Single(Function(t) t.CustomID = "sys.file")
-            Assert.True(file.ViewID.HasValue)
+            ' Built in and not explorable, it is found by its custom ID rather than among the types that users make.
+            Dim fileID As Integer
+            Using New DataSession
+                Dim file = LorroZa.Core.EntityType.Load("sys.file")
+                Assert.NotNull(file.View)
+                fileID = file.Id
+            End Using
 
-            Dim tree = New ExplorerModelServiceClient().LoadModelTree(file.ID.Value)
+            Dim tree = New ExplorerModelServiceClient().LoadModelTree(fileID)
             Assert.False(tree.HasError, tree.Error?.Message)
             Assert.Equal("entity-type", tree.Data.Type)
         End Using

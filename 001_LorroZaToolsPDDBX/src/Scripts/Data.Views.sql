@@ -2,7 +2,8 @@
 -- palette that its views run (026 Config/<FileName>, LorroZa.Core.<FileName>); the entity template (CustomID
 -- 'entity') is the one users make views of. The views are the ones that the code finds by CustomID (ViewService,
 -- the Manage controllers, View.CreateManagementView "EntityManager", FormQuery "ParentSelection", Search
--- "EntitySearch", the explorer's forms "sys$form.<form type>", "EventHistory", "Favorites", "BatchField"), Type 1
+-- "EntitySearch", the explorer's forms "sys$form.<form type>", "EventHistory", "Favorites", "BatchField", the Hub's view
+-- browser "ViewBrowserGlobal" and "ViewBrowserPersonal"), Type 1
 -- (ViewType.BuiltIn), their design the columns they show (ViewDesign as DataContract XML).
 -- INFO: Seeding the built-in query templates and views ...
 INSERT INTO [dbo].[Query_Template] ([CustomID], [Name], [FileName], [IsCreatable], [IsFileBased], [IsBuiltIn], [IsExportable], [Sequence], [CreatedBy], [CreatedDate])
@@ -46,7 +47,10 @@ FROM (VALUES
 	('ListData', 'List Data', 'ListData.xml', 0, 36, 0),
 	('EventHistory', 'Event History', 'EventHistory.xml', 0, 37, 0),
 	('Favorites', 'Favorites', 'Favorites.xml', 0, 38, 0),
-	('RuleScriptHistory', 'Rule Script History', 'RuleScriptHistory.xml', 0, 39, 0)
+	('RuleScriptHistory', 'Rule Script History', 'RuleScriptHistory.xml', 0, 39, 0),
+	('EntitySearch', 'Search', 'EntitySearch.xml', 0, 40, 0),
+	('ViewBrowserGlobal', 'Global Views', 'ViewBrowserGlobal.xml', 0, 41, 0),
+	('ViewBrowserPersonal', 'Personal Views', 'ViewBrowserPersonal.xml', 0, 42, 0)
 ) AS v ([CustomID], [Name], [FileName], [IsCreatable], [Sequence], [IsFileBased])
 WHERE NOT EXISTS (SELECT 1 FROM [dbo].[Query_Template] t WHERE t.[CustomID] = v.[CustomID])
 GO
@@ -80,8 +84,8 @@ FROM (VALUES
 		'<ViewDesign xmlns="http://schemas.datacontract.org/2004/07/LorroZa.Core.Queries"><ColumnFilters><Items /></ColumnFilters><Columns><Items><Column><Id>ObjectName</Id></Column><Column><Id>Description</Id></Column><Column><Id>Text</Id></Column></Items><WordWrap>false</WordWrap></Columns><Condition><Conditions><Items /></Conditions><Filters><Items /></Filters><IsEnabled>false</IsEnabled><Operator>AND</Operator></Condition><OrderBy><Items /></OrderBy></ViewDesign>'),
 	('Extensions', 'Extensions', 'Extensions',
 		'<ViewDesign xmlns="http://schemas.datacontract.org/2004/07/LorroZa.Core.Queries"><ColumnFilters><Items /></ColumnFilters><Columns><Items><Column><Id>ObjectName</Id></Column></Items><WordWrap>false</WordWrap></Columns><Condition><Conditions><Items /></Conditions><Filters><Items /></Filters><IsEnabled>false</IsEnabled><Operator>AND</Operator></Condition><OrderBy><Items /></OrderBy></ViewDesign>'),
-	('EntitySearch', 'Search', 'entity',
-		'<ViewDesign xmlns="http://schemas.datacontract.org/2004/07/LorroZa.Core.Queries"><ColumnFilters><Items /></ColumnFilters><Columns><Items><Column><Id>ObjectName</Id></Column><Column><Id>d0_general_TypeName</Id></Column><Column><Id>d0_general_Description</Id></Column></Items><WordWrap>false</WordWrap></Columns><Condition><Conditions><Items /></Conditions><Filters><Items /></Filters><IsEnabled>false</IsEnabled><Operator>AND</Operator></Condition><OrderBy><Items /></OrderBy></ViewDesign>'),
+	('EntitySearch', 'Search', 'EntitySearch',
+		'<ViewDesign xmlns="http://schemas.datacontract.org/2004/07/LorroZa.Core.Queries"><ColumnFilters><Items /></ColumnFilters><Columns><Items><Column><Id>Icon</Id></Column><Column><Id>Name</Id></Column><Column><Id>Description</Id></Column><Column><Id>CreatedBy</Id></Column><Column><Id>CreatedDate</Id></Column><Column><Id>TypeID</Id></Column><Column><Id>TypeName</Id></Column><Column><Id>IsFile</Id></Column><Column><Id>ParentID</Id></Column><Column><Id>FolderID</Id></Column></Items><WordWrap>false</WordWrap></Columns><Condition><Conditions><Items /></Conditions><Filters><Items /></Filters><IsEnabled>false</IsEnabled><Operator>AND</Operator></Condition><OrderBy><Items /></OrderBy></ViewDesign>'),
 	('EntityManager', 'Entities', 'entity',
 		'<ViewDesign xmlns="http://schemas.datacontract.org/2004/07/LorroZa.Core.Queries"><ColumnFilters><Items /></ColumnFilters><Columns><Items><Column><Id>ObjectName</Id></Column><Column><Id>d0_general_Description</Id></Column><Column><Id>d0_general_CreatedBy</Id></Column><Column><Id>d0_general_CreatedDate</Id></Column></Items><WordWrap>false</WordWrap></Columns><Condition><Conditions><Items /></Conditions><Filters><Items /></Filters><IsEnabled>false</IsEnabled><Operator>AND</Operator></Condition><OrderBy><Items /></OrderBy></ViewDesign>'),
 	('GroupMembers', 'Group Members', 'Identity',
@@ -171,7 +175,11 @@ FROM (VALUES
 	('BatchField', 'Entity Selection', 'entity',
 		'<ViewDesign xmlns="http://schemas.datacontract.org/2004/07/LorroZa.Core.Queries"><ColumnFilters><Items /></ColumnFilters><Columns><Items><Column><Id>ObjectName</Id></Column><Column><Id>d0_general_TypeName</Id></Column></Items><WordWrap>false</WordWrap></Columns><Condition><Conditions><Items /></Conditions><Filters><Items /></Filters><IsEnabled>false</IsEnabled><Operator>AND</Operator></Condition><OrderBy><Items /></OrderBy></ViewDesign>'),
 	('Favorites', 'Favorites', 'Favorites',
-		'<ViewDesign xmlns="http://schemas.datacontract.org/2004/07/LorroZa.Core.Queries"><ColumnFilters><Items /></ColumnFilters><Columns><Items><Column><Id>ObjectName</Id></Column><Column><Id>TypeName</Id></Column><Column><Id>List</Id></Column></Items><WordWrap>false</WordWrap></Columns><Condition><Conditions><Items /></Conditions><Filters><Items /></Filters><IsEnabled>false</IsEnabled><Operator>AND</Operator></Condition><OrderBy><Items /></OrderBy></ViewDesign>')
+		'<ViewDesign xmlns="http://schemas.datacontract.org/2004/07/LorroZa.Core.Queries"><ColumnFilters><Items /></ColumnFilters><Columns><Items><Column><Id>ObjectName</Id></Column><Column><Id>TypeName</Id></Column><Column><Id>List</Id></Column></Items><WordWrap>false</WordWrap></Columns><Condition><Conditions><Items /></Conditions><Filters><Items /></Filters><IsEnabled>false</IsEnabled><Operator>AND</Operator></Condition><OrderBy><Items /></OrderBy></ViewDesign>'),
+	('ViewBrowserGlobal', 'Global Views', 'ViewBrowserGlobal',
+		'<ViewDesign xmlns="http://schemas.datacontract.org/2004/07/LorroZa.Core.Queries"><ColumnFilters><Items /></ColumnFilters><Columns><Items><Column><Id>ObjectName</Id></Column><Column><Id>Description</Id></Column><Column><Id>Category</Id></Column><Column><Id>Template</Id></Column><Column><Id>Owner</Id></Column></Items><WordWrap>false</WordWrap></Columns><Condition><Conditions><Items /></Conditions><Filters><Items /></Filters><IsEnabled>false</IsEnabled><Operator>AND</Operator></Condition><OrderBy><Items /></OrderBy></ViewDesign>'),
+	('ViewBrowserPersonal', 'Personal Views', 'ViewBrowserPersonal',
+		'<ViewDesign xmlns="http://schemas.datacontract.org/2004/07/LorroZa.Core.Queries"><ColumnFilters><Items /></ColumnFilters><Columns><Items><Column><Id>ObjectName</Id></Column><Column><Id>Description</Id></Column><Column><Id>Category</Id></Column><Column><Id>Template</Id></Column><Column><Id>IsPublic</Id></Column></Items><WordWrap>false</WordWrap></Columns><Condition><Conditions><Items /></Conditions><Filters><Items /></Filters><IsEnabled>false</IsEnabled><Operator>AND</Operator></Condition><OrderBy><Items /></OrderBy></ViewDesign>')
 ) AS v ([CustomID], [Name], [Template], [Design])
 JOIN [dbo].[Query_Template] AS t ON t.[CustomID] = v.[Template]
 WHERE NOT EXISTS (SELECT 1 FROM [dbo].[View] w WHERE w.[CustomID] = v.[CustomID])

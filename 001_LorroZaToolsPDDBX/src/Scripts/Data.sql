@@ -135,9 +135,10 @@ SELECT 'Default', 5000, 3, '/tmp/lorroza/files', 'system', GETDATE()
 WHERE NOT EXISTS (SELECT 1 FROM [dbo].[File_Repository])
 GO
 
--- The built-in entity type of files (LorroZa.Core.Files.File.CUSTOM_ID).
+-- The built-in entity type of files (LorroZa.Core.Files.File.CUSTOM_ID), not explorable: the search's filters and the
+-- Hub's search list it first and then the explorable types.
 INSERT INTO [dbo].[Entity_Type] ([CustomID], [Name], [Description], [Icon], [IsBuiltIn], [IsExplorable], [CreatedBy], [CreatedDate])
-SELECT 'sys.file', 'File', 'Files stored in the file repository', 'file', 1, 1, 'system', GETDATE()
+SELECT 'sys.file', 'File', 'Files stored in the file repository', 'DOCUMENT.PNG', 1, 0, 'system', GETDATE()
 WHERE NOT EXISTS (SELECT 1 FROM [dbo].[Entity_Type] WHERE [CustomID] = 'sys.file')
 GO
 
