@@ -62,6 +62,29 @@ Public Class WebAppTests
     End Sub
 
     ''' <summary>
+    ''' A view's grid configuration formats its date columns: the Users view's last sign-in.
+    ''' </summary>
+    <Fact>
+    Public Sub AViewsGridConfigurationFormatsItsDateColumn()
+        Dim cookies = SignIn()
+        Dim users = App.Request("/Manage/Users/Index", Nothing, cookies)
+        Dim state = Text.RegularExpressions.Regex.Match(users.Body, """viewStateId"":""([^""]+)""").Groups(1).Value
+        Dim config = App.Request("/Hub/View/GetConfiguration?viewStateId=" & Uri.EscapeDataString(state), Nothing, cookies)
+        Assert.Equal(HttpStatusCode.OK, config.StatusCode)
+        Assert.Contains("GridColumnFormat.Date(LastLogin, 'g')", config.Body)
+    End Sub
+
+    ''' <summary>
+    ''' The icon picker finds the icons that the site ships by a word of their names.
+    ''' </summary>
+    <Fact>
+    Public Sub IconPickerFindsTheShippedIcons()
+        Dim found = App.Request("/Shared/Icon/Query?term=folder%20view", Nothing, SignIn())
+        Assert.Equal(HttpStatusCode.OK, found.StatusCode)
+        Assert.Equal("{""data"":[{""name"":""folder view"",""icon"":""folder_view.png""}],""totalCount"":1}", found.Body)
+    End Sub
+
+    ''' <summary>
     ''' The hub's pages stay behind the licence check: with no licence the check answers.
     ''' </summary>
     <Fact>

@@ -65,8 +65,8 @@ Namespace Views
         ''' <remarks>ViewColumn is null for Bounds searchable column, filters, etc.</remarks>
         Public Sub New(ByVal viewColumn As LorroZa.Core.Queries.ViewDesignColumn, ByVal queryColumn As LorroZa.Core.Queries.QueryColumn)
 
-            QueryColumn = queryColumn
-            ViewColumn = viewColumn
+            Me.QueryColumn = queryColumn
+            Me.ViewColumn = viewColumn
             ' queryColumn is required. viewColumn may be Nothing, for example for bounds search
             ' columns and filters.
             Field = queryColumn.Id
