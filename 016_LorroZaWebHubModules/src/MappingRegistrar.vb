@@ -25,8 +25,8 @@ Public Class MappingRegistrar
         Mapper.CreateMap(Of SearchResultDTO, SearchResultUIO).ReverseMap
         Mapper.CreateMap(Of SearchFilterDTO, SearchFilterUIO).ReverseMap
 
-        ' Recent items map straight to and from ItemCollectionUIO.
-        Mapper.CreateMap(Of ItemCollectionUIO, RecentItem).ReverseMap
+        ' Recent items map straight to and from ItemUIO.
+        Mapper.CreateMap(Of ItemUIO, RecentItem).ReverseMap
         Mapper.CreateMap(Of Services.Reports.ReportDTO, ReportUIO).ReverseMap
         Mapper.CreateMap(Of ReportValueDTO, ReportValueUIO).ReverseMap
     End Sub
