@@ -7,8 +7,8 @@ Imports LorroZa.Core.Canvas
 Imports LorroZa.Services.Reports
 
 ''' <summary>
-''' Report templates through the client of 005, on the installed database: added, saved, listed and rendered, and
-''' kept from deletion while a canvas opens them.
+''' Report templates through the client of 005, on the installed database: added, saved, listed and rendered, a rule
+''' script's report rendered, and kept from deletion while a canvas opens them.
 ''' </summary>
 Public Class ReportServiceTests
 
@@ -32,7 +32,7 @@ Public Class ReportServiceTests
 
     Private Shared Function AddHtmlReport(name As String) As Integer
         Dim added = New ReportServiceClient().AddReport(New ReportDTO With {
-            .Name = name, .IsEnabled = True, .ReportType = ReportType.HTML,
+            .Name = name, .IsEnabled = True, .ReportType = ReportType.Template,
             .TemplateName = "C:\templates\summary.xml", .TemplateContent = Template("<h1>[[report/name]]</h1>")})
         Assert.False(added.HasError, added.Error?.Message)
         Return added.Data.Value
@@ -70,6 +70,24 @@ Public Class ReportServiceTests
             Dim refused = New ReportServiceClient().SaveReport(New ReportDTO With {
                 .Id = id, .Name = name, .TemplateName = "summary.docx", .TemplateContent = {1}})
             Assert.Equal(1, refused.Error.Code)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ARuleScriptsReportIsAnHtmlReportAndRendersWhatTheScriptAppends()
+        Using CurrentUser.AsUser("admin")
+            Dim name = Unique("Tally")
+            Dim script = New LorroZa.Services.Rules.RuleServiceClient().AddScript(New LorroZa.Services.Rules.RuleScriptDTO With {.Name = name}).Data.Value
+            Using New DataSession
+                LorroZa.Core.Rules.RuleScript.Load(script).SetStringContent("<rules><report-append><string value=""&lt;p&gt;Tally&lt;/p&gt;""/></report-append></rules>")
+            End Using
+            Dim added = New ReportServiceClient().AddReport(New ReportDTO With {.Name = name, .IsEnabled = True, .ReportType = ReportType.RuleScript, .ScriptID = script})
+            Assert.False(added.HasError, added.Error?.Message)
+            Assert.Contains(New ReportServiceClient().ListHtmlReports().Data, Function(r) r.Id = added.Data.Value)
+
+            Dim export = New ReportServiceClient().ExportReport(New ExportReportRequest With {.ReportID = added.Data.Value, .OnlyHTML = True})
+            Assert.False(export.HasError, export.Error?.Message)
+            Assert.Equal("<p>Tally</p>", File.ReadAllText(export.Data.FilePath))
         End Using
     End Sub
 

@@ -60,8 +60,8 @@ Namespace Reports
    Public Enum ReportType
       Template
       RuleScript
-      HTML
-      ' Other names that the callers use.
+      ' Other names that the callers use: a rule script's report is an HTML report.
+      HTML = RuleScript
       Compiled = Template
       Rule = RuleScript
       Rules = RuleScript
