@@ -1,8 +1,8 @@
 #!/bin/bash
 # Starts the web application from a clean checkout: builds every part, starts PostgreSQL and the SQL Server
 # stand-in, installs (or upgrades) the database VELDEMEX with PDDBX, and runs the site (013_LorroZa/src)
-# on http://127.0.0.1:8080/ in the xsp4 stand-in (stubs/WebHost) until Ctrl+C; then stops the database.
-# PORT (8080) may be set.
+# under the virtual directory /lorroza on http://127.0.0.1:8080/lorroza/ in the xsp4 stand-in (stubs/WebHost)
+# until Ctrl+C; then stops the database. PORT (8080) may be set.
 set -e
 cd "$(dirname "$0")/.."
 root=$PWD
@@ -29,4 +29,5 @@ trap 'kill $licence $smtp 2>/dev/null; stubs/SqlServer/db.sh stop' EXIT
   /sv:127.0.0.1,1433 /un:sa /pw:sa /db:VELDEMEX /log:/tmp/lorroza/logs/pddbx.txt)
 
 PATH=$root/stubs/vbnc:$PATH MONO_PATH=$root/stubs/WebHost/bin/Debug/net48 MONO_IOMAP=all \
-  mono stubs/WebHost/bin/Debug/net48/WebHost.exe --address 127.0.0.1 --port "$port" --root 013_LorroZa/src
+  mono stubs/WebHost/bin/Debug/net48/WebHost.exe --address 127.0.0.1 --port "$port" --root 013_LorroZa/src \
+  --applications /lorroza:.

@@ -65,7 +65,8 @@ Public NotInheritable Class PluginEnvironment
 
     Public Shared ReadOnly Property VirtualRootPath As String
         Get
-            Return "~/"
+            ' Joined with "/": "~/plugins", not "~//plugins" (which Mono maps outside the application).
+            Return "~"
         End Get
     End Property
     Public Shared ReadOnly Property VirtualPluginsDirectoryPath As String

@@ -28,7 +28,7 @@ Public Class AccountController : Inherits SharedAreaController
 
     <HttpPost()> _
     Function LogIn(ByVal model As LoginModel, Optional ByVal returnUrl As String = Nothing) As ActionResult
-        Dim result As ActionResult = Me.View(model)
+        Dim result As ActionResult = Me.View("LogIn", model)
         If ModelState.IsValid Then
             Dim credentials As AuthenticatorCredentials = New AuthenticatorCredentials() With {.UserName = model.UserName, .Password = model.Password}
             Dim loginResult As LoginResult = Authenticator.Current.Login(credentials)
@@ -259,7 +259,7 @@ Public Class AccountController : Inherits SharedAreaController
             result = RedirectToAction("PasswordChange", New PasswordChangeModel() With {.Username = model.UserName, .OldPassword = model.Password})
         Else
             AddModelStateErrorOnLogin(err)
-            result = View(model)
+            result = View("LogIn", model)
         End If
         Return result
     End Function

@@ -130,7 +130,7 @@ Public Class MaintenanceTimer
 			' Up to four units from hours down to seconds, joined by ", ". For example, 1h 2m
 			' 5s gives "1 hour, 2 minutes, 5 seconds". Returns Nothing when nothing is
 			' scheduled.
-			ret = TimeSpan.FromMilliseconds(result.Value.TotalMilliseconds).Humanize(4, , , TimeUnit.Hour, TimeUnit.Second, ", ")
+			ret = TimeSpan.FromMilliseconds(result.Value.TotalMilliseconds).Humanize(4, False, , TimeUnit.Hour, TimeUnit.Second, ", ")
 		End If
 
 		Return ret

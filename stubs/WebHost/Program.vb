@@ -55,6 +55,7 @@ Module Program
 
     Private Sub Serve(context As HttpListenerContext)
         Dim request = context.Request, response = context.Response
+        Dim channel As ResponseChannel = Nothing
         Try
             Dim data As New RequestData With {
                 .Method = request.HttpMethod,
@@ -77,20 +78,8 @@ Module Program
                 response.StatusCode = 404
                 Return
             End If
-            Dim result = app.Process(data)
-
-            response.StatusCode = result.Status
-            response.StatusDescription = result.StatusDescription
-            For Each header In result.Headers
-                Select Case header(0).ToLowerInvariant()
-                    Case "content-length", "transfer-encoding", "connection", "keep-alive", "date", "server"
-                    Case "content-type" : response.ContentType = header(1)
-                    Case "location" : response.RedirectLocation = header(1)
-                    Case Else : response.Headers.Add(header(0), header(1))
-                End Select
-            Next
-            response.ContentLength64 = result.Body.Length
-            response.OutputStream.Write(result.Body, 0, result.Body.Length)
+            channel = New ResponseChannel(response)
+            app.Process(data, channel)
         Catch ex As Exception
             Console.Error.WriteLine(ex)
             Try
@@ -98,6 +87,7 @@ Module Program
             Catch
             End Try
         Finally
+            If channel IsNot Nothing Then Runtime.Remoting.RemotingServices.Disconnect(channel)
             Try
                 response.Close()
             Catch
@@ -117,18 +107,18 @@ Friend Class Application
         Me.PhysicalPath = physicalPath
     End Sub
 
-    Public Function Process(request As RequestData) As ResponseData
+    Public Sub Process(request As RequestData, channel As ResponseChannel)
         For attempt = 1 To 2
             Dim host = Me.Host()
             Try
-                Return host.Process(request)
+                host.Process(request, channel)
+                Return
             Catch ex As AppDomainUnloadedException When attempt = 1
                 ' ASP.NET unloads the domain when the application restarts (bin or Web.config changed): make a new one.
                 Interlocked.CompareExchange(_host, Nothing, host)
             End Try
         Next
-        Return Nothing
-    End Function
+    End Sub
 
     Public Function Host() As AppHost
         If _host Is Nothing Then
@@ -138,3 +128,54 @@ Friend Class Application
     End Function
 End Class
 
+
+''' <summary>
+''' The client's answer, which the application's domain writes through as ASP.NET flushes it: status and headers once, then
+''' each part of the body as it comes. A body flushed whole at the end goes with its length; one flushed before goes chunked
+''' (HTTP/1.1), so that a long answer such as SignalR's server-sent events reaches the client while it runs.
+''' </summary>
+Public Class ResponseChannel
+    Inherits MarshalByRefObject
+
+    Private ReadOnly _response As HttpListenerResponse
+    Private _connected As Boolean = True
+
+    Public Sub New(response As HttpListenerResponse)
+        _response = response
+    End Sub
+
+    ' Lives as long as its request: Serve disconnects it when the request ends.
+    Public Overrides Function InitializeLifetimeService() As Object
+        Return Nothing
+    End Function
+
+    Public ReadOnly Property Connected As Boolean
+        Get
+            Return _connected
+        End Get
+    End Property
+
+    Public Sub Start(status As Integer, description As String, headers As List(Of String()), length As Long)
+        _response.StatusCode = status
+        _response.StatusDescription = description
+        For Each header In headers
+            Select Case header(0).ToLowerInvariant()
+                Case "content-length", "transfer-encoding", "connection", "keep-alive", "date", "server"
+                Case "content-type" : _response.ContentType = header(1)
+                Case "location" : _response.RedirectLocation = header(1)
+                Case Else : _response.Headers.Add(header(0), header(1))
+            End Select
+        Next
+        If length >= 0 Then _response.ContentLength64 = length
+    End Sub
+
+    Public Sub Write(data As Byte())
+        If Not _connected Then Return
+        Try
+            _response.OutputStream.Write(data, 0, data.Length)
+        Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is HttpListenerException OrElse TypeOf ex Is ObjectDisposedException
+            ' The client went away; ASP.NET learns it through IsClientConnected.
+            _connected = False
+        End Try
+    End Sub
+End Class

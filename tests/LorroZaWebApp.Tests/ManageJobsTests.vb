@@ -20,8 +20,8 @@ Partial Public Class WebAppTests
 
     ''' <summary>The rows of the view whose state the page's Index action names, as the page's grid asks for them.</summary>
     Private Function Rows(indexPath As String) As String
-        Dim viewStateId = Match(App.Request(indexPath, Nothing, SignIn()).Body, """viewStateId"":""([^""]+)""")
-        Return App.Request("/Hub/View/Query", Form("viewStateId", viewStateId, "skip", "0", "take", "100", "page", "1", "pageSize", "100"), SignIn()).Body
+        Dim viewStateId = Match(App.Request(indexPath, Nothing, App.SignIn()).Body, """viewStateId"":""([^""]+)""")
+        Return App.Request("/Hub/View/Query", Form("viewStateId", viewStateId, "skip", "0", "take", "100", "page", "1", "pageSize", "100"), App.SignIn()).Body
     End Function
 
     ''' <summary>Saves a new target through the Target editor: the arbiter and its one feature's posted values.</summary>
@@ -31,7 +31,7 @@ Partial Public Class WebAppTests
         For i = 0 To values.Length - 1 Step 2
             posted.AddRange({f & values(i), values(i + 1)})
         Next
-        Dim saved = App.Request("/Hub/Target/Save", Form(posted.ToArray()), SignIn())
+        Dim saved = App.Request("/Hub/Target/Save", Form(posted.ToArray()), App.SignIn())
         Assert.Equal(HttpStatusCode.OK, saved.StatusCode)
         Return saved.Body
     End Function
@@ -53,12 +53,12 @@ Partial Public Class WebAppTests
     ''' </summary>
     <Fact>
     Public Sub TheFirstSessionRecordsTheSiteUrlForTheApplication()
-        Dim upload = App.Upload("/Uploads.ashx", "mark.png", Text.Encoding.UTF8.GetBytes("mark"), SignIn())
+        Dim upload = App.Upload("/Uploads.ashx", "mark.png", Text.Encoding.UTF8.GetBytes("mark"), App.SignIn())
         Dim uid = Match(upload.Body, """uid"":""(\w+)""")
-        Dim id = Match(App.Request("/Manage/Resources/AddFile", Form("uploadId", uid & ".png", "file.Name", "mark-" & uid & ".png", "fileMode", "Fail"), SignIn()).Body, """id"":""([^""]+)""")
+        Dim id = Match(App.Request("/Manage/Resources/AddFile", Form("uploadId", uid & ".png", "file.Name", "mark-" & uid & ".png", "fileMode", "Fail"), App.SignIn()).Body, """id"":""([^""]+)""")
 
-        Dim file = App.Request("/Hub/Target/Edit", Form("arbiter.Type", "LorroZa.Web.Manage.Modules.Resources.FileArbiter", "arbiter.ID", id), SignIn())
-        Assert.Equal(App.Url & "/", Match(file.Body, """URL"":""(.+?)/resources/mark-"))
+        Dim file = App.Request("/Hub/Target/Edit", Form("arbiter.Type", "LorroZa.Web.Manage.Modules.Resources.FileArbiter", "arbiter.ID", id), App.SignIn())
+        Assert.Equal(App.Url, Match(file.Body, """URL"":""(.+?)/resources/mark-"))
     End Sub
 
     ''' <summary>
@@ -73,26 +73,26 @@ Partial Public Class WebAppTests
 
         Dim redirect As String
         Using refused = Send("/Hub/Search/Query?term=x", Sub(req)
-                                                              req.CookieContainer = SignIn()
+                                                              req.CookieContainer = App.SignIn()
                                                               req.Accept = "application/json"
                                                               req.Headers("X-Requested-With") = "XMLHttpRequest"
                                                           End Sub)
             Assert.Equal(HttpStatusCode.BadRequest, refused.StatusCode)
             redirect = refused.Headers("Http-Redirect")
         End Using
-        Assert.StartsWith("/Shared/Messaging/Message/", redirect)
-        Assert.Contains("License not found.", App.Request(redirect, Nothing, New CookieContainer).Body)
+        Assert.StartsWith(WebApp.VirtualDirectory & "/Shared/Messaging/Message/", redirect)
+        Assert.Contains("License not found.", App.Request(redirect.Substring(WebApp.VirtualDirectory.Length), Nothing, New CookieContainer).Body)
 
-        Dim mistake = App.Request("/Manage/ViewPublisher/Duplicate", Form("X-HTTP-Method-Override", "PUT"), SignIn())
+        Dim mistake = App.Request("/Manage/ViewPublisher/Duplicate", Form("X-HTTP-Method-Override", "PUT"), App.SignIn())
         Assert.Contains("<title>Application Warning</title>", mistake.Body)
         Assert.Contains("ArgumentException: The parameters dictionary contains a null entry for parameter &#39;viewId&#39;", Rows("/Manage/EventLog/Index"))
     End Sub
 
     <Fact>
     Public Sub TheIdentityPickerFindsUsersAndGroups()
-        Assert.Matches("^{""viewStateId"":""\d+\.\*\.\*\.\d+\.\*""}$", App.Request("/Shared/Identity/Find", Nothing, SignIn()).Body)
+        Assert.Matches("^{""viewStateId"":""\d+\.\*\.\*\.\d+\.\*""}$", App.Request("/Shared/Identity/Find", Nothing, App.SignIn()).Body)
 
-        Dim found = App.Request("/Shared/Identity/Query?term=adm", Nothing, SignIn()).Body
+        Dim found = App.Request("/Shared/Identity/Query?term=adm", Nothing, App.SignIn()).Body
         Assert.Contains("""IdentityName"":""admin""", found)
         Assert.Contains("""IdentityName"":""Administrators""", found)
     End Sub
@@ -105,9 +105,9 @@ Partial Public Class WebAppTests
         Dim id = Match(saved, """Target"":{""ID"":""([^""]+)""")
         Assert.Contains("""ObjectName"":""" & name & """,""Description"":null,""Value"":""21""", Rows("/Manage/SystemVariables/Index"))
 
-        Dim started = App.Request("/Manage/SystemVariables/Delete", Form("X-HTTP-Method-Override", "DELETE", "ids[0]", id), SignIn())
+        Dim started = App.Request("/Manage/SystemVariables/Delete", Form("X-HTTP-Method-Override", "DELETE", "ids[0]", id), App.SignIn())
         Dim task = Match(started.Body, """TaskID"":""([^""]+)""")
-        Assert.True(SpinWait.SpinUntil(Function() App.Request("/Shared/Task/Status?id=" & task, Nothing, SignIn()).Body.Contains("""Complete"":true"), 15000))
+        Assert.True(SpinWait.SpinUntil(Function() App.Request("/Shared/Task/Status?id=" & task, Nothing, App.SignIn()).Body.Contains("""Complete"":true"), 15000))
         Assert.DoesNotContain(name, Rows("/Manage/SystemVariables/Index"))
     End Sub
 
@@ -116,25 +116,25 @@ Partial Public Class WebAppTests
     Public Sub ASharedViewIsPublishedDuplicatedResetAndDeleted()
         Const Module_ = "LorroZa.Web.Manage.Modules.Views."
         Dim name = "Open " & Guid.NewGuid().ToString("N").Substring(0, 8)
-        Dim editor = App.Request("/Hub/Target/Edit", Form("arbiter.Type", Module_ & "ViewArbiter"), SignIn()).Body
+        Dim editor = App.Request("/Hub/Target/Edit", Form("arbiter.Type", Module_ & "ViewArbiter"), App.SignIn()).Body
         Dim template = Match(editor, "{""Name"":""Entities"",""Value"":(\d+)}")
         SaveTarget(Module_ & "ViewArbiter", Module_ & "ViewGeneralFeature", "TemplateId", template, "Name", name, "IsPublic", "true")
         Dim viewId = Match(Rows("/Manage/ViewPublisher/Index"), "{""ObjectId"":(\d+),""ObjectName"":""" & name & """")
 
-        Dim copy = App.Request("/Manage/ViewPublisher/Duplicate", Form("X-HTTP-Method-Override", "PUT", "viewId", viewId), SignIn())
+        Dim copy = App.Request("/Manage/ViewPublisher/Duplicate", Form("X-HTTP-Method-Override", "PUT", "viewId", viewId), App.SignIn())
         Dim copyId = Match(copy.Body, "^{""viewId"":(\d+)}$")
         Assert.Contains("{""ObjectId"":" & copyId & ",""ObjectName"":""Copy of " & name & """", Rows("/Manage/ViewPublisher/Index"))
 
         ' The administrator's state of the view, kept once the view is queried, goes with the reset.
         Const States = "SELECT COUNT(*) FROM [dbo].[Transient_State] WHERE [ViewStateID] = @value;"
-        Dim userId = Match(App.Request("/Manage/ViewPublisher/Index", Nothing, SignIn()).Body, """viewStateId"":""(\d+)\.")
+        Dim userId = Match(App.Request("/Manage/ViewPublisher/Index", Nothing, App.SignIn()).Body, """viewStateId"":""(\d+)\.")
         Dim state = userId & ".*.*." & viewId & ".*"
-        App.Request("/Hub/View/Query", Form("viewStateId", state, "skip", "0", "take", "10", "page", "1", "pageSize", "10"), SignIn())
+        App.Request("/Hub/View/Query", Form("viewStateId", state, "skip", "0", "take", "10", "page", "1", "pageSize", "10"), App.SignIn())
         Assert.Equal(1, CInt(Sql(States, state)))
-        Assert.Equal(HttpStatusCode.OK, App.Request("/Manage/ViewPublisher/Reset", Form("viewIds[0]", viewId), SignIn()).StatusCode)
+        Assert.Equal(HttpStatusCode.OK, App.Request("/Manage/ViewPublisher/Reset", Form("viewIds[0]", viewId), App.SignIn()).StatusCode)
         Assert.Equal(0, CInt(Sql(States, state)))
 
-        App.Request("/Manage/ViewPublisher/Delete", Form("X-HTTP-Method-Override", "DELETE", "viewId", viewId, "deleteLinked", "false"), SignIn())
+        App.Request("/Manage/ViewPublisher/Delete", Form("X-HTTP-Method-Override", "DELETE", "viewId", viewId, "deleteLinked", "false"), App.SignIn())
         Dim left = Rows("/Manage/ViewPublisher/Index")
         Assert.DoesNotContain("""ObjectName"":""" & name & """", left)
         Assert.Contains("""ObjectName"":""Copy of " & name & """", left)
@@ -166,13 +166,13 @@ Partial Public Class WebAppTests
                    "UserFilter", "(&(objectClass=user)(sAMAccountName=[name]))", "UserAccount", "sAMAccountName", "UserEmail", "mail")
         Dim id = Match(Rows("/Manage/ActiveDirectory/Index"), "{""ObjectId"":""([^""]+)"",""ObjectName"":""" & domain & """")
 
-        Dim loaded = App.Request("/Hub/Target/Edit", Form("arbiter.Type", Module_ & "SyncSettingsArbiter", "arbiter.ID", id), SignIn()).Body
+        Dim loaded = App.Request("/Hub/Target/Edit", Form("arbiter.Type", Module_ & "SyncSettingsArbiter", "arbiter.ID", id), App.SignIn()).Body
         Assert.Contains("""Target"":{""ID"":""" & id & """,""DomainName"":""" & domain & """,""BaseDN"":null,""IsEnabled"":false,""HostName"":""dc1.corp.example"",""HostPort"":389,""Username"":""svc-sync"",""Password"":null,""GroupFilter"":""(&(objectClass=group)(cn=[name]))""", loaded)
 
         Sql("INSERT INTO [dbo].[Identity] ([IdentityType], [Name], [CreatedBy], [CreatedDate]) VALUES (0, @value, 'system', GETDATE());", domain & "\jdoe")
         Dim delete = Form("X-HTTP-Method-Override", "DELETE", "ids[0]", id)
-        Assert.Equal("{""requiresConfirmation"":true}", App.Request("/Manage/ActiveDirectory/DeleteDomain", delete, SignIn()).Body)
-        Assert.Equal(HttpStatusCode.OK, App.Request("/Manage/ActiveDirectory/DeleteDomain", delete & "&confirmed=true", SignIn()).StatusCode)
+        Assert.Equal("{""requiresConfirmation"":true}", App.Request("/Manage/ActiveDirectory/DeleteDomain", delete, App.SignIn()).Body)
+        Assert.Equal(HttpStatusCode.OK, App.Request("/Manage/ActiveDirectory/DeleteDomain", delete & "&confirmed=true", App.SignIn()).StatusCode)
         Assert.DoesNotContain(domain, Rows("/Manage/ActiveDirectory/Index"))
     End Sub
 

@@ -18,7 +18,7 @@ Partial Public Class WebAppTests
     ''' </summary>
     <Fact>
     Public Sub GroupIsSavedWithTheMembershipThatTheEditorPosts()
-        Dim cookies = SignIn()
+        Dim cookies = App.SignIn()
         Dim admin = TagsViewState(cookies)(0)
         Const Arbiter As String = "arbiter.Type=LorroZa.Web.Manage.Modules.Security.GroupArbiter"
         Const Groups As String = "&context.FeatureSet.Groups"
@@ -40,7 +40,7 @@ Partial Public Class WebAppTests
     ''' </summary>
     <Fact>
     Public Sub ViewBoundsChangedBehindTheAdministratorCheckAreStored()
-        Dim cookies = SignIn()
+        Dim cookies = App.SignIn()
         Dim state = TagsViewState(cookies)
         state(4) = "editor"
         Dim id = String.Join(".", state)

@@ -5,12 +5,16 @@ Imports System.Net.Sockets
 ''' <summary>
 ''' The web application as the README's start runs it: its database installed with PDDBX (here LorroZaWebAppTests
 ''' on the SQL Server stand-in, stubs/SqlServer/db.sh start), then 013_LorroZa/src served by the web host on a free
-''' port of 127.0.0.1. The site is copied so that its Web.config names this database and server. Stopped when the tests end.
+''' port of 127.0.0.1 under the virtual directory /lorroza. The site is copied so that its Web.config names this database
+''' and server. The administrator's initial password is changed once, as at the first sign-in, so that every test
+''' starts from the same state and signs in for itself. Stopped when the tests end.
 ''' </summary>
 Public NotInheritable Class WebApp
     Implements IDisposable
 
     Private Const DbName As String = "LorroZaWebAppTests"
+    Public Const VirtualDirectory As String = "/lorroza"
+    Public Const AdminPassword As String = "Admin-0123456789"
     Private ReadOnly Root As String = FindRoot()
     Private ReadOnly Site As String = Path.Combine(Path.GetTempPath(), DbName)
     Private ReadOnly Host As Process
@@ -42,9 +46,9 @@ Public NotInheritable Class WebApp
         listener.Start()
         Dim port = CType(listener.LocalEndpoint, IPEndPoint).Port
         listener.Stop()
-        Url = "http://127.0.0.1:" & port
+        Url = "http://127.0.0.1:" & port & VirtualDirectory
         Dim hostDir = Path.Combine(Root, "stubs/WebHost/bin/Debug/net48")
-        Dim start As New ProcessStartInfo("mono", String.Format("""{0}"" --address 127.0.0.1 --port {1} --root ""{2}""", Path.Combine(hostDir, "WebHost.exe"), port, Site)) With {.UseShellExecute = False}
+        Dim start As New ProcessStartInfo("mono", String.Format("""{0}"" --address 127.0.0.1 --port {1} --root ""{2}"" --applications {3}:.", Path.Combine(hostDir, "WebHost.exe"), port, Site, VirtualDirectory)) With {.UseShellExecute = False}
         start.EnvironmentVariables("PATH") = Path.Combine(Root, "stubs/vbnc") & ":" & Environment.GetEnvironmentVariable("PATH")
         start.EnvironmentVariables("MONO_PATH") = hostDir
         start.EnvironmentVariables("MONO_IOMAP") = "all"
@@ -59,6 +63,37 @@ Public NotInheritable Class WebApp
                 Threading.Thread.Sleep(1000)
             End Try
         Loop
+
+        ' Users for the tests, with the administrator's initial password ("admin", to be changed): one with a full
+        ' licence and one with none, who can change the password but not sign in.
+        AddUser("bea", 1)
+        AddUser("ann", 0)
+        Dim cookies As New CookieContainer
+        Request("/Shared/Account/LogIn", "UserName=admin&Password=admin", cookies)
+        If Request("/Shared/Account/PasswordChange", "Username=admin&OldPassword=admin&NewPassword=" & AdminPassword, cookies).StatusCode <> HttpStatusCode.Found Then
+            Throw New InvalidOperationException("The administrator's password change failed.")
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' The administrator, signed in anew.
+    ''' </summary>
+    Public Function SignIn() As CookieContainer
+        Dim cookies As New CookieContainer
+        Request("/Shared/Account/LogIn", "UserName=admin&Password=" & AdminPassword, cookies)
+        Return cookies
+    End Function
+
+    Private Sub AddUser(name As String, licenseType As Integer)
+        Using con As New SqlConnection(ConnectionString)
+            con.Open()
+            Dim cmd As New SqlCommand("INSERT INTO [dbo].[Identity] ([IdentityType], [Name], [Email], [IsApproved], [IsVerified], [IsPasswordChangeRequired], [LicenseType], [PropertiesXML], [CreatedBy], [CreatedDate]) " &
+                                      "SELECT 0, @name, @email, 1, 1, 1, @license, [PropertiesXML], 'admin', GETDATE() FROM [dbo].[Identity] WHERE [Name] = 'admin';", con)
+            cmd.Parameters.AddWithValue("@name", name)
+            cmd.Parameters.AddWithValue("@email", name & "@example.test")
+            cmd.Parameters.AddWithValue("@license", licenseType)
+            cmd.ExecuteNonQuery()
+        End Using
     End Sub
 
     ''' <summary>

@@ -4,18 +4,19 @@ Imports LorroZa.Web.Extensions
 
 Namespace Utilities
     Public Class BinderUtil
-        Public Shared Function IsRequestValidationEnabled(controllerContext As System.Web.Mvc.ControllerContext, bindingContext As System.Web.Mvc.ModelBindingContext, propertyDescriptor As System.ComponentModel.PropertyDescriptor) As Boolean
-            Return controllerContext.Controller.ValidateRequest AndAlso bindingContext.PropertyMetadata(propertyDescriptor.Name).RequestValidationEnabled
+        Public Shared Function IsRequestValidationEnabled(controllerContext As System.Web.Mvc.ControllerContext, bindingContext As System.Web.Mvc.ModelBindingContext, Optional propertyDescriptor As System.ComponentModel.PropertyDescriptor = Nothing) As Boolean
+            Dim metadata = If(propertyDescriptor Is Nothing, bindingContext.ModelMetadata, bindingContext.PropertyMetadata(propertyDescriptor.Name))
+            Return controllerContext.Controller.ValidateRequest AndAlso metadata.RequestValidationEnabled
         End Function
 
-        Public Shared Function GetProviderValue(bindingContext As System.Web.Mvc.ModelBindingContext, Optional propertyDescriptor As System.ComponentModel.PropertyDescriptor = Nothing) As String
+        Public Shared Function GetProviderValue(bindingContext As System.Web.Mvc.ModelBindingContext, Optional propertyDescriptor As System.ComponentModel.PropertyDescriptor = Nothing, Optional skipValidation As Boolean = False) As String
             Dim returnValue As String = Nothing
             Dim valueProviderResult As System.Web.Mvc.ValueProviderResult = Nothing
 
             If propertyDescriptor Is Nothing Then
-                valueProviderResult = bindingContext.ValueProvider.GetValidatedValue(bindingContext.ModelName, False)
+                valueProviderResult = bindingContext.ValueProvider.GetValidatedValue(bindingContext.ModelName, skipValidation)
             Else
-                valueProviderResult = bindingContext.ValueProvider.GetValidatedValue(String.Format("{0}.{1}", bindingContext.ModelName, propertyDescriptor.Name), False)
+                valueProviderResult = bindingContext.ValueProvider.GetValidatedValue(String.Format("{0}.{1}", bindingContext.ModelName, propertyDescriptor.Name), skipValidation)
             End If
 
             If valueProviderResult IsNot Nothing Then
@@ -49,11 +50,11 @@ Namespace Utilities
             Return controllerContext.HttpContext.Request.ContentType.StartsWith("application/json", StringComparison.OrdinalIgnoreCase)
         End Function
 
-        Public Shared Function DecodeJson(bindingContext As System.Web.Mvc.ModelBindingContext) As Object
-            Dim modelJson As String = BinderUtil.GetProviderValue(bindingContext)
+        Public Shared Function DecodeJson(bindingContext As System.Web.Mvc.ModelBindingContext, Optional skipValidation As Boolean = False) As Object
+            Dim modelJson As String = BinderUtil.GetProviderValue(bindingContext, , skipValidation)
             Dim deserializedObject As Object = Nothing
 
-            If IsModelJsonEncoded(bindingContext) Then
+            If IsModelJsonEncoded(bindingContext, skipValidation) Then
                 deserializedObject = Serialization.JsonNet.Decode(modelJson, bindingContext.ModelType)
             End If
 
@@ -71,8 +72,8 @@ Namespace Utilities
             Return deserializedObject
         End Function
 
-        Public Shared Function IsModelJsonEncoded(bindingContext As System.Web.Mvc.ModelBindingContext) As Boolean
-            Dim value As String = BinderUtil.GetProviderValue(bindingContext)
+        Public Shared Function IsModelJsonEncoded(bindingContext As System.Web.Mvc.ModelBindingContext, Optional skipValidation As Boolean = False) As Boolean
+            Dim value As String = BinderUtil.GetProviderValue(bindingContext, , skipValidation)
 
             Return CanDecodeJsonToList(bindingContext, value) OrElse CanDecodeJsonToObject(bindingContext, value)
         End Function

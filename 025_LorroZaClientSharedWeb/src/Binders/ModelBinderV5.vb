@@ -18,14 +18,15 @@ Namespace Binders
 
         Public Overrides Function BindModel(ByVal controllerContext As System.Web.Mvc.ControllerContext, ByVal bindingContext As System.Web.Mvc.ModelBindingContext) As Object
             Dim model As Object = Nothing
+            Dim skipValidation As Boolean = Not BinderUtil.IsRequestValidationEnabled(controllerContext, bindingContext)
             Try
-                If JsonBinderUtil.IsModelJsonEncoded(bindingContext) Then
-                    model = JsonBinderUtil.DecodeJson(bindingContext)
+                If JsonBinderUtil.IsModelJsonEncoded(bindingContext, skipValidation) Then
+                    model = JsonBinderUtil.DecodeJson(bindingContext, skipValidation)
                 Else
                     model = MyBase.BindModel(controllerContext, bindingContext)
                 End If
             Catch e As Global.System.Web.HttpRequestValidationException
-                model = bindingContext.ValueProvider.GetValidatedValue(bindingContext.ModelName, False).AttemptedValue
+                model = bindingContext.ValueProvider.GetValidatedValue(bindingContext.ModelName, True).AttemptedValue
                 BinderUtil.AddErrorToModelState(bindingContext, LorroZa_Web.HTTP_REQUEST_VALIDATION_ERR_MSG)
             End Try
             Return model

@@ -6,3 +6,5 @@ Imports Sydatra.Services
 ' and the licence validators from the licence assemblies.
 <Assembly: ServiceAssembly(Server:=True)>
 <Assembly: LicenseAssembly()>
+' PluginManager.InitPlugins registers the plugins (IPlugin types) of the plugin assemblies: this one holds the built-in plugin.
+<Assembly: Sydatra.Core.Plugins.PluginAssembly()>

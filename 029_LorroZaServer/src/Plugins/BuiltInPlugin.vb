@@ -14,6 +14,15 @@ Namespace Plugins
             IsEnabled = True
         End Sub
 
+        ''' <summary>
+        ''' Records the plugin (Plugin_Data) as registered at this start, so that the plugins' view lists it.
+        ''' </summary>
+        Protected Overrides Sub InitPlugin()
+            Using New DataSession
+                InitPluginData()
+            End Using
+        End Sub
+
     End Class
 
 End Namespace

@@ -439,11 +439,17 @@ Namespace Resources
 			Dim request As New ResourceManagerRequest(ConvertToResourcesPath(MyBase.VirtualPath))
 			Dim stream As IO.Stream = Nothing
 
-			If request.IsDynamicFile Then
-				stream = GetDynamicFileType(request)
-			Else
-				stream = GetStaticFileType(request)
-			End If
+			Try
+				If request.IsDynamicFile Then
+					stream = GetDynamicFileType(request)
+				Else
+					stream = GetStaticFileType(request)
+				End If
+			Catch ex As Client.Shared.ResourceNotFoundException
+				' A path that holds no file answers 404 with an empty body.
+				SetHttpStatusCode404()
+				stream = New IO.MemoryStream
+			End Try
 
 			Return stream
 		End Function
