@@ -82,7 +82,7 @@ Namespace ExplorerModel
         End Sub
 
         Protected Overrides Sub OnCreate(dto As ExplorerFolderDTO)
-            Dim uio = Target
+            Dim uio = InnerTarget
 
             ' Only these fields are sent on create: Form, DocumentTypeId and ExpressionId are not
             ' part of the request. ParentId must be set, since .Value throws on an empty Integer?.
