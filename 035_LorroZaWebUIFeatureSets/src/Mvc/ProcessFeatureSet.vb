@@ -31,8 +31,35 @@ Namespace Mvc
                 Dim arbiter = filterContext.ActionParameters.Values.OfType(Of IArbiter).FirstOrDefault
                 If arbiter IsNot Nothing Then context = New TargetContext(arbiter)
             End If
-            filterContext.HttpContext.Items(ITEMS_KEY) = FeatureSetEngine.Process(context, Action, Validate)
+            context = FeatureSetEngine.Process(context, Action, Validate)
+            filterContext.HttpContext.Items(ITEMS_KEY) = context
+            ' Validated, what the features found and the arbiter's service refused are answered as a rule violation is
+            ' (HandleRuleViolation, ValidateModelState): status 400 with each one's key and message, and the action does not run.
+            If Validate Then
+                Dim errors = GetErrors(context)
+                If errors.Count > 0 Then
+                    filterContext.HttpContext.Response.StatusCode = 400
+                    filterContext.HttpContext.Response.TrySkipIisCustomErrors = True
+                    filterContext.Result = New JsonResult With {.Data = errors, .JsonRequestBehavior = JsonRequestBehavior.AllowGet}
+                End If
+            End If
         End Sub
+
+        ''' <summary>
+        ''' The request's validation violations, then the arbiter's errors that no feature mapped to a violation.
+        ''' </summary>
+        Private Shared Function GetErrors(context As TargetContext) As List(Of Object)
+            Dim errors As New List(Of Object)
+            For Each violation In LorroZa.Web.RuleViolationManager.ValidationViolations
+                errors.Add(New With {.key = violation.Key, .message = violation.Message})
+            Next
+            If context IsNot Nothing AndAlso context.Arbiter IsNot Nothing Then
+                For Each [error] In context.Arbiter.Errors.Items.Where(Function(e) Not e.Handled)
+                    errors.Add(New With {.key = String.Empty, .message = [error].ErrorMessage})
+                Next
+            End If
+            Return errors
+        End Function
 
         ''' <summary>
         ''' The context that the filter processed for the controller's current action.
