@@ -74,6 +74,18 @@ FROM (VALUES
 WHERE NOT EXISTS (SELECT 1 FROM [dbo].[System_Setting] s WHERE s.[SettingId] = v.[SettingId])
 GO
 
+-- The editors of the settings that the Manage area edits as text, a whole number or a choice from a list (031's
+-- Settings: SettingArbiter loads the setting as its Model, whose feature reads UiSettings as its editor). Given where a
+-- setting has none, so that an upgraded database gets them too.
+UPDATE [dbo].[System_Setting]
+SET [UiSettings] = CASE
+	WHEN [SettingId] = 'security.registration.mode' THEN '{"Arbiter":"LorroZa.Web.Manage.Modules.Settings.SettingArbiter","Model":"LorroZa.Web.Manage.Modules.Settings.ListSettingUIO","Items":[{"Key":"Disabled","Value":"Disabled"},{"Key":"RequiresApproval","Value":"Requires Approval"},{"Key":"Enabled","Value":"Enabled"}]}'
+	WHEN [DataType] = 2 THEN '{"Arbiter":"LorroZa.Web.Manage.Modules.Settings.SettingArbiter","Model":"LorroZa.Web.Manage.Modules.Settings.IntegerSettingUIO"}'
+	ELSE '{"Arbiter":"LorroZa.Web.Manage.Modules.Settings.SettingArbiter","Model":"LorroZa.Web.Manage.Modules.Settings.StringSettingUIO"}'
+END
+WHERE [UiSettings] IS NULL AND [DataType] IN (1, 2)
+GO
+
 -- The built-in groups (IdentityType 2 Everyone, 3 Administrators, 4 System Administrators), found by name.
 INSERT INTO [dbo].[Identity] ([IdentityType], [Name], [Description], [CreatedBy], [CreatedDate])
 SELECT v.[IdentityType], v.[Name], v.[Description], 'system', GETDATE()
