@@ -1,0 +1,106 @@
+''' <summary>
+''' The generic editor as the administrator's browser reaches it: targets edited and saved through /Hub/Target, the
+''' featured objects' properties dialogs and the Manage area's module list, each result read back through the application.
+''' </summary>
+Partial Public Class WebAppTests
+
+    Private Const Folders As String = "LorroZa.Web.Manage.Modules.ExplorerModel."
+    Private Const Settings As String = "LorroZa.Web.Manage.Modules.Settings."
+
+    ''' <summary>
+    ''' A JSON post as the editors send it, signed in as the administrator.
+    ''' </summary>
+    Private Function PostJson(path As String, json As String) As WebApp.Response
+        Dim req = CType(WebRequest.Create(App.Url & path), HttpWebRequest)
+        req.Method = "POST"
+        req.ContentType = "application/json"
+        req.CookieContainer = SignIn()
+        Using w As New StreamWriter(req.GetRequestStream())
+            w.Write(json)
+        End Using
+        Dim answer As WebResponse
+        Try
+            answer = req.GetResponse()
+        Catch ex As WebException When ex.Response IsNot Nothing
+            answer = ex.Response
+        End Try
+        Using resp = CType(answer, HttpWebResponse), r As New StreamReader(resp.GetResponseStream())
+            Return New WebApp.Response With {.StatusCode = resp.StatusCode, .Body = r.ReadToEnd()}
+        End Using
+    End Function
+
+    ''' <summary>
+    ''' The posted target context: the arbiter and one group's one feature.
+    ''' </summary>
+    Private Shared Function Context(arbiter As String, feature As String) As String
+        Return "{""context"":{""Arbiter"":" & arbiter & ",""FeatureSet"":{""Groups"":[{""ID"":""general"",""Features"":[" & feature & "]}]}}}"
+    End Function
+
+    <Fact>
+    Public Sub ModuleListNamesEachModuleRouteOnce()
+        Dim modules = App.Request("/Manage/Modules/Load", Nothing, SignIn())
+        Assert.Equal(HttpStatusCode.OK, modules.StatusCode)
+        Assert.StartsWith("{""modules"":{", modules.Body)
+        Assert.Contains("""Route"":""#/module/resources-editor""", modules.Body)
+    End Sub
+
+    <Fact>
+    Public Sub AFolderCreatedInTheEditorIsStoredUnderItsParent()
+        Dim save = PostJson("/Hub/Target/Save", Context("{""Type"":""" & Folders & "ExplorerFolderArbiter"",""Properties"":{""parentId"":1}}",
+                                                        "{""Binding"":""" & Folders & "ExplorerFolderGeneral"",""Name"":""Invoices"",""Active"":true}"))
+        Assert.Equal(HttpStatusCode.OK, save.StatusCode)
+        Assert.Matches("^{""Target"":{""Id"":\d+,""ParentId"":1,", save.Body)
+        Assert.Contains("""FolderName"":""Invoices""", App.Request("/Manage/Expressions/GetFolderExpressions?entityTypeId=1", Nothing, SignIn()).Body)
+    End Sub
+
+    ''' <summary>
+    ''' The service's refusal is answered as a rule violation is: on the field whose feature maps its code, else on
+    ''' none, once.
+    ''' </summary>
+    <Fact>
+    Public Sub ARefusedSaveAnswersTheRefusal()
+        Dim script = PostJson("/Hub/Target/Save", Context("{""Type"":""LorroZa.Web.Manage.Modules.Rules.RuleScriptArbiter""}",
+                                                          "{""Binding"":""LorroZa.Web.Manage.Modules.Rules.RuleScriptGeneralFeature"",""Name"":""""}"))
+        Assert.Equal(HttpStatusCode.BadRequest, script.StatusCode)
+        Assert.Equal("[{""key"":"""",""message"":""Rule name required.""}]", script.Body)
+
+        Dim folder = PostJson("/Hub/Target/Save", Context("{""Type"":""" & Folders & "ExplorerFolderArbiter"",""Properties"":{""parentId"":1}}",
+                                                          "{""Binding"":""" & Folders & "ExplorerFolderGeneral"",""Name"":""""}"))
+        Assert.Equal(HttpStatusCode.BadRequest, folder.StatusCode)
+        Assert.Equal("[{""key"":""context.FeatureSet.Groups[0].Features[0].Name"",""message"":""Name is required.""}]", folder.Body)
+    End Sub
+
+    ''' <summary>
+    ''' A whole-number setting is saved through its editor, and a list setting offers its choices.
+    ''' </summary>
+    <Fact>
+    Public Sub SettingsAreEditedThroughTheirEditors()
+        Dim save = PostJson("/Hub/Target/Save", Context("{""Type"":""" & Settings & "SettingArbiter"",""ID"":""chart.max.series"",""TargetType"":""" & Settings & "IntegerSettingUIO""}",
+                                                        "{""Binding"":""" & Settings & "IntegerSettingFeature"",""Value"":12}"))
+        Assert.Equal(HttpStatusCode.OK, save.StatusCode)
+        Assert.Equal("12", App.Setting("chart.max.series"))
+
+        Dim edit = PostJson("/Hub/Target/Edit", "{""arbiter"":{""Type"":""" & Settings & "SettingArbiter"",""ID"":""security.registration.mode"",""TargetType"":""" & Settings & "ListSettingUIO""}}")
+        Assert.Equal(HttpStatusCode.OK, edit.StatusCode)
+        Assert.Contains("""Values"":[{""Key"":""Disabled"",""Value"":""Disabled""},{""Key"":""RequiresApproval"",""Value"":""Requires Approval""},{""Key"":""Enabled"",""Value"":""Enabled""}]", edit.Body)
+    End Sub
+
+    ''' <summary>
+    ''' A folder's properties dialog opens with its configured features, and the posted dialog is saved.
+    ''' </summary>
+    <Fact>
+    Public Sub AFoldersPropertiesDialogOpensAndSaves()
+        Dim dialog = App.Request("/Hub/ExplorerFolder/Properties?id=1", Nothing, SignIn())
+        Assert.Equal(HttpStatusCode.OK, dialog.StatusCode)
+        Assert.Contains("value=""LorroZa.Models.ExplorerModel.Folders.FeatureGeneral""", dialog.Body)
+
+        Dim save = App.Request("/Hub/ExplorerFolder/Properties", "FeaturedObject.TypeName=LorroZa.Core.Explorer.ExplorerFolder&FeaturedObject.ID=1" &
+                               "&FeaturedObject.Features[0].Binding=LorroZa.Models.ExplorerModel.Folders.FeatureGeneral&FeaturedObject.Features[0].Data.Name=File" &
+                               "&FeaturedObject.Features[0].Data.Icon=file&FeaturedObject.Features[0].Data.IsActive=true&FeaturedObject.Features[0].Data.Description=Every+file", SignIn())
+        Assert.Equal(HttpStatusCode.OK, save.StatusCode)
+        Assert.StartsWith("{""general"":{", save.Body)
+        Dim folder = PostJson("/Hub/Target/Edit", "{""arbiter"":{""Type"":""" & Folders & "ExplorerFolderArbiter"",""ID"":1}}")
+        Assert.Contains("""Name"":""File"",""Description"":""Every file""", folder.Body)
+    End Sub
+
+End Class
