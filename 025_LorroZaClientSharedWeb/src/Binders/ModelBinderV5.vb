@@ -19,6 +19,13 @@ Namespace Binders
         Public Overrides Function BindModel(ByVal controllerContext As System.Web.Mvc.ControllerContext, ByVal bindingContext As System.Web.Mvc.ModelBindingContext) As Object
             Dim model As Object = Nothing
             Dim skipValidation As Boolean = Not BinderUtil.IsRequestValidationEnabled(controllerContext, bindingContext)
+            If skipValidation Then
+                ' Mono's Request.Unvalidated.Form is the form that dynamic validation wraps, validating each value read:
+                ' the form as posted is read first, from the collections that the dynamic validation keeps.
+                Dim form As Func(Of System.Collections.Specialized.NameValueCollection) = Nothing, queryString As Func(Of System.Collections.Specialized.NameValueCollection) = Nothing
+                Microsoft.Web.Infrastructure.DynamicValidationHelper.ValidationUtility.GetUnvalidatedCollections(HttpContext.Current, form, queryString)
+                bindingContext.ValueProvider = New System.Web.Mvc.ValueProviderCollection({New System.Web.Mvc.NameValueCollectionValueProvider(form(), System.Globalization.CultureInfo.CurrentCulture), bindingContext.ValueProvider})
+            End If
             Try
                 If JsonBinderUtil.IsModelJsonEncoded(bindingContext, skipValidation) Then
                     model = JsonBinderUtil.DecodeJson(bindingContext, skipValidation)
