@@ -1,10 +1,11 @@
 ''' <summary>
 ''' The error codes of the explorer service (LorroZa.Services.Explorer.IExplorerService.Error) as
-''' the client reads them.
+''' the client reads them, in the order of the server's codes (ExplorerErr: CannotLocateEntity,
+''' EntityDeleted, EntityInActive, NotAccessible).
 ''' </summary>
 Public Enum ExplorerDtoError
     NotFound = 0
-    Unathorized = 1
+    RecycleBin = 1
     Inactive = 2
-    RecycleBin = 3
+    Unathorized = 3
 End Enum
