@@ -7,7 +7,7 @@
 <p>@Model.TotalResults results for "@Model.Keyword" (page @(Model.PageIndex + 1) of @Model.TotalPages)</p>
 <ul>
 @For Each result In Model.Results
-    @<li>@result.ToString()</li>
+    @<li>@result.Name (@result.TypeName)</li>
 Next
 </ul>
 </body>
