@@ -36,6 +36,7 @@ Public Class EntitySecurityTests
             Assert.True(before.Data.IsEditable)
             Dim names = before.Data.Permissions.Where(Function(p) Not p.IsBasic).ToDictionary(Function(p) p.Value, Function(p) p.Name)
             Assert.Equal({1, 2, 4, 8, 16, 32, 64, 512, 4096, 8192, 16384}, names.Keys.OrderBy(Function(v) v))
+            Assert.Equal("Read", names(1))
 
             Dim acl As New ACL_DTO With {.Type = ACL_Type.Security, .ACEs = New ACE_Collection From {
                 New ACE_DTO With {.IdentityID = adminID, .Allowed = 28687},
