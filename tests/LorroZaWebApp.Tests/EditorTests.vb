@@ -103,4 +103,28 @@ Partial Public Class WebAppTests
         Assert.Contains("""Name"":""File"",""Description"":""Every file""", folder.Body)
     End Sub
 
+    ''' <summary>
+    ''' The Hub's process designer: a key added to a new process, and its properties dialog's form, posted where it
+    ''' points, renames the key.
+    ''' </summary>
+    <Fact>
+    Public Sub AProcessKeyIsRenamedThroughItsPropertiesDialog()
+        Const Process As String = "LorroZa.Web.Manage.Modules.Process."
+        Dim cookies = App.SignIn()
+        Dim saved = PostJson("/Hub/Target/Save", Context("{""Type"":""" & Process & "ProcessArbiter""}",
+                                                         "{""Binding"":""" & Process & "ProcessGeneralFeature"",""Name"":""Intake"",""Type"":1,""IsActive"":true}"))
+        Dim processId = Text.RegularExpressions.Regex.Match(saved.Body, """Id"":(\d+)").Groups(1).Value
+        Dim key = App.Request("/Hub/ProcessNode/New", "processId=" & processId, cookies)
+        Dim keyId = Text.RegularExpressions.Regex.Match(key.Body, """ID"":(\d+)").Groups(1).Value
+
+        Dim dialog = App.Request("/Hub/ProcessNode/Properties?id=" & keyId, Nothing, cookies)
+        Dim action = Text.RegularExpressions.Regex.Match(dialog.Body, "<form action=""([^""]+)""").Groups(1).Value
+        Assert.Equal(WebApp.VirtualDirectory & "/Hub/ProcessNode/Properties", action)
+        Dim save = App.Request(action.Substring(WebApp.VirtualDirectory.Length), "FeaturedObject.TypeName=LorroZa.Core.Processes.ProcessNode&FeaturedObject.ID=" & keyId &
+                               "&FeaturedObject.Features[0].Binding=LorroZa.Models.Processes.ProcessNodes.FeatureGeneral&FeaturedObject.Features[0].NodeClass=ProcessKey" &
+                               "&FeaturedObject.Features[0].Data.Name=Triage&FeaturedObject.Features[0].Data.Icon=GEAR.PNG", cookies)
+        Assert.Equal(HttpStatusCode.OK, save.StatusCode)
+        Assert.Contains("""Name"":""Triage""", App.Request("/Manage/Process/GetNodes?processId=" & processId & "&nodeType=Process", Nothing, cookies).Body)
+    End Sub
+
 End Class

@@ -4,7 +4,7 @@
 <head><title>@Model.FeaturedObject.TypeName</title></head>
 <body>
 <h1>@Model.FeaturedObject.TypeName</h1>
-@Using Html.BeginForm(Nothing, Nothing, FormMethod.Post, New With {.enctype = Model.Encoding, .id = Model.ViewId})
+@Using Html.BeginRouteForm("Hub", FormMethod.Post, New With {.enctype = Model.Encoding, .id = Model.ViewId})
     @Html.HiddenFor(Function(m) m.FeaturedObject.TypeName)
     @Html.HiddenFor(Function(m) m.FeaturedObject.ID)
     @For i = 0 To Model.FeaturedObject.Features.Count - 1
