@@ -41,7 +41,7 @@ Public Class ViewController
     <HttpGet()>
     Public Function GetColumnFinderSettings() As ActionResult
         Dim currentUser As LorroZa.Core.Security.User = LorroZa.Core.Security.User.GetCurrentUser
-        Dim settings = New ColumnFinderSettingUIO With {.Condense = currentUser.Preferences.QuerySearchExpandResults, .Include = currentUser.Preferences.QuerySearchCategoryExclude, .Search = currentUser.Preferences.QuerySearchColumnMatch}
+        Dim settings = New ColumnFinderSettingUIO With {.Condense = Not currentUser.Preferences.QuerySearchExpandResults, .Include = Not currentUser.Preferences.QuerySearchCategoryExclude, .Search = currentUser.Preferences.QuerySearchColumnMatch}
 
         Return Serialization.JsonNetResult.GetResult(settings)
     End Function

@@ -4,6 +4,7 @@ Imports Sydatra.Core.Security
 Imports LorroZa.Models
 Imports LorroZa.Models.Views
 Imports ViewColumnsController = LorroZa.Client.Shared.Web.ViewColumnsController
+Imports SharedViewController = LorroZa.Client.Shared.Web.ViewController
 Imports LorroZa.Web.Hub.Controllers
 Imports Filter = LorroZa.Models.View.Filters.Filter
 
@@ -85,6 +86,16 @@ Public Class ViewTests
         Host.Invoke(New ViewAnchorController(), "Update", "admin", New With {.viewStateId = id, .data = anchor}, "POST")
         Assert.Equal({"North " & token & " archive"}, Rows(id))
         Assert.Equal("Ledger " & token & "a", JObject.Parse(Host.Invoke(New ViewColumnsController(), "GetDesign", "admin", New With {.viewStateId = id}))("anchors")(0)("Name").ToString())
+    End Sub
+
+    ''' <summary>The column finder's options (condensed results, included categories, matched names) read back as the user set them.</summary>
+    <Fact>
+    Public Sub TheColumnFinderSettingsAreReadBackAsSet()
+        Host.Invoke(New SharedViewController(), "SetColumnFinderSettings", "admin",
+                    New With {.args = New SharedViewController.ColumnFinderSettingUIO With {.Condense = True, .Include = 56, .Search = 3}}, "POST")
+
+        Dim settings = JObject.Parse(Host.Invoke(New SharedViewController(), "GetColumnFinderSettings", "admin"))
+        Assert.Equal((True, 56, 3), (settings("Condense").ToObject(Of Boolean)(), settings("Include").ToObject(Of Integer)(), settings("Search").ToObject(Of Integer)()))
     End Sub
 
 End Class
