@@ -6,7 +6,7 @@
 <h1>Preferences</h1>
 @Using Html.BeginForm()
     @Html.ValidationSummary()
-    @Html.EditorForModel()
+    @Html.EditorFor(Function(m) m.Data)
     @<button type="submit">OK</button>
 End Using
 </body>
