@@ -4,6 +4,6 @@
 <head><title>Favorites</title></head>
 <body>
 <h1>Favorites</h1>
-
+<div class="favorites" data-view-state-id="@Model.ViewStateId"></div>
 </body>
 </html>
