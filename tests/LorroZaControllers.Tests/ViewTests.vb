@@ -98,4 +98,20 @@ Public Class ViewTests
         Assert.Equal((True, 56, 3), (settings("Condense").ToObject(Of Boolean)(), settings("Include").ToObject(Of Integer)(), settings("Search").ToObject(Of Integer)()))
     End Sub
 
+    ''' <summary>A filter's value is checked against its column's kind: text that is no date is refused for a date column.</summary>
+    <Fact>
+    Public Sub AFilterValueThatIsNoDateIsRefusedForADateColumn()
+        Dim id As String
+        Using CurrentUser.AsUser("admin")
+            Using New DataSession
+                id = QueryUtility.GetViewStateId("EntityManager")
+            End Using
+        End Using
+        Dim filter = Function(value As String) New Filter With {.Id = "d0_general_CreatedDate", .Operator = LorroZa.Core.Queries.FilterOperator.GE, .Value = value}
+
+        Host.Invoke(New ViewFilterController(), "Validate", "admin", New With {.viewStateId = id, .filter = filter("2020-01-01")}, "POST")
+        Dim refused = Assert.ThrowsAny(Of Exception)(Sub() Host.Invoke(New ViewFilterController(), "Validate", "admin", New With {.viewStateId = id, .filter = filter("not a date")}, "POST"))
+        Assert.Contains("Value is not a valid date.", refused.Message)
+    End Sub
+
 End Class
