@@ -4,6 +4,7 @@ Imports Sydatra.Core.Security
 Imports LorroZa.Models
 Imports LorroZa.Models.Views
 Imports ViewColumnsController = LorroZa.Client.Shared.Web.ViewColumnsController
+Imports SharedViewController = LorroZa.Client.Shared.Web.ViewController
 Imports LorroZa.Web.Hub.Controllers
 Imports Filter = LorroZa.Models.View.Filters.Filter
 
@@ -85,6 +86,32 @@ Public Class ViewTests
         Host.Invoke(New ViewAnchorController(), "Update", "admin", New With {.viewStateId = id, .data = anchor}, "POST")
         Assert.Equal({"North " & token & " archive"}, Rows(id))
         Assert.Equal("Ledger " & token & "a", JObject.Parse(Host.Invoke(New ViewColumnsController(), "GetDesign", "admin", New With {.viewStateId = id}))("anchors")(0)("Name").ToString())
+    End Sub
+
+    ''' <summary>The column finder's options (condensed results, included categories, matched names) read back as the user set them.</summary>
+    <Fact>
+    Public Sub TheColumnFinderSettingsAreReadBackAsSet()
+        Host.Invoke(New SharedViewController(), "SetColumnFinderSettings", "admin",
+                    New With {.args = New SharedViewController.ColumnFinderSettingUIO With {.Condense = True, .Include = 56, .Search = 3}}, "POST")
+
+        Dim settings = JObject.Parse(Host.Invoke(New SharedViewController(), "GetColumnFinderSettings", "admin"))
+        Assert.Equal((True, 56, 3), (settings("Condense").ToObject(Of Boolean)(), settings("Include").ToObject(Of Integer)(), settings("Search").ToObject(Of Integer)()))
+    End Sub
+
+    ''' <summary>A filter's value is checked against its column's kind: text that is no date is refused for a date column.</summary>
+    <Fact>
+    Public Sub AFilterValueThatIsNoDateIsRefusedForADateColumn()
+        Dim id As String
+        Using CurrentUser.AsUser("admin")
+            Using New DataSession
+                id = QueryUtility.GetViewStateId("EntityManager")
+            End Using
+        End Using
+        Dim filter = Function(value As String) New Filter With {.Id = "d0_general_CreatedDate", .Operator = LorroZa.Core.Queries.FilterOperator.GE, .Value = value}
+
+        Host.Invoke(New ViewFilterController(), "Validate", "admin", New With {.viewStateId = id, .filter = filter("2020-01-01")}, "POST")
+        Dim refused = Assert.ThrowsAny(Of Exception)(Sub() Host.Invoke(New ViewFilterController(), "Validate", "admin", New With {.viewStateId = id, .filter = filter("not a date")}, "POST"))
+        Assert.Contains("Value is not a valid date.", refused.Message)
     End Sub
 
 End Class
