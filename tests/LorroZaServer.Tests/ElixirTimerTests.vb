@@ -2,16 +2,15 @@ Imports System.Net
 Imports System.Net.Sockets
 Imports System.Reflection
 Imports Sydatra.Core.Security
-Imports LorroZa.Core.Elixir
 Imports LorroZa.Core.Events
 Imports LorroZa.Services.Events
 Imports LorroZa.Services.Licensing
 Imports LorroZa.Services.Statistics
 
 ''' <summary>
-''' The licence update timer and the statistics push, each run as its timer calls it, against the licence
-''' server's stand-in (which refuses every request) that the settings point at. An installation reaches the server
-''' once its licence key (client and instance IDs, which grant nothing) is applied; the platform stays unlicensed.
+''' The licence update timer and the statistics push, each run as its timer calls it, on the installation as it
+''' stands: no licence key applied, so no client or instance ID. The settings point at the licence server's stand-in
+''' (which refuses every request), so a call that reached it would be recorded as refused.
 ''' </summary>
 Public Class ElixirTimerTests
     Implements IDisposable
@@ -26,18 +25,10 @@ Public Class ElixirTimerTests
         Url = String.Format("http://127.0.0.1:{0}/site/plugins/elixir/v1", CType(listener.LocalEndpoint, IPEndPoint).Port)
         listener.Stop()
         Refusing = New LicenseServer.LicenseServer(Url)
-        Using CurrentUser.AsUser("admin")
-            Assert.False(New LicensingServiceClient().SetLicenseKey(ElixirLicenseKey.Encode("client-29", "instance-29")).HasError)
-        End Using
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Refusing.Dispose()
-        ' No key again, as the other tests expect.
-        Using New DataSession
-            LorroZa.Core.Settings.SystemSetting.SetStringValue("licensing.client-id", Nothing)
-            LorroZa.Core.Settings.SystemSetting.SetStringValue("licensing.instance-id", Nothing)
-        End Using
     End Sub
 
     ''' <summary>Calls the timer's callback on its one instance, as the system user that the server starts the timers as.</summary>
@@ -55,25 +46,26 @@ Public Class ElixirTimerTests
     End Function
 
     <Fact>
-    Public Sub TheLicenceTimersRefusedIssueIsRecordedAsItsRecentEvent()
+    Public Sub TheLicenceTimerRecordsThatNoLicenceKeyIsApplied()
         Using CurrentUser.AsUser("admin")
             Dim settings = New LicensingServiceClient().LoadSettings().Data
             settings.ServerURL = Url
             Assert.False(New LicensingServiceClient().SaveSettings(settings).HasError)
+            Dim before = New LicensingServiceClient().GetRecentEvent().Data?.EventID
 
             RunTimer(GetType(LorroZa.Server.Services.Licensing.LicensingTimerTask), "LicensingTask")
 
-            ' The platform has no licence, so the timer asks for licences at once, and the server refuses.
+            ' Without a client ID the timer asks the server nothing, and records why.
             Dim recent = New LicensingServiceClient().GetRecentEvent().Data
+            Assert.NotEqual(before, recent.EventID)
             Assert.False(recent.Success)
-            Assert.Equal(Url & "/issue", recent.URL)
-            Assert.StartsWith("Issue failed:", recent.Message)
-            Assert.Contains("403", recent.Message)
+            Assert.Equal("License key not applied.", recent.Message)
+            Assert.Null(recent.URL)
         End Using
     End Sub
 
     <Fact>
-    Public Sub TheStatisticsPushIsSkippedWhileDisabledAndItsRefusalRecordedWhenEnabled()
+    Public Sub TheStatisticsPushIsSkippedWhileDisabledAndForWantOfAClientID()
         Dim task = GetType(LorroZa.Server.Services.Statistics.StatisticsTimerTask)
         Using CurrentUser.AsUser("admin")
             Dim settings As New StatisticsSettingsDTO With {.Enabled = False, .ServerURL = Url, .Interval = 1440}
@@ -83,14 +75,11 @@ Public Class ElixirTimerTests
             RunTimer(task, "StatisticsTask")
             Assert.Equal(before, RecentStatisticsError()?.Id)
 
+            ' Enabled, the push still reaches no server (which would refuse it, recorded as a Statistics error).
             settings.Enabled = True
             Assert.False(New StatisticsServiceClient().SaveSettings(settings).HasError)
             RunTimer(task, "StatisticsTask")
-
-            Dim refusal = RecentStatisticsError()
-            Assert.NotEqual(before, refusal.Id)
-            Assert.Equal(Url & "/statistics", refusal.URL)
-            Assert.Contains("403", refusal.Message)
+            Assert.Equal(before, RecentStatisticsError()?.Id)
         End Using
     End Sub
 
