@@ -20,7 +20,8 @@ Public Class QueryViewTests
         Server.Init()
         ' As ServerManager.Init does before the services run.
         QueryConfiguration.Init()
-        ' The types exist before the first palette reads the anchor paths, which stay cached for a minute.
+        ' The anchor paths stay cached for a minute: those that another test's palette read before these types existed
+        ' are dropped once the types are in, as their expiry would drop them.
         SyncLock Lock
             If ProjectTypeID <> 0 Then Return
             Using New DataSession
@@ -33,6 +34,10 @@ Public Class QueryViewTests
                 ProjectTypeID = CurrentSession.CreateSQLQuery("SELECT [EntityTypeID] FROM [dbo].[Entity_Type] WHERE [CustomID] = :id") _
                     .SetString("id", "project." & Token).UniqueResult(Of Integer)()
             End Using
+            Dim cache = GetType(AnchorSearch).GetNestedType("Cache", Reflection.BindingFlags.NonPublic)
+            Dim anchors = CType(cache.GetProperty("Instance", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing), Sydatra.Core.Internals.CacheManager)
+            GetType(Sydatra.Core.Internals.CacheManager).GetMethod("RemoveObject", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance) _
+                .Invoke(anchors, {anchors.GetKey(Of AnchorSearch)()})
         End SyncLock
     End Sub
 
