@@ -62,8 +62,8 @@ Public Class CanvasDesignTests
 
     ''' <summary>
     ''' The designer as its controller serves it: the entity's name and description fields taken from the toolbox's form
-    ''' fields and set up by the server, the description made required and validated, both placed on the loaded draft and
-    ''' saved with it; the commit stores them in the document.
+    ''' fields and its form button, set up by the server, the description made required and validated, all placed on the
+    ''' loaded draft of a folder's form and saved with it; the commit stores them in the document.
     ''' </summary>
     <Fact>
     Public Sub FieldsPlacedFromTheToolboxAreCommittedWithTheDocument()
@@ -73,7 +73,8 @@ Public Class CanvasDesignTests
             Dim toolbox = DirectCast(Answer(designer.LoadToolBox()), List(Of ToolBoxItem))
             Dim fields = DirectCast(toolbox.OfType(Of WebForms.FormFieldAction)().Single().Parameters("FieldMap"), Dictionary(Of String, Element))
 
-            Dim placed = DirectCast(Answer(designer.InitDesignElements(New List(Of Element) From {fields("name"), fields("description")})), List(Of Element))
+            Dim button = toolbox.OfType(Of WebForms.ToolBoxFormButton)().Single().Instance
+            Dim placed = DirectCast(Answer(designer.InitDesignElements(New List(Of Element) From {fields("name"), fields("description"), button})), List(Of Element))
             Assert.Equal("Entity Description", DirectCast(placed(1), WebForms.EntityDescriptionField).DefaultLabel)
             ' The client names the elements that it places.
             For Each element In placed

@@ -13,9 +13,13 @@ Namespace Canvas
     Properties = 3
     ListData = 4
     DocType = 5
-    None = 6
+    ''' <summary>
+    ''' None and Form name the canvas of an explorer folder's form (GeneralCanvas): the elements that
+    ''' belong on it (form and decision buttons, process views) and its designer name it so.
+    ''' </summary>
+    None = GeneralCanvas
     [Empty] = 7
-    Form = 8
+    Form = GeneralCanvas
     Process = 9
     View = 10
     Dash = 11
