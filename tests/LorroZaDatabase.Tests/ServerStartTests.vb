@@ -40,6 +40,8 @@ Public Class ServerStartTests
         Using CurrentUser.AsSystem()
             Dim id As Integer
             Using New DataSession
+                ' The installation's keys, which the start loads before any canvas is made.
+                Settings.SystemSetting.Init()
                 Dim docType As New Files.DocumentType("Invoices", "Scanned invoices")
                 docType.Persist()
                 id = docType.Id

@@ -42,6 +42,8 @@ Public Class PdfexExportTests
         Dim entityID As Integer
         Using CurrentUser.AsUser("admin")
             Using New DataSession
+                ' The installation's keys, which the server's start loads before any canvas is made.
+                LorroZa.Core.Settings.SystemSetting.Init()
                 Dim type = EntityType.Create("test." & token, "customer", "Customer")
                 CurrentSession.CreateSQLQuery("INSERT INTO [dbo].[Entity] ([EntityTypeID], [Name], [Status]) VALUES (:type, :name, 1)") _
                     .SetInt32("type", type.Id).SetString("name", "Acme " & token).ExecuteUpdate()

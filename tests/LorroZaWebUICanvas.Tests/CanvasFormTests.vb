@@ -93,6 +93,28 @@ Public Class CanvasFormTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' A new entity type's create form submits before any form of it is designed: the entity is created under the default name.
+    ''' </summary>
+    <Fact>
+    Public Sub AnEntityIsCreatedThroughItsNewTypesUndesignedForm()
+        Using CurrentUser.AsUser("admin")
+            Dim added = New LorroZa.Services.EntityTypes.EntityTypeServiceClient().AddEntityType(New LorroZa.Services.EntityTypes.EntityTypeDTO With {
+                .CustomID = "test." & Guid.NewGuid().ToString("N"), .Name = "Supplier", .Icon = "customer", .IsRoot = True})
+            Dim forms As New LorroZa.Services.Canvas.Forms.FormServiceClient()
+            Dim info = forms.GetFormInfo(New LorroZa.Services.Canvas.Forms.FormInfoRequest With {.EntityTypeID = added.Data})
+            Assert.False(info.HasError, info.Error?.Message)
+
+            Dim created = forms.CreateEntity(New LorroZa.Services.Canvas.Forms.CreateEntityRequest With {
+                .EntityTypeID = added.Data.Value, .Document = info.Data.Document, .ACL = info.Data.Security.ACL})
+            Assert.False(created.HasError, created.Error?.Message)
+
+            Using New DataSession
+                Assert.Equal("New Supplier", EntityBase.Load(created.Data.EntityID).Name)
+            End Using
+        End Using
+    End Sub
+
     <Fact>
     Public Sub AListDataRowIsAddedOnceItsRequiredFieldIsFilledAndEdited()
         Using CurrentUser.AsUser("admin")

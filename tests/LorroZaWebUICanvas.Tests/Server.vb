@@ -26,6 +26,9 @@ Friend Module Server
                 LorroZa.Core.Settings.SystemSetting.Init()
             End Using
             ServiceManager.InitServices()
+            ' The permission sets, as ServerManager.Init registers them before the services run.
+            GetType(LorroZa.Server.ServerManager).Assembly.GetType("LorroZa.Server.Security.SecurityManager") _
+                .GetMethod("Init", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic).Invoke(Nothing, Nothing)
             Done = True
         End SyncLock
     End Sub

@@ -66,6 +66,8 @@ Namespace Canvas
             Me.Id = Guid.NewGuid()
             Me.Type = type
             Me.IsSystem = isSystem
+            ' A new document's empty content carries its hash, so its form is submitted before it is designed.
+            Me.Content.UpdateHash()
         End Sub
 
 #End Region
