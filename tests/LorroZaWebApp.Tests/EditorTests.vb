@@ -11,22 +11,7 @@ Partial Public Class WebAppTests
     ''' A JSON post as the editors send it, signed in as the administrator.
     ''' </summary>
     Private Function PostJson(path As String, json As String) As WebApp.Response
-        Dim req = CType(WebRequest.Create(App.Url & path), HttpWebRequest)
-        req.Method = "POST"
-        req.ContentType = "application/json"
-        req.CookieContainer = App.SignIn()
-        Using w As New StreamWriter(req.GetRequestStream())
-            w.Write(json)
-        End Using
-        Dim answer As WebResponse
-        Try
-            answer = req.GetResponse()
-        Catch ex As WebException When ex.Response IsNot Nothing
-            answer = ex.Response
-        End Try
-        Using resp = CType(answer, HttpWebResponse), r As New StreamReader(resp.GetResponseStream())
-            Return New WebApp.Response With {.StatusCode = resp.StatusCode, .Body = r.ReadToEnd()}
-        End Using
+        Return App.Request(path, json, App.SignIn(), "application/json")
     End Function
 
     ''' <summary>

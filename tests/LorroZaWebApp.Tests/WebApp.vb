@@ -97,9 +97,10 @@ Public NotInheritable Class WebApp
     End Sub
 
     ''' <summary>
-    ''' A browser's GET (form Nothing) or POST of a form, without following redirects.
+    ''' A browser's GET (form Nothing) or POST of a form (or, with its content type, a JSON body as the editors send it),
+    ''' without following redirects.
     ''' </summary>
-    Public Function Request(path As String, form As String, cookies As CookieContainer) As Response
+    Public Function Request(path As String, form As String, cookies As CookieContainer, Optional contentType As String = "application/x-www-form-urlencoded") As Response
         Dim req = CType(WebRequest.Create(Url & path), HttpWebRequest)
         req.AllowAutoRedirect = False
         req.Accept = "text/html, */*"
@@ -107,7 +108,7 @@ Public NotInheritable Class WebApp
         req.Timeout = 300000
         If form IsNot Nothing Then
             req.Method = "POST"
-            req.ContentType = "application/x-www-form-urlencoded"
+            req.ContentType = contentType
             Using w As New StreamWriter(req.GetRequestStream())
                 w.Write(form)
             End Using
