@@ -1,0 +1,30 @@
+''' <summary>
+''' A column that holds data is deleted only once the administrator confirms: the first delete answers the
+''' confirmation that the client asks for, the repeated one deletes.
+''' </summary>
+Partial Public Class WebAppTests
+
+    Private Const Extensions As String = "LorroZa.Web.Manage.Modules.Extensions."
+
+    <Fact>
+    Public Sub AColumnHoldingDataIsDeletedOnceConfirmed()
+        Dim table = "Notes" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim extension = PostJson("/Hub/Target/Save", Context("{""Type"":""" & Extensions & "ExtensionArbiter""}",
+                                                             "{""Binding"":""" & Extensions & "ExtensionGeneralFeature"",""Name"":""" & table & """,""DatabaseName"":""" & table & """}"))
+        Dim extID = Match(extension.Body, """Target"":{""Id"":(\d+),")
+        Dim column = PostJson("/Hub/Target/Save", Context("{""Type"":""" & Extensions & "ColumnArbiter"",""Properties"":{""extensionId"":" & extID & "}}",
+                                                          "{""Binding"":""" & Extensions & "ColumnGeneralFeature"",""ColumnTypeId"":""string"",""Name"":""Memo"",""DatabaseName"":""Memo""}"))
+        Dim colID = Match(column.Body, """Target"":{""ID"":(\d+),")
+        Sql("INSERT INTO [dbo].[Entity] ([EntityTypeID], [Name], [Status]) VALUES (1, @value, 1); " &
+            "INSERT INTO [ext].[" & table & "] ([EntityID], [RowCreatedBy], [RowCreatedDate], [Memo]) SELECT MAX([EntityID]), 'admin', GETDATE(), @value FROM [dbo].[Entity];", table)
+
+        Dim delete = Form("X-HTTP-Method-Override", "DELETE", "ids[0]", colID)
+        Dim asked = App.Request("/Manage/DataModel/DeleteExtensionColumn", delete, App.SignIn()).Body
+        Dim confirmation = Match(asked, "^{""confirmation"":(-?\d+),""names"":\[""Memo""\],""requiresConfirmation"":true}$")
+        Assert.Equal(1, CInt(Sql("SELECT COUNT(*) FROM [dbo].[Extension_Column] WHERE [ColumnID] = @value;", colID)))
+
+        Assert.Equal(HttpStatusCode.OK, App.Request("/Manage/DataModel/DeleteExtensionColumn", delete & "&confirmation=" & confirmation, App.SignIn()).StatusCode)
+        Assert.Equal(0, CInt(Sql("SELECT COUNT(*) FROM [dbo].[Extension_Column] WHERE [ColumnID] = @value;", colID)))
+    End Sub
+
+End Class
