@@ -1,6 +1,6 @@
 ''' <summary>
-''' A column that holds data is deleted only once the administrator confirms: the first delete answers the
-''' confirmation that the client asks for, the repeated one deletes.
+''' A column that holds data and a tag that an entity carries are deleted only once the administrator confirms: the
+''' first delete answers the confirmation that the client asks for, the repeated one deletes.
 ''' </summary>
 Partial Public Class WebAppTests
 
@@ -25,6 +25,22 @@ Partial Public Class WebAppTests
 
         Assert.Equal(HttpStatusCode.OK, App.Request("/Manage/DataModel/DeleteExtensionColumn", delete & "&confirmation=" & confirmation, App.SignIn()).StatusCode)
         Assert.Equal(0, CInt(Sql("SELECT COUNT(*) FROM [dbo].[Extension_Column] WHERE [ColumnID] = @value;", colID)))
+    End Sub
+
+    <Fact>
+    Public Sub ATagThatAnEntityCarriesIsDeletedOnceConfirmed()
+        Const Tags = "LorroZa.Web.Manage.Modules.Tags."
+        Dim name = "tag" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim id = Match(SaveTarget(Tags & "TagArbiter", Tags & "TagGeneralFeature", "Name", name), """Target"":{""ID"":""([^""]+)""")
+        Sql("INSERT INTO [dbo].[Entity] ([EntityTypeID], [Name], [Status], [Tags]) VALUES (1, 'Tagged', 1, @value);", "|" & name & "|")
+
+        Dim delete = Form("X-HTTP-Method-Override", "DELETE", "ids[0]", id)
+        Assert.Equal("{""requiresConfirmation"":true}", App.Request("/Manage/Tags/Delete", delete, App.SignIn()).Body)
+        Dim started = App.Request("/Manage/Tags/Delete", delete & "&confirmed=true", App.SignIn())
+        Dim task = Match(started.Body, """TaskID"":""([^""]+)""")
+        Assert.True(Threading.SpinWait.SpinUntil(Function() App.Request("/Shared/Task/Status?id=" & task, Nothing, App.SignIn()).Body.Contains("""Complete"":true"), 15000))
+        Assert.DoesNotContain(name, Rows("/Manage/Tags/Index"))
+        Assert.Equal(0, CInt(Sql("SELECT COUNT(*) FROM [dbo].[Entity] WHERE [Tags] LIKE '%' + @value + '%';", name)))
     End Sub
 
 End Class
