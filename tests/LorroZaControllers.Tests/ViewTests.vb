@@ -38,6 +38,15 @@ Public Class ViewTests
         End Using
     End Function
 
+    ''' <summary>The administrator's state of the entities' view ("EntityManager").</summary>
+    Private Shared Function EntitiesViewStateId() As String
+        Using CurrentUser.AsUser("admin")
+            Using New DataSession
+                Return QueryUtility.GetViewStateId("EntityManager")
+            End Using
+        End Using
+    End Function
+
     Private Shared Function Rows(viewStateId As String) As String()
         Dim result = JObject.Parse(Host.Invoke(New ViewController(), "Query", "admin", New With {viewStateId, .page = 1, .take = 20}, "POST", New Server.BehindLicenceCheck))
         Return result("data").Select(Function(r) r("ObjectName").ToString()).ToArray()
@@ -63,12 +72,7 @@ Public Class ViewTests
         Dim token = Guid.NewGuid().ToString("N").Substring(0, 8)
         NewTypeView(token, "North " & token, "South " & token)
         Dim archive = NewTypeView(token & "a", "North " & token & " archive")
-        Dim id As String
-        Using CurrentUser.AsUser("admin")
-            Using New DataSession
-                id = QueryUtility.GetViewStateId("EntityManager")
-            End Using
-        End Using
+        Dim id = EntitiesViewStateId()
 
         Host.Invoke(New ViewColumnController(), "AddToDesign", "admin", New With {.viewStateId = id, .additions = New List(Of String) From {"d0_general_TypeName"}, .columnId = "ObjectName", .insertAfter = True})
         Host.Invoke(New ViewColumnController(), "SetWidth", "admin", New With {.viewStateId = id, .columnId = "ObjectName", .width = 240}, "POST")
@@ -101,12 +105,7 @@ Public Class ViewTests
     ''' <summary>A filter's value is checked against its column's kind: text that is no date is refused for a date column.</summary>
     <Fact>
     Public Sub AFilterValueThatIsNoDateIsRefusedForADateColumn()
-        Dim id As String
-        Using CurrentUser.AsUser("admin")
-            Using New DataSession
-                id = QueryUtility.GetViewStateId("EntityManager")
-            End Using
-        End Using
+        Dim id = EntitiesViewStateId()
         Dim filter = Function(value As String) New Filter With {.Id = "d0_general_CreatedDate", .Operator = LorroZa.Core.Queries.FilterOperator.GE, .Value = value}
 
         Host.Invoke(New ViewFilterController(), "Validate", "admin", New With {.viewStateId = id, .filter = filter("2020-01-01")}, "POST")

@@ -22,42 +22,17 @@ Imports LorroZa.Services.Variables
 Public Class ConfigurationTests
 
     Private Const DbName As String = "LorroZaConfigurationTests"
-    Private Shared ReadOnly Port As String = If(Environment.GetEnvironmentVariable("SQLSERVER_PORT"), "1433")
     Private Shared ReadOnly Lock As New Object
     Private Shared Installed As Boolean
 
     Public Sub New()
         SyncLock Lock
             If Installed Then Return
-            Install()
+            TestDatabase.Install(DbName)
             AssemblyLoader.Init(AppDomain.CurrentDomain.BaseDirectory)
-            SessionManager.InitFactory(ConnectionString(DbName))
+            SessionManager.InitFactory(TestDatabase.ConnectionString(DbName))
             Installed = True
         End SyncLock
-    End Sub
-
-    Private Shared Function ConnectionString(db As String) As String
-        Return String.Format("Data Source=127.0.0.1,{0};Initial Catalog={1};User ID=sa;Password=sa;Encrypt=False", Port, db)
-    End Function
-
-    ''' <summary>Installs the database anew, as the README's start installs it.</summary>
-    Private Shared Sub Install()
-        SqlConnection.ClearAllPools()
-        Using cn As New SqlConnection(ConnectionString("master"))
-            cn.Open()
-            Dim exists As New SqlCommand("SELECT COUNT(*) FROM sys.databases WHERE [name] = @name", cn)
-            exists.Parameters.AddWithValue("@name", DbName)
-            If CInt(exists.ExecuteScalar()) > 0 Then Call New SqlCommand("DROP DATABASE [" & DbName & "]", cn).ExecuteNonQuery()
-        End Using
-        Dim tool = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "LorroZaToolsPDDBX.exe")
-        Dim start As New ProcessStartInfo("mono", String.Format("""{0}"" /install /q /sv:127.0.0.1,{1} /un:sa /pw:sa /db:{2}", tool, Port, DbName)) With {
-            .UseShellExecute = False, .RedirectStandardOutput = True}
-        start.EnvironmentVariables("MONO_IOMAP") = "all"
-        Using p = Process.Start(start)
-            Dim output = p.StandardOutput.ReadToEnd()
-            p.WaitForExit()
-            If p.ExitCode <> 0 Then Throw New InvalidOperationException("The install failed: " & output)
-        End Using
     End Sub
 
     ''' <summary>The keys of the installed database, as the server's start loads them.</summary>
@@ -92,7 +67,7 @@ Public Class ConfigurationTests
             End Using
             Dim file = Export()
 
-            Install()
+            TestDatabase.Install(DbName)
             LoadKeys()
             Dim result = Finish(ImportTask.Run(file))
             IO.File.Delete(file)

@@ -142,8 +142,7 @@ Partial Public Class WebAppTests
 
     ''' <summary>A statement with one value (@value) run on the site's database; its first value.</summary>
     Private Shared Function Sql(statement As String, value As String) As Object
-        Dim server = "127.0.0.1," & If(Environment.GetEnvironmentVariable("SQLSERVER_PORT"), "1433")
-        Using con As New SqlConnection("Data Source=" & server & ";Initial Catalog=LorroZaWebAppTests;User ID=sa;Password=sa;Encrypt=False")
+        Using con As New SqlConnection(WebApp.ConnectionString)
             con.Open()
             Dim cmd As New SqlCommand(statement, con)
             cmd.Parameters.AddWithValue("@value", value)

@@ -19,28 +19,15 @@ Public NotInheritable Class WebApp
     Private ReadOnly Site As String = Path.Combine(Path.GetTempPath(), DbName)
     Private ReadOnly Host As Process
     Public ReadOnly Url As String
-    Private ReadOnly ConnectionString As String
+    Friend Shared ReadOnly ConnectionString As String = TestDatabase.ConnectionString(DbName)
 
     Public Sub New()
         ' A new database each run: PDDBX installs only into a missing or empty one.
-        Dim server = "127.0.0.1," & If(Environment.GetEnvironmentVariable("SQLSERVER_PORT"), "1433")
-        Using con As New SqlConnection("Data Source=" & server & ";Initial Catalog=master;User ID=sa;Password=sa;Encrypt=False")
-            con.Open()
-            Dim cmd As New SqlCommand("SELECT COUNT(*) FROM sys.databases WHERE [name] = @name;", con)
-            cmd.Parameters.AddWithValue("@name", DbName)
-            If CInt(cmd.ExecuteScalar()) = 1 Then
-                cmd = New SqlCommand("DECLARE @sql NVARCHAR(MAX); SET @sql = N'DROP DATABASE ' + QUOTENAME(@name); EXEC(@sql);", con)
-                cmd.Parameters.AddWithValue("@name", DbName)
-                cmd.ExecuteNonQuery()
-            End If
-        End Using
-        ConnectionString = "Data Source=" & server & ";Initial Catalog=" & DbName & ";User ID=sa;Password=sa;Encrypt=False"
-        Run(Path.Combine(Root, "001_LorroZaToolsPDDBX/src/bin/Debug/net48"), "mono",
-            "LorroZaToolsPDDBX.exe /install /q /sv:" & server & " /un:sa /pw:sa /db:" & DbName)
+        TestDatabase.Install(DbName)
         If Directory.Exists(Site) Then Directory.Delete(Site, True)
         Run(Root, "cp", "-r 013_LorroZa/src " & Site)
         Dim config = Path.Combine(Site, "Web.config")
-        File.WriteAllText(config, File.ReadAllText(config).Replace("Data Source=127.0.0.1,1433;Initial Catalog=VELDEMEX", "Data Source=" & server & ";Initial Catalog=" & DbName))
+        File.WriteAllText(config, File.ReadAllText(config).Replace("Data Source=127.0.0.1,1433;Initial Catalog=VELDEMEX;User ID=sa;Password=sa;Encrypt=False", ConnectionString))
 
         Dim listener As New TcpListener(IPAddress.Loopback, 0)
         listener.Start()

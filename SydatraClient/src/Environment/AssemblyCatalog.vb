@@ -26,10 +26,6 @@ Namespace Environment
         End Property
 
         ''' <summary>
-        ''' Every type that T is assignable from, T itself, interfaces and abstract types
-        ''' included.
-        ''' </summary>
-        ''' <summary>
         ''' Whether the type is a T; a type whose own dependencies the runtime lacks (Mono has no
         ''' WebSockets in System.Web) is none.
         ''' </summary>
@@ -41,6 +37,10 @@ Namespace Environment
             End Try
         End Function
 
+        ''' <summary>
+        ''' Every type that T is assignable from, T itself, interfaces and abstract types
+        ''' included.
+        ''' </summary>
         Public Function GetTypes(Of T)() As IList(Of Type)
             Dim result As New List(Of Type)
             For Each asm In All
