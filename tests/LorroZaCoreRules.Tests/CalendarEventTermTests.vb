@@ -9,10 +9,7 @@ Imports LorroZa.Core.Rules.Internals
 Public Class CalendarEventTermTests
 
     Public Sub New()
-        If SessionManager.GetFactory() Is Nothing Then
-            AssemblyLoader.Init(AppDomain.CurrentDomain.BaseDirectory)
-            SessionManager.InitFactory(Installed.ConnectionString)
-        End If
+        Installed.InitFactory()
     End Sub
 
     Private Shared Function Run(script As String) As EntityContext

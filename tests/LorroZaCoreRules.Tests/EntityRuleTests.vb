@@ -12,10 +12,7 @@ Imports LorroZa.Core.Rules.Internals
 Public Class EntityRuleTests
 
     Public Sub New()
-        If SessionManager.GetFactory() Is Nothing Then
-            AssemblyLoader.Init(AppDomain.CurrentDomain.BaseDirectory)
-            SessionManager.InitFactory(Installed.ConnectionString)
-        End If
+        Installed.InitFactory()
     End Sub
 
     Private Shared Function Run(script As String, args As EntityContextArgs) As EntityContext

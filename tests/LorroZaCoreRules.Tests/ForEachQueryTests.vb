@@ -10,10 +10,7 @@ Imports LorroZa.Core.Rules.Queries
 Public Class ForEachQueryTests
 
     Public Sub New()
-        If SessionManager.GetFactory() Is Nothing Then
-            AssemblyLoader.Init(AppDomain.CurrentDomain.BaseDirectory)
-            SessionManager.InitFactory(Installed.ConnectionString)
-        End If
+        Installed.InitFactory()
     End Sub
 
     Private Shared Function Compile(script As String) As TreeNode

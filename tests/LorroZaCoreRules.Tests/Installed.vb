@@ -1,3 +1,5 @@
+Imports Sydatra.Core.Internals
+Imports Sydatra.Data
 ''' <summary>
 ''' The test database (hibernate.cfg.xml names it) installed through the install tool on the SQL Server stand-in
 ''' (stubs/SqlServer/db.sh start), once for the tests that run rules on stored entities.
@@ -15,6 +17,17 @@ Friend Module Installed
             TestDatabase.Install(DbName)
             Done = True
         End SyncLock
+        InitFactory()
+    End Sub
+
+    ''' <summary>
+    ''' The session factory on the test database, made once; the tests that never connect need no installation.
+    ''' </summary>
+    Friend Sub InitFactory()
+        If SessionManager.GetFactory() Is Nothing Then
+            AssemblyLoader.Init(AppDomain.CurrentDomain.BaseDirectory)
+            SessionManager.InitFactory(ConnectionString)
+        End If
     End Sub
 
 End Module

@@ -22,10 +22,6 @@ Public Class ScheduledJobTests
 
     Public Sub New()
         Installed.Init()
-        If SessionManager.GetFactory() Is Nothing Then
-            AssemblyLoader.Init(AppDomain.CurrentDomain.BaseDirectory)
-            SessionManager.InitFactory(Installed.ConnectionString)
-        End If
     End Sub
 
     ''' <summary>The context that Quartz hands the job when the trigger that JobManager makes for it fires.</summary>

@@ -12,10 +12,6 @@ Public Class StoredEntityRuleTests
 
     Public Sub New()
         Installed.Init()
-        If SessionManager.GetFactory() Is Nothing Then
-            AssemblyLoader.Init(AppDomain.CurrentDomain.BaseDirectory)
-            SessionManager.InitFactory(Installed.ConnectionString)
-        End If
     End Sub
 
     Private Shared Function Run(script As String) As EntityContext
