@@ -71,6 +71,41 @@ Partial Public Class WebAppTests
     End Sub
 
     ''' <summary>
+    ''' An existing entity's properties dialog, posted back as Target/Edit answered it with its name changed, stores the
+    ''' name: the entity type made in the editor, its properties form given a name field in the designer, and the entity
+    ''' made through the same dialog.
+    ''' </summary>
+    <Fact>
+    Public Sub AnEntitysPropertiesAreSavedThroughItsDialog()
+        Const Types As String = "LorroZa.Web.Manage.Modules.EntityTypes."
+        Const Dialog As String = "{""arbiter"":{""Type"":""LorroZa.Web.Shared.Modules.Entities.EntityDialogArbiter"",""Properties"":{"
+        Dim entityType = PostJson("/Hub/Target/Save", Context("{""Type"":""" & Types & "EntityTypeArbiter""}", "{""Binding"":""" & Types & "EntityTypeGeneralFeature"",""Name"":""Supplier"",""CustomID"":""supplier." &
+                                                        Guid.NewGuid().ToString("N") & """,""Icon"":""DOCUMENT.PNG"",""IsRoot"":true}"))
+        Dim typeId = Match(entityType.Body, """ID"":(\d+)")
+        Dim canvasId = Match(PostJson("/Hub/Target/Edit", "{""arbiter"":{""Type"":""" & Types & "EntityTypeArbiter"",""ID"":" & typeId & "}}").Body, """PropertiesCanvasId"":""([^""]+)""")
+        Dim form = App.Request("/Manage/Canvas/Canvas/LoadDocument?documentId=" & canvasId, Nothing, App.SignIn()).Body
+        PostJson("/Manage/Canvas/Canvas/SaveDocument", "{""document"":" & form.Replace("""Elements"":[]", """Elements"":[{""Binding"":""LorroZa.Web.UI.Canvas.Elements.Forms.EntityNameField"",""ComponentID"":""" & Guid.NewGuid().ToString() & """}]") & "}")
+        App.Request("/Manage/Canvas/Canvas/CommitDocument?documentId=" & canvasId, "", App.SignIn())
+        Dim created = SaveDialog(PostJson("/Hub/Target/Edit", Dialog & """entityTypeId"":" & typeId & "}}}").Body)
+        Dim entityId = Match(created, """scriptResponse"":{""Document"":null,""EntityId"":(\d+)")
+
+        Dim saved = SaveDialog(PostJson("/Hub/Target/Edit", Dialog & """entityId"":" & entityId & "}}}").Body.Replace("""Value"":""New Supplier""", """Value"":""Initech"""))
+        Assert.Contains("""dialogTitle"":""Edit | Initech""", saved)
+        Assert.Contains("""Value"":""Initech""", PostJson("/Hub/Target/Edit", Dialog & """entityId"":" & entityId & "}}}").Body)
+    End Sub
+
+    ''' <summary>
+    ''' The context that Target/Edit answered, posted to Target/Save as the dialogs post it back.
+    ''' </summary>
+    Private Function SaveDialog(edit As String) As String
+        Dim start = edit.IndexOf("""Context"":") + """Context"":".Length
+        Dim save = PostJson("/Hub/Target/Save", "{""context"":" & edit.Substring(start, edit.IndexOf(",""Initializers"":") - start) & "}")
+        Assert.Equal(HttpStatusCode.OK, save.StatusCode)
+        Assert.StartsWith("{""Target"":", save.Body)
+        Return save.Body
+    End Function
+
+    ''' <summary>
     ''' A folder's properties dialog opens with its configured features, and the posted dialog is saved.
     ''' </summary>
     <Fact>

@@ -46,6 +46,13 @@ Namespace Entities
 			Return response.Data
 		End Function
 
+		''' <summary>
+		''' An existing entity, posted back with its ID, loads as in edit mode.
+		''' </summary>
+		Protected Overrides Function OnLoad() As FormInfoDTO
+			Return OnGenerate()
+		End Function
+
 		Protected Overrides Sub OnCreate(dto As FormInfoDTO)
 			Dim request As New CreateEntityRequest With {.ACL = Mapper.Map(Of ACL_DTO)(InnerTarget.Security.ACL)}
 			request.Document = Mapper.Map(Of LorroZa.Services.Canvas.DocumentDTO)(InnerTarget.Document)
