@@ -71,6 +71,18 @@ Partial Public Class WebAppTests
     End Sub
 
     ''' <summary>
+    ''' A setting's context as its editor answered it, with only the value changed, is saved: the editor that the
+    ''' context carries is not bound back.
+    ''' </summary>
+    <Fact>
+    Public Sub ASettingPostedBackFromItsEditorIsSaved()
+        Dim edit = PostJson("/Hub/Target/Edit", "{""arbiter"":{""Type"":""" & Settings & "SettingArbiter"",""ID"":""support.url"",""TargetType"":""" & Settings & "StringSettingUIO""}}").Body
+        Assert.Contains("""Editor"":{", edit)
+        SaveDialog(edit.Replace("""Value"":null,""IsReadOnly""", """Value"":""https://support.example.test"",""IsReadOnly"""))
+        Assert.Equal("https://support.example.test", App.Setting("support.url"))
+    End Sub
+
+    ''' <summary>
     ''' An existing entity's properties dialog, posted back as Target/Edit answered it with its name changed, stores the
     ''' name: the entity type made in the editor, its properties form given a name field in the designer, and the entity
     ''' made through the same dialog.

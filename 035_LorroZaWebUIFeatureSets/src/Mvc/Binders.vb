@@ -76,7 +76,8 @@ Namespace Mvc
 
     ''' <summary>
     ''' Binds a posted feature as the class that its Binding names, built on the target context
-    ''' that it was posted in, with its posted values.
+    ''' that it was posted in, with its posted values. Its Editor is not bound: a feature reads
+    ''' it from the target, which the engine loads after binding.
     ''' </summary>
     Public Class FeatureBinder
         Inherits LorroZa.Web.Binders.ModelBinder
@@ -84,6 +85,14 @@ Namespace Mvc
         Protected Overrides Function CreateModelInstance(bindingContext As ModelBindingContext, modelType As Type) As Object
             Return Activator.CreateInstance(modelType, FindContext(bindingContext.ModelName))
         End Function
+
+        Protected Overrides Sub BindProperty(controllerContext As ControllerContext, bindingContext As ModelBindingContext, propertyDescriptor As PropertyDescriptor)
+            Select Case propertyDescriptor.Name
+                Case "Editor"
+                Case Else
+                    MyBase.BindProperty(controllerContext, bindingContext, propertyDescriptor)
+            End Select
+        End Sub
 
         ''' <summary>
         ''' The nearest target context bound above the model name ("context.FeatureSet.Groups[0].Features[1]"
