@@ -146,6 +146,25 @@ Public Class DbxTests
     End Sub
 
     <Fact>
+    Public Sub AnOlderSettingsTableIsUpgradedToShowEachSettingsValue()
+        TestDatabase.Install(DbName)
+        ' As a database of 6.2.0.0 whose settings table (v1) holds DisplayValue as a plain column, one setting encrypted.
+        Dim target As New DAL(ConnectionString(DbName))
+        target.SetDatabaseVersion("6.2.0.0")
+        target.ExecuteNonQuery("ALTER TABLE [dbo].[System_Setting] DROP COLUMN [DisplayValue]")
+        target.ExecuteNonQuery("ALTER TABLE [dbo].[System_Setting] ADD [DisplayValue] NVARCHAR(MAX) NULL")
+        target.ExecuteNonQuery("UPDATE [dbo].[Object] SET [Version] = 1 WHERE [Name] = 'System_Setting'")
+        target.ExecuteNonQuery("UPDATE [dbo].[System_Setting] SET [IsEncrypted] = 1, [CurrentValue] = 'x' WHERE [SettingId] = 'support.url'")
+
+        Dim output As String = Nothing
+        Assert.Equal(0, TestDatabase.Run(DbName, "/upgrade", output))
+        Assert.Contains("Upgrading Table System_Setting to v2 ...", output)
+        Const Shown = "SELECT [DisplayValue] FROM [dbo].[System_Setting] WHERE [SettingId] = @id"
+        Assert.Equal("50", target.ExecuteScalar(Shown, New SqlParameter("@id", "core.query.page.size")))
+        Assert.Equal("********", target.ExecuteScalar(Shown, New SqlParameter("@id", "support.url")))
+    End Sub
+
+    <Fact>
     Public Sub HistoryListsTheObjectsByTypeWithTheirVersionsAndHistory()
         TestDatabase.Install(DbName)
 

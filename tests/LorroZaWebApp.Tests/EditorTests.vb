@@ -71,6 +71,18 @@ Partial Public Class WebAppTests
     End Sub
 
     ''' <summary>
+    ''' The settings list shows a setting's value: its default, then the value saved through its editor.
+    ''' </summary>
+    <Fact>
+    Public Sub TheSettingsListShowsEachSettingsValue()
+        Const Row = """ObjectId"":""core.query.export.maxrows""[^}]*""Value"":"
+        Assert.Matches(Row & """10000""", Rows("/Manage/Settings/Index"))
+        PostJson("/Hub/Target/Save", Context("{""Type"":""" & Settings & "SettingArbiter"",""ID"":""core.query.export.maxrows"",""TargetType"":""" & Settings & "IntegerSettingUIO""}",
+                                             "{""Binding"":""" & Settings & "IntegerSettingFeature"",""Value"":20000}"))
+        Assert.Matches(Row & """20000""", Rows("/Manage/Settings/Index"))
+    End Sub
+
+    ''' <summary>
     ''' A folder's properties dialog opens with its configured features, and the posted dialog is saved.
     ''' </summary>
     <Fact>

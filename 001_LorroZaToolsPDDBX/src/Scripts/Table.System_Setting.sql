@@ -1,11 +1,12 @@
--- System settings (LorroZa.Core.Settings.SystemSetting): a value is CurrentValue, else DefaultValue.
+-- System settings (LorroZa.Core.Settings.SystemSetting): a value is CurrentValue, else DefaultValue. DisplayValue is the
+-- value that the settings list and the data tags show: an encrypted setting's is masked.
 CREATE TABLE [dbo].[System_Setting] (
 	[SettingId] NVARCHAR(128) NOT NULL PRIMARY KEY,
 	[Category] NVARCHAR(128) NULL,
 	[Name] NVARCHAR(256) NULL,
 	[Description] NVARCHAR(MAX) NULL,
 	[DataType] INT NOT NULL DEFAULT 1,
-	[DisplayValue] NVARCHAR(MAX) NULL,
+	[DisplayValue] NVARCHAR(MAX) GENERATED ALWAYS AS (CASE WHEN [IsEncrypted] = 1 THEN N'********' ELSE ISNULL([CurrentValue], [DefaultValue]) END) STORED,
 	[UiSettings] NVARCHAR(MAX) NULL,
 	[CurrentValue] NVARCHAR(MAX) NULL,
 	[DefaultValue] NVARCHAR(MAX) NULL,
