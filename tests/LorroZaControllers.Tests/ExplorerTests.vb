@@ -81,4 +81,30 @@ Public Class ExplorerTests
         Assert.Equal("Hooli", recent(0)("Name").ToString())
     End Sub
 
+    ''' <summary>
+    ''' The client's start: the Hub's home page sends the browser to the hub's root, whose page asks StartUp for the
+    ''' signed-in user, whether an administrator, the entity types of the toolbar and the recent items.
+    ''' </summary>
+    <Fact>
+    Public Sub TheClientStartsWithTheUserTheToolbarsTypesAndTheRecentItems()
+        Dim acme = NewEntity("Umbrella")
+        Explorer(acme.EntityID)
+        Dim typeID As Integer
+        Using CurrentUser.AsUser("admin")
+            Using New DataSession
+                Dim type = EntityBase.Load(acme.EntityID).Type
+                type.IsShortcut = True
+                typeID = type.Id
+            End Using
+        End Using
+
+        Host.Invoke(New HomeController(), "Index", "admin", invoker:=New Server.BehindLicenceCheck)
+        Assert.EndsWith("/hub/home", System.Web.HttpContext.Current.Response.RedirectLocation)
+        Dim start = JObject.Parse(Host.Invoke(New LorroZa.Client.Shared.Web.FrameworkController(), "StartUp", "admin"))
+        Assert.Equal("admin", start("CurrentUser")("AccountName").ToString())
+        Assert.True(start("CurrentUser")("IsAdmin").ToObject(Of Boolean)())
+        Assert.Contains(typeID, start("EntityTypes").Select(Function(t) t("ID").ToObject(Of Integer)()))
+        Assert.Equal(acme.EntityID.ToString(), start("RecentEntities")(0)("Id").ToString())
+    End Sub
+
 End Class
