@@ -140,6 +140,33 @@ Partial Public Class WebAppTests
         Assert.Contains("""ObjectName"":""Copy of " & name & """", left)
     End Sub
 
+    ''' <summary>
+    ''' A new user saved in the Target editor with the membership that it posts (a user without a licence: the unlicensed
+    ''' platform takes no licensed user more), loaded back into the editor and stored in the group; a second user of the
+    ''' same name is refused on the name's field.
+    ''' </summary>
+    <Fact>
+    Public Sub AUserIsSavedWithTheMembershipThatTheEditorPosts()
+        Const Module_ = "LorroZa.Web.Manage.Modules.Security."
+        Const General = "context.FeatureSet.Groups[0].", Membership = "context.FeatureSet.Groups[1]."
+        Dim admins = Match(Rows("/Manage/Groups/Index"), "{""ObjectId"":(\d+),""ObjectName"":""Administrators""")
+        Dim user = {"context.Arbiter.Type", Module_ & "UserArbiter", General & "ID", "general", General & "Features[0].Binding", Module_ & "UserGeneralFeature",
+                    General & "Features[0].UserName", "carl", General & "Features[0].EmailAddress", "carl@example.test", General & "Features[0].Department", "Sales"}
+        Dim saved = App.Request("/Hub/Target/Save", Form(user.Concat({Membership & "ID", "membership", Membership & "Features[0].Binding", Module_ & "UserMembershipFeature",
+                                                                       Membership & "Features[0].MembershipsToAdd[0]", admins}).ToArray()), App.SignIn())
+        Assert.Equal(HttpStatusCode.OK, saved.StatusCode)
+        Dim id = Match(saved.Body, "^{""Target"":{""ID"":(\d+),")
+
+        Dim loaded = App.Request("/Hub/Target/Edit", Form("arbiter.Type", Module_ & "UserArbiter", "arbiter.ID", id), App.SignIn()).Body
+        Assert.Contains("{""UserName"":""carl"",""EmailAddress"":""carl@example.test"",""FirstName"":null,""LastName"":null,""Title"":null,""Department"":""Sales""", loaded)
+        Assert.Equal("Administrators", Sql("SELECT g.[Name] FROM [dbo].[Group_Member] AS m JOIN [dbo].[Identity] AS g ON g.[IdentityID] = m.[GroupID] " &
+                                           "JOIN [dbo].[Identity] AS u ON u.[IdentityID] = m.[MemberID] WHERE u.[Name] = @value;", "carl"))
+
+        Dim again = App.Request("/Hub/Target/Save", Form(user), App.SignIn())
+        Assert.Equal(HttpStatusCode.BadRequest, again.StatusCode)
+        Assert.Equal("[{""key"":""" & General & "Features[0].UserName"",""message"":""Identity name not unique (carl).""}]", again.Body)
+    End Sub
+
     ''' <summary>A statement with one value (@value) run on the site's database; its first value.</summary>
     Private Shared Function Sql(statement As String, value As String) As Object
         Using con As New SqlConnection(WebApp.ConnectionString)
