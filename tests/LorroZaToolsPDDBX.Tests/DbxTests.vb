@@ -131,11 +131,12 @@ Public Class DbxTests
     <Fact>
     Public Sub AnOlderDatabaseIsUpgradedWithTheObjectsItLacks()
         TestDatabase.Install(DbName)
-        ' As a database of 6.2.0.0 that has no function GetTheme yet.
+        ' As a database of 6.2.0.0 that has no function GetTheme yet, and its built-in theme no colours.
         Dim target As New DAL(ConnectionString(DbName))
         target.SetDatabaseVersion("6.2.0.0")
         target.ExecuteNonQuery("DROP FUNCTION [dbo].[GetTheme]")
         target.ExecuteNonQuery("DELETE FROM [dbo].[Object] WHERE [Name] = 'GetTheme'")
+        target.ExecuteNonQuery("UPDATE [dbo].[Theme] SET [ColorValues] = NULL, [BackupValues] = NULL")
 
         Dim output As String = Nothing
         Assert.Equal(0, TestDatabase.Run(DbName, "/upgrade", output))
@@ -143,6 +144,7 @@ Public Class DbxTests
         Assert.Contains("Database [PDDBXTests] successfully upgraded.", output)
         Assert.Equal(Main.GetVersion().ToString(), target.GetDatabaseVersion())
         Assert.True(target.QueryBoolean("SELECT COUNT(*) FROM [dbo].[Object] WHERE [Name] = 'GetTheme'"))
+        Assert.Equal("accent:var(--brand-2);primary:var(--brand-1);", target.ExecuteScalar("SELECT [ColorValues] FROM [dbo].[Theme] WHERE [CustomID] = 'theme.default'"))
     End Sub
 
     <Fact>

@@ -175,4 +175,21 @@ Partial Public Class WebAppTests
         Assert.DoesNotContain(domain, Rows("/Manage/ActiveDirectory/Index"))
     End Sub
 
+    ''' <summary>
+    ''' A copy of the built-in Default theme saved in the theme editor as it loads, made dark: the copy keeps the Default theme's
+    ''' colours, which a new database seeds as the theme colours' own values.
+    ''' </summary>
+    <Fact>
+    Public Sub ACopyOfTheDefaultThemeIsSavedInTheThemeEditor()
+        Dim name = "Dusk " & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim defaultId = Match(App.Request("/Manage/Theme/List", Nothing, App.SignIn()).Body, """Id"":""([^""]+)"",""Name"":""Default""")
+        Dim id = Match(App.Request("/Manage/Theme/CopyTheme", Form("themeId", defaultId, "themeName", name), App.SignIn()).Body, "{""id"":""([^""]+)""}")
+
+        Dim loaded = PostJson("/Hub/Target/Edit", "{""arbiter"":{""Type"":""LorroZa.Web.Manage.Modules.Themes.ThemeArbiter"",""ID"":""" & id & """}}").Body
+        Dim context = Match(loaded, "^{""Initialized"":true,""Context"":(.+),""Initializers"":")
+        Dim saved = PostJson("/Hub/Target/Save", "{""context"":" & context.Replace("""IsDark"":false,""IsDefault""", """IsDark"":true,""IsDefault""") & "}")
+        Assert.Equal(HttpStatusCode.OK, saved.StatusCode)
+        Assert.Equal("accent:var(--brand-2);primary:var(--brand-1);", Sql("SELECT [ColorValues] FROM [dbo].[Theme] WHERE [Name] = @value AND [IsDark] = 1;", name))
+    End Sub
+
 End Class
