@@ -28,7 +28,7 @@ Friend NotInheritable Class ServiceOperationState
     Session = New CoreSession()
     If transaction Then
       ' Holds whether Begin started a transaction, so only a transaction started here is
-      ' committed or rolled back.
+      ' committed.
       Me.Transaction = CoreTransaction.Begin()
     End If
   End Sub
@@ -51,6 +51,11 @@ Friend NotInheritable Class ServiceOperationState
     If Transaction Then
       CoreTransaction.Rollback(True)
       Transaction = False
+    ElseIf CoreTransaction.IsActive() Then
+      ' What this operation wrote is in its caller's transaction (a request's or another operation's): that
+      ' one is rolled back, and its caller goes on in a new one when this operation ends.
+      CoreTransaction.Rollback(True)
+      ResumesCaller = True
     End If
     If Session IsNot Nothing Then
       Session.Dispose()

@@ -56,6 +56,19 @@ Partial Public Class WebAppTests
     End Sub
 
     ''' <summary>
+    ''' A refused service operation keeps nothing it wrote, while the request goes on to answer the refusal: a new theme
+    ''' made the default clears the Default theme's flag, then is refused for its colours (a new theme has none).
+    ''' </summary>
+    <Fact>
+    Public Sub ARefusedSaveKeepsNothingItWrote()
+        Const Themes As String = "LorroZa.Web.Manage.Modules.Themes."
+        Dim save = PostJson("/Hub/Target/Save", Context("{""Type"":""" & Themes & "ThemeArbiter""}",
+                                                        "{""Binding"":""" & Themes & "GeneralFeature"",""Name"":""Night"",""EditorTheme"":""default"",""IsDefault"":true}"))
+        Assert.Equal("[{""key"":"""",""message"":""Theme color required.""}]", save.Body)
+        Assert.True(CBool(Sql("SELECT [IsDefault] FROM [dbo].[Theme] WHERE [Name] = @value;", "Default")))
+    End Sub
+
+    ''' <summary>
     ''' A whole-number setting is saved through its editor, and a list setting offers its choices.
     ''' </summary>
     <Fact>

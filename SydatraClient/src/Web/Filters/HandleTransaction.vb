@@ -5,7 +5,8 @@ Namespace Web.Filters
 
     ''' <summary>
     ''' Runs each action and its result in one data session and transaction (CoreSession, CoreTransaction),
-    ''' which the service calls made meanwhile join; committed when neither throws, else rolled back.
+    ''' which the service calls made meanwhile join (a refused one rolls it back and begins it anew, SessionOperation);
+    ''' committed when neither throws, else rolled back.
     ''' Both open at authorization, before the action's parameters are bound, since binding may read the
     ''' database. Actions and controllers marked HandleTransactionless run without.
     ''' </summary>
