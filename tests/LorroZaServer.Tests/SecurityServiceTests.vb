@@ -67,4 +67,26 @@ Public Class SecurityServiceTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' An administrator who is not a system administrator may not add a user to System Administrators: the user service
+    ''' answers its contract's OperationNotAllowed, which the user editor's membership maps.
+    ''' </summary>
+    <Fact>
+    Public Sub OnlyASystemAdministratorAddsAUserToSystemAdministrators()
+        Dim name = "adm" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim admins, sysAdmins As Integer
+        Using New DataSession
+            admins = PC.Group.GetAdministratorsID()
+            sysAdmins = PC.Group.GetSystemAdministratorsID()
+        End Using
+        Using CurrentUser.AsUser("admin")
+            Dim added = New UserServiceClient().AddUser(New UserDTO With {.Name = name, .Email = name & "@example.test", .GroupsAdded = New List(Of Integer) From {admins}})
+            Assert.False(added.HasError, added.Error?.Message)
+        End Using
+        Using CurrentUser.AsUser(name)
+            Dim refused = New UserServiceClient().AddUser(New UserDTO With {.Name = name & "x", .Email = name & "x@example.test", .GroupsAdded = New List(Of Integer) From {sysAdmins}})
+            Assert.Equal(IUserService.Error.OperationNotAllowed, CType(refused.Error.Code, IUserService.Error))
+        End Using
+    End Sub
+
 End Class
