@@ -36,6 +36,16 @@ Partial Public Class WebAppTests
         Return saved.Body
     End Function
 
+    ''' <summary>
+    ''' A save that the Target editor refuses (the arbiter's and its features' JSON): the property of the feature that the
+    ''' refusal lands on, or "" where it lands on none.
+    ''' </summary>
+    Private Function RefusedOn(arbiter As String, features As String) As String
+        Dim refused = PostJson("/Hub/Target/Save", Context(arbiter, features))
+        Assert.Equal(HttpStatusCode.BadRequest, refused.StatusCode)
+        Return Match(refused.Body, "^\[{""key"":""(?:context\.FeatureSet\.Groups\[0\]\.Features\[\d\]\.)?(\w*)"",")
+    End Function
+
     Private Function Send(path As String, setup As Action(Of HttpWebRequest)) As HttpWebResponse
         Dim req = CType(WebRequest.Create(App.Url & path), HttpWebRequest)
         req.AllowAutoRedirect = False
@@ -165,6 +175,15 @@ Partial Public Class WebAppTests
         Dim again = App.Request("/Hub/Target/Save", Form(user), App.SignIn())
         Assert.Equal(HttpStatusCode.BadRequest, again.StatusCode)
         Assert.Equal("[{""key"":""" & General & "Features[0].UserName"",""message"":""Identity name not unique (carl).""}]", again.Body)
+    End Sub
+
+    ''' <summary>The administrator's rename of their own account in the user editor is refused on the user name.</summary>
+    <Fact>
+    Public Sub ARenameOfOnesOwnAccountIsRefusedOnTheName()
+        Const Module_ = "LorroZa.Web.Manage.Modules.Security."
+        Dim id = Match(Rows("/Manage/Users/Index"), "{""ObjectId"":(\d+),""ObjectName"":""admin""")
+        Assert.Equal("UserName", RefusedOn("{""Type"":""" & Module_ & "UserArbiter"",""ID"":" & id & "}",
+                                           "{""Binding"":""" & Module_ & "UserGeneralFeature"",""UserName"":""root"",""EmailAddress"":""root@example.test"",""LicenseType"":1}"))
     End Sub
 
     ''' <summary>A statement with one value (@value) run on the site's database; its first value.</summary>
