@@ -238,4 +238,41 @@ Partial Public Class WebAppTests
         Assert.Equal("accent:var(--brand-2);primary:var(--brand-1);", Sql("SELECT [ColorValues] FROM [dbo].[Theme] WHERE [Name] = @value AND [IsDark] = 1;", name))
     End Sub
 
+    ''' <summary>A second rule script of a name is refused on the name in the rule script editor.</summary>
+    <Fact>
+    Public Sub ARuleScriptOfATakenNameIsRefusedOnTheName()
+        Const Arbiter = "{""Type"":""LorroZa.Web.Manage.Modules.Rules.RuleScriptArbiter""}"
+        Dim script = "{""Binding"":""LorroZa.Web.Manage.Modules.Rules.RuleScriptGeneralFeature"",""Name"":""Check" & Guid.NewGuid().ToString("N").Substring(0, 8) & """}"
+        Assert.Equal(HttpStatusCode.OK, PostJson("/Hub/Target/Save", Context(Arbiter, script)).StatusCode)
+        Assert.Equal("Name", RefusedOn(Arbiter, script))
+    End Sub
+
+    ''' <summary>A tag expression that does not parse is refused on its text in the expression editor.</summary>
+    <Fact>
+    Public Sub AnExpressionThatDoesNotParseIsRefusedOnItsText()
+        Const Tags = "LorroZa.Web.Manage.Modules.Tags."
+        Assert.Equal("Text", RefusedOn("{""Type"":""" & Tags & "ExpressionArbiter""}", "{""Binding"":""" & Tags & "ExpressionGeneralFeature"",""Name"":""Urgent"",""Text"":""urgent and (""}"))
+    End Sub
+
+    ''' <summary>A process decision saved without a name is refused on the name in the decision editor.</summary>
+    <Fact>
+    Public Sub AProcessDecisionWithoutANameIsRefusedOnTheName()
+        Const Process = "LorroZa.Web.Manage.Modules.Process."
+        Dim saved = PostJson("/Hub/Target/Save", Context("{""Type"":""" & Process & "ProcessArbiter""}", "{""Binding"":""" & Process & "ProcessGeneralFeature"",""Name"":""Orders"",""Type"":1,""IsActive"":true}"))
+        Dim node = Match(saved.Body, """Id"":(\d+)")
+        For Each type In {"key", "stage", "decision"}
+            node = Match(App.Request("/Manage/Process/AddNode", Form("Type", type, "ParentID", node, "Name", "New " & type, "Icon", "GEAR.PNG"), App.SignIn()).Body, """ObjectId"":(\d+)")
+        Next
+        Assert.Equal("Name", RefusedOn("{""Type"":""" & Process & "ProcessDecisionArbiter"",""ID"":" & node & "}", "{""Binding"":""" & Process & "ProcessDecisionFeature"",""Name"":""""}"))
+    End Sub
+
+    ''' <summary>A web resource file renamed to a name without an extension is refused on the name in the file editor.</summary>
+    <Fact>
+    Public Sub AResourceFileRenamedWithoutAnExtensionIsRefusedOnTheName()
+        Dim name = "site-" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim id = Match(App.Request("/Manage/Resources/AddTextFile", Form("file.Name", name & ".css", "file.Content", "body{}", "fileMode", "Fail"), App.SignIn()).Body, """id"":""([^""]+)""")
+        Assert.Equal("Name", RefusedOn("{""Type"":""LorroZa.Web.Manage.Modules.Resources.FileArbiter"",""ID"":""" & id & """}",
+                                       "{""Binding"":""LorroZa.Web.Manage.Modules.Resources.FileGeneralFeature"",""Name"":""" & name & """}"))
+    End Sub
+
 End Class

@@ -1,7 +1,14 @@
+Imports DecisionError = LorroZa.Services.Processes.IProcessDecisionService.Error
+Imports ExpressionError = LorroZa.Services.Expressions.IExpressionService.Error
+Imports ResourceFileError = LorroZa.Services.Resources.IResourceFileService.Error
+Imports RuleError = LorroZa.Services.Rules.IRuleService.Error
+
 Namespace Services
 
     ''' <summary>
-    ''' The codes of the errors that the services answer (ServiceException.Code).
+    ''' The codes of the errors that the services answer (ServiceException.Code). A refusal that an editor maps to
+    ''' its field answers the code of its contract's error (the process decision, expression, resource file and rule
+    ''' services' Error); the member after each keeps the code it had, as do the others.
     ''' </summary>
     Friend Enum ServiceError
         AccessDenied
@@ -12,25 +19,25 @@ Namespace Services
         DecisionNoLongerValid
         DecisionNotFound
         Deleted
-        DescriptionTooLong
-        DoesNotExist
+        DescriptionTooLong = DecisionError.InvalidDescription
+        DoesNotExist = 9
         EntityNotFound
         EntityTypeNotFound
         ExpressionNotFound
         FolderNotFound
         HashInvalid
-        IllegalName
-        InActive
-        InvalidCustomID
-        InvalidDescription
-        InvalidExpression
-        InvalidFileType
+        IllegalName = RuleError.CategoryInvalid
+        InActive = 16
+        InvalidCustomID = DecisionError.InvalidCustomID
+        InvalidDescription = ExpressionError.InvalidDescription
+        InvalidExpression = ExpressionError.InvalidExpression
+        InvalidFileType = 20
         InvalidIcon
         InvalidIntegerID
-        InvalidName
-        InvalidScriptID
-        NameRequired
-        NameTooLong
+        InvalidName = ExpressionError.InvalidName
+        InvalidScriptID = 24
+        NameRequired = DecisionError.InvalidName
+        NameTooLong = 26
         NotAssignedToProcess
         NotAuthorized
         NotFound
@@ -56,18 +63,18 @@ Namespace Services
         RegistrationVerificationCodeExpired
         RegistrationVerificationCodeNotFound
         RelatedNotFound
-        ResourceFieldTooLong
-        ResourceFileNotFound
+        ResourceFieldTooLong = ResourceFileError.InvalidDescription
+        ResourceFileNotFound = 53
         ResourceFolderNotFound
-        ResourceNameInvalid
-        ResourcePathRequired
+        ResourceNameInvalid = ResourceFileError.InvalidName
+        ResourcePathRequired = 56
         RuleExecutionError
         ScriptContentError
         ScriptDescriptionTooLong
         ScriptExecutionError
-        ScriptNameInvalid
-        ScriptNameNotUnique
-        ScriptNameRequired
+        ScriptNameInvalid = RuleError.NameInvalid
+        ScriptNameNotUnique = RuleError.NameNotUnique
+        ScriptNameRequired = 63
         ScriptNameTooLong
         StageNotFound
         StatusNotFound
