@@ -275,4 +275,13 @@ Partial Public Class WebAppTests
                                        "{""Binding"":""LorroZa.Web.Manage.Modules.Resources.FileGeneralFeature"",""Name"":""" & name & """}"))
     End Sub
 
+    ''' <summary>A web resource folder renamed to a name that holds a slash is refused on the name in the folder editor.</summary>
+    <Fact>
+    Public Sub AResourceFolderRenamedToAnInvalidNameIsRefusedOnTheName()
+        Dim name = "img-" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim id = Match(App.Request("/Manage/Resources/AddFolder", Form("Name", name), App.SignIn()).Body, """ID"":""([^""]+)""")
+        Assert.Equal("Name", RefusedOn("{""Type"":""LorroZa.Web.Manage.Modules.Resources.FolderArbiter"",""ID"":""" & id & """}",
+                                       "{""Binding"":""LorroZa.Web.Manage.Modules.Resources.FolderGeneralFeature"",""Name"":""" & name & "/old""}"))
+    End Sub
+
 End Class
