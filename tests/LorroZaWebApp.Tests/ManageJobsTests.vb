@@ -114,6 +114,8 @@ Partial Public Class WebAppTests
         Dim saved = SaveTarget(Module_ & "SystemVariableArbiter", Module_ & "SystemVariableFeature", "Type", "3", "Name", name, "Value", "21")
         Dim id = Match(saved, """Target"":{""ID"":""([^""]+)""")
         Assert.Contains("""ObjectName"":""" & name & """,""Description"":null,""Value"":""21""", Rows("/Manage/SystemVariables/Index"))
+        ' A second variable of the name is refused on the name.
+        Assert.Equal("Name", RefusedOn("{""Type"":""" & Module_ & "SystemVariableArbiter""}", "{""Binding"":""" & Module_ & "SystemVariableFeature"",""Type"":3,""Name"":""" & name & """,""Value"":""22""}"))
 
         Dim started = App.Request("/Manage/SystemVariables/Delete", Form("X-HTTP-Method-Override", "DELETE", "ids[0]", id), App.SignIn())
         Dim task = Match(started.Body, """TaskID"":""([^""]+)""")
