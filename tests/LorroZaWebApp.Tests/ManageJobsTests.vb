@@ -286,4 +286,12 @@ Partial Public Class WebAppTests
                                        "{""Binding"":""LorroZa.Web.Manage.Modules.Resources.FolderGeneralFeature"",""Name"":""" & name & "/old""}"))
     End Sub
 
+    ''' <summary>Licensing settings with an interval of zero are refused on the interval in the licensing editor.</summary>
+    <Fact>
+    Public Sub LicensingSettingsWithoutAnIntervalAreRefusedOnTheInterval()
+        Const Licensing = "LorroZa.Web.Manage.Modules.Licensing."
+        Assert.Equal("Interval", RefusedOn("{""Type"":""" & Licensing & "LicensingArbiter""}", "{""Binding"":""" & Licensing & "LicensingSettingsFeature"",""Enabled"":true," &
+                                           """ServerURL"":""http://127.0.0.1:8090/site/plugins/elixir/v1"",""Interval"":0,""NotifyOnError"":""admin"",""NotifyInterval"":60}"))
+    End Sub
+
 End Class
