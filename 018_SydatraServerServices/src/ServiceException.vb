@@ -49,15 +49,18 @@ Public NotInheritable Class ServiceException
     NotFound = 1
   End Enum
 
+  ''' <summary>
+  ''' Each the code of the selection list service contract's error, which the list editor maps to its fields.
+  ''' </summary>
   Public Enum ExceptionReason
-    ValidationError
-    PropertyValueRequired
-    PropertyValueTooLong
-    PropertyValueOutOfRange
-    PropertyValueNotUnique
-    DescriptionTooLong
-    RecordDoesNotExist
-    AssociationExists
+    ValidationError = 5 ' ISelectionListService.Error.ListNotAlterable
+    PropertyValueRequired = 7 ' ISelectionListService.Error.NameRequired
+    PropertyValueTooLong = 2 ' ISelectionListService.Error.InvalidName
+    PropertyValueOutOfRange = 1 ' ISelectionListService.Error.InvalidCustomID
+    PropertyValueNotUnique = 0 ' ISelectionListService.Error.DuplicateCustomID
+    DescriptionTooLong = 3 ' ISelectionListService.Error.InvalidDescription
+    RecordDoesNotExist = 6 ' ISelectionListService.Error.ListNotFound
+    AssociationExists = 4 ' ISelectionListService.Error.ListInUse
   End Enum
 
   Public Property Tags As Dictionary(Of String, Object)

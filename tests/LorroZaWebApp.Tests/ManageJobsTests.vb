@@ -305,4 +305,11 @@ Partial Public Class WebAppTests
                                         "{""Binding"":""" & Extensions & "ColumnBooleanFeature""}"))
     End Sub
 
+    ''' <summary>A selection list whose custom ID is no ID is refused on the custom ID in the list editor.</summary>
+    <Fact>
+    Public Sub ASelectionListWithAnInvalidCustomIdIsRefusedOnTheCustomId()
+        Assert.Equal("CustomID", RefusedOn("{""Type"":""" & Extensions & "SelectionListArbiter""}",
+                                           "{""Binding"":""" & Extensions & "SelectionListGeneralFeature"",""DataType"":0,""Name"":""Regions"",""CustomID"":""all regions""}"))
+    End Sub
+
 End Class
