@@ -34,6 +34,17 @@ Public Class WebAppTests
         Assert.Contains("not licensed", App.Request("/Shared/Account/LogIn", "UserName=ann&Password=Ann-0123456789", New CookieContainer).Body)
     End Sub
 
+    ''' <summary>
+    ''' A password reset link whose code is unknown is answered as not valid, not as expired: the password service answers
+    ''' its contract's codes, whose messages the account pages show.
+    ''' </summary>
+    <Fact>
+    Public Sub AnUnknownPasswordResetCodeIsAnsweredAsNotValid()
+        Dim reset = App.Request("/Shared/Account/PasswordReset?id=" & Guid.NewGuid().ToString("N"), Nothing, New CookieContainer)
+        Assert.Equal(HttpStatusCode.OK, reset.StatusCode)
+        Assert.Contains("The password reset link is not valid.", reset.Body)
+    End Sub
+
     <Fact>
     Public Sub AdministratorSignsInWithTheChangedPassword()
         Dim cookies As New CookieContainer
