@@ -4,7 +4,8 @@
 <head><title>Password Reset</title></head>
 <body>
 <h1>Password Reset</h1>
-<p>@Model.Description</p>
+@* The description is markup (ResourceMessage.FormatMessage). *@
+@Html.Raw(Model.Description)
 @Using Html.BeginForm()
     @* The services' messages are markup. *@
     For Each e In ViewData.ModelState.Values.SelectMany(Function(m) m.Errors)
