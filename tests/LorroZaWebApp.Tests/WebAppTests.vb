@@ -45,6 +45,17 @@ Public Class WebAppTests
         Assert.Contains("The password reset link is not valid.", reset.Body)
     End Sub
 
+    ''' <summary>
+    ''' An e-mail verification link whose code is unknown is answered with the account pages' message for it: the
+    ''' registration service answers its contract's codes.
+    ''' </summary>
+    <Fact>
+    Public Sub AnUnknownVerificationCodeIsAnsweredAsNotValid()
+        Dim verification = App.Request("/Shared/Account/Verification/" & Guid.NewGuid().ToString("N"), Nothing, New CookieContainer)
+        Assert.Equal(HttpStatusCode.OK, verification.StatusCode)
+        Assert.Contains("The verification link is not valid.", verification.Body)
+    End Sub
+
     <Fact>
     Public Sub AdministratorSignsInWithTheChangedPassword()
         Dim cookies As New CookieContainer

@@ -1,5 +1,6 @@
 Imports DecisionError = LorroZa.Services.Processes.IProcessDecisionService.Error
 Imports ExpressionError = LorroZa.Services.Expressions.IExpressionService.Error
+Imports RegistrationError = LorroZa.Services.Security.IRegistrationService.Error
 Imports ResourceFileError = LorroZa.Services.Resources.IResourceFileService.Error
 Imports RuleError = LorroZa.Services.Rules.IRuleService.Error
 
@@ -8,7 +9,8 @@ Namespace Services
     ''' <summary>
     ''' The codes of the errors that the services answer (ServiceException.Code). A refusal that an editor maps to
     ''' its field answers the code of its contract's error (the process decision, expression, resource file and rule
-    ''' services' Error); the member after each keeps the code it had, as do the others.
+    ''' services' Error), as does a refused registration, whose message the account pages show (IRegistrationService.Error);
+    ''' the member after each keeps the code it had, as do the others.
     ''' </summary>
     Friend Enum ServiceError
         AccessDenied
@@ -47,22 +49,22 @@ Namespace Services
         ProcessStatusNotFound
         RecycleBin
         RefExists
-        RegistrationApprovalCodeNotFound
-        RegistrationEmailInvalid
-        RegistrationEmailInvalidDomain
-        RegistrationEmailNotUnique
-        RegistrationEmailRequired
-        RegistrationEmailTooLong
-        RegistrationFirstNameTooLong
-        RegistrationLastNameTooLong
-        RegistrationNameNotUnique
-        RegistrationNameRequired
-        RegistrationNameTooLong
-        RegistrationPasswordNotAllowed
-        RegistrationPasswordRequired
-        RegistrationVerificationCodeExpired
-        RegistrationVerificationCodeNotFound
-        RelatedNotFound
+        RegistrationApprovalCodeNotFound = RegistrationError.ApprovalCodeNotFound
+        RegistrationEmailInvalid = RegistrationError.EmailInvalid
+        RegistrationEmailInvalidDomain = RegistrationError.EmailDomainNotAllowed
+        RegistrationEmailNotUnique = RegistrationError.EmailNotUnique
+        RegistrationEmailRequired = RegistrationError.EmailRequired
+        RegistrationEmailTooLong = RegistrationError.EmailTooLong
+        RegistrationFirstNameTooLong = RegistrationError.FirstNameTooLong
+        RegistrationLastNameTooLong = RegistrationError.LastNameTooLong
+        RegistrationNameNotUnique = RegistrationError.NameNotUnique
+        RegistrationNameRequired = RegistrationError.NameRequired
+        RegistrationNameTooLong = RegistrationError.NameTooLong
+        RegistrationPasswordNotAllowed = RegistrationError.PasswordIsWeak
+        RegistrationPasswordRequired = RegistrationError.PasswordRequired
+        RegistrationVerificationCodeExpired = RegistrationError.VerificationCodeExpired
+        RegistrationVerificationCodeNotFound = RegistrationError.VerificationCodeNotFound
+        RelatedNotFound = 51
         ResourceFieldTooLong = ResourceFileError.InvalidDescription
         ResourceFileNotFound = 53
         ResourceFolderNotFound
