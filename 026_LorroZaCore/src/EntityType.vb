@@ -192,8 +192,17 @@ Public Class EntityType
       Return False
     End If
 
+    ' Nor may ct stand above pt: the link would close a cycle of types.
+    If IsAncestor(ct, pt) Then
+      Return False
+    End If
+
     Return GetQuery("EntityType.IsValidRelationship").SetInt32("pt", pt.Id).SetInt32("ct", ct.Id).Result(Of Boolean)()
 
+  End Function
+
+  Private Shared Function IsAncestor(ancestor As EntityType, type As EntityType) As Boolean
+    Return type.GetParentTypes().Any(Function(p) p.Id = ancestor.Id OrElse IsAncestor(ancestor, p))
   End Function
 
   Public Shared Function ListExplorable() As IEnumerable(Of EntityType)

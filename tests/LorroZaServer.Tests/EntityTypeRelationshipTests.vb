@@ -45,4 +45,26 @@ Public Class EntityTypeRelationshipTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' A link that would close a cycle through a longer chain is refused too (the designer's relationship map walks the
+    ''' links down from the root types), while a second path down to a type stays valid.
+    ''' </summary>
+    <Fact>
+    Public Sub ALinkUpToAnAncestorIsInvalid()
+        Dim token = Guid.NewGuid().ToString("N").Substring(0, 8)
+        Using CurrentUser.AsUser("admin")
+            Dim ids = {AddType("Fleet" & token), AddType("Ship" & token), AddType("Cabin" & token)}
+
+            Using New DataSession
+                EntityType.Load(ids(0)).Links.Add(EntityType.Load(ids(1)))
+                EntityType.Load(ids(1)).Links.Add(EntityType.Load(ids(2)))
+            End Using
+
+            Using New DataSession
+                Assert.False(EntityType.IsValidRelationship(EntityType.Load(ids(2)), EntityType.Load(ids(0))))
+                Assert.True(EntityType.IsValidRelationship(EntityType.Load(ids(0)), EntityType.Load(ids(2))))
+            End Using
+        End Using
+    End Sub
+
 End Class
