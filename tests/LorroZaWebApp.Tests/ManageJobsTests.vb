@@ -130,8 +130,10 @@ Partial Public Class WebAppTests
         Dim name = "Open " & Guid.NewGuid().ToString("N").Substring(0, 8)
         Dim editor = App.Request("/Hub/Target/Edit", Form("arbiter.Type", Module_ & "ViewArbiter"), App.SignIn()).Body
         Dim template = Match(editor, "{""Name"":""Entities"",""Value"":(\d+)}")
-        SaveTarget(Module_ & "ViewArbiter", Module_ & "ViewGeneralFeature", "TemplateId", template, "Name", name, "IsPublic", "true")
+        Dim saved = SaveTarget(Module_ & "ViewArbiter", Module_ & "ViewGeneralFeature", "TemplateId", template, "Name", name, "IsPublic", "true")
         Dim viewId = Match(Rows("/Manage/ViewPublisher/Index"), "{""ObjectId"":(\d+),""ObjectName"":""" & name & """")
+        ' The editor answers the new view with its ID, which opens its design.
+        Assert.Equal(viewId, Match(saved, "^{""Target"":{""ID"":(\d+),"))
 
         Dim copy = App.Request("/Manage/ViewPublisher/Duplicate", Form("X-HTTP-Method-Override", "PUT", "viewId", viewId), App.SignIn())
         Dim copyId = Match(copy.Body, "^{""viewId"":(\d+)}$")

@@ -34,6 +34,8 @@ Public Class ViewArbiter
         Dim response = _viewService.AddView(dto)
         If response.HasError Then
             Errors.AddError(response.Error)
+        Else
+            InnerTarget.ID = response.Data
         End If
     End Sub
 
