@@ -131,28 +131,13 @@ Public Class DbxTests
     <Fact>
     Public Sub AnOlderDatabaseIsUpgradedWithTheObjectsItLacks()
         TestDatabase.Install(DbName)
-        ' As a database of 6.2.0.0 that has no function GetTheme yet, and its built-in theme no colours.
+        ' As a database of 6.2.0.0 that has no function GetTheme yet, its built-in theme no colours, and its settings table
+        ' (v1) DisplayValue as a plain column, one setting encrypted.
         Dim target As New DAL(ConnectionString(DbName))
         target.SetDatabaseVersion("6.2.0.0")
         target.ExecuteNonQuery("DROP FUNCTION [dbo].[GetTheme]")
         target.ExecuteNonQuery("DELETE FROM [dbo].[Object] WHERE [Name] = 'GetTheme'")
         target.ExecuteNonQuery("UPDATE [dbo].[Theme] SET [ColorValues] = NULL, [BackupValues] = NULL")
-
-        Dim output As String = Nothing
-        Assert.Equal(0, TestDatabase.Run(DbName, "/upgrade", output))
-        Assert.Contains("Adding Function GetTheme v1 ...", output)
-        Assert.Contains("Database [PDDBXTests] successfully upgraded.", output)
-        Assert.Equal(Main.GetVersion().ToString(), target.GetDatabaseVersion())
-        Assert.True(target.QueryBoolean("SELECT COUNT(*) FROM [dbo].[Object] WHERE [Name] = 'GetTheme'"))
-        Assert.Equal("accent:var(--brand-2);primary:var(--brand-1);", target.ExecuteScalar("SELECT [ColorValues] FROM [dbo].[Theme] WHERE [CustomID] = 'theme.default'"))
-    End Sub
-
-    <Fact>
-    Public Sub AnOlderSettingsTableIsUpgradedToShowEachSettingsValue()
-        TestDatabase.Install(DbName)
-        ' As a database of 6.2.0.0 whose settings table (v1) holds DisplayValue as a plain column, one setting encrypted.
-        Dim target As New DAL(ConnectionString(DbName))
-        target.SetDatabaseVersion("6.2.0.0")
         target.ExecuteNonQuery("ALTER TABLE [dbo].[System_Setting] DROP COLUMN [DisplayValue]")
         target.ExecuteNonQuery("ALTER TABLE [dbo].[System_Setting] ADD [DisplayValue] NVARCHAR(MAX) NULL")
         target.ExecuteNonQuery("UPDATE [dbo].[Object] SET [Version] = 1 WHERE [Name] = 'System_Setting'")
@@ -160,7 +145,12 @@ Public Class DbxTests
 
         Dim output As String = Nothing
         Assert.Equal(0, TestDatabase.Run(DbName, "/upgrade", output))
+        Assert.Contains("Adding Function GetTheme v1 ...", output)
         Assert.Contains("Upgrading Table System_Setting to v2 ...", output)
+        Assert.Contains("Database [PDDBXTests] successfully upgraded.", output)
+        Assert.Equal(Main.GetVersion().ToString(), target.GetDatabaseVersion())
+        Assert.True(target.QueryBoolean("SELECT COUNT(*) FROM [dbo].[Object] WHERE [Name] = 'GetTheme'"))
+        Assert.Equal("accent:var(--brand-2);primary:var(--brand-1);", target.ExecuteScalar("SELECT [ColorValues] FROM [dbo].[Theme] WHERE [CustomID] = 'theme.default'"))
         Const Shown = "SELECT [DisplayValue] FROM [dbo].[System_Setting] WHERE [SettingId] = @id"
         Assert.Equal("50", target.ExecuteScalar(Shown, New SqlParameter("@id", "core.query.page.size")))
         Assert.Equal("********", target.ExecuteScalar(Shown, New SqlParameter("@id", "support.url")))

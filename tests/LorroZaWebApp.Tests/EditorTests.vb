@@ -170,12 +170,12 @@ Partial Public Class WebAppTests
         Dim cookies = App.SignIn()
         Dim saved = PostJson("/Hub/Target/Save", Context("{""Type"":""" & Process & "ProcessArbiter""}",
                                                          "{""Binding"":""" & Process & "ProcessGeneralFeature"",""Name"":""Intake"",""Type"":1,""IsActive"":true}"))
-        Dim processId = Text.RegularExpressions.Regex.Match(saved.Body, """Id"":(\d+)").Groups(1).Value
+        Dim processId = Match(saved.Body, """Id"":(\d+)")
         Dim key = App.Request("/Hub/ProcessNode/New", "processId=" & processId, cookies)
-        Dim keyId = Text.RegularExpressions.Regex.Match(key.Body, """ID"":(\d+)").Groups(1).Value
+        Dim keyId = Match(key.Body, """ID"":(\d+)")
 
         Dim dialog = App.Request("/Hub/ProcessNode/Properties?id=" & keyId, Nothing, cookies)
-        Dim action = Text.RegularExpressions.Regex.Match(dialog.Body, "<form action=""([^""]+)""").Groups(1).Value
+        Dim action = Match(dialog.Body, "<form action=""([^""]+)""")
         Assert.Equal(WebApp.VirtualDirectory & "/Hub/ProcessNode/Properties", action)
         Dim save = App.Request(action.Substring(WebApp.VirtualDirectory.Length), "FeaturedObject.TypeName=LorroZa.Core.Processes.ProcessNode&FeaturedObject.ID=" & keyId &
                                "&FeaturedObject.Features[0].Binding=LorroZa.Models.Processes.ProcessNodes.FeatureGeneral&FeaturedObject.Features[0].NodeClass=ProcessKey" &

@@ -35,22 +35,14 @@ Public Class WebAppTests
     End Sub
 
     ''' <summary>
-    ''' A password reset link whose code is unknown is answered as not valid, not as expired: the password service answers
-    ''' its contract's codes, whose messages the account pages show.
+    ''' A password reset or e-mail verification link whose code is unknown is answered as not valid (not as expired):
+    ''' the password and registration services answer their contracts' codes, whose messages the account pages show.
     ''' </summary>
     <Fact>
-    Public Sub AnUnknownPasswordResetCodeIsAnsweredAsNotValid()
+    Public Sub UnknownResetAndVerificationCodesAreAnsweredAsNotValid()
         Dim reset = App.Request("/Shared/Account/PasswordReset?id=" & Guid.NewGuid().ToString("N"), Nothing, New CookieContainer)
         Assert.Equal(HttpStatusCode.OK, reset.StatusCode)
         Assert.Contains("The password reset link is not valid.", reset.Body)
-    End Sub
-
-    ''' <summary>
-    ''' An e-mail verification link whose code is unknown is answered with the account pages' message for it: the
-    ''' registration service answers its contract's codes.
-    ''' </summary>
-    <Fact>
-    Public Sub AnUnknownVerificationCodeIsAnsweredAsNotValid()
         Dim verification = App.Request("/Shared/Account/Verification/" & Guid.NewGuid().ToString("N"), Nothing, New CookieContainer)
         Assert.Equal(HttpStatusCode.OK, verification.StatusCode)
         Assert.Contains("The verification link is not valid.", verification.Body)
