@@ -180,6 +180,7 @@ Public Class CanvasFormTests
                 SetElements(type.Canvas, New CoreForms.EntityNameField, New CoreForms.EntityDescriptionField With {.IsRequired = True})
                 docType = type.Id
                 documentID = type.Canvas.Id
+                Directory.CreateDirectory(FileRepository.Load().RootPath)
             End Using
             ' As the upload handler keeps an upload: under its id in the uploads folder.
             Dim upload = Guid.NewGuid().ToString("N") & ".txt"
