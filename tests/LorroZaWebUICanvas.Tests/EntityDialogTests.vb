@@ -1,18 +1,22 @@
 Imports System.IO
 Imports System.Web
+Imports System.Web.Mvc
+Imports System.Web.Routing
+Imports Newtonsoft.Json.Linq
 Imports Sydatra.Core.Security
 Imports LorroZa.Core
-Imports LorroZa.Services.Canvas.Forms
+Imports LorroZa.Web.Hub.Controllers
 Imports LorroZa.Web.Shared.Modules.Entities
 Imports LorroZa.Web.UI.FeatureSets
 Imports LorroZa.Web.UI.FeatureSets.Modules
+Imports LorroZa.Web.UI.FeatureSets.Mvc
 Imports CoreForms = LorroZa.Core.Canvas.Forms
 Imports WebForms = LorroZa.Web.UI.Canvas.Elements.Forms
 
 ''' <summary>
 ''' The entity dialog that the Hub's Target controller serves (EntityDialogArbiter, with the feature set of the part's
 ''' registrar) creating an entity on the server's form service: refused while the required name is empty, with
-''' nothing stored, then stored once it is given.
+''' nothing stored and the field's error answered, then stored once it is given.
 ''' </summary>
 <Collection("AutoMapper")>
 Public Class EntityDialogTests
@@ -33,17 +37,23 @@ Public Class EntityDialogTests
     End Sub
 
     ''' <summary>
-    ''' The create dialog loaded as Target/Edit loads it, its name field given the value, and saved as Target/Save
-    ''' saves it, within a request.
+    ''' The create dialog loaded as Target/Edit loads it, its name field given the value, and saved by Target/Save's
+    ''' filter as MVC runs it before the action, on the bound context, within a request: its answer (a refusal's) with
+    ''' the status.
     ''' </summary>
-    Private Shared Function Create(typeID As Integer, name As String) As EntityDialogArbiter
+    Private Shared Function Create(typeID As Integer, name As String) As (Arbiter As EntityDialogArbiter, Status As Integer, Answer As String)
         Dim arbiter As New EntityDialogArbiter()
         arbiter.Properties("entityTypeId") = typeID
         Dim context = FeatureSetEngine.Process(New TargetContext(arbiter), FeatureSetEngineAction.Load, False)
         context.FeatureSet.GetFeatureList().OfType(Of CanvasFeature)().Single().Document.Elements.OfType(Of WebForms.EntityNameField)().Single().Value = name
-        HttpContext.Current = New HttpContext(New HttpRequest("", "http://localhost/hub/target/save", ""), New HttpResponse(New StringWriter()))
-        FeatureSetEngine.Process(context, FeatureSetEngineAction.Save, True)
-        Return arbiter
+        Dim written As New StringWriter()
+        HttpContext.Current = New HttpContext(New HttpRequest("", "http://localhost/hub/target/save", ""), New HttpResponse(written))
+        Dim controller As New ControllerContext(New HttpContextWrapper(HttpContext.Current), New RouteData, New TargetController)
+        Dim save As New ReflectedActionDescriptor(GetType(TargetController).GetMethod("Save"), "Save", New ReflectedControllerDescriptor(GetType(TargetController)))
+        Dim executing As New ActionExecutingContext(controller, save, New Dictionary(Of String, Object) From {{"context", context}})
+        save.GetCustomAttributes(GetType(ProcessFeatureSet), True).Cast(Of ProcessFeatureSet)().Single().OnActionExecuting(executing)
+        executing.Result?.ExecuteResult(controller)
+        Return (arbiter, HttpContext.Current.Response.StatusCode, written.ToString())
     End Function
 
     Private Shared Function Names(typeID As Integer) As String()
@@ -67,12 +77,14 @@ Public Class EntityDialogTests
             End Using
             Try
                 Dim refused = Create(typeID, "")
-                Assert.True(refused.Errors.HasErrors)
-                Dim answer = DirectCast(LorroZa.Web.RuleViolationManager.ValidationViolations.Single().Tags("canvas-response"), EntityResponse)
-                Assert.Equal({nameField.ID}, answer.ValidationErrors.Keys)
+                Assert.True(refused.Arbiter.Errors.HasErrors)
+                Assert.Equal(400, refused.Status)
+                ' The dialog shows the form's errors on their fields from the refusal's canvas-response.
+                Dim answer = JArray.Parse(refused.Answer).Single()("tags")("canvas-response")("ValidationErrors")
+                Assert.Equal({nameField.ID.ToString()}, DirectCast(answer, JObject).Properties().Select(Function(p) p.Name))
                 Assert.Empty(Names(typeID))
 
-                Assert.False(Create(typeID, "Acme").Errors.HasErrors)
+                Assert.False(Create(typeID, "Acme").Arbiter.Errors.HasErrors)
                 Assert.Equal({"Acme"}, Names(typeID))
             Finally
                 HttpContext.Current = Nothing

@@ -34,24 +34,30 @@ Namespace Mvc
             context = FeatureSetEngine.Process(context, Action, Validate)
             filterContext.HttpContext.Items(ITEMS_KEY) = context
             ' Validated, what the features found and the arbiter's service refused are answered as a rule violation is
-            ' (HandleRuleViolation, ValidateModelState): status 400 with each one's key and message, and the action does not run.
+            ' (HandleRuleViolation, ValidateModelState): status 400 with each one's key and message, a tagged violation's with
+            ' its tags (a dialog's canvas-response, whose field errors are keyed by Guid: JsonNet writes them, JavaScriptSerializer
+            ' refuses them), and the action does not run.
             If Validate Then
                 Dim errors = GetErrors(context)
                 If errors.Count > 0 Then
                     filterContext.HttpContext.Response.StatusCode = 400
                     filterContext.HttpContext.Response.TrySkipIisCustomErrors = True
-                    filterContext.Result = New JsonResult With {.Data = errors, .JsonRequestBehavior = JsonRequestBehavior.AllowGet}
+                    filterContext.Result = Sydatra.Client.Web.Serialization.JsonNetResult.GetResult(errors)
                 End If
             End If
         End Sub
 
         ''' <summary>
-        ''' The request's validation violations, then the arbiter's errors that no feature mapped to a violation.
+        ''' The request's validation violations, with their tags if any, then the arbiter's errors that no feature mapped to a violation.
         ''' </summary>
         Private Shared Function GetErrors(context As TargetContext) As List(Of Object)
             Dim errors As New List(Of Object)
             For Each violation In LorroZa.Web.RuleViolationManager.ValidationViolations
-                errors.Add(New With {.key = violation.Key, .message = violation.Message})
+                If violation.Tags.Count = 0 Then
+                    errors.Add(New With {.key = violation.Key, .message = violation.Message})
+                Else
+                    errors.Add(New With {.key = violation.Key, .message = violation.Message, .tags = violation.Tags})
+                End If
             Next
             If context IsNot Nothing AndAlso context.Arbiter IsNot Nothing Then
                 For Each [error] In context.Arbiter.Errors.Items.Where(Function(e) Not e.Handled)
