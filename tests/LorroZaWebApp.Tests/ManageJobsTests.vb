@@ -296,15 +296,17 @@ Partial Public Class WebAppTests
                                            """ServerURL"":""http://127.0.0.1:8090/site/plugins/elixir/v1"",""Interval"":0,""NotifyOnError"":""admin"",""NotifyInterval"":60}"))
     End Sub
 
-    ''' <summary>A yes/no column without its label is refused on the label in the column editor.</summary>
+    ''' <summary>A yes/no column without its label is refused on the label in the column editor, and stores no column.</summary>
     <Fact>
     Public Sub AYesNoColumnWithoutALabelIsRefusedOnTheLabel()
         Dim table = "Deals" & Guid.NewGuid().ToString("N").Substring(0, 8)
         Dim extension = PostJson("/Hub/Target/Save", Context("{""Type"":""" & Extensions & "ExtensionArbiter""}",
                                                              "{""Binding"":""" & Extensions & "ExtensionGeneralFeature"",""Name"":""" & table & """,""DatabaseName"":""" & table & """}"))
-        Assert.Equal("Label", RefusedOn("{""Type"":""" & Extensions & "ColumnArbiter"",""Properties"":{""extensionId"":" & Match(extension.Body, """Target"":{""Id"":(\d+),") & "}}",
+        Dim extensionId = Match(extension.Body, """Target"":{""Id"":(\d+),")
+        Assert.Equal("Label", RefusedOn("{""Type"":""" & Extensions & "ColumnArbiter"",""Properties"":{""extensionId"":" & extensionId & "}}",
                                         "{""Binding"":""" & Extensions & "ColumnGeneralFeature"",""ColumnTypeId"":""boolean"",""Name"":""Paid"",""DatabaseName"":""Paid""}," &
                                         "{""Binding"":""" & Extensions & "ColumnBooleanFeature""}"))
+        Assert.Equal(0, CInt(Sql("SELECT COUNT(*) FROM [dbo].[Extension_Column] WHERE [ExtensionID] = @value;", extensionId)))
     End Sub
 
     ''' <summary>A selection list whose custom ID is no ID is refused on the custom ID in the list editor.</summary>

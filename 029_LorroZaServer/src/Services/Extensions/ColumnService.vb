@@ -38,6 +38,7 @@ Namespace Services.Extensions
 				Using session As New CoreSession
 					Dim col As ExtensionColumn
 					Using tx As New CoreTransaction
+					Try
 
 						' Load and check the extension and columns
 						Dim ext As LorroZa.Core.Extensions.Extension = GetExtension(src.ExtensionID.Value)
@@ -64,6 +65,11 @@ Namespace Services.Extensions
 						' Set column unique setting, if needed
 						If col.IsUniqueAllowed Then col.SetUnique(src.IsUnique)
 
+					Catch
+						' A refused save stores nothing: under Mono the transaction's Dispose would commit it.
+						CoreTransaction.Rollback()
+						Throw
+					End Try
 					End Using
 
 					' Update view and clear caches
@@ -194,6 +200,7 @@ Namespace Services.Extensions
 					Dim ListSearchGroups As Integer? = Nothing
 					Dim extID As Integer
 					Using tx As New CoreTransaction
+					Try
 
 						' Load col and make changes
 						Dim col As ExtensionColumn = GetColumn(src.ID.Value)
@@ -231,6 +238,11 @@ Namespace Services.Extensions
 							Cache.TableCache.Instance.Clear(col.Extension.Id)
 						End If
 
+					Catch
+						' A refused save stores nothing: under Mono the transaction's Dispose would commit it.
+						CoreTransaction.Rollback()
+						Throw
+					End Try
 					End Using
 
 					' Clear cache

@@ -97,6 +97,7 @@ Friend NotInheritable Class ExtensionService
 				Dim nameChanged = False
 				Dim viewName As String = Nothing
 				Using tx = New CoreTransaction()
+				Try
 					' src.ID must have a value. If it is Nothing, .Value throws before any lookup.
 					Dim ext = GetExtension(src.ID.Value)
 					ext.Name = src.Name
@@ -108,6 +109,11 @@ Friend NotInheritable Class ExtensionService
 					' view as it was named before the rename.
 					viewName = ext.GetViewName()
 					nameChanged = ext.SetTableName(src.DatabaseName)
+				Catch
+					' A refused save stores nothing: under Mono the transaction's Dispose would commit it.
+					CoreTransaction.Rollback()
+					Throw
+				End Try
 				End Using
 
 				' The view is rebuilt only when SetTableName reports a change. Name, description

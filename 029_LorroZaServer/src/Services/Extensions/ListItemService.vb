@@ -40,6 +40,7 @@ Friend NotInheritable Class ListItemService
 
             ' - create new item in selection list
             Using transaction As New CoreTransaction()
+            Try
                 Dim selectionList As SelectionList = GetList(src.ListID)
 
                 Validate(selectionList, src.Value)
@@ -62,6 +63,11 @@ Friend NotInheritable Class ListItemService
                 End If
 
                 ClearCaches(src.ListID)
+            Catch
+                ' A refused save stores nothing: under Mono the transaction's Dispose would commit it.
+                CoreTransaction.Rollback()
+                Throw
+            End Try
             End Using
 
             ' - return new item id
