@@ -157,6 +157,34 @@ Public Class CanvasFormTests
     End Sub
 
     ''' <summary>
+    ''' A row refused for leaving its list fields empty stores nothing of the form, not even its entity's field.
+    ''' </summary>
+    <Fact>
+    Public Sub ARefusedListDataRowKeepsNoChangeOfItsEntity()
+        Using CurrentUser.AsUser("admin")
+            Dim rootID As Integer
+            Dim entityID = NewEntity("Acme", rootID)
+            Dim ext = New ExtensionServiceClient().AddExtension(New ExtensionDTO With {.Name = "Orders", .DatabaseName = "Orders_" & Guid.NewGuid().ToString("N").Substring(0, 8), .IsListData = True})
+            Dim item = New ColumnServiceClient().AddColumn(New ColumnDTO With {.ExtensionID = ext.Data, .TypeID = "string", .Name = "Item", .Properties = New ColumnProperties})
+            Dim folder = New ExplorerModelServiceClient().AddFolder(New AddFolderRequest With {.ParentID = rootID, .Name = "Orders", .IsActive = True, .FormTypeID = "list.data", .ExtensionID = ext.Data})
+            Dim documentID As Guid
+            Using New DataSession
+                Dim doc = DirectCast(ExplorerFolder.Load(folder.Data.Value).Form, ListDataForm).Document
+                SetElements(doc, New CoreForms.StringField With {.ColumnID = item.Data.Value}, New CoreForms.EntityDescriptionField)
+                documentID = doc.Id
+            End Using
+
+            Dim form = DirectCast(Answer(New DocumentController().Load(entityID, documentID)), Document)
+            form.Elements.OfType(Of WebForms.EntityDescriptionField)().Single().Value = "Key account"
+            Assert.Throws(Of LorroZa.Web.RuleViolation)(Sub() Call New ListItemController().Create(form, entityID, folder.Data.Value, ext.Data.Value))
+
+            Using New DataSession
+                Assert.Null(EntityBase.Load(entityID).Description)
+            End Using
+        End Using
+    End Sub
+
+    ''' <summary>
     ''' The application's working folder, from the installation's setting, with its uploads folder under it, as the
     ''' application binds them at its start.
     ''' </summary>

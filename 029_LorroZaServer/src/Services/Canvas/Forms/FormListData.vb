@@ -36,6 +36,7 @@ Friend NotInheritable Class FormListData
                 ' instead of failing.
                 Try
                     Using tran As New CoreTransaction
+                    Try
 
                         If LoadForm(req.FolderID).IsCreateAllowed = False Then Throw New ServiceException(
                             ErrorCodes.ExplorerDataCannotCreate, "Creating new list items is not allowed on this form.")
@@ -74,6 +75,11 @@ Friend NotInheritable Class FormListData
                         rsp.EntityID = ent.Id
                         rsp.RowID = dao.RowID
                         entState.AddChanges(rsp)
+                    Catch
+                        ' A refused save stores nothing: under Mono the transaction's Dispose would commit it.
+                        CoreTransaction.Rollback()
+                        Throw
+                    End Try
                     End Using
                 Catch ex As RollbackException
                 End Try
@@ -97,6 +103,7 @@ Friend NotInheritable Class FormListData
             Using sess As New CoreSession
                 Try
                     Using tran As New CoreTransaction
+                    Try
 
                         If LoadForm(req.FolderID).IsUpdateAllowed = False Then Throw New ServiceException(
                             ErrorCodes.ExplorerDataCannotUpdate, "Editing list items is not allowed on this form.")
@@ -138,6 +145,11 @@ Friend NotInheritable Class FormListData
                         Next
 
                         entState.AddChanges(rsp)
+                    Catch
+                        ' A refused save stores nothing: under Mono the transaction's Dispose would commit it.
+                        CoreTransaction.Rollback()
+                        Throw
+                    End Try
                     End Using
                 Catch ex As RollbackException
                 End Try
