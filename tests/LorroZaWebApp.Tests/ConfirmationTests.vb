@@ -6,12 +6,17 @@ Partial Public Class WebAppTests
 
     Private Const Extensions As String = "LorroZa.Web.Manage.Modules.Extensions."
 
+    ''' <summary>An extension saved in the extension editor, named and stored as the table: its ID.</summary>
+    Private Function NewExtension(table As String) As String
+        Return Match(PostJson("/Hub/Target/Save", Context("{""Type"":""" & Extensions & "ExtensionArbiter""}",
+                                                          "{""Binding"":""" & Extensions & "ExtensionGeneralFeature"",""Name"":""" & table & """,""DatabaseName"":""" & table & """}")).Body,
+                     """Target"":{""Id"":(\d+),")
+    End Function
+
     <Fact>
     Public Sub AColumnHoldingDataIsDeletedOnceConfirmed()
         Dim table = "Notes" & Guid.NewGuid().ToString("N").Substring(0, 8)
-        Dim extension = PostJson("/Hub/Target/Save", Context("{""Type"":""" & Extensions & "ExtensionArbiter""}",
-                                                             "{""Binding"":""" & Extensions & "ExtensionGeneralFeature"",""Name"":""" & table & """,""DatabaseName"":""" & table & """}"))
-        Dim extID = Match(extension.Body, """Target"":{""Id"":(\d+),")
+        Dim extID = NewExtension(table)
         Dim column = PostJson("/Hub/Target/Save", Context("{""Type"":""" & Extensions & "ColumnArbiter"",""Properties"":{""extensionId"":" & extID & "}}",
                                                           "{""Binding"":""" & Extensions & "ColumnGeneralFeature"",""ColumnTypeId"":""string"",""Name"":""Memo"",""DatabaseName"":""Memo""}"))
         Dim colID = Match(column.Body, """Target"":{""ID"":(\d+),")

@@ -299,10 +299,7 @@ Partial Public Class WebAppTests
     ''' <summary>A yes/no column without its label is refused on the label in the column editor, and stores no column.</summary>
     <Fact>
     Public Sub AYesNoColumnWithoutALabelIsRefusedOnTheLabel()
-        Dim table = "Deals" & Guid.NewGuid().ToString("N").Substring(0, 8)
-        Dim extension = PostJson("/Hub/Target/Save", Context("{""Type"":""" & Extensions & "ExtensionArbiter""}",
-                                                             "{""Binding"":""" & Extensions & "ExtensionGeneralFeature"",""Name"":""" & table & """,""DatabaseName"":""" & table & """}"))
-        Dim extensionId = Match(extension.Body, """Target"":{""Id"":(\d+),")
+        Dim extensionId = NewExtension("Deals" & Guid.NewGuid().ToString("N").Substring(0, 8))
         Assert.Equal("Label", RefusedOn("{""Type"":""" & Extensions & "ColumnArbiter"",""Properties"":{""extensionId"":" & extensionId & "}}",
                                         "{""Binding"":""" & Extensions & "ColumnGeneralFeature"",""ColumnTypeId"":""boolean"",""Name"":""Paid"",""DatabaseName"":""Paid""}," &
                                         "{""Binding"":""" & Extensions & "ColumnBooleanFeature""}"))
