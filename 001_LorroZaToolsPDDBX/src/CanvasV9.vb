@@ -203,11 +203,11 @@ WHERE [DocumentID] = @id;
                 UpgradeColor(e, "CurrentStageBorderColor", "#007ACC")
                 UpgradeColor(e, "CurrentStageForeColor", "#000000")
                 UpgradeColor(e, "SelectedStageBackColor", "#C9DEF5")
-                UpgradeColor(e, "SelectedStageForeColor", "000000")
+                UpgradeColor(e, "SelectedStageForeColor", "#000000")
                 UpgradeColor(e, "VisitedKeyBackColor", "#F3F3F3")
                 UpgradeColor(e, "VisitedKeyForeColor", "#000000")
                 UpgradeColor(e, "VisitedStageBackColor", "#F3F3F3")
-                UpgradeColor(e, "VisitedStageForeColor", "000000")
+                UpgradeColor(e, "VisitedStageForeColor", "#000000")
 
             Case "ReportElement"
                 UpgradeColor(e, "BorderColor", "#CCCCCC")
