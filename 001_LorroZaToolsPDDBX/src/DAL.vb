@@ -147,7 +147,7 @@ FOR XML PATH('Object'), ROOT('Objects'), TYPE;
         ' Strips the namespace declarations from the serialized history so the printed XML is
         ' easier to read. Matching is on the exact text, so a declaration with a different
         ' prefix or different quoting stays in the output.
-        Dim doc = XDocument.Parse(CStr(ExecuteScalar(sql)) _
+        Dim doc = XDocument.Parse(If(CStr(ExecuteScalar(sql)), "<Objects />") _
             .Replace("xmlns:s=""http://schemas.microsoft.com/2003/10/Serialization/""", String.Empty) _
             .Replace("xmlns:a=""http://schemas.microsoft.com/2003/10/Serialization/Arrays""", String.Empty) _
             .Replace("xmlns:x=""http://www.w3.org/2001/XMLSchema""", String.Empty) _
