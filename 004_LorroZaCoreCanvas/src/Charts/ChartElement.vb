@@ -169,7 +169,7 @@ Namespace Charts
         Private Function GetChartData(ByVal ctx As ICanvasContext) As ChartData
 
             Clean()
-            ctx = Context.GetScopedContext(ctx, Me)
+            If Context IsNot Nothing Then ctx = Context.GetScopedContext(ctx, Me)
             ' This check comes after both Clean and scoping, so an error from either one stops the
             ' query.
             If HasErrors Then Return Nothing
@@ -229,8 +229,9 @@ Namespace Charts
             ' Enforce the correct context.
             If ctx.EntityID.HasValue Then
                 ' Any scope other than the first two uses the descendants-only filter. Without an
-                ' EntityID, no context filter is added at all.
-                Select Case Context.Scope
+                ' EntityID, no context filter is added at all. A chart without a Context also uses
+                ' the descendants-only filter.
+                Select Case Context?.Scope
                     Case ElementContextScope.EntityOnly
                         q.AddContextFilter("EntityOnly", "entityId", ctx.EntityID.Value)
                     Case ElementContextScope.EntityAndDescendants
