@@ -298,13 +298,18 @@ Namespace Charts
             If Not FormatMap.TryGetValue(item.ID, format) Then
                 format = GetFormat(item.Column, item.ScalarFunction, item.AggregateFunction, isDate)
                 FormatMap(item.ID) = format
+                If isDate Then DateFieldIds.Add(item.ID)
             End If
+            isDate = DateFieldIds.Contains(item.ID)
             Dim type As SeriesType = GetSeriesType(item)
             Series.Add(New ChartSeries(name, type, size, format, isDate))
         End Sub
 
         'Cache the formats for the value fields.
         Private FormatMap As New Dictionary(Of Guid, String)()
+
+        'Value fields whose cached format is a date format.
+        Private DateFieldIds As New HashSet(Of Guid)()
 
         ''' <summary>
         ''' Each row writes its value-field values at series legendSize + value index and slot
@@ -329,10 +334,10 @@ Namespace Charts
                     Next
                 End If
                 Dim index As Integer = 0
-                ' Reset per row. Once a value of Int32, Int64, Double or Decimal type is seen,
-                ' every later convertible value in that row also counts toward min and max.
-                Dim isNumeric As Boolean? = Nothing
                 For Each field As ValueField In Chart.ValueFields
+                    ' Reset per value. Only values of Int32, Int64, Double or Decimal type count
+                    ' toward min and max.
+                    Dim isNumeric As Boolean? = Nothing
                     Dim val As Object = row(field.ResultIndex)
                     Dim icon As IConvertible = TryCast(val, IConvertible)
                     If icon IsNot Nothing Then
