@@ -35,8 +35,8 @@ Namespace Forms
 
                 Dim value As DateTime? = GetColumnValue(ctx)
                 If value.HasValue Then
-                    ' A stored date is shown as month/day/year text whatever Format says.
-                    RawValue = value.Value.ToString("M/d/yyyy")
+                    ' A stored date is shown as the current culture's short date text whatever Format says.
+                    RawValue = value.Value.ToString("d")
                 End If
             End If
         End Sub
