@@ -41,8 +41,9 @@ Namespace Forms
         End Sub
 
         Public Overrides Sub LoadDesign()
-            ' Items is not built here, so in design mode it stays as it was.
+            ' Items is built here too, so the designer lists the column's entries.
             MyBase.LoadDesign()
+            If Column IsNot Nothing Then LoadListItems()
         End Sub
 
         Private Sub LoadListItems()
