@@ -173,8 +173,8 @@ Public Class EntityProcess
 
     ''' <summary>
     ''' Lists the current stage's decisions that can be taken now: a decision with an expression
-    ''' is listed when the expression holds for the entity; one without is listed unless it is
-    ''' hidden and the current user is no administrator.
+    ''' is listed when the expression holds for the entity, and none is listed when it is hidden
+    ''' and the current user is no administrator.
     ''' </summary>
     Public Overridable Function GetDecisions() As IList(Of Processes.ProcessDecision)
         Dim isAdmin As Boolean? = Nothing
@@ -182,7 +182,8 @@ Public Class EntityProcess
         For Each d In Stage.ListDecisions()
             If d.Expression IsNot Nothing Then
                 If Not d.Expression.Evaluate(New Expressions.ExpressionContext(Entity)) Then Continue For
-            ElseIf d.IsHidden Then
+            End If
+            If d.IsHidden Then
                 If isAdmin Is Nothing Then isAdmin = Security.User.GetCurrentUser().IsAdmin()
                 If Not isAdmin Then Continue For
             End If

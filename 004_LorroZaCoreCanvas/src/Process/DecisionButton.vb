@@ -69,8 +69,8 @@ Public NotInheritable Class DecisionButton
       ' Decisions outside the current stage are always disabled.
       If Not eproc.Stage.Children.ContainsID(dec.Id) Then Return False
 
-      ' When an expression exists, its result alone decides, and IsHidden is not checked.
-      If dec.Expression IsNot Nothing Then Return dec.Expression.Evaluate(New Expressions.ExpressionContext(ent))
+      ' When an expression exists, it must hold; IsHidden is checked either way.
+      If dec.Expression IsNot Nothing AndAlso Not dec.Expression.Evaluate(New Expressions.ExpressionContext(ent)) Then Return False
 
       If (dec.IsHidden AndAlso Not ctx.GetCurrentUser().IsAdmin()) Then Return False
 

@@ -53,20 +53,19 @@ Public NotInheritable Class ProcessDecisions
       For Each k In ep.Process.ListKeys()
          For Each s In k.ListStages()
             For Each d In s.ListDecisions()
-               ' Expressions are evaluated only for current-stage decisions. Decisions with
-               ' expressions in other stages fall through to the hidden check.
+               ' Expressions are evaluated only for current-stage decisions. Every decision then
+               ' goes through the hidden check.
                If d.Expression IsNot Nothing AndAlso s.Id = ep.Stage.Id Then
                   If ectx Is Nothing Then ectx = New Expressions.ExpressionContext(ent)
                   ' Continue For skips only the current decision, since it applies to the
                   ' innermost loop.
                   If Not d.Expression.Evaluate(ectx) Then Continue For
-               Else
-                  If d.IsHidden Then
-                     If showHidden Is Nothing Then
-                        showHidden = ctx.GetCurrentUser().IsAdmin()
-                     End If
-                     If Not showHidden Then Continue For
+               End If
+               If d.IsHidden Then
+                  If showHidden Is Nothing Then
+                     showHidden = ctx.GetCurrentUser().IsAdmin()
                   End If
+                  If Not showHidden Then Continue For
                End If
 
                Dim nd = New DecisionNode(d)
