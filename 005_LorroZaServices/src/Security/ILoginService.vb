@@ -18,7 +18,7 @@ Namespace Security
          AccountNotVerified = 4
          InvalidCredentials
          PasswordChangeRequired
-         UnknownAuthMode
+         UnknownAuthMode = 8
       End Enum
 
 		<ServiceModel.OperationContract>

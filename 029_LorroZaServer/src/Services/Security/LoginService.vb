@@ -44,7 +44,7 @@ Namespace Services.Security
                 End Select
             End SyncLock
 
-            Throw New ServiceException(7, "Unknown authentication mode.")
+            Throw New ServiceException(8, "Unknown authentication mode.")
         End Function
 
         Private Shared Function LoginAzure(credentials As CredentialsDTO) As ServiceResponse(Of UserDTO)
