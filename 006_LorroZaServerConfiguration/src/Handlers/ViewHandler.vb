@@ -301,7 +301,7 @@ Namespace Handlers
                 Dim valueTag = New Tag(parts(3))
                 If valueTag.ID.HasValue Then
                     Dim valueID = Task.UpdateID(Of Core.Extensions.SelectionListItem)(valueTag.ID.Value)
-                    value = String.Format("_{0}{1}", valueTag.Name, valueID, ToSuffix(parts, 3))
+                    value = String.Format("_{0}{1}{2}", valueTag.Name, valueID, If(parts.Count > 4, ToSuffix(parts, 4), String.Empty))
                 Else
                     value = ToSuffix(parts, 3)
                 End If
