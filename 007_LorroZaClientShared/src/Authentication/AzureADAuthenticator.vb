@@ -100,7 +100,7 @@ Namespace Authentication
             app.UseOpenIdConnectAuthentication(New OpenIdConnectAuthenticationOptions() With {
                 .ClientId = AppId,
                 .Authority = Authority,
-                .PostLogoutRedirectUri = LogoutUrl,
+                .PostLogoutRedirectUri = ClientEnvironment.ApplicationUrl,
                 .Backchannel = GetHttpClient(),
                 .Notifications = New OpenIdConnectAuthenticationNotifications() With {
                     .AuthenticationFailed = Function(context)
@@ -152,6 +152,7 @@ Namespace Authentication
             End If
         End Function
         Public Overrides Sub Logout()
+            AuthenticationManager.SignOut("Cookies")
             HttpContext.Current.Response.Redirect($"{LogoutUrl}?post_logout_redirect_uri={ClientEnvironment.ApplicationUrl}")
         End Sub
 #Region "Required Abstract Method"
