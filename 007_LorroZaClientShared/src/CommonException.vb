@@ -30,6 +30,7 @@ Public MustInherit Class CommonException : Inherits Exception
 
     Public Sub New(icon As String, tagline As String, title As String, message As String, params As String())
         Me.MessageData = New MessageData(icon, tagline, title, message, params)
+        Me.StatusCode = HttpStatusCode.BadRequest
     End Sub
 
     Public ReadOnly Property RedirectUrl As String
