@@ -36,6 +36,9 @@ Namespace Environment
                 Case AuthenticationMode.None
                     Return GetCustomAuthMode()
 
+                Case Else
+                    Throw New Exception($"Authentication mode ""{authMode}"" is not supported.")
+
             End Select
 
         End Function
