@@ -58,7 +58,8 @@ Public Class MessageData
     Private ReadOnly Property CachedMessageData As MessageData
         Get
             If MemoryCache.Default.Contains(ID) Then
-                Return MemoryCache.Default.GetCacheItem(ID).Value
+                Dim item = MemoryCache.Default.GetCacheItem(ID)
+                Return If(item IsNot Nothing, item.Value, Nothing)
             Else
                 Return Nothing
             End If
@@ -66,12 +67,13 @@ Public Class MessageData
     End Property
 
     Private Sub LoadData()
-        If CachedMessageData IsNot Nothing Then
-            Me.Icon = (CachedMessageData).Icon
-            Me.Tagline = (CachedMessageData).Tagline
-            Me.Message = (CachedMessageData).Message
-            Me.Title = (CachedMessageData).Title
-            Me.ShouldContactSystemAdministrator = (CachedMessageData).ShouldContactSystemAdministrator
+        Dim cached As MessageData = CachedMessageData
+        If cached IsNot Nothing Then
+            Me.Icon = cached.Icon
+            Me.Tagline = cached.Tagline
+            Me.Message = cached.Message
+            Me.Title = cached.Title
+            Me.ShouldContactSystemAdministrator = cached.ShouldContactSystemAdministrator
         Else
 
             Me.Icon = Web.Resources.MessageScreen.UNHANDLED_ERROR_ICON
