@@ -78,9 +78,9 @@ Public Class FilterListValueFeature
             theValue = CStr(Target.Value)
         End If
 
-        ' Split always returns at least one element, so a null or empty stored value becomes
-        ' one empty string. Item values must not contain commas.
-        For Each v In theValue.Split(","c)
+        ' Split always returns at least one element, so a null or empty stored value is not
+        ' split and gives no values. Item values must not contain commas.
+        For Each v In If(theValue = "", New String() {}, theValue.Split(","c))
             values.Add(v)
         Next
 
