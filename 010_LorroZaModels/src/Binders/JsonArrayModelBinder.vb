@@ -58,8 +58,13 @@ Namespace Binders
                 ' items.
                 tempList = New JavaScriptSerializer().Deserialize(Of List(Of String))(value)
 
-                ' The type needs a constructor that takes the list as its only argument.
-                model = CType(Activator.CreateInstance(type, tempList), HashSet(Of String))
+                ' An interface type gets a HashSet(Of String); any other type needs a constructor
+                ' that takes the list as its only argument.
+                If type.IsInterface Then
+                    model = New HashSet(Of String)(tempList)
+                Else
+                    model = CType(Activator.CreateInstance(type, tempList), HashSet(Of String))
+                End If
             End If
 
             Return model
