@@ -136,7 +136,7 @@ Namespace Common
 		        ' Features that return an empty dictionary are left out of the result.
 		        If (featureData.Keys.Count > 0) Then
 					featureId = featureId.Substring(0, 1).ToLower() & featureId.Substring(1)
-		            collection.Add(feat.FeatureID, featureData)
+		            collection.Add(featureId, featureData)
 		        End If
 		    Next
 		    Return collection
