@@ -73,7 +73,7 @@ Namespace EntityTypes
             Dim data = New Dictionary(Of String, Object)()
             data("entityTypeId") = Target.Id
             data("aceData") = ACL.Aces
-            data("creator") = ACL.Aces
+            data("creator") = New Dictionary(Of String, Object) From {{"allow", CreatorAllowed}, {"deny", CreatorDenied}}
             data("aceData") = ACL.Aces
             AddPermissionsList(data)
             Return data
