@@ -36,7 +36,7 @@ Namespace EntityTypes
             Return New Dictionary(Of String, Object) _
             From {
                 {"documentId", GetDocument().Id},
-                {"hasChanged", GetDocument().Id}
+                {"hasChanged", HasChanged}
             }
         End Function
 
@@ -74,7 +74,7 @@ Namespace EntityTypes
             Return New Dictionary(Of String, Object) _
             From {
                 {"documentId", GetDocument().Id},
-                {"hasChanged", GetDocument().Id}
+                {"hasChanged", HasChanged}
             }
         End Function
 
