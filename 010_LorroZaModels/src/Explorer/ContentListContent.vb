@@ -141,7 +141,7 @@ Public Class ContentListContent
         End If
 
         'return entity types based on the retrieved id values
-        Return idsTypesFromView.Select(Function(id) EntityType.Load(id)).ToList()
+        Return idsTypesFromView.Distinct().Select(Function(id) EntityType.Load(id)).ToList()
     End Function
 End Class
 End Namespace
