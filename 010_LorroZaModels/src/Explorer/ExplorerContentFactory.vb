@@ -33,8 +33,8 @@ Public Class ExplorerContentFactory
             End Try
         End If
 
-        ' The fallback is built on the folder passed in, not the redirected one.
-        Return If(element, New ExplorerContent(entity, folder))
+        ' The fallback is built on the redirected folder, the same one the model type came from.
+        Return If(element, New ExplorerContent(entity, newFolder))
     End Function
 
     Private Shared Function RedirectFromTabbedForm(folder As ExplorerFolder, entity As EntityBase) As ExplorerFolder
