@@ -62,6 +62,8 @@ Public Class Home
 
         Dim response As ServiceResponse(Of String) = DirectCast(New DataTagServiceClient(), IDataTagService).ReplaceTags(New DataTagRequest() With {.Text = text})
 
+        If response.HasError Then RuleViolationManager.Throw("Data tags in '{0}' could not be replaced.", text)
+
         Return response.Data
     End Function
 

@@ -34,7 +34,9 @@ Public Class CustomUrlContent
         Dim request = New DataTagRequest With {.EntityId = Me.EntityId, .Text = text}
         Dim service As IDataTagService = New DataTagServiceClient()
 
-        Dim output = service.ReplaceTags(request).Data
+        Dim response = service.ReplaceTags(request)
+        If response.HasError Then Web.RuleViolationManager.Throw("Data tags in '{0}' could not be replaced.", text)
+        Dim output = response.Data
 
         Return output
     End Function

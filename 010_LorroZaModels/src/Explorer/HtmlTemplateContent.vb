@@ -35,7 +35,9 @@ Public Class HtmlTemplateContent
         Dim request = New DataTagRequest With {.EntityId = Me.EntityId, .Text = text}
         Dim service As IDataTagService = New DataTagServiceClient()
 
-        Dim output = service.ReplaceTags(request).Data
+        Dim response = service.ReplaceTags(request)
+        If response.HasError Then Web.RuleViolationManager.Throw("The data tags of the HTML template could not be replaced.")
+        Dim output = response.Data
 
         Return output
     End Function
