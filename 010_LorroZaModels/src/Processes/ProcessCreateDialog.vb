@@ -26,9 +26,9 @@ Namespace Processes
 			For Each type As EntityTypeModel In EntityTypeModel.GetEntityTypes
 				items.Add(New With {.value = type.Name, .name = type.ID})
 			Next
-			' SelectList reads each item's "value" member as the option value and "name" as its
+			' SelectList reads each item's "name" member as the option value and "value" as its
 			' text. The placeholder is always the first option.
-			Return New SelectList(items, "value", "name")
+			Return New SelectList(items, "name", "value")
 		End Function
 	End Class
 End Namespace
