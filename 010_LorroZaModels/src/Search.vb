@@ -10,7 +10,7 @@ Public Class Search
     Public Sub New(info As SearchInfo)
 
         'Create Results
-        info.Page = info.Page.GetValueOrDefault()
+        info.Page = info.Page.GetValueOrDefault(1)
         ' Take matches the page size of 10 passed to query.Execute.
         info.Take = 10
         Me.SearchInfo = info
