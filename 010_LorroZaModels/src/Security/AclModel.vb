@@ -95,6 +95,8 @@ Namespace Security
                 ' process acl
                 For Each ace In acl
 
+                    inherited = Nothing
+
                     ' ace type not the same as securables acl type; get ancestor permission
                     If ace.ACL.Type <> Me.AclType Then
                         inherited = New Privilege(ace.Allowed, ace.Denied)
