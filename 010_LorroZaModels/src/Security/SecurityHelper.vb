@@ -129,7 +129,7 @@ Namespace Security
 
             ' get permission name
             Dim permissionStr = String.Empty
-            Dim permissionRef = Core.Security.Permission.GetPermission(ACLType.EntityType, permission)
+            Dim permissionRef = Core.Security.Permission.GetPermission(ACLType.Entity, permission)
             If permissionRef IsNot Nothing Then
                 permissionStr = permissionRef.Name
             End If
