@@ -170,8 +170,8 @@ Namespace View.Filters
         ''' these is found or there is no view state.
         ''' </summary>
         Public Function GetName(Optional name As String = Nothing) As String
-            Dim columnId As String = Column.Id
-            If ViewState Is Nothing Then
+            Dim columnId As String = Column?.Id
+            If ViewState Is Nothing OrElse Column Is Nothing Then
                 Return If(name, String.Empty)
             ElseIf ViewState.Design.Columns.Column(columnId) IsNot Nothing Then
                 Return ViewState.Design.Columns.Column(columnId).Name
