@@ -105,28 +105,28 @@ Public Class GridColumnStyle
     Public Property WrapText As Boolean = True
 
     Overrides Function ToString() As String
-        Styles.Add("text-align", HorizontalAlignment.ToString())
-        Styles.Add("vertical-align", VerticalAlignment.ToString())
+        Styles("text-align") = HorizontalAlignment.ToString()
+        Styles("vertical-align") = VerticalAlignment.ToString()
         If Not String.IsNullOrWhiteSpace(FontFamily) Then
-            Styles.Add("font-family", FontFamily)
+            Styles("font-family") = FontFamily
         End If
         If PaddingLeft.HasValue Then
-            Styles.Add("padding-left", $"{PaddingLeft}px")
+            Styles("padding-left") = $"{PaddingLeft}px"
         End If
         If PaddingRight.HasValue Then
-            Styles.Add("padding-right", $"{PaddingRight}px")
+            Styles("padding-right") = $"{PaddingRight}px"
         End If
         If PaddingTop.HasValue Then
-            Styles.Add("padding-top", $"{PaddingTop}px")
+            Styles("padding-top") = $"{PaddingTop}px"
         End If
         If PaddingBottom.HasValue Then
-            Styles.Add("padding-bottom", $"{PaddingBottom}px")
+            Styles("padding-bottom") = $"{PaddingBottom}px"
         End If
         If BackColor <> Color.Empty Then
-            Styles.Add("background-color", System.Drawing.ColorTranslator.ToHtml(BackColor))
+            Styles("background-color") = System.Drawing.ColorTranslator.ToHtml(BackColor)
         End If
         If Not WrapText Then
-            Styles.Add("white-space", "nowrap")
+            Styles("white-space") = "nowrap"
         End If
         Return String.Join(";", (From style In Styles Select style.Key & ":" & style.Value).ToArray())
     End Function
@@ -267,7 +267,6 @@ Public Class ViewModel
             loadedView.UnlinkLinkedViews()
             loadedView.Delete()
         End If
-        loadedView.Delete()
     End Sub
 
     Public Sub Create()
@@ -297,7 +296,7 @@ Public Class ViewModel
     End Sub
 
     Private Sub SetCustomId(target As Core.Queries.View)
-        If target.SetCustomId(CustomId, True) Then
+        If Not target.SetCustomId(CustomId, True) Then
             RuleViolationManager.Throw(Of ViewModel, String)(Me, Function(o) o.CustomId, "The Custom ID is already in use by another view.")
         End If
     End Sub
