@@ -81,8 +81,10 @@ Namespace Views
                 viewName = Values(VIEW_ID).ToString
                 Dim vId As Integer = 0
 
-                ' If viewId is not an integer, then this is a 'named' view. Convert.
-                If Integer.TryParse(viewName, vId) = False Then
+                ' If viewId is not an integer or the "*" placeholder, then this is a 'named' view. Convert.
+                If viewName = "*" Then
+                    Values.Remove(VIEW_ID)
+                ElseIf Integer.TryParse(viewName, vId) = False Then
                     Values(VIEW_ID) = ElementWithCustomId(Of Queries.View, Integer).Load(viewName).Id
                 End If
             End If
