@@ -40,6 +40,7 @@ Namespace Binders
                 Try
                     model = CreateModelInstance(bindingContext, BindingInfo.BindingType)
                 Catch ex As Exception
+                    Throw
                 End Try
             End If
 
