@@ -36,9 +36,9 @@ Namespace Routes
 
                     If value IsNot Nothing Then
                         If fragment = String.Empty Then
-                            fragment += String.Format("?{0}={1}", key, value.ToString())
+                            fragment += String.Format("?{0}={1}", Uri.EscapeDataString(key), Uri.EscapeDataString(value.ToString()))
                         Else
-                            fragment += String.Format("&{0}={1}", key, value.ToString())
+                            fragment += String.Format("&{0}={1}", Uri.EscapeDataString(key), Uri.EscapeDataString(value.ToString()))
                         End If
                     End If
                 Next
