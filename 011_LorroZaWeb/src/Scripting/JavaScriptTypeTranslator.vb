@@ -21,7 +21,7 @@ Namespace Scripting
         End Function
 
         Private Shared Function IsArray(type As Type) As Boolean
-            Return type.IsAssignableFrom(GetType(IEnumerable))
+            Return Not type.Equals(GetType(String)) AndAlso GetType(IEnumerable).IsAssignableFrom(type)
         End Function
 
         Private Shared Function IsBoolean(type As Type) As Boolean
@@ -41,7 +41,8 @@ Namespace Scripting
                 type.Equals(GetType(UShort)) OrElse
                 type.Equals(GetType(UInteger)) OrElse
                 type.Equals(GetType(ULong)) OrElse
-                type.Equals(GetType(Long))
+                type.Equals(GetType(Single)) OrElse
+                type.Equals(GetType(Byte))
         End Function
 
         Private Shared Function IsString(type As Type) As Boolean
