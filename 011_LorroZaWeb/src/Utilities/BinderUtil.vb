@@ -63,10 +63,10 @@ Namespace Utilities
 
         Public Shared Function DecodeJson(bindingContext As System.Web.Mvc.ModelBindingContext, propertyDescriptor As System.ComponentModel.PropertyDescriptor) As Object
             Dim deserializedObject As Object = Nothing
-            Dim modelJson As String = BinderUtil.GetProviderValue(bindingContext)
+            Dim modelJson As String = BinderUtil.GetProviderValue(bindingContext, propertyDescriptor)
 
             If IsPropertyJsonEncoded(bindingContext, propertyDescriptor) Then
-                deserializedObject = Serialization.JsonNet.Decode(modelJson, bindingContext.ModelType)
+                deserializedObject = Serialization.JsonNet.Decode(modelJson, propertyDescriptor.PropertyType)
             End If
 
             Return deserializedObject
@@ -79,7 +79,7 @@ Namespace Utilities
         End Function
 
         Public Shared Function IsPropertyJsonEncoded(bindingContext As System.Web.Mvc.ModelBindingContext, propertyDescriptor As System.ComponentModel.PropertyDescriptor) As Boolean
-            Dim value As String = BinderUtil.GetProviderValue(bindingContext)
+            Dim value As String = BinderUtil.GetProviderValue(bindingContext, propertyDescriptor)
 
             Return CanDecodeJsonToList(bindingContext, propertyDescriptor, value) OrElse CanDecodeJsonToObject(bindingContext, propertyDescriptor, value)
         End Function
