@@ -34,17 +34,20 @@ Public NotInheritable Class DataSession
     Public Sub Dispose() Implements IDisposable.Dispose
         ' The transaction ends first, so commit or rollback runs while the session is still
         ' bound.
-        If Me.Transaction IsNot Nothing Then
-            Me.Transaction.Dispose()
-            Me.Transaction = Nothing
-        End If
-        If Me.Session IsNot Nothing Then
-            Try
-                Me.Session.Dispose()
-            Finally
-                Me.Session = Nothing
-            End Try
-        End If
+        Try
+            If Me.Transaction IsNot Nothing Then
+                Me.Transaction.Dispose()
+                Me.Transaction = Nothing
+            End If
+        Finally
+            If Me.Session IsNot Nothing Then
+                Try
+                    Me.Session.Dispose()
+                Finally
+                    Me.Session = Nothing
+                End Try
+            End If
+        End Try
     End Sub
 
 #End Region
