@@ -104,7 +104,7 @@ Namespace Entities
 
         Public Overrides Function ToString() As String
             If Me.IsTransient Then
-                Return String.Format("{0} [transient]'", Me.GetType.Name)
+                Return String.Format("{0} [transient]", Me.GetType.Name)
             Else
                 Return String.Format("{0} [{1}]", Me.GetType.Name, Id)
             End If
