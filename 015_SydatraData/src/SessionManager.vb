@@ -215,7 +215,7 @@ Public NotInheritable Class SessionManager
                         Log.Warn("Rollback!")
                     End If
                 Catch ex As Exception
-                    If Log.IsDebugEnabled Then
+                    If Log.IsWarnEnabled Then
                         Log.Warn("Rollback failed!", ex)
                     End If
                 End Try
@@ -323,10 +323,12 @@ Public NotInheritable Class SessionManager
         End If
 
         ' Event
-        RaiseEvent UnBind(session)
-
-        ' Close
-        SessionManager.CloseSession(session)
+        Try
+            RaiseEvent UnBind(session)
+        Finally
+            ' Close
+            SessionManager.CloseSession(session)
+        End Try
 
     End Sub
 
