@@ -56,8 +56,8 @@ Namespace Views
         ''' user is not the owner. That result locks the fields.
         ''' </summary>
         Public Function IsOwnedByCurrentUser() As Boolean
-            ' The arbiter must set "isSaveAs". If it is Nothing, .Value throws.
-            If Me.Arbiter.Properties.GetValue(Of Boolean?)("isSaveAs").Value Then
+            ' The arbiter may leave "isSaveAs" unset. Nothing is treated as False.
+            If Me.Arbiter.Properties.GetValue(Of Boolean?)("isSaveAs").GetValueOrDefault() Then
                 Return False
             Else
                 ' New views are never locked.
