@@ -33,14 +33,18 @@ Public Class ServiceResponse
     End Function
 
     Protected Shared Sub Register(Of T As ServiceResponse)()
-        KnownTypes.Add(GetType(T))
+        SyncLock KnownTypes
+            KnownTypes.Add(GetType(T))
+        End SyncLock
     End Sub
 
     ''' <summary>
     ''' Lists only the types registered so far.
     ''' </summary>
     Private Shared Function GetKnownTypes() As Type()
-        Return KnownTypes.ToArray
+        SyncLock KnownTypes
+            Return KnownTypes.ToArray
+        End SyncLock
     End Function
 
     <DataContract(Namespace:=ServicesNamespace)>
