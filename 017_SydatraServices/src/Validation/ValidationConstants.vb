@@ -10,7 +10,7 @@ Namespace Validation
 		''' text containing markup (images, tags, etc.).
 		'''
 		Public ReadOnly CONTAINS_MARKUP_PATTERN As String = <![CDATA[
-</?(\w|-)+((\s+(\w|-)+(\s*=\s*(?:"(.|\n)*?"|'(.|\n)*?'|[\^'">\s]+))?)+\s*|\s*)/?>
+</?(\w|-)+((\s+(\w|-)+(\s*=\s*(?:"(.|\n)*?"|'(.|\n)*?'|[^'">\s]+))?)+\s*|\s*)/?>
 ]]>.Value.Trim()
 
 		''' <summary>
