@@ -15,7 +15,7 @@ Public Class PluginController
     End Function
 
     Protected Function PrefixPath(path As String) As String
-        Dim prefixedPath As String = String.Empty
+        Dim prefixedPath As String = path
         ' For example, "~/Home/Index.cshtml" becomes "~/plugins/acme/views/Home/Index.cshtml"
         ' for plugin id acme.
         If Not String.IsNullOrWhiteSpace(path) AndAlso Not path.StartsWith("~/Areas/", StringComparison.CurrentCultureIgnoreCase) Then prefixedPath = path.Replace("~/", $"~/plugins/{ Plugin.ID }/views/")
