@@ -68,7 +68,7 @@ Public Class PluginFile
     End Property
     Public ReadOnly Property VirtualTranspiledPath As String Implements IPluginFile.VirtualTranspiledPath
         Get
-            Return $"{ Me.Environment.VirtualPluginDirectoryPath }\{ Me.TranspiledName }"
+            Return $"{ Me.Environment.VirtualPluginDirectoryPath }/{ Me.TranspiledName }"
         End Get
     End Property
     Public ReadOnly Property TranspiledExists As Boolean Implements IPluginFile.TranspiledExists
