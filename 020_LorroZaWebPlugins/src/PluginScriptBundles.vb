@@ -61,8 +61,8 @@ Public Class PluginScriptBundles
             If Not File.Exists(physicalPath) Then
                 Using File.Create(physicalPath)
                 End Using
-                bundle.Include(virtualPath:=virtualPath)
             End If
+            bundle.Include(virtualPath:=virtualPath)
         End If
         bundles.Add(bundle)
     End Sub
