@@ -25,7 +25,7 @@ Namespace Canvas
        .FolderID = folderId,
        .DocTypeID = documentTypeId,
        .Name = documentName,
-       .FilePath = $"{ClientEnvironment.UploadsDirectory}\{uploadName}"
+       .FilePath = $"{ClientEnvironment.UploadsDirectory}\{System.IO.Path.GetFileName(uploadName)}"
       }
 
       Dim resp = _formService.CreateFile(req)
