@@ -66,7 +66,7 @@ Public Class ExplorerFolderController
 		Return View(FeaturedObjectEditor.View, New FeaturedObjectEditor(GetType(ExplorerFolder), id, False))
 	End Function
 
-	<HttpPost, ValidateModelState>
+	<AuthorizeAdministrator, HttpPost, ValidateModelState>
 	Function Properties(ByVal model As FeaturedObjectEditor) As ActionResult
 		model.Save()
 		Return Json(model.FeaturedObject.GetClientResultData())
@@ -91,7 +91,7 @@ Public Class ExplorerFolderController
 
 			Case "after"
 
-				If source.Parent.Id = destination.Parent.Id Then
+				If source.Parent.Id = destination.Parent.Id AndAlso destination.Parent.Children.IndexOf(source) < destination.Parent.Children.IndexOf(destination) Then
 					source.MoveTo(destination.Parent, destination.Parent.Children.IndexOf(destination))
 				Else
 					source.MoveTo(destination.Parent, destination.Parent.Children.IndexOf(destination) + 1)
