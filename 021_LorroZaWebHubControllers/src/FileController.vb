@@ -50,6 +50,11 @@ Public Class FileController
         Next
 
         Dim packResponse = _storageService.PackFiles(request)
+
+        If packResponse.HasError Then
+            RuleViolationManager.Throw(packResponse.Error)
+        End If
+
         Return JsonNetResult.GetResult(New TaskStart(packResponse.Data.TaskID))
     End Function
 
