@@ -47,7 +47,12 @@ Public Class HubAreaController
     Public Function GetPathUsingRoot() As String
         ' Adds the hub root after the virtual directory: "/app/view" becomes "/app/hub/view".
         ' The whole URL, query string included, comes back lower-cased.
-        Return Request.Url.OriginalString.ToLower().Replace(RootlessPrefix, RootedPrefix)
+        Dim url = Request.Url.OriginalString.ToLower()
+        If UrlUsesRoot Then Return url
+        Dim pathStart = url.IndexOf("/"c, url.IndexOf("//") + 2)
+        If pathStart < 0 OrElse url.Length - pathStart < RootlessPrefix.Length OrElse
+            String.CompareOrdinal(url, pathStart, RootlessPrefix, 0, RootlessPrefix.Length) <> 0 Then Return url
+        Return url.Insert(pathStart + RootlessPrefix.Length, $"/{RootName}")
     End Function
 
     Protected ReadOnly Property RootedPrefix() As String
