@@ -63,6 +63,7 @@ Public Class PersonalizationController
 		Return New HttpStatusCodeResult(HttpStatusCode.OK)
 	End Function
 
+	<HttpPost>
 	Function DeleteFavoriteList(ByVal id As Integer) As ActionResult
 
 		FavoriteListModel.Delete(id)
@@ -70,6 +71,7 @@ Public Class PersonalizationController
 
 	End Function
 
+	<HttpPost>
 	Function DeleteFavorite(ByVal id As Integer) As ActionResult
 
 		FavoriteModel.Delete(id)
