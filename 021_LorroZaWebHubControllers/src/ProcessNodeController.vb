@@ -39,6 +39,7 @@ Public Class ProcessNodeController
 
 	End Function
 
+	<HttpPost>
 	Function Move(ByVal sourceId As Integer,
 				  ByVal destinationId As Integer?,
 				  ByVal dropType As String) As ActionResult
