@@ -13,12 +13,14 @@ Public Class QueryController
     <HttpGet>
     Function FindAnchor(request As FindAnchorPathsRequest) As ActionResult
         Dim responseData = _queryService.FindAnchorPaths(request)
+        If responseData.HasError Then RuleViolationManager.Throw(responseData.Error)
         Return JsonNetResult.GetResult(responseData.Data)
     End Function
 
 <HttpGet>
 Function FindColumn(request As FindColumnsRequest) As ActionResult
 Dim responseData = _queryService.FindColumns(request)
+If responseData.HasError Then RuleViolationManager.Throw(responseData.Error)
 Return JsonNetResult.GetResult(responseData.Data)
 End Function
 
@@ -32,6 +34,7 @@ End Function
     <HttpGet>
     Function FindFilterableColumn(request As FindColumnsRequest) As ActionResult
         Dim responseData = _queryService.FindFilterableColumns(request)
+        If responseData.HasError Then RuleViolationManager.Throw(responseData.Error)
         Return JsonNetResult.GetResult(responseData.Data)
     End Function
 End Class
