@@ -63,6 +63,7 @@ Public Class ViewBrowserController
         Return View("~/Views/View/ViewPage.vbhtml", New ViewPageUIO With {.Type = "personal", .ViewStateId = response.Data})
     End Function
 
+    <HttpPost>
     Public Function Delete(ids As List(Of Integer)) As ActionResult
         ' All ids go to the service together in one request, not one call per view.
         Dim request As New DeleteRequest With {.ViewIDs = New IntegerCollection(ids)}
