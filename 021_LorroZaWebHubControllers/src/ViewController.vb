@@ -49,9 +49,9 @@ Public Class ViewController
         Dim output As ActionResult = Nothing
 
         Try
-            ' Backslashes and colons in the current time become underscores so the stamp fits
+            ' Slashes, backslashes and colons in the current time become underscores so the stamp fits
             ' a file name, e.g. "12:30:05" gives "12_30_05".
-            output = File(ActiveViewState.Export(contextualFilters, format, title), "application/vnd.ms-excel", $"Export_{Now.ToString.Replace("\", "_").Replace(":", "_")}.xlsx")
+            output = File(ActiveViewState.Export(contextualFilters, format, title), "application/vnd.ms-excel", $"Export_{Now.ToString.Replace("/", "_").Replace("\", "_").Replace(":", "_")}.xlsx")
         Catch ex As Exception
             ' Any export failure is passed on with only its message.
             RuleViolationManager.Throw(ex.Message)
