@@ -123,8 +123,13 @@ Public NotInheritable Class CurrentSession
     Log.Warn (GetStackTrace())
 
     session.Transaction.Begin()
-    session.Delete (obj)
-    session.Transaction.Commit()
+    Try
+      session.Delete (obj)
+      session.Transaction.Commit()
+    Catch
+      session.Transaction.Rollback()
+      Throw
+    End Try
 
   End Sub
 
@@ -158,8 +163,13 @@ Public NotInheritable Class CurrentSession
     Log.Warn (GetStackTrace())
 
     session.Transaction.Begin()
-    session.Save (obj)
-    session.Transaction.Commit()
+    Try
+      session.Save (obj)
+      session.Transaction.Commit()
+    Catch
+      session.Transaction.Rollback()
+      Throw
+    End Try
 
   End Sub
 
@@ -186,8 +196,13 @@ Public NotInheritable Class CurrentSession
     Log.Warn (GetStackTrace())
 
     session.Transaction.Begin()
-    session.Update (obj)
-    session.Transaction.Commit()
+    Try
+      session.Update (obj)
+      session.Transaction.Commit()
+    Catch
+      session.Transaction.Rollback()
+      Throw
+    End Try
 
   End Sub
 
