@@ -50,7 +50,7 @@ Public NotInheritable Class AssemblyLoader
                 output.Add(assembly)
                 If Log.IsDebugEnabled Then : Log.DebugFormat("{0} v{1}", New Object() {assemblyName.Name, assembly.GetFileVersion()}) : End If
             Catch ex As Exception
-                If Log.IsDebugEnabled Then : Log.WarnFormat(ex, "Failed to load: {0}", New Object() {filePath}) : End If
+                Log.WarnFormat(ex, "Failed to load: {0}", New Object() {filePath})
             End Try
         Next
 
