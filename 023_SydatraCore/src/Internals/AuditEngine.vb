@@ -159,9 +159,8 @@ Namespace Internals
                   If pers IsNot Nothing Then
                      AddParameter(cmd, propname, pers.ObjectId)
                   Else
-                     ' A Nothing value is passed as is, and ADO.NET sends no value for it rather
-                     ' than NULL.
-                     AddParameter(cmd, propname, propval)
+                     ' A Nothing value is passed as DBNull, so the procedure receives NULL.
+                     AddParameter(cmd, propname, If(propval, DBNull.Value))
                   End If
                End If
             End If
