@@ -74,7 +74,7 @@ Namespace Entities
             If _hash.HasValue Then
                 Return _hash.Value
             End If
-            If Id Is Nothing Then
+            If Object.Equals(Id, CType(Nothing, IDT)) Then
                 _hash = MyBase.GetHashCode()
                 Return _hash.Value
             Else
@@ -90,7 +90,7 @@ Namespace Entities
         ''' Overriding this changes Equals and ToString, but GetHashCode still tests Id directly.
         ''' </summary>
         Protected Overridable Function IsTransient() As Boolean
-            Return Id Is Nothing
+            Return Object.Equals(Id, CType(Nothing, IDT))
         End Function
 
         Public Shared Function Load(ByVal id As IDT) As T

@@ -67,7 +67,7 @@ Namespace Internals
          ' A hash taken while unsaved is cached and kept after an Id is assigned, so the object
          ' stays findable in hash sets it joined before saving.
          If _hash.HasValue Then Return _hash.Value
-         If Me.Id Is Nothing Then
+         If Me.IsTransient() Then
             _hash = MyBase.GetHashCode
             Return _hash.Value
          End If
@@ -76,7 +76,7 @@ Namespace Internals
       End Function
 
       Protected Overridable Function IsTransient() As Boolean
-         Return (Id Is Nothing)
+         Return Object.Equals(Id, CType(Nothing, IDT))
       End Function
 
       Public Shared Function Load(id As IDT) As T
