@@ -38,6 +38,8 @@ Public NotInheritable Class TaskContext
 
     Private Disposed As Boolean
 
+    Private OwnsContext As Boolean
+
     ''' <summary>
     ''' CurrentUser reads the task's user from Tasks.TaskContext, so this context activates that one
     ''' as well.
@@ -54,13 +56,14 @@ Public NotInheritable Class TaskContext
         ' unchanged.
         If Not IsActive Then
             IsActive = True
+            OwnsContext = True
             TaskContext.UserName = userName
         End If
     End Sub
 
     Private Sub Dispose() Implements IDisposable.Dispose
-        ' Guards against a second Dispose unbinding the session again.
-        If Disposed Then Return
+        ' Guards against a second Dispose, or a nested context's Dispose, unbinding the session.
+        If Disposed OrElse Not OwnsContext Then Return
 
         Try
             SessionManager.UnbindSession()
