@@ -41,11 +41,21 @@ Namespace Actions
             ' For a property value, Parent is the JProperty. Removing it drops the name and the
             ' value together.
             If TypeOf token Is JValue Then
+                If TypeOf token.Parent Is JArray Then
+                    DirectCast(token.Parent, JArray).Remove(token)
+                    Return
+                End If
+
                 token.Parent.Remove()
                 Return
             End If
 
             If TypeOf token Is JArray Then
+                If TypeOf token.Parent Is JArray Then
+                    DirectCast(token.Parent, JArray).Remove(token)
+                    Return
+                End If
+
                 token.Parent.Remove()
                 Return
             End If
