@@ -57,12 +57,12 @@ Public MustInherit Class IntegerTerm
   Public Overridable Function CompareTo(ctx As Context, that As Internals.Term,
                                         ignoreCase As Boolean) As Integer? Implements Term.CompareTo
 
-    ' The other term is converted to Int32. A decimal 2.5 rounds to 2 and compares equal to 2, and
-    ' a long outside the Int32 range throws instead of ordering.
-    Dim thisV = Me.GetInteger(ctx)
+    ' Both terms are compared as Decimal, which holds every Int32 and Int64 value exactly and keeps
+    ' any fraction of the other term.
+    Dim thisV = Me.GetDecimal(ctx)
     If Not thisV.HasValue Then Return Nothing
 
-    Dim thatV = that.GetInteger(ctx)
+    Dim thatV = that.GetDecimal(ctx)
     If Not thatV.HasValue Then Return Nothing
 
     Return thisV.Value.CompareTo(thatV.Value)
