@@ -149,12 +149,13 @@ Namespace Library
         ''' </summary>
         Protected Overrides Function GetStringValue(ctx As Context) As String
             Dim text As New Text.StringBuilder
+            Dim first = True
 
             For Each it In Me.SelectTokens(ctx)
                 If ValidTypes.Contains(it.Type) Then
                     ' The separator goes only between items, so there is no leading or trailing
                     ' separator.
-                    If text.Length > 0 Then
+                    If Not first Then
                         If Me.Linefeeds Then
                             ' The line break comes after the separator, for example "a,", newline,
                             ' "b".
@@ -163,6 +164,7 @@ Namespace Library
                             text.Append(Me.Separator)
                         End If
                     End If
+                    first = False
 
                     If Me.Format Is Nothing Then
                         text.Append(it)
