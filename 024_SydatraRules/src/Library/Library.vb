@@ -1000,7 +1000,7 @@ Namespace Library
             ' rest. Example: "hello" with offset 3 and count 10 gives count 2, so "lo".
             If (count.Value < 0) Then
                 count = 0
-            ElseIf (offset.Value + count.Value > str.Length) Then
+            ElseIf (count.Value > str.Length - offset.Value) Then
                 count = str.Length - offset.Value
             End If
 
