@@ -47,7 +47,11 @@ Namespace Library
       ElseIf TypeOf token Is JArray OrElse TypeOf token Is JValue Then
         'JValue Example Path: Path.To.JValue.Name
         'Array Example Path: Path.To.Array
-        token.Parent.Remove()
+        If TypeOf token.Parent Is JArray Then
+          DirectCast(token.Parent, JArray).Remove(token)
+        Else
+          token.Parent.Remove()
+        End If
       End If
     End Sub 'Remove
 
