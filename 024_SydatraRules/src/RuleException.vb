@@ -206,6 +206,7 @@ Public Class RuleException
 
   Private Sub SetScriptTags(ByVal id As Guid?, ByVal name As String, ByVal line As Integer?)
 
+    If id.HasValue Then AddTag(SCRIPT_ID, id.Value)
     Tags(SCRIPT_NAME) = name
     ' ScriptName is set even when name is Nothing. ScriptLine is added only when the line is
     ' known.
