@@ -27,7 +27,7 @@ Namespace Terms
             If PathTerm Is Nothing Then Path = node.GetPath()
         End Sub
 
-        Public Overrides Function [GetInteger](ctx As Context) As Integer
+        Public Overrides Function [GetInteger](ctx As Context) As Integer?
             Dim token As JToken = GetToken(ctx)
             If token Is Nothing Then Return 0
             If token.Type <> JTokenType.Array Then Return 0
