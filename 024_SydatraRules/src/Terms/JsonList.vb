@@ -56,17 +56,19 @@ Friend NotInheritable Class JsonList : Inherits StringTerm
 
     Public Overrides Function GetString(ctx As Context) As String
         Dim s As New StringBuilder
+        Dim first As Boolean = True
         For Each token In SelectTokens(ctx)
             If ValidTypes.Contains(token.Type) Then
                 ' The separator goes before every item but the first, so three items give a,b,c;
                 ' with lf set, each separator ends a line.
-                If s.Length > 0 Then
+                If Not first Then
                     If Me.Linefeeds Then
                         s.AppendLine(Me.Separator)
                     Else
                         s.Append(Me.Separator)
                     End If
                 End If
+                first = False
                 If Me.Format Is Nothing Then
                     s.Append(token)
                 Else
