@@ -10,7 +10,7 @@ Namespace Terms
 			MyBase.New(node)
 		End Sub
 
-		Public Overrides Function GetDecimal(ByVal ctx As Context) As Decimal
+		Public Overrides Function GetDecimal(ByVal ctx As Context) As Decimal?
 			Dim result As Double = Convert.ToDouble(Me.Node.SubTerms(0).GetDecimal(ctx))
 			' Applies left to right: pow(2, 3, 2) is (2^3)^2 = 64, not 2^9.
 			For i As Integer = 1 To Me.Node.SubTerms.Count - 1
