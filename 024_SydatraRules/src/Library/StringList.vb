@@ -168,8 +168,8 @@ Namespace Library
     End Sub
 
     ''' <summary>
-    ''' Uses its own ignoreCase argument, not the list's comparer. Without it, equality is ordinal
-    ''' but String.Compare uses the current culture to order the items.
+    ''' Uses its own ignoreCase argument, not the list's comparer. Without it, equality and order
+    ''' are both ordinal.
     ''' </summary>
     Friend Function CompareItemTo(ByVal ctx As Context, ByVal index As Integer, ByVal that As Term, ByVal ignoreCase As Boolean) As Integer? Implements IListTerm.CompareItemTo
 
@@ -195,7 +195,7 @@ Namespace Library
         If (String.Equals(k1, k2)) Then
           Return 0
         Else
-          Return String.Compare(k1, k2)
+          Return String.Compare(k1, k2, StringComparison.Ordinal)
         End If
       End If
     End Function

@@ -172,9 +172,9 @@ Namespace Terms
                 Return String.Compare(value, thatValue, StringComparison.OrdinalIgnoreCase)
             End If
 
-            ' Equality here is ordinal, but String.Compare orders by the current culture.
+            ' Equality and order here are both ordinal.
             If String.Equals(value, thatValue) Then Return 0
-            Return String.Compare(value, thatValue)
+            Return String.Compare(value, thatValue, StringComparison.Ordinal)
 
         End Function
 
