@@ -197,7 +197,7 @@ Public Class AccountController : Inherits SharedAreaController
     Function PasswordChange(userName As String, Optional oldPassword As String = Nothing)
         Return Me.View(New PasswordChangeModel() With {
             .Username = userName,
-            .OldPassword = oldPassword
+            .OldPassword = If(oldPassword, TryCast(TempData("OldPassword"), String))
         })
     End Function
 
@@ -256,7 +256,8 @@ Public Class AccountController : Inherits SharedAreaController
     Private Function GetLoginErrorResult(ByVal model As LoginModel, ByVal err As LoginError) As ActionResult
         Dim result As ActionResult = Nothing
         If err.Code = LoginError.Codes.PasswordExpired Then
-            result = RedirectToAction("PasswordChange", New PasswordChangeModel() With {.Username = model.UserName, .OldPassword = model.Password})
+            TempData("OldPassword") = model.Password
+            result = RedirectToAction("PasswordChange", New With {.userName = model.UserName})
         Else
             AddModelStateErrorOnLogin(err)
             result = View("LogIn", model)
