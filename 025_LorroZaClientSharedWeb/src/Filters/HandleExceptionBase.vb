@@ -50,7 +50,7 @@ Public Class HandleExceptionBase
         Get
             ' This is an exact entry match. Entries with parameters, such as "text/html;q=0.9", do
             ' not count.
-            Return Request.AcceptTypes.Contains("text/html")
+            Return Request.AcceptTypes IsNot Nothing AndAlso Request.AcceptTypes.Contains("text/html")
         End Get
     End Property
 
