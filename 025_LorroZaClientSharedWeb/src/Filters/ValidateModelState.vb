@@ -43,6 +43,7 @@ Namespace Filters
 		''' </summary>
 		Public Function GetResult(context As System.Web.Mvc.ControllerContext, Optional exception As RuleViolation = Nothing) As System.Web.Mvc.ActionResult
 			Dim json = New JsonResult()
+			json.JsonRequestBehavior = JsonRequestBehavior.AllowGet
 
 			If exception IsNot Nothing Then
 				' If an exception was thrown we probably didn't add it yet to the state, so add it now
