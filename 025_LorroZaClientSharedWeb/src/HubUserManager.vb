@@ -4,8 +4,8 @@ Imports Microsoft.AspNet.SignalR.Hubs
 Imports System.Collections.Generic
 
 ''' <summary>
-''' Process-wide registry holding one HubUsers per hub. The key is the hub context's lower-cased
-''' type name, plus "_" and the lower-cased name when a name is given.
+''' Process-wide registry holding one HubUsers per hub. The key is the hub type's lower-cased
+''' name, plus "_" and the lower-cased name when a name is given.
 ''' </summary>
 Public Class HubUserManager
 
@@ -46,10 +46,12 @@ Public Class HubUserManager
 	End Function
 
 	Private Shared Function EnsureCurrent() As HubUserManager
-		If _current Is Nothing Then
-			_current = New HubUserManager()
-		End If
-		Return _current
+		SyncLock GetType(HubUserManager)
+			If _current Is Nothing Then
+				_current = New HubUserManager()
+			End If
+			Return _current
+		End SyncLock
 	End Function
 
 
@@ -73,11 +75,11 @@ Public Class HubUserManager
 
 		If context IsNot Nothing Then
 			If Not String.IsNullOrEmpty(name) Then
-				' The id comes from the context object's runtime type, not from T, and ignores
-				' case.
-				id = String.Format("{0}_{1}", context.[GetType]().Name.ToLower(), name.ToLower())
+				' The id comes from the hub type T, not from the context object's runtime type,
+				' and ignores case.
+				id = String.Format("{0}_{1}", GetType(T).Name.ToLower(), name.ToLower())
 			Else
-				id = context.[GetType]().Name.ToLower()
+				id = GetType(T).Name.ToLower()
 			End If
 
 		End If
