@@ -14,7 +14,9 @@ Public Class HubUsers
 		Get
 			' Returns a fresh list on each call, so later connects and disconnects do not
 			' change it.
-			Return _clients.[Select](Function(item) New HubUser(item.Key, item.Value)).ToList()
+			SyncLock _clients
+				Return _clients.[Select](Function(item) New HubUser(item.Key, item.Value)).ToList()
+			End SyncLock
 		End Get
 	End Property
 
