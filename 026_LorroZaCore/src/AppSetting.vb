@@ -241,6 +241,7 @@ Public Class AppSetting
 #Region " Data Handler "
 
   Private Function GetValue() As String
+    SyncLock ValueCache
     Dim val As String = If(CurrentValue, DefaultValue)
     If val IsNot Nothing Then
       ' Decrypt, then Base64-decode, the reverse of SetValue, where "<b>" becomes "PGI+" before
@@ -249,18 +250,16 @@ Public Class AppSetting
       If IsMarkup Then val = Encoding.UTF8.GetString(Convert.FromBase64String(val))
     End If
 
-    SyncLock ValueCache
       ValueCache(Id) = val
-    End SyncLock
 
     Return val
+    End SyncLock
   End Function
 
   Private Sub SetValue(val As String, Optional encode As Boolean = True)
     SyncLock ValueCache
-      ' Dropped first so the next read rebuilds it from the new value.
+      ' Dropped, and the new value set, under the lock that a read holds while it caches.
       ValueCache.Remove(Id)
-    End SyncLock
 
     If String.IsNullOrWhiteSpace(val) Then
       CurrentValue = Nothing
@@ -279,6 +278,7 @@ Public Class AppSetting
     End If
 
     CurrentValue = val
+    End SyncLock
   End Sub
 
 #End Region

@@ -311,6 +311,7 @@ Public Class SystemSetting
   ' Get/Set by entity
 
   Private Function GetValue() As String
+    SyncLock ValueCache
     Dim val = If(CurrentValue, DefaultValue)
     If val IsNot Nothing Then
       If IsEncrypted Then
@@ -322,18 +323,15 @@ Public Class SystemSetting
         val = Encoding.UTF8.GetString(Convert.FromBase64String(val))
       End If
     End If
-    SyncLock ValueCache
       ValueCache(Id) = val
-    End SyncLock
     Return val
+    End SyncLock
   End Function
 
   Private Sub SetValue(val As String, Optional encode As Boolean = True)
     SyncLock ValueCache
-      ' The cache is invalidated before the new value is stored, so the next read decodes it
-      ' again.
+      ' The cache is invalidated, and the new value set, under the lock that a read holds while it caches.
       ValueCache.Remove(Id)
-    End SyncLock
 
     ' A blank value clears the override, so the default applies again.
     If String.IsNullOrWhiteSpace(val) Then
@@ -353,6 +351,7 @@ Public Class SystemSetting
     End If
 
     CurrentValue = val
+    End SyncLock
   End Sub
 
 End Class
