@@ -169,7 +169,7 @@ Public NotInheritable Class Application
         ' Uses local time with one-second resolution, so two calls in the same second return
         ' the same name. For example, ("export", "csv") gives "export_yyyy_MM_dd_HH_mm_ss.csv"
         ' with the current values.
-        Return System.IO.Path.ChangeExtension([String].Format("{0}_{1:yyyy_MM_dd_HH_mm_ss}", name, Date.Now), ext)
+        Return name & System.IO.Path.ChangeExtension([String].Format("_{0:yyyy_MM_dd_HH_mm_ss}", Date.Now), ext)
     End Function
 
     ''' <summary>
