@@ -97,7 +97,7 @@ Public NotInheritable Class EntityCache
   End Function
 
   Private Shared Function GetKey(srcID As Int32, depth As Int32) As String
-    Return srcID & "/" & depth
+    Return srcID & "#" & depth
   End Function
 
 End Class
