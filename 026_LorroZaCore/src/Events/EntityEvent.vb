@@ -351,9 +351,9 @@ Namespace Events
             dur.Add(New JProperty("seconds", src.Elements(XName.Get("seconds")).GetLong()))
             dur.Add(New JProperty("hours", src.Elements(XName.Get("hours")).GetDecimal()))
             dur.Add(New JProperty("days", src.Elements(XName.Get("days")).GetDecimal()))
-            dur.Add(New JProperty("totalSeconds", src.Elements(XName.Get("seconds")).GetLong()))
-            dur.Add(New JProperty("totalHours", src.Elements(XName.Get("hours")).GetDecimal()))
-            dur.Add(New JProperty("totalDays", src.Elements(XName.Get("days")).GetDecimal()))
+            dur.Add(New JProperty("totalSeconds", src.Elements(XName.Get("totalSeconds")).GetLong()))
+            dur.Add(New JProperty("totalHours", src.Elements(XName.Get("totalHours")).GetDecimal()))
+            dur.Add(New JProperty("totalDays", src.Elements(XName.Get("totalDays")).GetDecimal()))
             Return dur
 
         End Function
