@@ -141,7 +141,7 @@ Namespace Expressions
 
       ' Find all occurrences of the tag within the expression...
 
-      Dim pattern As String = $"(?:#[^#]*#)|\b({oldTag})\b"
+      Dim pattern As String = $"(?:#[^#]*#)|\b({Regex.Escape(oldTag)})\b"
       Dim match As New Regex(pattern, RegexOptions.IgnoreCase)
       Dim matches As MatchCollection = match.Matches(Me.Text)
       ' With no match, Text is left as it is.
