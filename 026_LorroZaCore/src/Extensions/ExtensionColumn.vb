@@ -273,7 +273,7 @@ Public MustInherit Class ExtensionColumn
 
     Protected Friend Overridable Function GetColumnName() As String
         ' Brackets quote the name so user-chosen names with spaces or keywords work in SQL.
-        Return "[" & Me.GetBaseColumnName() & "]"
+        Return "[" & Me.GetBaseColumnName().Replace("]", "]]") & "]"
     End Function
 
     Private Function GetBaseColumnName() As String
