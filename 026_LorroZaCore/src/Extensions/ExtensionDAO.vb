@@ -587,11 +587,12 @@ Namespace Extensions
         End Function
 
         ''' <summary>
-        ''' FlushLock guards only the FlushLocks dictionary. The per-key objects inside it are what
-        ''' Flush locks on.
+        ''' FlushLock guards only the FlushLocks and FlushLockCounts dictionaries. The per-key objects
+        ''' inside FlushLocks are what Flush locks on.
         ''' </summary>
         Private Shared ReadOnly FlushLock As New Object()
         Private Shared ReadOnly FlushLocks As New Dictionary(Of String, Object)
+        Private Shared ReadOnly FlushLockCounts As New Dictionary(Of String, Integer)
 
         Private Function AcquireLock() As Object
             Dim key As String = Me.GetKey()
@@ -603,13 +604,22 @@ Namespace Extensions
                     locker = New Object()
                     ExtensionDAO.FlushLocks(key) = locker
                 End If
+                Dim count As Integer = 0
+                ExtensionDAO.FlushLockCounts.TryGetValue(key, count)
+                ExtensionDAO.FlushLockCounts(key) = count + 1
             End SyncLock
             Return locker
         End Function
         Private Sub ReleaseLock()
             Dim key As String = Me.GetKey()
             SyncLock ExtensionDAO.FlushLock
-                ExtensionDAO.FlushLocks.Remove(key)
+                Dim count As Integer = 0
+                If ExtensionDAO.FlushLockCounts.TryGetValue(key, count) AndAlso count > 1 Then
+                    ExtensionDAO.FlushLockCounts(key) = count - 1
+                Else
+                    ExtensionDAO.FlushLockCounts.Remove(key)
+                    ExtensionDAO.FlushLocks.Remove(key)
+                End If
             End SyncLock
         End Sub
         Private Function GetKey() As String
