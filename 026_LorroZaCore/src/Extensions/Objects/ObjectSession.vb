@@ -127,7 +127,7 @@ Public NotInheritable Class ObjectSession
         End If
 
         If (typ Is GetType(Decimal)) Then
-            If (obj IsNot Nothing) Then prop.SetValue(obj, CType(val, Decimal))
+            If (val IsNot Nothing) Then prop.SetValue(obj, CType(val, Decimal))
             Return
         End If
         If (typ Is GetType(Decimal?)) Then
@@ -138,7 +138,7 @@ Public NotInheritable Class ObjectSession
         End If
 
         If (typ Is GetType(Integer)) Then
-            If (obj IsNot Nothing) Then prop.SetValue(obj, CType(val, Integer))
+            If (val IsNot Nothing) Then prop.SetValue(obj, CType(val, Integer))
             Return
         End If
         If (typ Is GetType(Integer?)) Then
@@ -149,7 +149,7 @@ Public NotInheritable Class ObjectSession
         End If
 
         If (typ Is GetType(Long)) Then
-            If (obj IsNot Nothing) Then prop.SetValue(obj, CType(val, Long))
+            If (val IsNot Nothing) Then prop.SetValue(obj, CType(val, Long))
             Return
         End If
         If (typ Is GetType(Long?)) Then
