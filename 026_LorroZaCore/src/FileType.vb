@@ -13,7 +13,7 @@ Public Class FileType
 #Region " Constants "
 
     Private Const DEFAULT_ICON As String = "DOCUMENT.PNG"
-    Private Const DEFAULT_MIME_TYPE As String = "octet-stream"
+    Private Const DEFAULT_MIME_TYPE As String = "application/octet-stream"
 
 #End Region
 
