@@ -112,8 +112,8 @@ Namespace Notifications
             '.. Check the domain against the whitelist
             For Each dmn As String In whiteList.Splitter({","c, ";"c})
                 ' This is a case-insensitive suffix match against each entry separated by a comma
-                ' or semicolon. The first match allows the address.
-                If email.EndsWith(dmn, StringComparison.OrdinalIgnoreCase) Then Return True
+                ' or semicolon: the whole address, or from an at-sign or dot. The first match allows it.
+                If email.EndsWith(dmn, StringComparison.OrdinalIgnoreCase) AndAlso (email.Length = dmn.Length OrElse dmn.StartsWith("@") OrElse dmn.StartsWith(".") OrElse "@.".IndexOf(email(email.Length - dmn.Length - 1)) >= 0) Then Return True
             Next
 
             '.. No match
