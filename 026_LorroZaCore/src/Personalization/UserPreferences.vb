@@ -89,6 +89,15 @@ Namespace Personalization
       If XmlFormatSettings Is Nothing Then
         XmlFormatSettings = New XmlFormatSettings
       End If
+      If RecentEntities Is Nothing Then
+        RecentEntities = New RecentEntityList
+      End If
+      If RecentViews Is Nothing Then
+        RecentViews = New RecentViewList
+      End If
+      If LastViewedExplorerFolder Is Nothing Then
+        LastViewedExplorerFolder = New LastViewedFolderMap
+      End If
     End Sub
 
 #End Region
