@@ -179,6 +179,10 @@ Public MustInherit Class ProcessNode
   Public Overridable Sub MoveTo(ByVal dst As ProcessNode)
     ' A node without a Parent is top level and is moved by its process's collection, so Process
     ' must be set.
+    If dst IsNot Nothing AndAlso Me.IsAncestorOf(dst) Then
+      Throw New InvalidOperationException("Cannot move a node to itself or its descendants!")
+    End If
+
     If Me.Parent Is Nothing Then
       Me.Process.Children.Move(Me, dst)
     Else
