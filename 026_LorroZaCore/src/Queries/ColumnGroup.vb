@@ -129,6 +129,11 @@ Namespace Queries
             Else
                 IfDepth = def.IfDepth
             End If
+            If Not (e.@ifRef Is Nothing) Then
+                IfRef = Boolean.Parse(e.@ifRef)
+            Else
+                IfRef = def.IfRef
+            End If
             IfType = If(e.@<if>, def.IfType)
             UnlessType = If(e.@unless, def.UnlessType)
         End Sub
