@@ -137,7 +137,7 @@ Namespace Queries
                 Dim v As IEnumerable(Of Integer) = CType(val, IEnumerable(Of Integer))
                 q.SetString(name, String.Join(" ", v), Integer.MaxValue)
             Else
-                Dim v As IEnumerable(Of Object) = CType(val, IEnumerable(Of Object))
+                Dim v As IEnumerable(Of Object) = System.Linq.Enumerable.Cast(Of Object)(CType(val, System.Collections.IEnumerable))
                 q.SetString(name, String.Join(" ", v), Integer.MaxValue)
 
             End If
