@@ -17,7 +17,7 @@ Namespace Queries
         ''' <summary>
         ''' Aliases d0, d1, ... must be supplied by the configured joins. For example, min 1, max 3
         ''' and index 2 give "(d1.[EntityId] = :entityId2 OR d2.[EntityId] = :entityId2 OR
-        ''' d3.[EntityId] = :entityId2)". When maxDepth &lt;= minDepth, minDepth is ignored and only
+        ''' d3.[EntityId] = :entityId2)". When maxDepth &lt; minDepth, minDepth is ignored and only
         ''' d0's parent is tested.
         ''' </summary>
         Protected Function GetSQL(ByVal index As Integer, ByVal minDepth As Integer, ByVal maxDepth As Integer) As String
@@ -25,7 +25,7 @@ Namespace Queries
             ' We force a minimum depth filter
             ' We use indexes instead of names to avoid the initial alias
 
-            If maxDepth <= minDepth Then
+            If maxDepth < minDepth Then
                 Return String.Format("d0.[ParentId] = :entityId{0}", index)
             End If
 
