@@ -248,7 +248,7 @@ Namespace Queries
 
                 'Expand the column
                 Me.ExpandGroup(templateGroup, joinIDs, path, prefix, _
-                               category, depth, nodeName, nodeType)
+                               category, depth, nodeName, nodeType, namePrefix)
 
             Next
 
