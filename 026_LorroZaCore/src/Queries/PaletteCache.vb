@@ -165,8 +165,10 @@ Namespace Queries
                         'Get the cache policy
                         Dim policy As CacheItemPolicy = GetPolicy()
 
-                        'One hour sliding expiration
-                        policy.SlidingExpiration = New TimeSpan(1, 0, 0)
+                        'One hour sliding expiration unless an absolute expiration is set
+                        If policy.AbsoluteExpiration = ObjectCache.InfiniteAbsoluteExpiration Then
+                            policy.SlidingExpiration = New TimeSpan(1, 0, 0)
+                        End If
 
                         'Add the palette to the cache
                         SetObject(key, palette, policy)
