@@ -242,7 +242,8 @@ Namespace Queries
 
             If pageSize Is Nothing Then
                 pageSize = DefaultPageSize
-            ElseIf pageSize = 0 Then
+            End If
+            If pageSize = 0 Then
                 Return 0
             End If
 
