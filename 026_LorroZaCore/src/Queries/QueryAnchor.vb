@@ -301,6 +301,7 @@ Namespace Queries
             ''' would otherwise be built from an empty set and drop every id.
             ''' </summary>
             Friend Sub Clean()
+                _entTypes = Nothing
                 Dim list = GetEntityTypes()
                 Types.Clear()
                 For Each item As EntityType In list
@@ -434,6 +435,7 @@ Namespace Queries
             ''' Same ordering as Node.Clean: the loaded list is read before Items is cleared.
             ''' </summary>
             Friend Sub Clean()
+                _docTypes = Nothing
                 Dim list = GetDocTypes()
                 Clear()
                 For Each item As Files.DocumentType In list
