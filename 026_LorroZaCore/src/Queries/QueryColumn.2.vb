@@ -775,6 +775,7 @@ Namespace Queries
       ' The resolved Width is copied, not the raw field. A clone therefore fixes the width in
       ' effect at copy time: explicit, then the palette column's width, then 100.
       Me.Width = that.Width
+      Me.WordWrap = that.WordWrap
     End Sub
 
     Public Function GetFullName(Optional ByVal fmt As String = "{0} ({1})") As String
@@ -891,6 +892,7 @@ Namespace Queries
     Friend Shadows Function Clone() As ViewDesignColumnCollection
       Dim that As ViewDesignColumnCollection
       that = New ViewDesignColumnCollection()
+      that.WordWrap = WordWrap
       For Each item In Me.Items
         that.Items.Add(item.Clone())
       Next
