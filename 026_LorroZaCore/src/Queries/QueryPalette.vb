@@ -401,9 +401,9 @@ Namespace Queries
                 Else
                     'add in the new WHERE/ACL
                     Me.WhereSQL = ParseSQL(fltrs.Elements("where").FirstOrDefault, pdef.WhereSQL)
-                    ' Once a filters element is present, a clause element it omits becomes Nothing
-                    ' instead of inheriting the base clause, because ParseSQL returns Nothing for
-                    ' a missing element.
+                    ' Once a filters element is present, a clause element it omits inherits the
+                    ' base clause, because ParseSQL returns the base definition for a missing
+                    ' element.
                     Me.ACLFilter = ParseSQL(fltrs.Elements("aclFilter").FirstOrDefault, pdef.ACLFilter)
                     Me.AuthModeFilter = ParseSQL(fltrs.Elements("authModeFilter").FirstOrDefault, pdef.AuthModeFilter)
                     Me.UserFilter = ParseSQL(fltrs.Elements("userFilter").FirstOrDefault, pdef.UserFilter)
@@ -463,10 +463,10 @@ Namespace Queries
         '''     Parse XSD to create QuerySQL object embodying the SQL
         ''' </summary>
         Private Function ParseSQL(ByVal e As XElement, Optional ByVal def As QuerySQL = Nothing) As QuerySQL
-            ' The base definition is used only when the element exists; it never replaces a
-            ' missing element.
+            ' The base definition is built on when the element exists, and is returned as it is
+            ' when the element is missing.
             If e Is Nothing Then
-                Return Nothing
+                Return def
             Else
                 Return New QuerySQL(e, def)
             End If
