@@ -52,7 +52,7 @@ Namespace Queries
         End Sub
 
         ''' <summary>
-        ''' The copy shares the source's bounds and query column references rather than copying
+        ''' The copy shares the source's bounds, design and query column references rather than copying
         ''' them.
         ''' </summary>
         Protected Sub New(ByVal that As ViewFilter)
@@ -62,6 +62,7 @@ Namespace Queries
             Me.Value = that.Value
             Me.Verse = that.Verse
             Me.BoundsColumn = that.BoundsColumn
+            Me.DesignColumn = that.DesignColumn
             Me.QueryColumn = that.QueryColumn
         End Sub
 
