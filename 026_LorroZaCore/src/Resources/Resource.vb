@@ -113,9 +113,8 @@ Public Class Resource
 		If String.Equals(name, Me.Name) Then
 			Return
 		End If
-		Me.Name = name
 		If Not Me.IsFolder Then
-			Dim ext As String = IO.Path.GetExtension(Me.Name)
+			Dim ext As String = IO.Path.GetExtension(name)
 			If String.IsNullOrWhiteSpace(ext) Then
 				Throw New ResourceException("Name '{0}' does not have an extension.", name)
 			End If
@@ -123,6 +122,7 @@ Public Class Resource
 			' get a FileType.
 			Me.FileType = FileType.LoadOrCreate(ext)
 		End If
+		Me.Name = name
 	End Sub
 #End Region
 	
