@@ -162,7 +162,7 @@ Namespace Security
 
             ' With no HostName the rootDSE request is serverless, so the directory locates a
             ' server for the current domain.
-            Dim path = If(String.IsNullOrWhiteSpace(HostName), "LDAP://rootDSE", String.Format("LDAP://{0}/rootDSE", Me.HostName))
+            Dim path = GetPath("rootDSE")
 
             Using rootEntry = CreateEntry(path)
                 ' Loads only defaultNamingContext instead of every rootDSE attribute, then checks
