@@ -162,7 +162,7 @@ Namespace Security
         ''' Gets the cached user logins for the specified period.
         ''' </summary>
         Public Function GetLogins(ByVal start As DateTime, ByVal cutoff As DateTime, ByVal months As Integer) As UserLoginsCollection
-            Dim key As String = GetKey(PREFIX_ALL, start.Month, cutoff.Month)
+            Dim key As String = GetKey(PREFIX_ALL, start.Year, start.Month, cutoff.Year, cutoff.Month, months)
             Return (GetObject(Of UserLoginsCollection)(key,
                 Function()
                     Return (UserQueries.GetLogins(start, cutoff, months))
@@ -181,7 +181,7 @@ Namespace Security
             ' separate cache entry.
             Dim idString = String.Join(",", userIDs)
 
-            Dim key As String = GetKey(PREFIX_SELECTED, start.Month, cutoff.Month, idString)
+            Dim key As String = GetKey(PREFIX_SELECTED, start.Year, start.Month, cutoff.Year, cutoff.Month, months, idString)
 
             Return (GetObject(Of UserLoginsCollection)(key,
                 Function()
@@ -197,7 +197,7 @@ Namespace Security
         ''' Gets the cached user logins for the specified period.
         ''' </summary>
         Public Function GetLoginsByDepartment(ByVal start As DateTime, ByVal cutoff As DateTime) As UserLoginsCollection
-            Dim key As String = GetKey(PREFIX_DEPARTMENT, start.Month, cutoff.Month)
+            Dim key As String = GetKey(PREFIX_DEPARTMENT, start.Year, start.Month, cutoff.Year, cutoff.Month)
             Return (GetObject(Of UserLoginsCollection)(key,
                 Function()
                     Return (UserQueries.GetLoginsByDepartment(start, cutoff))
