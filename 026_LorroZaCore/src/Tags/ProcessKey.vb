@@ -447,6 +447,7 @@ Namespace Tags
 
     Friend Overrides Function Evaluate(ByVal ctx As ExpressionContext) As Boolean
       Dim grp As Security.Group = Security.Group.LoadByName(Me.Parameter)
+      If grp Is Nothing Then Return False
       ' Compares against the Id of whichever group carries that name at evaluation time.
       Return ctx.GroupIDs.Contains(grp.Id)
     End Function
