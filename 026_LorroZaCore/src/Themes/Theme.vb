@@ -307,8 +307,10 @@ Namespace Themes
                     If String.Equals(vCurr, vLast, StringComparison.OrdinalIgnoreCase) Then
                         sets(item.ID) = vFact
                     Else
-                        sets(item.ID) = vLast
+                        sets(item.ID) = vCurr
                     End If
+                Else
+                    sets(item.ID) = vCurr
                 End If
             Next
             ' SetColors replaces the whole color set with sets and overwrites the backup with it.
