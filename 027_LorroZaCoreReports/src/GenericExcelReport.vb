@@ -98,8 +98,14 @@ Public NotInheritable Class GenericExcelReport
 	Public Overrides Sub Export(path As String)
 		ProcessTemplate()
 
-		' Always saved as Xlsx, even when the template is Xlsm.
-		Template.Save(path, SaveFormat.Xlsx)
+		Dim fmt = SaveFormat.Xlsx
+
+		' Keeps a macro-enabled template as Xlsm so saving as Xlsx does not drop its macros.
+		If Template.Workbook.FileFormat = FileFormatType.Xlsm Then
+			fmt = SaveFormat.Xlsm
+		End If
+
+		Template.Save(path, fmt)
 	End Sub
 
 	Public Overrides Function GetReportMimeType() As String
@@ -279,7 +285,7 @@ Public NotInheritable Class GenericExcelReport
 				End Try
 
 				'validate the result range
-				If item.HeaderArea IsNot Nothing AndAlso Not Overlaps(item.HeaderArea.Value, item.ResultArea) Then
+				If item.HeaderArea IsNot Nothing AndAlso (item.ResultArea.StartRow < item.HeaderArea.Value.StartRow OrElse item.ResultArea.EndRow > item.HeaderArea.Value.EndRow) Then
 					Log.WarnFormat("List [{0}]: Result Range [{1}] is not within Header Range [{2}].", item.Name, rng2, rng1)
 					Continue For
 				End If
@@ -685,9 +691,14 @@ Public NotInheritable Class GenericExcelReport
 
 		Private Sub DeleteRanges()
 
+			Dim area = If(HeaderArea IsNot Nothing, HeaderArea.Value, ResultArea)
+
 			'remove the ranges recursively
 			For Each item In Me
-				' Children are deleted first, bottom-up, so earlier deletions do not shift
+				' A child whose area lies within this list's area is removed with it.
+				Dim childArea = If(item.HeaderArea IsNot Nothing, item.HeaderArea.Value, item.ResultArea)
+				If childArea.StartRow >= area.StartRow AndAlso childArea.EndRow <= area.EndRow Then Continue For
+				' Other children are deleted first, bottom-up, so earlier deletions do not shift
 				' later ranges.
 				item.DeleteRanges()
 			Next
