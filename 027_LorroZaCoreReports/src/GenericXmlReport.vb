@@ -9,6 +9,7 @@ Public NotInheritable Class GenericXmlReport
 
 	Public Overrides Function GenerateReport() As String
 		Dim array = Report.GetContent
+		If array Is Nothing Then Return String.Empty
 		Dim stream = New IO.MemoryStream(array)
 		Dim processor = New XmlReportProcessor(stream)
 
