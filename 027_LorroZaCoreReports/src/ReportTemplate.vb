@@ -49,17 +49,17 @@ Public Class ReportTemplate
     End Function
 
     Public Overridable Function GetMimeType() As String
-        Dim ext = Path.GetExtension(TemplateName)
+        Dim ext = If(Path.GetExtension(TemplateName), String.Empty).ToLowerInvariant()
 
         Select Case ext
             Case ".docx"
                 Return "application/msword"
-            Case ".xlsx"
+            Case ".xlsx", ".xlsm"
                 Return "application/vnd.ms-excel"
             Case ".xml"
                 Return "text/xml"
             Case Else
-                Return "octet-stream"
+                Return "application/octet-stream"
         End Select
     End Function
 
