@@ -111,7 +111,7 @@ Friend Class ReportView
 		ctx.MaxRows = maxResults
 		ctx.RowCount = output.Rows.Count
 
-		If ctx.MaxRows > 0 AndAlso ctx.RowCount < ctx.MaxRows Then
+		If ctx.MaxRows > 0 AndAlso ctx.RowCount >= ctx.MaxRows Then
 			ctx.RowTotal = q.GetRowCount()
 		Else
 			ctx.RowTotal = ctx.RowCount
