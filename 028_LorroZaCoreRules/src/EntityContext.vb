@@ -43,7 +43,7 @@ Partial Public Class EntityContext
         Get
             ' Every key below gives Nothing when the context has no entity, so rules can read
             ' values without a record. Keys not listed here fall through to the base context.
-            Select Case name
+            Select Case name.ToString
 
                 Case "id"
                     If Data Is Nothing Then Return Nothing
