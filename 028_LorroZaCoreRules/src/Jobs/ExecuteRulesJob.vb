@@ -231,7 +231,7 @@ Namespace Jobs
                     msg.AppendLine()
                     msg.AppendFormat("{0} = {1}", kvp.Key, kvp.Value)
                 Next
-                Throw New JobException(msg.ToString)
+                Throw New JobException("{0}", msg.ToString)
 
             End Try
 
