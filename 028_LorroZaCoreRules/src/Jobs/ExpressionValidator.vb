@@ -87,6 +87,7 @@ Namespace Jobs
         If i > 0 Then
           Dim first = element.Substring(0, i)
           Dim last = element.Substring(i + 1)
+          If last.IndexOf("/") >= 0 Then last = last.Substring(0, last.IndexOf("/"))
           Dim firstInt As Integer
           ' "L" at the start of a day-of-month range counts as 0, so any valid end value passes
           ' the order check.
@@ -106,9 +107,9 @@ Namespace Jobs
             Dim second = element.Substring(i + 1)
             If Not String.Equals(first, "*") Then Parse(first, name, min, max, values)
             If String.IsNullOrWhiteSpace(second) Then Throw New FormatException(String.Format("{0} increment not provided: {1}", name, element))
-            ' The step uses the field's own bounds and no names, so a minute step of 0 or 60
-            ' fails.
-            Parse(second, String.Format("{0} increment", name), min, max, Nothing)
+            ' The step uses the field's upper bound, a lower bound of at most 1, and no names, so
+            ' a minute step of 60 fails.
+            Parse(second, String.Format("{0} increment", name), Math.Min(min, 1), max, Nothing)
           Else
             'Subitems...
             If isDayOfMonth AndAlso (String.Equals(element, "?") OrElse String.Equals(element, "L") OrElse String.Equals(element, "LW")) Then
