@@ -215,7 +215,7 @@ Friend NotInheritable Class CalendarEventTerm
 
     Dim tsVal As TimeSpan
     ' TimeSpan.TryParse accepts forms such as "00:15:00" or "1.00:00:00". The parsed value becomes
-    ' a trigger relative to the event start and is used with its sign as parsed.
+    ' a trigger relative to the event start and always fires before the start, whatever its sign.
     If Not TimeSpan.TryParse(sVal, tsVal) Then
       Throw New RuleException(
           Node,
@@ -227,7 +227,7 @@ Friend NotInheritable Class CalendarEventTerm
     Dim alm As New Alarm() With {
         .Action = "DISPLAY",
         .Description = "Reminder",
-        .Trigger = New Trigger(tsVal)
+        .Trigger = New Trigger(tsVal.Duration().Negate())
     }
 
     ev.Alarms.Add(alm)
