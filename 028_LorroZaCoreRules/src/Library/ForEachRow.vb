@@ -266,8 +266,9 @@ Namespace Library
 				Catch ex As Exception
 					Log.Error("Flush failed.", ex)
 					Throw
+				Finally
+					etx.PopTarget()
 				End Try
-				etx.PopTarget()
 			End Try
 		End Function
 
