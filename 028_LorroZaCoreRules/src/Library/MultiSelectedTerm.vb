@@ -85,6 +85,7 @@ Namespace Library
             ' Starts from the current value, not the old one, so earlier assignments in the same
             ' run are kept.
             Dim ids = CType(dal.GetObject(col, False), IList(Of Integer))
+            If ids Is Nothing Then ids = New List(Of Integer)()
             Dim item = etx.LoadListItem(Node, col, selectedID)
 
             ' Only True selects the item; False and Nothing both deselect it.
@@ -108,6 +109,7 @@ Namespace Library
             End If
 
             Dim ids = CType(dal.GetObject(col, False), IList(Of Integer))
+            If ids Is Nothing Then ids = New List(Of Integer)()
             If Not Merge Then ids.Clear()
 
             For Each selectedID In itemIDs.Splitter(","c)
