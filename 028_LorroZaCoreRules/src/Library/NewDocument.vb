@@ -66,11 +66,19 @@ Namespace Library
 			' The Finally block flushes what the nested steps changed and pops the target even
 			' when the block throws, so the target stack stays balanced.
 			etx.PushTarget(document.ID)
+			Dim completed As Boolean = False
 			Try
-				Return ctx.ExecuteBlock(Me.Node)
+				Dim result = ctx.ExecuteBlock(Me.Node)
+				completed = True
+				Return result
 			Finally
-				etx.DAL.Flush()
-				etx.PopTarget()
+				Try
+					etx.DAL.Flush()
+				Catch When Not completed
+					' The block's own exception is the one propagated.
+				Finally
+					etx.PopTarget()
+				End Try
 			End Try
 		End Function
 

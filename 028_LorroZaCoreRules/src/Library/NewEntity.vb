@@ -64,11 +64,19 @@ Namespace Library
 
       ' The DAL is flushed and the target popped even if the block throws, keeping the target
       ' stack balanced.
+      Dim completed As Boolean = False
       Try
-        Return ctx.ExecuteBlock(Node)
+        Dim result = ctx.ExecuteBlock(Node)
+        completed = True
+        Return result
       Finally
-        etx.DAL.Flush()
-        etx.PopTarget()
+        Try
+          etx.DAL.Flush()
+        Catch When Not completed
+          ' The block's own exception is the one propagated.
+        Finally
+          etx.PopTarget()
+        End Try
       End Try
 
     End Function
