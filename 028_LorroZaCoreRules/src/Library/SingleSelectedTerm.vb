@@ -75,11 +75,14 @@ Namespace Library
                                 selectedID As String,
                                 state As Boolean?)
             ' True replaces any current selection with this item. False or Nothing clears the
-            ' column, whichever item it holds.
+            ' column only when it holds this item.
             If state.HasValue AndAlso state.Value Then
                 dal.SetObject(col, etx.LoadListItem(Node, col, selectedID).Id)
             Else
-                dal.SetObject(col, Nothing)
+                Dim current = dal.GetObject(col, False)
+                If current Is Nothing OrElse CType(current, Integer) = etx.LoadListItem(Node, col, selectedID).Id Then
+                    dal.SetObject(col, Nothing)
+                End If
             End If
         End Sub
 
