@@ -52,7 +52,7 @@ Friend NotInheritable Class UserDataTerm
 
         ' Update the data
         Dim obj As JObject = GetObject(usr.Data)
-        Dim tok As JToken = obj.SelectToken(Name)
+        Dim tok As JToken = obj(Name)
         Dim value As String = that.GetString(ctx)
         ' Blank or whitespace values are set to Nothing, so they are stored as null rather than as
         ' empty text.
@@ -80,7 +80,7 @@ Friend NotInheritable Class UserDataTerm
         Dim usr As User = DirectCast(ctx, EntityContext).LoadUser(Node, ID, IDTerm)
         Dim json As JObject = GetObject(usr.Data)
 
-        Dim tok As JToken = json.SelectToken(Name)
+        Dim tok As JToken = json(Name)
 
         ' A missing property reads as Nothing.
         Return If(tok Is Nothing, Nothing, CStr(tok))
