@@ -538,7 +538,7 @@ Namespace Queries
         ''' .000, .003 or .007.
         ''' </summary>
         Private Function ToDate(ByVal val As Date) As String
-            Return String.Format("CAST({0} AS DATETIME)", Quote(val.ToString("yyyy-MM-dd HH:mm:ss.fff")))
+            Return String.Format("CAST({0} AS DATETIME)", Quote(val.ToString("yyyy-MM-dd'T'HH:mm:ss.fff", CultureInfo.InvariantCulture)))
         End Function
     End Class
 
