@@ -710,6 +710,7 @@ Namespace Terms
             ' Writes start from the current value, never the old one, even when this node reads
             ' old values.
             Dim value As IList(Of Integer) = dal.GetObject(col, False)
+            If value Is Nothing Then value = New List(Of Integer)()
             Dim itm = etx.LoadListItem(Node, col, itemKey)
             If that.GetBoolean(etx) Then
                 If Not value.Contains(itm.Id) Then
@@ -734,6 +735,7 @@ Namespace Terms
                 dal.SetObject(col, Nothing)
             Else
                 Dim currentValue As IList(Of Integer) = dal.GetObject(col, False)
+                If currentValue Is Nothing Then currentValue = New List(Of Integer)()
                 ' Each piece is resolved through LoadListItem, so every entry must name an item of
                 ' this column.
                 For Each item In value.Splitter(","c)
