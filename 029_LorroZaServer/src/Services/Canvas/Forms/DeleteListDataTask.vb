@@ -123,7 +123,7 @@ Friend NotInheritable Class DeleteListDataTask
             If folder Is Nothing Then Me.FailTask("Folder not found.")
 
             Dim lf As ListDataForm
-            lf = CType(folder.Form, ListDataForm)
+            lf = TryCast(folder.Form, ListDataForm)
 
             If lf Is Nothing Then Me.FailTask("Folder is not a List Data form.")
             If lf.Extension Is Nothing Then Me.FailTask("List Data form has no Extension.")
