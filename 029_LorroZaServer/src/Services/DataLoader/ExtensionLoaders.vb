@@ -514,7 +514,7 @@ Namespace Services.DataLoader
         Private Sub ValidateScale(ByVal row As Integer)
             Dim val = GetInt(row, 6, Nothing)
             If Not val.HasValue Then
-                AddError(row, 5, "Scale is required.")
+                AddError(row, 6, "Scale is required.")
             End If
         End Sub
 
