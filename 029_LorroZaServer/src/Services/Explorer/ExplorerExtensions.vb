@@ -37,7 +37,10 @@ Module ExplorerExtensions
       Next
 
       For Each subFolder As ExplorerFolder In folder.Children
-         Return GetAccessibleNode(subFolder, req)
+         Dim node As ExplorerFolder = GetAccessibleNode(subFolder, req)
+         If node IsNot Nothing Then
+            Return node
+         End If
       Next
 
       Return Nothing
