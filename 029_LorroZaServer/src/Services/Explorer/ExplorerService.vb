@@ -71,6 +71,10 @@ Namespace Services.Explorer
       Dim folder As ExplorerFolder = LoadFolder(req.FolderID)
       Dim fnode As ExplorerNodeDTO
 
+      If Not IsInTree(folder, ereq.Entity.Type.RootFolder) OrElse Not folder.IsAccessible(ereq, True) Then
+        Throw New ServiceException(ServiceException.Codes.NotFound, "Folder not found.").AddTag("ID", req.FolderID)
+      End If
+
       ' Only the requested folder counts as expanded. Its direct children are returned, each
       ' reporting only whether it has children of its own.
       ereq.Expanded = New HashSet(Of Integer)({folder.Id})
@@ -279,6 +283,14 @@ Namespace Services.Explorer
       If folder Is Nothing Then Throw New ServiceException(ServiceException.Codes.NotFound, "Folder not found.").AddTag("ID", folderID)
 
       Return folder
+    End Function
+
+    Private Shared Function IsInTree(folder As ExplorerFolder, root As ExplorerFolder) As Boolean
+      Do While folder IsNot Nothing
+        If folder.Id = root.Id Then Return True
+        folder = folder.Parent
+      Loop
+      Return False
     End Function
 
 #End Region
