@@ -88,7 +88,7 @@ Namespace Services.Expressions
 				Dim expr As NamedExpression = Nothing
 				' A missing ExpressionID leaves expr as Nothing, which clears the folder's
 				' assignment.
-				If expAssign.ExpressionID.HasValue Then expr = PersistableBase(Of NamedExpression, Guid).Load(expAssign.ExpressionID.Value)
+				If expAssign.ExpressionID.HasValue Then expr = Load(expAssign.ExpressionID.Value)
 				Dim folder As ExplorerFolder = PersistableBase(Of ExplorerFolder, Integer).Load(expAssign.FolderID)
 
 				' An assignment whose folder does not exist is skipped without error, and the
