@@ -235,8 +235,14 @@ Friend NotInheritable Class ListItemService
                     listItem.Icon = src.Icon
                     listUpdated = True
                 End If
-                listItem.Value = src.Value
-                listItem.IsDisabled = src.IsDisabled
+                If String.Equals(listItem.Value, src.Value) = False Then
+                    listItem.Value = src.Value
+                    listUpdated = True
+                End If
+                If listItem.IsDisabled <> src.IsDisabled Then
+                    listItem.IsDisabled = src.IsDisabled
+                    listUpdated = True
+                End If
 
             End Using
 
@@ -368,7 +374,7 @@ Friend NotInheritable Class ListItemService
     ''' <summary>
     ''' Validates the value of a <paramref name="list">selection list</paramref>.
     ''' </summary>
-    Private Shared Sub Validate(list As SelectionList, value As String)
+    Private Shared Sub Validate(list As SelectionList, ByRef value As String)
 
         Select Case list.DataType
             Case SelectionListDataType.Date
@@ -388,7 +394,7 @@ Friend NotInheritable Class ListItemService
 
     End Sub
 
-    Private Shared Sub ValidateDate(value As String)
+    Private Shared Sub ValidateDate(ByRef value As String)
 
         Dim date0 As Date
         ' Limits dates to the range SQL Server datetime can store. Text that does not parse gets
