@@ -25,7 +25,7 @@ Namespace Services.Files
                             .Extension = ext,
                             .Name = String.Concat(ext.Substring(1).ToUpper(), " File"),
                             .Icon = "DOCUMENT.PNG",
-                            .MimeType = "octet-stream"
+                            .MimeType = "application/octet-stream"
                         }
                     Else
                         dto = New FileTypeDTO With {
