@@ -20,7 +20,7 @@ Namespace Services.Notifications
 				.Port = settings.Port,
 				.UseSSL = settings.UseSSL,
 				.Username = settings.Username,
-				.Password = settings.Password,
+				.Password = String.Empty,
 				.From = settings.From,
 				.ReplyTo = settings.ReplyTo,
 				.Timeout = settings.Timeout,
