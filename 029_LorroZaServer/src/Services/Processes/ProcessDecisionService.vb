@@ -123,8 +123,8 @@ Namespace Services.Processes
                     Throw New ServiceException(ServiceError.DecisionNoLongerValid, "The decision is no longer valid.")
                 End If
 
-                ' When an expression is set, it is the only availability check. The admin-only
-                ' flag is checked only for decisions without an expression.
+                ' When an expression is set, it must evaluate to true. The admin-only flag is
+                ' checked for every decision, with or without an expression.
                 If (dec.Expression IsNot Nothing) Then
 
                     ' Ensure the expression evaluates to true.
@@ -133,7 +133,8 @@ Namespace Services.Processes
                         Throw New ServiceException(ServiceError.DecisionNoLongerValid, "The decision is no longer valid.")
                     End If
 
-                ElseIf (dec.IsHidden) Then
+                End If
+                If (dec.IsHidden) Then
 
                     ' Ensure the decision is not Admin Only.
                     If (Not usr.IsAdmin) Then
