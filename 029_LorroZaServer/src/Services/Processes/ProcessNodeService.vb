@@ -129,7 +129,7 @@ Namespace Services.Processes
             ' Emptiness is tested before Trim, so Trim is never called on Nothing.
             If String.IsNullOrWhiteSpace(obj.Name) Then
                 Throw New ServiceException(
-                    ExceptionType.DataTruncation, My.Resources._NAME_REQUIRED)
+                    ExceptionType.RequiredDataMissing, My.Resources._NAME_REQUIRED)
             End If
 
             obj.Name = obj.Name.Trim
