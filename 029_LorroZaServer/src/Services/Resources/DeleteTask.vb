@@ -70,16 +70,19 @@ Namespace Services.Resources
             ' Each selected resource's list runs in its own bound session and transaction,
             ' committed when the list ends.
             SessionManager.BindSession()
-            CoreTransaction.Begin()
-            For Each resID As Guid In resIDs
-                Dim res As Resource = Resource.Load(resID)
-                ' A resource that no longer loads still advances a step, so progress reaches the
-                ' total.
-                If res IsNot Nothing Then DeleteResource(res, sw)
-                NextStep(1)
-            Next
-            CoreTransaction.Commit()
-            SessionManager.UnbindSession()
+            Try
+                CoreTransaction.Begin()
+                For Each resID As Guid In resIDs
+                    Dim res As Resource = Resource.Load(resID)
+                    ' A resource that no longer loads still advances a step, so progress reaches the
+                    ' total.
+                    If res IsNot Nothing Then DeleteResource(res, sw)
+                    NextStep(1)
+                Next
+                CoreTransaction.Commit()
+            Finally
+                SessionManager.UnbindSession()
+            End Try
         End Sub
 
         Private Sub DeleteResource(ByVal res As Resource, ByVal sw As Stopwatch)
