@@ -135,7 +135,7 @@ Namespace Services.Rules
       Dim names As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
 
       For Each id As Guid In scriptIDs
-        Dim script As RuleScript = PersistableBase(Of RuleScript, Guid).Load(id)
+        Dim script As RuleScript = LoadScript(id)
 
         For Each name As String In script.Tags
           If names.Add(name) Then
