@@ -44,7 +44,7 @@ Namespace Services.Rules
         ''' the marker text.
         ''' </summary>
         Private Shared ReadOnly BlankMarkers As Regex = _
-            New Regex(String.Format("^\s*{0}\s*$", BlankMarker), RegexOptions.Multiline)
+            New Regex(String.Format("^\s*{0}[^\S\r\n]*(?:\r\n|\n|\r|$)", BlankMarker), RegexOptions.Multiline)
 
         Private Shared ReadOnly NewLines As Regex = _
              New Regex("\r?\n|\r", RegexOptions.Multiline)
