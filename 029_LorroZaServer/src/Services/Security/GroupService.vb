@@ -231,7 +231,7 @@ Namespace Services.Security
         Private Shared Sub ValidateDescription(name As String)
             If Not String.IsNullOrWhiteSpace(name) Then
                 If name.Length > 1000 Then
-                    Throw New ServiceException(ErrorType.UNKNOWN, My.Resources.GROUP_DESC_TOO_LONG, 1000)
+                    Throw New ServiceException(ErrorType.TOO_LONG, My.Resources.GROUP_DESC_TOO_LONG, 1000)
                 End If
             End If
         End Sub
