@@ -12,4 +12,13 @@ Public Class ViewTests
         Assert.Equal(first, style.ToString())
     End Sub
 
+    <Fact>
+    Public Sub AStateIdWithoutAViewNamesNoView()
+        ' "*" is the piece written for a missing view.
+        Dim id As New ViewStateId("5.*.*.*.*")
+
+        Assert.Null(id.GetView())
+        Assert.Equal("5.*.*.*.*", id.GetId())
+    End Sub
+
 End Class
