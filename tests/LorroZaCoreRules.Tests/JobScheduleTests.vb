@@ -60,4 +60,9 @@ Public Class JobScheduleTests
         Assert.Empty(JobManager.GetFireTimes(item, 1))
     End Sub
 
+    <Fact>
+    Public Sub SteppedRangesAndYearStepsAreValidExpressions()
+        Assert.Equal("0-30/10 8 * * ? */2", ExpressionValidator.Validate("0-30/10 8 * * ? */2"))
+    End Sub
+
 End Class
