@@ -64,4 +64,16 @@ Public Class CalendarEventTermTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub APositiveReminderFiresBeforeTheStart()
+        Using New CoreSession()
+            Dim ctx = Run("<alert><calendar-event tz=""Europe/Paris"">
+                             <organizer text=""boss@example.com""/><subject text=""x""/><location text=""Room 1""/><start text=""2027-07-01 09:00""/><duration text=""01:00""/>
+                             <reminder text=""00:15:00""/>
+                           </calendar-event></alert>")
+
+            Assert.Contains("TRIGGER:-PT15M", Assert.Single(ctx.Alerts).Split({vbCrLf}, StringSplitOptions.None))
+        End Using
+    End Sub
+
 End Class
