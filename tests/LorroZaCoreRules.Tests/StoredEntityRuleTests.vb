@@ -53,4 +53,17 @@ Public Class StoredEntityRuleTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub UserDataKeepsANameWithADotAcrossWritesAndReads()
+        Using CurrentUser.AsSystem()
+            Using New DataSession
+                Dim ctx = Run("<set><user-data name=""ui.theme""><id text=""admin""/></user-data><string value=""light""/></set>
+                               <set><user-data name=""ui.theme""><id text=""admin""/></user-data><string value=""dark""/></set>
+                               <alert text=""{0}""><user-data name=""ui.theme""><id text=""admin""/></user-data></alert>")
+
+                Assert.Equal({"dark"}, ctx.Alerts)
+            End Using
+        End Using
+    End Sub
+
 End Class
