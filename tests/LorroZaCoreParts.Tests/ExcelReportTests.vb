@@ -77,4 +77,13 @@ Public Class ExcelReportTests
         Assert.Throws(Of NotSupportedException)(Function() ReportBase.CreateReport(template))
     End Sub
 
+    <Fact>
+    Public Sub AnXmlReportWhoseTemplateHoldsNoContentIsEmpty()
+        Dim template As New ReportTemplate("Notes") With {.TemplateName = "notes.xml"}
+
+        Using New CoreSession()
+            Assert.Equal(0L, ReportBase.CreateReport(template).Export().Length)
+        End Using
+    End Sub
+
 End Class
