@@ -86,4 +86,25 @@ Public Class ExcelReportTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub AMacroEnabledTemplateIsSavedToAFileAsMacroEnabled()
+        Dim macroBook As New XSSFWorkbook(New MemoryStream(TemplateBook({Nothing, "Summary", "B1", "report/name", Nothing})))
+        macroBook.WorkbookType = XSSFWorkbookType.XLSM
+        Dim template As New ReportTemplate("Macros") With {.TemplateName = "macros.xlsm"}
+        Using stream As New MemoryStream()
+            macroBook.Write(stream, True)
+            template.SetContent(stream.ToArray())
+        End Using
+
+        Dim file = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".xlsm")
+        Try
+            Using New CoreSession()
+                ReportBase.CreateReport(template).Export(file)
+            End Using
+            Assert.True(New XSSFWorkbook(file).IsMacroEnabled())
+        Finally
+            IO.File.Delete(file)
+        End Try
+    End Sub
+
 End Class
