@@ -153,4 +153,23 @@ Public Class ExplorerServicesTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub NodesAreRefusedForAnInactiveFolderAndForAFolderOfAnotherEntityType()
+        Using CurrentUser.AsUser("admin")
+            Dim customer = AddCustomer()
+            Dim other = AddCustomer()
+            Dim archive = New ExplorerModelServiceClient().AddFolder(New AddFolderRequest With {.ParentID = customer.RootID, .Name = "Archive", .IsActive = False, .FormTypeID = "canvas"})
+            Assert.False(archive.HasError, archive.Error?.Message)
+            AddFolder(archive.Data.Value, "Old letters")
+            AddFolder(other.RootID, "Letters")
+            Dim client As New ExplorerServiceClient()
+
+            Assert.True(client.GetExplorerNodes(New ExplorerNodesRequest With {.EntityID = customer.EntityID, .FolderID = archive.Data.Value}).HasError)
+            Assert.True(client.GetExplorerNodes(New ExplorerNodesRequest With {.EntityID = customer.EntityID, .FolderID = other.RootID}).HasError)
+            Dim own = client.GetExplorerNodes(New ExplorerNodesRequest With {.EntityID = other.EntityID, .FolderID = other.RootID})
+            Assert.False(own.HasError, own.Error?.Message)
+            Assert.Equal({"Letters"}, own.Data.Select(Function(n) n.FolderName))
+        End Using
+    End Sub
+
 End Class
