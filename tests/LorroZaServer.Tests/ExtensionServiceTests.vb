@@ -156,4 +156,16 @@ Public Class ExtensionServiceTests
             End Using
         End Using
     End Sub
+    <Fact>
+    Public Sub ADateListItemIsStoredAsTheDateItNames()
+        Using CurrentUser.AsUser("admin")
+            Dim added = New SelectionListServiceClient().AddList(New SelectionListDTO With {.Name = "Deadlines", .CustomID = Unique("deadlines"), .DataType = ListDataType.Date})
+            Assert.False(added.HasError, added.Error?.Message)
+            Dim item = New SelectionListItemServiceClient().AddListItem(New SelectionListItemDTO With {.ListID = added.Data.Value, .Label = "New year", .Value = "2024-01-05"})
+            Assert.False(item.HasError, item.Error?.Message)
+
+            Assert.Equal(New Date(2024, 1, 5).ToString("d"), New SelectionListItemServiceClient().LoadListItem(item.Data.Value).Data.Value)
+        End Using
+    End Sub
+
 End Class
