@@ -100,4 +100,23 @@ Public Class MailQueueTests
         Assert.NotNull(req.ErrorDate)
     End Sub
 
+    <Fact>
+    Public Sub TheMailSettingsAreLoadedWithoutTheirPasswordAndSavedBackWithIt()
+        Using CurrentUser.AsUser("admin")
+            Using New DataSession
+                Dim settings = MailServerSettings.Load()
+                settings.Password = "smtp-secret"
+                settings.Save()
+            End Using
+
+            Dim loaded = New LorroZa.Services.Notifications.MailServiceClient().LoadSettings()
+            Assert.False(loaded.HasError, loaded.Error?.Message)
+            Assert.Equal(String.Empty, loaded.Data.Password)
+            Assert.False(New LorroZa.Services.Notifications.MailServiceClient().SaveSettings(loaded.Data).HasError)
+            Using New DataSession
+                Assert.Equal("smtp-secret", MailServerSettings.Load().Password)
+            End Using
+        End Using
+    End Sub
+
 End Class
