@@ -104,4 +104,13 @@ Public Class RuleServiceTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub TheTagsOfAnUnknownScriptAreRefusedAsNotFound()
+        Using CurrentUser.AsUser("admin")
+            Dim tags = New RuleScriptTagServiceClient().GetScriptTags(New GuidCollection From {Guid.NewGuid()})
+            Assert.True(tags.HasError)
+            Assert.Equal(6, tags.Error.Code)
+        End Using
+    End Sub
+
 End Class
