@@ -113,4 +113,13 @@ Public Class RuleServiceTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub AFormattedScriptKeepsNoBlankLine()
+        Dim script = "<script>" & vbCrLf & "  <a/>" & vbCrLf & vbCrLf & "  <b/>" & vbCrLf & "</script>"
+        Dim formatted = LorroZa.Server.Services.Rules.ScriptFormatter.Format(script)
+        Assert.Contains("<b />", formatted)
+        Assert.DoesNotContain(vbLf & vbLf, formatted)
+        Assert.DoesNotContain(vbLf & vbCrLf, formatted)
+    End Sub
+
 End Class
