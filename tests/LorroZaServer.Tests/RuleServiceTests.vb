@@ -122,4 +122,26 @@ Public Class RuleServiceTests
         Assert.DoesNotContain(vbLf & vbCrLf, formatted)
     End Sub
 
+    <Fact>
+    Public Sub AnUnknownExpressionIsRefusedAndTheFolderKeepsItsOwn()
+        Using CurrentUser.AsUser("admin")
+            Dim tag = Unique("Tag")
+            Assert.False(New LorroZa.Services.Tags.TagServiceClient().AddTag(New LorroZa.Services.Tags.TagDTO With {.Name = tag}).HasError)
+            Dim expr = New ExpressionServiceClient().AddExpression(New ExpressionDTO With {.Name = Unique("Expr"), .Text = tag})
+            Assert.False(expr.HasError, expr.Error?.Message)
+            Dim type As (ID As Integer, RootID As Integer)
+            Using New DataSession
+                Dim et = LorroZa.Core.EntityType.Create("test." & Guid.NewGuid().ToString("N"), "customer", "Customer")
+                type = (et.Id, et.RootFolder.Id)
+            End Using
+            Dim folder = New LorroZa.Services.Explorer.Model.ExplorerModelServiceClient().AddFolder(New LorroZa.Services.Explorer.Model.AddFolderRequest With {.ParentID = type.RootID, .Name = "Letters", .IsActive = True, .FormTypeID = "canvas"})
+            Assert.False(folder.HasError, folder.Error?.Message)
+            Dim assign = Function(id As Guid) New ExpressionServiceClient().AssignExpressions(New ExpressionAssignmentCollection From {New ExpressionAssignmentDTO With {.FolderID = folder.Data.Value, .ExpressionID = id}})
+            Assert.False(assign(expr.Data.Value).HasError)
+
+            Assert.True(assign(Guid.NewGuid()).HasError)
+            Assert.Equal(expr.Data, New ExpressionServiceClient().GetFolderExpressions(type.ID, Nothing).Data.Single().ExpressionID)
+        End Using
+    End Sub
+
 End Class
