@@ -52,6 +52,16 @@ Public Class ScriptErrorTests
     End Sub
 
     <Fact>
+    Public Sub RunErrorsNameTheScriptsId()
+        Dim id = Guid.NewGuid()
+        Dim rules = RuleScriptTests.Engine.Compile(New RuleSource(id, "test", "<rules><proc id=""nothing""/></rules>"))
+
+        Dim ex = Assert.Throws(Of RuleException)(Sub() rules.Execute(New Context()))
+
+        Assert.Equal(id.ToString(), ex.Tags(RuleException.SCRIPT_ID))
+    End Sub
+
+    <Fact>
     Public Sub FailuresInsideAnActionCarryTheActionAndItsLine()
         Dim ex = RunError("<alert text=""a""/>" & vbLf & "<define-json id=""j"" value=""{oops""/>")
 
