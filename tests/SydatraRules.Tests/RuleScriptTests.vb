@@ -108,6 +108,15 @@ Public Class RuleScriptTests
     End Sub
 
     <Fact>
+    Public Sub JsonArrayItemsAreRemovedAndListedOneByOne()
+        Dim ctx = Run("<define-json id=""j"" value='{""a"":[1,2,3],""b"":["""",""x"",""y""]}'/>
+                       <json-remove id=""j"" path=""a[1]""/>
+                       <alert text=""{0};{1}""><json-list id=""j"" path=""a[*]""/><json-list id=""j"" path=""b[*]""/></alert>")
+
+        Assert.Equal({"1,3;,x,y"}, ctx.Alerts)
+    End Sub
+
+    <Fact>
     Public Sub IncludedScriptsRunInPlace()
         Dim engine As New RuleEngine(New CompilerOptions With {
             .IsIncludeEnabled = True,
