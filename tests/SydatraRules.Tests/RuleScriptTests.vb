@@ -117,6 +117,14 @@ Public Class RuleScriptTests
     End Sub
 
     <Fact>
+    Public Sub IntegersCompareWithDecimalsAndLongsByValue()
+        Dim ctx = Run("<if><condition><lt><int value=""2""/><decimal value=""2.5""/></lt></condition><then><alert text=""2 &lt; 2.5""/></then></if>
+                       <if><condition><lt><int value=""1""/><long value=""3000000000""/></lt></condition><then><alert text=""1 &lt; 3000000000""/></then></if>")
+
+        Assert.Equal({"2 < 2.5", "1 < 3000000000"}, ctx.Alerts)
+    End Sub
+
+    <Fact>
     Public Sub IncludedScriptsRunInPlace()
         Dim engine As New RuleEngine(New CompilerOptions With {
             .IsIncludeEnabled = True,
