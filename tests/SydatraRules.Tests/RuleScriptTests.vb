@@ -125,6 +125,13 @@ Public Class RuleScriptTests
     End Sub
 
     <Fact>
+    Public Sub SubstrWithTheLargestCountTakesTheRest()
+        Dim ctx = Run("<alert text=""{0}""><substr><string value=""hello""/><int value=""3""/><int value=""2147483647""/></substr></alert>")
+
+        Assert.Equal({"lo"}, ctx.Alerts)
+    End Sub
+
+    <Fact>
     Public Sub IncludedScriptsRunInPlace()
         Dim engine As New RuleEngine(New CompilerOptions With {
             .IsIncludeEnabled = True,
