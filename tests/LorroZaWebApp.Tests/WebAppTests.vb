@@ -112,6 +112,17 @@ Public Class WebAppTests
     End Sub
 
     ''' <summary>
+    ''' A client that sends no Accept header is answered the licence check's page as well.
+    ''' </summary>
+    <Fact>
+    Public Sub HubAreaAnswersUnlicensedWithoutAnAcceptHeader()
+        Using home = Send("/Hub/Home/Index", Sub(req) req.CookieContainer = App.SignIn()), r As New StreamReader(home.GetResponseStream())
+            Assert.Equal(HttpStatusCode.OK, home.StatusCode)
+            Assert.Contains("License not found", r.ReadToEnd())
+        End Using
+    End Sub
+
+    ''' <summary>
     ''' An upload is stored in the uploads folder of the work directory that the settings name, under the id it answers.
     ''' </summary>
     <Fact>
