@@ -17,6 +17,7 @@ Public Class WebAppTests
         Dim login = App.Request("/Shared/Account/LogIn", "UserName=bea&Password=admin", cookies)
         Assert.Equal(HttpStatusCode.Found, login.StatusCode)
         Assert.Contains("/Shared/Account/PasswordChange", login.Location)
+        Assert.DoesNotContain("Password=admin", login.Location)
         Dim change = App.Request("/Shared/Account/PasswordChange", "Username=bea&OldPassword=admin&NewPassword=Bea-0123456789", cookies)
         Assert.Equal(HttpStatusCode.Found, change.StatusCode)
         Assert.Equal(WebApp.VirtualDirectory & "/Hub/Home", change.Location)
