@@ -62,4 +62,17 @@ Public Class SessionTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub ATaskContextNestedInAnActiveOneLeavesTheOuterUserAndSessionInPlace()
+        Using New Sydatra.Core.TaskContext("nightly")
+            SessionManager.BindSession()
+            Using New Sydatra.Core.TaskContext("other")
+            End Using
+
+            Assert.True(SessionManager.HasCurrentSession())
+            Assert.Equal("nightly", CurrentUser.GetName())
+        End Using
+        Assert.False(SessionManager.HasCurrentSession())
+    End Sub
+
 End Class
