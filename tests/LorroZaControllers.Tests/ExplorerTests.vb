@@ -107,4 +107,21 @@ Public Class ExplorerTests
         Assert.Equal(acme.EntityID.ToString(), start("RecentEntities")(0)("Id").ToString())
     End Sub
 
+    <Fact>
+    Public Sub AFolderDroppedAfterASiblingAboveItLandsRightAfterThatSibling()
+        Dim rootID As Integer
+        Dim folders As Integer()
+        Using CurrentUser.AsUser("admin")
+            Using New DataSession
+                rootID = EntityType.Create("test." & Guid.NewGuid().ToString("N"), "customer", "Customer").RootFolder.Id
+            End Using
+            folders = {"A", "B", "C"}.Select(Function(n) New ExplorerModelServiceClient().AddFolder(New AddFolderRequest With {.ParentID = rootID, .Name = n, .IsActive = True, .FormTypeID = "canvas"}).Data.Value).ToArray()
+        End Using
+
+        Host.Invoke(New ExplorerFolderController(), "Move", "admin", New With {.sourceId = folders(2), .destinationId = folders(0), .dropType = "after"}, invoker:=New Server.BehindLicenceCheck)
+        Using New DataSession
+            Assert.Equal({"A", "C", "B"}, LorroZa.Core.Explorer.ExplorerFolder.Load(rootID).Children.Select(Function(f) f.Name).Where(Function(n) n.Length = 1))
+        End Using
+    End Sub
+
 End Class
