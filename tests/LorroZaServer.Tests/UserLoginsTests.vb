@@ -41,6 +41,8 @@ Public Class UserLoginsTests
             Assert.False(month.HasError, month.Error?.Message)
             Assert.Equal({(Date.Now.Month, 2)}, month.Data.Select(Function(r) (r.Month, r.Count)))
             Assert.Equal(2, client.GetUserLogins(New UserLoginsRequest With {.Months = 1}).Data.Single().Count)
+            ' The same month a year before holds no sign-in, though this month's count is cached.
+            Assert.Empty(client.GetUserLogins(New UserLoginsRequest With {.Months = 1, .Cutoff = Date.Now.AddYears(-1)}).Data)
 
             Dim byDepartment = client.GetUserLogins(New UserLoginsRequest With {.ByDepartment = True})
             Assert.Equal(2, byDepartment.Data.Single(Function(r) r.Department Is Nothing).Count)
