@@ -57,12 +57,7 @@ Public Class MessageData
 
     Private ReadOnly Property CachedMessageData As MessageData
         Get
-            If MemoryCache.Default.Contains(ID) Then
-                Dim item = MemoryCache.Default.GetCacheItem(ID)
-                Return If(item IsNot Nothing, item.Value, Nothing)
-            Else
-                Return Nothing
-            End If
+            Return MemoryCache.Default.Get(ID)
         End Get
     End Property
 

@@ -146,15 +146,24 @@ Public Class EntityContext : Inherits Context
     ''' <summary>
     ''' Runs a block against another record and then restores the previous target. The nested
     ''' DAL is flushed before PopTarget. Reversing the order would flush the outer DAL and leave
-    ''' the nested one unflushed.
+    ''' the nested one unflushed. The target is popped even when the flush throws, and a flush
+    ''' failure after a failed block gives way to the block's own exception.
     ''' </summary>
     Friend Function ExecuteUsing(node As TreeNode, entID As Integer, Optional rowID As Integer = 0) As Control
         PushTarget(entID, rowID)
+        Dim completed As Boolean = False
         Try
-            Return Me.ExecuteBlock(node)
+            Dim result = Me.ExecuteBlock(node)
+            completed = True
+            Return result
         Finally
-            DAL.Flush()
-            PopTarget()
+            Try
+                DAL.Flush()
+            Catch When Not completed
+                ' The block's own exception is the one propagated.
+            Finally
+                PopTarget()
+            End Try
         End Try
     End Function
 

@@ -156,6 +156,7 @@ Public Class ExtensionServiceTests
             End Using
         End Using
     End Sub
+
     <Fact>
     Public Sub ADateListItemIsStoredAsTheDateItNames()
         Using CurrentUser.AsUser("admin")

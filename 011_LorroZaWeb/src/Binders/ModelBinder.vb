@@ -37,11 +37,7 @@ Namespace Binders
             If CanBind(modelType) Then
                 bindingContext.ModelMetadata = System.Web.Mvc.ModelMetadataProviders.Current.GetMetadataForType(Nothing, BindingInfo.BindingType)
 
-                Try
-                    model = CreateModelInstance(bindingContext, BindingInfo.BindingType)
-                Catch ex As Exception
-                    Throw
-                End Try
+                model = CreateModelInstance(bindingContext, BindingInfo.BindingType)
             End If
 
             Return model

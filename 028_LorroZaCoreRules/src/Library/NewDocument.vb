@@ -63,23 +63,9 @@ Namespace Library
 			' steps.
 			CurrentSession.Flush()
 
-			' The Finally block flushes what the nested steps changed and pops the target even
+			' ExecuteUsing flushes what the nested steps changed and pops the target even
 			' when the block throws, so the target stack stays balanced.
-			etx.PushTarget(document.ID)
-			Dim completed As Boolean = False
-			Try
-				Dim result = ctx.ExecuteBlock(Me.Node)
-				completed = True
-				Return result
-			Finally
-				Try
-					etx.DAL.Flush()
-				Catch When Not completed
-					' The block's own exception is the one propagated.
-				Finally
-					etx.PopTarget()
-				End Try
-			End Try
+			Return etx.ExecuteUsing(Me.Node, document.ID)
 		End Function
 
 		Private Function GetDocumentType(ctx As Context, entType As EntityType, targetFolder As Explorer.ExplorerFolder) As DocumentType

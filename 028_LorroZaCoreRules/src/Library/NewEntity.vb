@@ -60,24 +60,9 @@ Namespace Library
       ' Pending changes are written before ent.Id is pushed as the block's target.
       CurrentSession.Flush()
 
-      etx.PushTarget(ent.Id, 0)
-
       ' The DAL is flushed and the target popped even if the block throws, keeping the target
       ' stack balanced.
-      Dim completed As Boolean = False
-      Try
-        Dim result = ctx.ExecuteBlock(Node)
-        completed = True
-        Return result
-      Finally
-        Try
-          etx.DAL.Flush()
-        Catch When Not completed
-          ' The block's own exception is the one propagated.
-        Finally
-          etx.PopTarget()
-        End Try
-      End Try
+      Return etx.ExecuteUsing(Node, ent.Id, 0)
 
     End Function
 

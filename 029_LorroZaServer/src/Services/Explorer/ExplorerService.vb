@@ -71,7 +71,7 @@ Namespace Services.Explorer
       Dim folder As ExplorerFolder = LoadFolder(req.FolderID)
       Dim fnode As ExplorerNodeDTO
 
-      If Not IsInTree(folder, ereq.Entity.Type.RootFolder) OrElse Not folder.IsAccessible(ereq, True) Then
+      If folder.GetEntityTypeID() <> ereq.Entity.Type.Id OrElse Not folder.IsAccessible(ereq, True) Then
         Throw New ServiceException(ServiceException.Codes.NotFound, "Folder not found.").AddTag("ID", req.FolderID)
       End If
 
@@ -283,14 +283,6 @@ Namespace Services.Explorer
       If folder Is Nothing Then Throw New ServiceException(ServiceException.Codes.NotFound, "Folder not found.").AddTag("ID", folderID)
 
       Return folder
-    End Function
-
-    Private Shared Function IsInTree(folder As ExplorerFolder, root As ExplorerFolder) As Boolean
-      Do While folder IsNot Nothing
-        If folder.Id = root.Id Then Return True
-        folder = folder.Parent
-      Loop
-      Return False
     End Function
 
 #End Region
