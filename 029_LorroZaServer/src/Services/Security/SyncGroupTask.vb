@@ -14,6 +14,8 @@ Friend NotInheritable Class SyncGroupTask
 
     Private ReadOnly IsUnlimited As Boolean
 
+    Private memberLookupFailed As Boolean
+
     Private Sub New()
         ' This is read once per task, so every user created in this run gets the same license
         ' type.
@@ -90,6 +92,7 @@ Friend NotInheritable Class SyncGroupTask
             AddSteps(grpIDs.Count)
 
             For Each grpID In grpIDs
+                NextStep(1)
 
                 Using New CoreTransaction
                     Dim grp = Group.Load(grpID)
@@ -114,7 +117,6 @@ Friend NotInheritable Class SyncGroupTask
 
                 End Using
 
-                NextStep(1)
             Next
         End Using
     End Sub
@@ -190,6 +192,7 @@ Friend NotInheritable Class SyncGroupTask
     ''' </summary>
     Private Function SyncGroupMembers(grp As Group, grpSettings As SyncSettings, searcher As DirectorySearcher) As Boolean
         Dim memberDNs = GetMemberDNs(grp, grpSettings, searcher)
+        memberLookupFailed = False
         Dim userNames = GetUserNames(grpSettings, memberDNs)
         Dim previousNames = New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
 
@@ -199,7 +202,7 @@ Friend NotInheritable Class SyncGroupTask
 
             For Each usr In grp.ToList()
                 previousNames.Add(usr.Name)
-                If Not userNames.Contains(usr.Name) Then
+                If Not memberLookupFailed AndAlso Not userNames.Contains(usr.Name) Then
                     grp.Members.Remove(usr)
 
                     UserCache.Invalidate(usr.Id)
@@ -360,6 +363,7 @@ Friend NotInheritable Class SyncGroupTask
                     End If
                 End Using
             Catch ex As Exception
+                memberLookupFailed = True
                 Dim msg = String.Format("Member cannot be accessed: {0}", memberDN)
                 Log.Warn(msg, ex)
                 AddWarn(ex.Message)
