@@ -257,7 +257,7 @@ Namespace Services.Security
 		Private Shared Function Convert(ByVal src As SyncSettings) As SyncSettingsDTO
 			Dim dest = New SyncSettingsDTO
 
-			dest.ID = CType(If(src.ID = Guid.Empty, Nothing, src.ID), Guid?)
+			dest.ID = CType(If(src.ID = Guid.Empty, New Guid?(), src.ID), Guid?)
 			dest.DomainName = src.DomainName
 			dest.BaseDN = src.BaseDN
 			dest.IsEnabled = src.IsEnabled
