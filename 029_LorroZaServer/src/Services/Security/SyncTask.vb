@@ -135,7 +135,12 @@ Friend MustInherit Class SyncTask
             Dim entry = settings.GetBaseEntry()
             ' Binding is lazy, so refreshing one attribute forces the connection. An unreachable
             ' domain or a bad login throws here, where InitSettings can classify it.
-            entry.RefreshCache({OBJECT_CLASS})
+            Try
+                entry.RefreshCache({OBJECT_CLASS})
+            Catch
+                entry.Dispose()
+                Throw
+            End Try
 
             EntryCache(settings.DomainName) = entry
 
