@@ -119,6 +119,8 @@ Namespace Services.Security
                 Me.AddSteps(ids.Count)
 
                 For Each userId As Integer In ids
+                    Me.NextStep(1)
+
                     Using New CoreTransaction()
                         Dim usr = User.Load(userId)
 
@@ -137,8 +139,6 @@ Namespace Services.Security
                             Me.Skip.Add(settings.DomainName)
                         End If
                     End Using
-
-                    Me.NextStep(1)
                 Next
             End Using
 
