@@ -76,6 +76,9 @@ Namespace Services.Settings
       End Function
 
       Private Shared Sub CheckRestricted(src As Core.Settings.SystemSetting)
+         If src Is Nothing Then
+            Throw New ServiceException(0, My.Resources.Resources.SETTING_NOT_FOUND)
+         End If
          If src.IsRestricted AndAlso Not Core.Security.User.GetCurrentUser().IsSysAdmin(Nothing) Then
             Throw New ServiceException(1, "Only system administrators may change this setting.")
          End If
