@@ -30,8 +30,8 @@ Friend NotInheritable Class WorkCleanupTask
         Dim now As DateTime = Date.Now
 
         Try
-            ' One exception, such as a locked file, stops the rest of this run, including any
-            ' remaining folders. The next hourly run tries again.
+            ' A file that cannot be deleted is skipped and tried again on the next hourly run. Any
+            ' other exception stops the rest of this run, including any remaining folders.
             For Each folder As String In GetFolders()
                 DeleteFiles(folder, now)
             Next
@@ -54,7 +54,11 @@ Friend NotInheritable Class WorkCleanupTask
             Dim fi As New FileInfo(filePath)
             If now.Subtract(fi.CreationTime) > Age Then
                 If Log.IsDebugEnabled Then Log.DebugFormat("Deleting {0} ...", Path.GetFileName(filePath))
-                fi.Delete()
+                Try
+                    fi.Delete()
+                Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is UnauthorizedAccessException
+                    Log.Warn("Failed to delete " & filePath, ex)
+                End Try
             End If
         Next
     End Sub

@@ -30,9 +30,13 @@ Namespace Services.Storage
                 ' Age is measured from creation time, e.g. a file created 25 hours ago is removed,
                 ' one at 24 hours is kept.
                 If currentTime.Subtract(info.CreationTime).TotalHours > 24 Then
-                    ' A file that cannot be deleted throws and ends this pass; the rest are tried
-                    ' on the next run.
-                    info.Delete()
+                    ' A file that cannot be deleted is skipped; it is tried again on the next run
+                    ' while the rest of this pass continues.
+                    Try
+                        info.Delete()
+                    Catch ex As IOException
+                    Catch ex As UnauthorizedAccessException
+                    End Try
                 End If
             Next
         End Sub
