@@ -178,7 +178,7 @@ Namespace Services.Tags
                     ' A missing ExpressionID leaves expression as Nothing, which clears the
                     ' folder's assignment.
                     If src.ExpressionID.HasValue Then
-                        expression = NamedExpression.Load(src.ExpressionID.Value)
+                        expression = Load(src.ExpressionID.Value)
                     End If
 
                     Dim folder = ExplorerFolder.Load(src.FolderID)
