@@ -61,10 +61,10 @@ Namespace Services.Views.Personal
 		Friend Function Load(ByVal viewID As String) As ServiceResponse(Of PersonalViewDTO) Implements IPersonalViewService.Load
 			Dim v = LoadView(viewID)
 			Dim currentUser = User.GetCurrentUser
-			currentUser.Preferences.RecentViews.Insert(v.Id)
 			If Not (v.IsPublic OrElse v.IsOwner OrElse currentUser.IsAdmin(Nothing)) Then
 				Throw New Sydatra.Server.Services.ServiceException(1, "View not accessible.").AddTag("ID", viewID)
 			Else
+				currentUser.Preferences.RecentViews.Insert(v.Id)
 				Dim dto As New PersonalViewDTO With {
 					.ViewID = v.Id,
 					.ViewStateID = ViewCache.GetViewStateID(v.Id, currentUser),
@@ -89,7 +89,11 @@ Namespace Services.Views.Personal
 
 		<SessionOperation>
 		Friend Function Save(ByVal src As PersonalViewDTO) As ServiceResponse Implements IPersonalViewService.Save
+			Validate(src)
 			Dim v = LoadView(src.ViewID)
+			If Not v.IsOwner Then
+				Throw New Sydatra.Server.Services.ServiceException(1, "View not accessible.").AddTag("ID", src.ViewID)
+			End If
 
 			'Load the data from the model
 			v.Category = src.Category
