@@ -262,6 +262,12 @@ Namespace Services.Views
 
         <SessionOperation()>
         Friend Function ResetViews(req As ViewResetRequest) As ServiceResponse Implements IViewService.ResetViews
+            Dim currentUserID As Integer = User.GetCurrentUser.Id
+            If Not User.GetCurrentUser.IsAdmin(Nothing) AndAlso
+                (req.UserIDs Is Nothing OrElse req.UserIDs.Count = 0 OrElse req.UserIDs.Any(Function(id) id <> currentUserID)) Then
+                Throw New ServiceException(1, "Resetting views of other users is not allowed.")
+            End If
+
             Dim map As New ViewStateMask
 
             If req.ViewIDs Is Nothing OrElse req.ViewIDs.Count = 0 Then
