@@ -39,7 +39,7 @@ Public Class EntityTypesController
                 .name = Tran.Name
             })
         Next
-        Return JsonNetResult.GetResult(res.Data)
+        Return JsonNetResult.GetResult(items)
     End Function
 
     <HttpGet()> _
