@@ -98,7 +98,7 @@ Public Class RequiresPrivilege
         If hasPrivilege = False Then
             Select Case privilege
                 Case MANAGEMENT
-                    hasPrivilege = HasAdministrate() AndAlso HasManagement()
+                    hasPrivilege = HasManagement()
             End Select
         End If
 
