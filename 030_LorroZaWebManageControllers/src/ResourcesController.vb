@@ -125,7 +125,8 @@ Public Class ResourcesController
         If Not response.HasError Then
             result = JsonNet(New With {.id = response.Data})
         Else
-            result = New HttpStatusCodeResult(HttpStatusCode.OK)
+            RuleViolationManager.Throw(response.Error)
+            result = New HttpStatusCodeResult(HttpStatusCode.BadRequest)
         End If
         Return result
     End Function
