@@ -65,6 +65,7 @@ Namespace ExplorerModel
             Form.AllowCreateEntity = AllowCreateChildren
             Form.DoubleClickMode = DoubleClickMode
             Form.PromptAfterCreate = PromptAfterCreate
+            Form.ViewId = ViewId
 
         End Sub
 
