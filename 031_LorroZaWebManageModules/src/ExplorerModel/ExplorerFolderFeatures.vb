@@ -58,10 +58,10 @@ Namespace ExplorerModel
         End Function
 
         Protected Function IsFormTypeOf(formTypeId As String) As Boolean
-            ' True when either the form's type or FormTypeId matches, so a folder without a form
-            ' can still match by FormTypeId.
+            ' True when the form's type matches, or when the folder has no form and FormTypeId
+            ' matches, so a folder without a form can still match by FormTypeId.
             Return (Form IsNot Nothing AndAlso Form.Type.CustomID = formTypeId) _
-                OrElse Target.FormTypeId = formTypeId
+                OrElse (Form Is Nothing AndAlso Target.FormTypeId = formTypeId)
         End Function
     End Class
 
