@@ -241,9 +241,13 @@ Namespace Extensions
         Public Property Usage As Object
 
         Public Overrides Sub Load()
-            ' Usage is whatever Data the response holds.
+            ' Usage is the Data the response holds when the call succeeds.
             Dim resp As ServiceResponse(Of ColumnReferences) = New ColumnServiceClient().GetSearchGroups(Me.Target.ID)
-            Me.Usage = resp.Data
+            If resp.HasError Then
+                Me.Arbiter.Errors.AddError(resp.Error)
+            Else
+                Me.Usage = resp.Data
+            End If
         End Sub
 
         Public Overrides Function MeetsLoadConditions() As Boolean
@@ -264,7 +268,11 @@ Namespace Extensions
 
         Public Overrides Sub Load()
             Dim resp As ServiceResponse(Of ColumnReferences) = New ColumnServiceClient().GetForms(Me.Target.ID)
-            Me.Usage = resp.Data
+            If resp.HasError Then
+                Me.Arbiter.Errors.AddError(resp.Error)
+            Else
+                Me.Usage = resp.Data
+            End If
         End Sub
 
         Public Overrides Function MeetsLoadConditions() As Boolean
