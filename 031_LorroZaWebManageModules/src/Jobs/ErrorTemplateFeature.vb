@@ -6,6 +6,7 @@ Namespace Jobs
     ''' <summary>
     ''' Renders a Feature Set that enables errors template editing.
     ''' </summary>
+    <RichTextEditor()>
     Public Class ErrorTemplateFeature
         Inherits Feature(Of JobSettingsUIO)
 
@@ -20,8 +21,7 @@ Namespace Jobs
         ''' <summary>
         ''' Holds the value of the Content property.
         ''' </summary>
-        <IdentitySelectionEditor(), _
-         AllowHtml()>
+        <AllowHtml()>
         Public Property Content As String
 
         ''' <summary>
