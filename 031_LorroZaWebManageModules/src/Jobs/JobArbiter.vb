@@ -36,7 +36,7 @@ Namespace Jobs
         ''' Loads the job specified by ID
         ''' </summary>
         Protected Overrides Function OnLoad() As JobDTO
-            ' A service error yields Nothing here, and nothing is added to Errors.
+            ' A service error is thrown as a rule violation; commit and create errors go to Errors.
             Dim response As ServiceResponse(Of JobDTO)
 
             response = _jobService.LoadJob(Me.ID.Value)
@@ -44,6 +44,8 @@ Namespace Jobs
             If Not response.HasError Then
 
                 Return response.Data
+            Else
+                RuleViolationManager.Throw(response.Error)
             End If
 
             Return Nothing

@@ -35,7 +35,7 @@ Namespace Jobs
         Private _jobService As IJobService = New JobServiceClient
 
         ''' <summary>
-        ''' A service error yields Nothing here, and nothing is added to Errors.
+        ''' A service error is thrown as a rule violation, as in JobArbiter.
         ''' </summary>
         Protected Overrides Function OnLoad() As JobEventDTO
             Dim response As ServiceResponse(Of JobEventDTO)
@@ -44,6 +44,8 @@ Namespace Jobs
 
             If Not response.HasError Then
                 Return response.Data
+            Else
+                RuleViolationManager.Throw(response.Error)
             End If
 
             Return Nothing
