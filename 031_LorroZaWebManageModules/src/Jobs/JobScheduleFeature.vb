@@ -251,9 +251,10 @@ Public Class JobScheduleFeature
         Dim scheduleMonth As Integer? = Target.Schedule.Month
         Dim scheduleYear As Integer? = Target.Schedule.Year
 
-        ' If any part is Nothing, the result is no date. An impossible combination, such as Day 31
-        ' with Month 2, throws ArgumentOutOfRangeException.
-        If scheduleDay Is Nothing OrElse scheduleMonth Is Nothing OrElse scheduleYear Is Nothing Then Return Nothing Else Return New Date(scheduleYear.Value, scheduleMonth.Value, scheduleDay.Value)
+        ' If any part is Nothing, or the recurrence is not Once, the result is no date. Other
+        ' recurrences may keep an old Year beside a new Day and Month. An impossible combination,
+        ' such as Day 31 with Month 2, throws ArgumentOutOfRangeException.
+        If Not RequireDate() OrElse scheduleDay Is Nothing OrElse scheduleMonth Is Nothing OrElse scheduleYear Is Nothing Then Return Nothing Else Return New Date(scheduleYear.Value, scheduleMonth.Value, scheduleDay.Value)
     End Function
 
     Private Sub SaveScheduleDate()
