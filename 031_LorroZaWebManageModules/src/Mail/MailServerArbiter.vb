@@ -41,7 +41,7 @@ Public Class MailServerArbiter
         ' carry keep their stored values.
         Dim dto As MailServerSettingsDTO = GetSettings()
         Dim uio As MailServerUIO = TryCast(InnerTarget, MailServerUIO)
-        ' If the reload fails, nothing is saved and no error is raised here.
+        ' If the reload fails, GetSettings reports the error and nothing is saved.
         If dto IsNot Nothing Then
             dto.From = uio.From
             dto.Password = uio.Password
@@ -59,7 +59,8 @@ Public Class MailServerArbiter
     Private Function GetSettings() As MailServerSettingsDTO
         Dim dto As MailServerSettingsDTO = Nothing
         Dim response As ServiceResponse(Of MailServerSettingsDTO) = _mailService.LoadSettings()
-        ' A failed load yields Nothing and drops the service error.
+        ' A failed load is passed to RuleViolationManager rather than returned to the caller.
+        If response.HasError Then RuleViolationManager.Throw(response.Error)
         If Not response.HasError Then dto = response.Data
         Return dto
     End Function
