@@ -98,6 +98,7 @@ Namespace Process
 
             If typeResponse.HasError Then
                 Errors.CreateError(typeResponse.Error)
+                Return editorList
             End If
 
             'Add 'Select...'
