@@ -15,13 +15,15 @@ Namespace Reports
         End Sub
 
         ''' <summary>
-        ''' Returns Nothing when the service reports an error. The error itself is not passed on
-        ''' here.
+        ''' Service errors surface as rule violations, in the same way as in OnCommit and
+        ''' OnCreate.
         ''' </summary>
         Protected Overrides Function OnLoad() As Services.Reports.ReportDTO
             Dim report As ReportDTO = Nothing
             Dim response = _reportService.LoadReport(Me.ID, False)
-            If Not response.HasError Then
+            If response.HasError Then
+                RuleViolationManager.Throw(response.Error)
+            Else
                 report = response.Data
             End If
             Return report
