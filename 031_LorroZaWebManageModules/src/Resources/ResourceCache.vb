@@ -33,7 +33,7 @@ Namespace Resources
       ' the server.
       If System.IO.File.Exists(diskPath) Then
         ' The file is opened read-only, and the caller owns and must dispose the stream.
-        file = System.IO.File.Open(diskPath, FileMode.Open, FileAccess.Read)
+        file = System.IO.File.Open(diskPath, FileMode.Open, FileAccess.Read, FileShare.Read)
       End If
 
       Return file
