@@ -63,16 +63,16 @@ Namespace Resources
 
         ' if starts with virtual directory, then make relative to root
         If pathOnDisk.StartsWith(ClientEnvironment.VirtualDirectory, StringComparison.InvariantCultureIgnoreCase) Then
-          pathOnDisk = path.Replace(RootPath, String.Empty)
+          pathOnDisk = pathOnDisk.Substring(ClientEnvironment.VirtualDirectory.Length)
         End If
 
         ' if starts with resource path, then make relative to root
         If pathOnDisk.StartsWith(ROOT_DIRECTORY, StringComparison.InvariantCultureIgnoreCase) Then
-          pathOnDisk = path.Replace(ROOT_DIRECTORY, String.Empty)
+          pathOnDisk = pathOnDisk.Substring(ROOT_DIRECTORY.Length)
         End If
 
         ' finally, add root to default to a standard disk path
-        pathOnDisk = RootPath + ROOT_DIRECTORY + path
+        pathOnDisk = RootPath + ROOT_DIRECTORY + pathOnDisk
 
         ' finally, conver slashes (unix -> windows)
         pathOnDisk = pathOnDisk.Replace("/", "\")
@@ -86,17 +86,17 @@ Namespace Resources
     Public Shared Function ToHttpPath(ByVal path As String) As String
       ' Both sides are lowercased so that matching the root ignores case.
       Dim pathInHttp As String = path.ToLower
-      Dim rootPathInHttp As String = RootPath.ToLower
+      Dim rootPathInHttp As String = RootPath.ToLower.Replace("\", "/")
 
       pathInHttp = pathInHttp.Replace("\", "/") ' convert slashes for windows => unix http
 
       ' if starts with root, remove root to create relative virtual path
       If pathInHttp.StartsWith(rootPathInHttp, StringComparison.InvariantCultureIgnoreCase) Then
-        pathInHttp = path.Replace(rootPathInHttp, String.Empty)
+        pathInHttp = pathInHttp.Replace(rootPathInHttp, String.Empty)
       End If
 
       If pathInHttp.StartsWith(rootPathInHttp, StringComparison.InvariantCultureIgnoreCase) Then
-        pathInHttp = path.Replace(rootPathInHttp, String.Empty)
+        pathInHttp = pathInHttp.Replace(rootPathInHttp, String.Empty)
       End If
 
       Return pathInHttp
@@ -105,7 +105,7 @@ Namespace Resources
     Public Shared Function IsProhibited(ByVal path As String) As Boolean
       ' True only for the working directory root itself, ignoring a trailing "/". ResourceCache
       ' uses this so that single-path invalidation never removes the root.
-      Return RootPath.ToLower.TrimEnd("/") = path.TrimEnd("/")
+      Return RootPath.ToLower.TrimEnd("/") = path.ToLower.TrimEnd("/")
     End Function
 #End Region
 
