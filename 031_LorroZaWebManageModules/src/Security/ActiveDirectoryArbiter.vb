@@ -65,7 +65,7 @@ Namespace Security
       Dim dto As Services.Security.SyncSettingsDTO = GetSettings()
       Dim uio As ActiveDirectoryUIO = TryCast(InnerTarget, ActiveDirectoryUIO)
 
-      ' If the settings cannot be loaded, nothing is saved and no error is raised.
+      ' If the service returns no settings, nothing is saved.
       If dto IsNot Nothing Then
         ' populate dto
         dto.BaseDN = uio.BaseDN
@@ -99,11 +99,13 @@ Namespace Security
     Private Function GetSettings() As Services.Security.SyncSettingsDTO
       Dim dto As Services.Security.SyncSettingsDTO = Nothing
 
-      ' Any service error is turned into Nothing instead of being raised.
+      ' A service error is raised as a rule violation, not returned to the caller.
       Dim resp As Sydatra.Services.ServiceResponse(Of Services.Security.SyncSettingsDTO) = _syncService.LoadSettings
 
       If Not resp.HasError Then
         dto = resp.Data
+      Else
+        RuleViolationManager.Throw(resp.Error)
       End If
 
       Return dto
