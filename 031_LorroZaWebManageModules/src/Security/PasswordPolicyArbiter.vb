@@ -45,7 +45,7 @@ Namespace Security
             Dim settingsDTO As PasswordPolicyDTO = GetSettings()
             Dim playlistUIO As PasswordPolicyUIO = TryCast(MyBase.InnerTarget, PasswordPolicyUIO)
 
-            ' If loading failed, nothing is saved and no error is raised.
+            ' If the service returns no policy, nothing is saved.
             If settingsDTO IsNot Nothing Then
                 settingsDTO.MinDigits = playlistUIO.MinDigits
                 settingsDTO.MinLength = playlistUIO.MinLength
@@ -61,9 +61,11 @@ Namespace Security
             Dim result As PasswordPolicyDTO = Nothing
             Dim response As ServiceResponse(Of PasswordPolicyDTO) = _passwordService.LoadPasswordPolicy()
 
-            ' On a service error this returns Nothing rather than a partial DTO.
+            ' A service error is raised as a rule violation, not returned to the caller.
             If Not response.HasError Then
                 result = response.Data
+            Else
+                RuleViolationManager.Throw(response.Error)
             End If
 
             Return result
