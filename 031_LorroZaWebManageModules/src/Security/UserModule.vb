@@ -26,16 +26,16 @@ Namespace Security
 #Region "Member Functions"
 
         ''' <summary>
-        ''' Returns the user for the current ID, or Nothing when the service reports an error.
+        ''' Returns the user for the current ID; a service error is raised as a rule violation.
         ''' </summary>
         Protected Overrides Function OnLoad() As Services.Security.UserDTO
             Dim dto As UserDTO = Nothing
             ' This reads ID.Value, so ID must hold a value before a load.
             Dim response = _userService.LoadUser(ID.Value)
-            ' A load failure is not added to Errors, unlike save and create, so callers only see a
-            ' Nothing result.
             If Not response.HasError Then
                 dto = response.Data
+            Else
+                RuleViolationManager.Throw(response.Error)
             End If
             Return dto
         End Function
