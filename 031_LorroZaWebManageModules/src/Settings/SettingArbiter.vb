@@ -46,13 +46,15 @@ Namespace Settings
     End Sub
 
     ''' <summary>
-    ''' Returns Nothing when the service reports an error.
+    ''' A service error is raised through RuleViolationManager.Throw rather than returned.
     ''' </summary>
     Private Function GetSetting() As SettingDTO
       Dim dto As SettingDTO = Nothing
       Dim response = _settingService.LoadSetting(ID)
 
-      If Not response.HasError Then
+      If response.HasError Then
+        RuleViolationManager.Throw(response.Error)
+      Else
         dto = response.Data
       End If
 
