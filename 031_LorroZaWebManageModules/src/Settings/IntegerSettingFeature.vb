@@ -28,7 +28,7 @@ Namespace Settings
     Public Overrides Sub Validate()
       ' The range is checked only when UiSettings supplies constraints. Without them any integer
       ' passes.
-      If Editor.Constraints IsNot Nothing AndAlso Not Editor.Constraints.IsWithinRange(Value) Then
+      If Editor IsNot Nothing AndAlso Editor.Constraints IsNot Nothing AndAlso Not Editor.Constraints.IsWithinRange(Value) Then
         Errors.CreateError(NameOf(Value), $"{Target.Name} must be between {Editor.Constraints.Min} and {Editor.Constraints.Max}.")
       End If
     End Sub

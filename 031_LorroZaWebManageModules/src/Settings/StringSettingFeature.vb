@@ -30,7 +30,7 @@ Namespace Settings
 
     Public Overrides Sub Validate()
       ' Only checked when UiSettings supplies constraints. Without them any text is accepted.
-      If Editor.Constraints IsNot Nothing AndAlso Not Editor.Constraints.IsWithinRange(Value) Then
+      If Editor IsNot Nothing AndAlso Editor.Constraints IsNot Nothing AndAlso Not Editor.Constraints.IsWithinRange(Value) Then
         Errors.CreateError(NameOf(Value), $"{Target.Name} cannot exceed {Value.Length} characters in length.")
       End If
     End Sub
