@@ -45,9 +45,10 @@ Namespace Settings
 
             Dim response As ServiceResponse(Of SystemFlagsDTO) = client.LoadSystemFlags()
 
-            ' On a load error the service error is dropped and InnerTarget becomes Nothing. Saving
-            ' instead passes its error to RuleViolationManager.
+            ' On a load error the service error is passed to RuleViolationManager, as when
+            ' saving.
             If response.HasError Then
+                RuleViolationManager.Throw(response.Error)
                 result = Nothing
             Else
                 ' This needs a SystemFlagsDTO-to-SystemFlagsUIO map in the static AutoMapper
