@@ -18,8 +18,8 @@ Namespace Settings
         Public Overrides Sub Load()
             MyBase.Load()
 
-            ' GetTheme returns Nothing when the service reports an error, and the mapper then
-            ' receives Nothing.
+            ' GetTheme raises a rule violation when the service reports an error, so the mapper
+            ' only receives a loaded theme.
             Dim dto = GetTheme()
 
             Dim target As ThemeUIO = New ThemeUIO()
@@ -42,7 +42,9 @@ Namespace Settings
 
             Dim response = _frameworkService.LoadTheme()
 
-            If Not response.HasError Then
+            If response.HasError Then
+                RuleViolationManager.Throw(response.Error)
+            Else
                 result = response.Data
 
             End If
