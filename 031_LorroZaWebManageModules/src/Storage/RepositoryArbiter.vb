@@ -48,7 +48,8 @@ Public Class RepositoryArbiter
     Private Function GetSettings() As RepositoryDTO
         Dim dto As RepositoryDTO = Nothing
         Dim response As ServiceResponse(Of RepositoryDTO) = _storageService.LoadRepository()
-        ' On error this returns Nothing, and Commit then skips both the save and the refresh.
+        ' On error the service error is raised, so Load and Commit report it.
+        If response.HasError Then RuleViolationManager.Throw(response.Error)
         If Not response.HasError Then dto = response.Data
         Return dto
     End Function
