@@ -14,6 +14,7 @@ Namespace Tiles
 		''' group objects serve every call.
 		''' </summary>
 		Private Shared _list As List(Of ModuleTileGroup)
+		Private Shared ReadOnly _listLock As New Object()
 
 		Private Shared ReadOnly Property List As List(Of ModuleTileGroup)
 			Get
@@ -104,6 +105,7 @@ Namespace Tiles
 		''' group.
 		''' </summary>
 		Private Shared Sub EnsureList()
+			SyncLock _listLock
 			If _list Is Nothing Then
 				_list = New List(Of ModuleTileGroup)
 
@@ -178,6 +180,7 @@ Namespace Tiles
 																	)
 									)
 			End If
+			End SyncLock
 		End Sub
 
 		#End Region
