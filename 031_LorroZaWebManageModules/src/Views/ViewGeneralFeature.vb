@@ -95,6 +95,7 @@ Public Class ViewGeneralFeature
         ' only query for the default this first time. Every progressive time after will save the value
         If Not Target.TemplateId.HasValue Then
             Dim response = New QueryServiceClient().GetEntityTemplateID()
+            If response.HasError Then RuleViolationManager.Throw(response.Error)
             TemplateId = response.Data
         End If
 
