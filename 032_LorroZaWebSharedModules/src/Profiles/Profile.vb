@@ -98,7 +98,7 @@ Namespace Profiles
 		End Sub
 
 		''' <summary>
-		''' The settings call is checked for errors. The two theme lookups below read Data directly
+		''' The settings call is checked for errors. The two theme lookups below are checked the same way
 		''' and rely on Hub and Manage already being set here.
 		''' </summary>
 		Private Sub Load()
@@ -123,6 +123,8 @@ Namespace Profiles
 		Private Sub GetHubThemeInformation()
 			Dim serviceResponse As ServiceResponse(Of Services.Themes.ThemeDTO) = New Services.Themes.ThemeServiceClient().GetTheme(New Services.Themes.GetThemeRequest With {.ThemeID = Me.Hub})
 
+			If serviceResponse.HasError Then RuleViolationManager.Throw(serviceResponse.Error)
+
 			Me.HubIsDark = serviceResponse.Data.IsDark
 			' A dark theme gets THEME_CLASS_DARK as its CSS class, otherwise THEME_CLASS_LIGHT.
 			' HubIsDark keeps the same flag as a Boolean.
@@ -131,6 +133,8 @@ Namespace Profiles
 
 		Private Sub GetManageThemeInformation()
 			Dim serviceResponse As ServiceResponse(Of Services.Themes.ThemeDTO) = New Services.Themes.ThemeServiceClient().GetTheme(New Services.Themes.GetThemeRequest With {.ThemeID = Me.Manage})
+
+			If serviceResponse.HasError Then RuleViolationManager.Throw(serviceResponse.Error)
 
 			Me.ManageIsDark = serviceResponse.Data.IsDark
 			Me.ManageClass = If(serviceResponse.Data.IsDark, THEME_CLASS_DARK, THEME_CLASS_LIGHT)
