@@ -365,14 +365,14 @@ Namespace Resources
 			End If
 
 			If diskPath.StartsWith(Sydatra.Client.Environment.ClientEnvironment.VirtualDirectory, StringComparison.InvariantCultureIgnoreCase) Then
-				diskPath = path.Replace(RootPath, String.Empty)
+				diskPath = diskPath.Substring(Sydatra.Client.Environment.ClientEnvironment.VirtualDirectory.Length)
 			End If
 
 			If diskPath.StartsWith(ROOT_DIRECTORY, StringComparison.InvariantCultureIgnoreCase) Then
-				diskPath = path.Replace(ROOT_DIRECTORY, String.Empty)
+				diskPath = diskPath.Substring(ROOT_DIRECTORY.Length)
 			End If
 
-			diskPath = RootPath & ROOT_DIRECTORY & path
+			diskPath = RootPath & ROOT_DIRECTORY & diskPath
 			diskPath = diskPath.Replace("/"c, IO.Path.DirectorySeparatorChar)
 
 			Return EnsureWithinDirectory(ResourceDirectory, diskPath)
@@ -397,23 +397,23 @@ Namespace Resources
 
 		Public Shared Function ToHttpPath(ByVal path As String) As String
 			Dim httpPath As String = path.ToLower
-			Dim httpRoot As String = RootPath.ToLower
+			Dim httpRoot As String = RootPath.ToLower.Replace("\", "/")
 
 			httpPath = httpPath.Replace("\", "/")
 
 			If httpPath.StartsWith(httpRoot, StringComparison.InvariantCultureIgnoreCase) Then
-				httpPath = path.Replace(httpRoot, String.Empty)
+				httpPath = httpPath.Replace(httpRoot, String.Empty)
 			End If
 
 			If httpPath.StartsWith(httpRoot, StringComparison.InvariantCultureIgnoreCase) Then
-				httpPath = path.Replace(httpRoot, String.Empty)
+				httpPath = httpPath.Replace(httpRoot, String.Empty)
 			End If
 
 			Return httpPath
 		End Function
 
 		Public Shared Function IsProhibited(ByVal path As String) As Boolean
-			Return (RootPath.ToLower.TrimEnd(Char.Parse("/")) = path.TrimEnd(Char.Parse("/")))
+			Return (RootPath.ToLower.TrimEnd(Char.Parse("/")) = path.ToLower.TrimEnd(Char.Parse("/")))
 		End Function
 
 		Private Shared Sub EnsureRootPath()
