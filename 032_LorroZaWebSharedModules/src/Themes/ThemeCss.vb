@@ -47,7 +47,7 @@ Namespace Themes
             Dim response = _themeService.GetTheme(request)
 
             If response.HasError Then
-
+                RuleViolationManager.Throw(response.Error)
             End If
 
             ' GetCss fetches the theme again, so one call makes two GetTheme requests, or three
@@ -109,7 +109,7 @@ Namespace Themes
             Dim theme = _themeService.GetTheme(request)
 
             If theme.HasError Then
-
+                RuleViolationManager.Throw(theme.Error)
             End If
 
             Return theme.Data
