@@ -7,6 +7,7 @@ Public Class ToolBox
     ''' Built once per process and shared by all callers.
     ''' </summary>
     Private Shared _items As List(Of ToolBoxItem)
+    Private Shared ReadOnly _itemsLock As New Object()
     Public Shared ReadOnly Property Items() As List(Of ToolBoxItem)
         Get
             EnsureItems()
@@ -26,6 +27,7 @@ Public Class ToolBox
     End Function
 
     Private Shared Sub EnsureItems()
+        SyncLock _itemsLock
         If _items Is Nothing Then
             ' Every concrete ToolBoxItem in a marked assembly is instantiated, so each needs a
             ' public parameterless constructor or CreateInstance throws.
@@ -41,6 +43,7 @@ Public Class ToolBox
                 Next
             Next
         End If
+        End SyncLock
     End Sub
 End Class
 
