@@ -24,7 +24,9 @@ Namespace Charts
         Public Property DocumentTypes As New DocumentTypesDTO
 
         Public Overrides Sub Load()
-            Me.DocumentTypes = MyBase.Target.Anchor.DocumentTypes
+            If Not MyBase.Target.Anchor Is Nothing Then
+                Me.DocumentTypes = MyBase.Target.Anchor.DocumentTypes
+            End If
         End Sub
 
         Public Overrides Sub Save()
