@@ -222,8 +222,8 @@ Namespace Charts
         End Sub
 
         Private Sub LoadGradient()
-            ' "none" counts as a pie gradient, but it is valid for both types. VB string equality
-            ' treats Nothing as "", so a missing gradient is never a pie gradient.
+            ' "none" counts as a pie gradient, but it is valid for both types. A missing gradient
+            ' skips the check below and takes the chart kind's default.
             Dim isPieGradient As Boolean = Target.Style.Series.Gradient = "roundedBevel" OrElse
                                             Target.Style.Series.Gradient = "sharpBevel" OrElse
                                             Target.Style.Series.Gradient = "none"
@@ -231,8 +231,8 @@ Namespace Charts
             ' And binds tighter than Or, so this reads (pie with a non-pie gradient) Or (non-pie
             ' with a pie gradient). For example, a pie holding "glass" or a bar holding
             ' "sharpBevel" both load as "none".
-            If IsPie And Not isPieGradient Or
-                Not IsPie And isPieGradient Then
+            If Target.Style.Series.Gradient IsNot Nothing AndAlso (IsPie And Not isPieGradient Or
+                Not IsPie And isPieGradient) Then
 
                 Gradient = "none"
             Else
