@@ -36,7 +36,8 @@ Namespace Charts
             Target.Name = Name
             ' A missing function id is saved as "count", so the stored value field always has an
             ' aggregate id.
-            Target.AggregateFunctionId = If(AggregateFunctionID, "count")
+            AggregateFunctionID = If(AggregateFunctionID, "count")
+            Target.AggregateFunctionId = AggregateFunctionID
             ' The display name is stored next to the id, looked up from the column's functions. It
             ' is "" when the id is not among them.
             Target.AggregateFunctionName = GetAggregateFunctionName()
@@ -92,6 +93,7 @@ Namespace Charts
 
         Private Function GetAggregateFunctionName() As String
             Dim AggregateFunctionName As String = ""
+            If Column Is Nothing Then Return AggregateFunctionName
             ' There is no early exit, so if ids repeat, the last match supplies the name.
             For Each AggregateFunction As FunctionDTO In Column.AggregateFunctions
                 If AggregateFunction.Id = AggregateFunctionID Then
