@@ -11,7 +11,7 @@ Namespace Common
 
     <ResourceAssignment(GetType(CanvasRx), "ImageButton")>
     Public Class ImageButtonGeneralFeature
-        Inherits ComponentFeatureBase(Of Image)
+        Inherits ComponentFeatureBase(Of ImageButton)
 
 
         Public Sub New(parent As TargetContext)
@@ -77,7 +77,7 @@ Namespace Common
             Target.OnClick = OnClick
         End Sub
 
-        Public Overrides Sub RegisterDynamics(e As RegisterDynamicsArgs(Of Image))
+        Public Overrides Sub RegisterDynamics(e As RegisterDynamicsArgs(Of ImageButton))
             MyBase.RegisterDynamics(e)
             ' Only the enabled state and the image are pushed to the client; the click action
             ' stays server-side. The base registrations run first.
@@ -88,7 +88,7 @@ Namespace Common
 
     <ResourceAssignment(GetType(CanvasRx), "Button")>
     Public Class ImageButtonTooltipFeature
-        Inherits Feature(Of Image)
+        Inherits Feature(Of ImageButton)
 
         Public Sub New(parent As TargetContext)
             MyBase.New(parent)
