@@ -181,6 +181,10 @@ Namespace Elements
             MapElementToDto(Of Common.Image, ImageDTO)()
             MapDtoToElement(Of ImageDTO, Common.Image)()
 
+            ' The server stores an image and an image button as one element, which it knows only
+            ' as ImageDTO, so the button goes as ImageDTO and loads back as an Image.
+            MapElementToDto(Of ImageButton, ImageDTO)()
+
             MapElementToDto(Of Hyperlink, HyperlinkDTO)()
             MapDtoToElement(Of HyperlinkDTO, Hyperlink)()
 
