@@ -71,7 +71,7 @@ Public MustInherit Class Arbiter(Of DTO As New, UIO As New)
     End Sub
 
     Public Overrides Sub Complete()
-        MyBase.Create()
+        MyBase.Complete()
 
         OnComplete()
     End Sub
