@@ -3,6 +3,8 @@ Public Class ArbiterAttribute
 #Region " Properties "
 
     Private _transformedInstance As Object = Nothing
+    Private _transformedSource As Object = Nothing
+    Private _transformedType As Type = Nothing
     Public Property Value As Object
     Public Property ValueType As String
 
@@ -32,13 +34,16 @@ Public Class ArbiterAttribute
 #Region " Helper Methods "
 
     ''' <summary>
-    ''' The first non-null transform result is cached and returned by later calls without asking a
-    ''' transformer again. With no transformer it returns the default of T.
+    ''' The first non-null transform result is cached for the current Value and target type and returned
+    ''' by later calls without asking a transformer again. With no transformer it returns the default of T.
     ''' </summary>
     Private Function Transform(Of T)() As T
         Transform = Nothing
         Dim transformer As IArbiterAttributeTransformer = Nothing
-        If _transformedInstance Is Nothing Then
+        If _transformedInstance Is Nothing OrElse Not Object.ReferenceEquals(_transformedSource, Value) OrElse Not GetType(T).Equals(_transformedType) Then
+            _transformedInstance = Nothing
+            _transformedSource = Value
+            _transformedType = GetType(T)
             transformer = ArbiterAttributeTransformers.GetInstance(GetValueType, GetType(T))
             If transformer IsNot Nothing Then
                 _transformedInstance = transformer.Transform(Me)
