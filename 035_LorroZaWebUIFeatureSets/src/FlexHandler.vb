@@ -77,9 +77,9 @@ Public Class FlexValue(Of T)
 
     Public Sub New(id As String, value As T)
         MyBase.New(id, CType(value, Object))
-        ' Uses the short name of T, such as "Int32", not the full name the base constructors
-        ' record.
-        Me.ValueType = GetType(T).Name
+        Me.Value = value
+        ' Uses the full name of T, as the base constructors record.
+        Me.ValueType = GetType(T).FullName
     End Sub
 
     ''' <summary>
