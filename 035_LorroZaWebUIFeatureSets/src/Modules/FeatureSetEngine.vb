@@ -156,8 +156,8 @@ Public Class FeatureSetEngineEventArgs
             Return _featuresLoaded
         End Get
         Set(value As Boolean)
-            ' The setter can only clear the flag. Assigning True is ignored.
-            If Not value Then _featuresLoaded = value
+            ' The setter stores the assigned value.
+            _featuresLoaded = value
         End Set
     End Property
 
