@@ -313,4 +313,20 @@ Partial Public Class WebAppTests
                                            "{""Binding"":""" & Extensions & "SelectionListGeneralFeature"",""DataType"":0,""Name"":""Regions"",""CustomID"":""all regions""}"))
     End Sub
 
+    Private Const Jobs As String = "LorroZa.Web.Manage.Modules.Jobs."
+
+    ''' <summary>
+    ''' An editor whose target the service refuses to load answers the service's refusal, not an empty editor: a setting
+    ''' that doesn't exist, a user that no longer exists, and a job (the platform runs unlicensed).
+    ''' </summary>
+    <Fact>
+    Public Sub AnEditorWhoseTargetTheServiceRefusesToLoadAnswersTheRefusal()
+        Dim setting = PostJson("/Hub/Target/Edit", "{""arbiter"":{""Type"":""" & Settings & "SettingArbiter"",""ID"":""no.such.setting"",""TargetType"":""" & Settings & "StringSettingUIO""}}")
+        Assert.Contains("Setting not found.", setting.Body)
+        Dim user = PostJson("/Hub/Target/Edit", "{""arbiter"":{""Type"":""LorroZa.Web.Manage.Modules.Security.UserArbiter"",""ID"":999999}}")
+        Assert.Contains("User account not found.", user.Body)
+        Dim job = PostJson("/Hub/Target/Edit", "{""arbiter"":{""Type"":""" & Jobs & "JobArbiter"",""ID"":""" & Guid.NewGuid().ToString() & """}}")
+        Assert.Contains("<p>Jobs module not licensed.</p>", job.Body)
+    End Sub
+
 End Class
