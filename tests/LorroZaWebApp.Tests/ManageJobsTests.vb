@@ -329,4 +329,11 @@ Partial Public Class WebAppTests
         Assert.Contains("<p>Jobs module not licensed.</p>", job.Body)
     End Sub
 
+    ''' <summary>A schedule made yearly on Feb 29 in the job editor, the Year of its one-time date kept, is answered back.</summary>
+    <Fact>
+    Public Sub AScheduleMadeYearlyOnFeb29IsAnsweredBack()
+        Dim yearly = PostJson("/Hub/Target/Refresh", Context("{""Type"":""" & Jobs & "JobArbiter""}", "{""Binding"":""" & Jobs & "JobScheduleFeature"",""Recurrence"":1,""Year"":2025,""Month"":2,""Day"":29,""Hour"":9}"))
+        Assert.StartsWith("{""Initialized"":true,", yearly.Body)
+    End Sub
+
 End Class
