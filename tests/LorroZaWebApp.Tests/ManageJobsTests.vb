@@ -336,4 +336,13 @@ Partial Public Class WebAppTests
         Assert.StartsWith("{""Initialized"":true,", yearly.Body)
     End Sub
 
+    ''' <summary>The job settings' success and error notification templates are edited in the rich text editor.</summary>
+    <Fact>
+    Public Sub TheNotificationTemplatesAreEditedAsRichText()
+        Dim settings = PostJson("/Hub/Target/Edit", "{""arbiter"":{""Type"":""" & Jobs & "JobSettingsArbiter""}}").Body
+        For Each group In {"success", "errors"}
+            Assert.Matches("""" & group & """:\[{[^\]]*""Script"":""LorroZa.Web.UI.FeatureSets.Editors.Macro.RichTextEditor""", settings)
+        Next
+    End Sub
+
 End Class
