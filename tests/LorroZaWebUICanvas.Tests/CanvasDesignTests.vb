@@ -6,6 +6,7 @@ Imports LorroZa.Services.Canvas
 Imports LorroZa.Web.Manage.Controllers.Canvas
 Imports LorroZa.Web.UI.Canvas.Design
 Imports WebForms = LorroZa.Web.UI.Canvas.Elements.Forms
+Imports WebCommon = LorroZa.Web.UI.Canvas.Elements.Common
 
 ''' <summary>
 ''' A canvas document designed through the UI service, as the designer's controller and the folder's form
@@ -53,6 +54,27 @@ Public Class CanvasDesignTests
 
             Assert.Null(CanvasUIService.LoadDocument(id).Width)
             Assert.Null(StoredWidth(id))
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' An image button from the toolbox is saved with the draft; the server keeps it as the one element that it holds
+    ''' for images, so it loads back as an image with its tooltip.
+    ''' </summary>
+    <Fact>
+    Public Sub AnImageButtonFromTheToolboxIsSavedWithTheDraft()
+        Using CurrentUser.AsUser("admin")
+            Dim id = NewDocument()
+            Dim button = New WebCommon.ToolboxImageButton().Instance
+            button.ComponentID = Guid.NewGuid().ToString()
+            button.Tooltip = "Open"
+            Dim draft = CanvasUIService.LoadDocument(id)
+            draft.Elements.Add(button)
+            Assert.False(CanvasUIService.SaveDocument(draft).HasSaveErrors)
+
+            Dim loaded = DirectCast(CanvasUIService.LoadDocument(id).Elements.Single(), WebCommon.Image)
+            Assert.Equal(button.ComponentID, loaded.ComponentID)
+            Assert.Equal("Open", loaded.Tooltip)
         End Using
     End Sub
 
