@@ -119,4 +119,19 @@ Public Class CanvasMappingTests
         Assert.Equal(variable, element.Dynamics.Single.VariableId)
     End Sub
 
+    ''' <summary>
+    ''' A chart's value field saved by its panel with no chart column known: its missing function is stored as a count.
+    ''' </summary>
+    <Fact>
+    Public Sub AValueFieldWithoutAColumnIsSavedAsACount()
+        Dim field As New Elements.Charts.ValueField With {.Name = "Total"}
+        Dim feature As New Elements.Charts.ValueFieldGeneralFeature(New TargetContext(New JsonArbiter(field) With {.InnerTarget = field}))
+
+        feature.Load()
+        feature.Save()
+
+        Assert.Equal("count", field.AggregateFunctionId)
+        Assert.Equal("", field.AggregateFunctionName)
+    End Sub
+
 End Class
