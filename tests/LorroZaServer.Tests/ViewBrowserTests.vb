@@ -47,4 +47,28 @@ Public Class ViewBrowserTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub AUsersViewIsNotSavedOverByAnotherUser()
+        Dim token = Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim viewID As Integer
+        Using CurrentUser.AsUser("admin")
+            Dim templateID As Integer
+            Using New DataSession
+                templateID = CurrentSession.CreateSQLQuery("SELECT [TemplateID] FROM [dbo].[Query_Template] WHERE [CustomID] = 'entity'").UniqueResult(Of Integer)()
+            End Using
+            Dim published = New ViewServiceClient().AddView(New ViewDTO With {.Name = "Ships " & token, .TemplateId = templateID, .IsPublic = True})
+            viewID = New PersonalViewServiceClient().SaveAs(New PersonalViewDTO With {.ViewID = published.Data.Value, .Name = "My ships " & token, .IsPublic = True}).Data.Value
+            Dim added = New LorroZa.Services.Security.UserServiceClient().AddUser(New LorroZa.Services.Security.UserDTO With {.Name = "oth" & token, .Email = "oth" & token & "@example.test"})
+            Assert.False(added.HasError, added.Error?.Message)
+        End Using
+
+        Using CurrentUser.AsUser("oth" & token)
+            Assert.True(New PersonalViewServiceClient().Save(New PersonalViewDTO With {.ViewID = viewID, .Name = "Taken " & token}).HasError)
+        End Using
+        Using CurrentUser.AsUser("admin")
+            Dim loaded = New PersonalViewServiceClient().Load(CStr(viewID)).Data
+            Assert.Equal(("My ships " & token, True), (loaded.Name, loaded.IsPublic))
+        End Using
+    End Sub
+
 End Class
