@@ -26,6 +26,25 @@ Public Class AccessTests
         End Try
     End Sub
 
+    ''' <summary>An entity type's manage-entities right (131072) lets a user who is no administrator into the Manage area's privileged pages.</summary>
+    <Fact>
+    Public Sub AUserWithTheManagementRightReachesTheManageHome()
+        Server.Init()
+        Dim name = "keeper" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Host.User(name, "Users")
+        Using Sydatra.Core.Security.CurrentUser.AsUser("admin")
+            Using New Sydatra.Data.DataSession
+                Dim keeper As New LorroZa.Core.Security.User(name) With {.LicenseType = LorroZa.Services.Security.UserLicenseType.Full}
+                keeper.Persist()
+                ' The right is looked up type by type in name order; "Accounts" comes before the types that
+                ' FormFieldTests inserts by SQL with no ACL.
+                LorroZa.Core.EntityType.Create("test." & Guid.NewGuid().ToString("N"), "book", "Accounts").ACL.Add(keeper, 131072, 0)
+            End Using
+        End Using
+
+        Assert.Contains(name, Host.Invoke(New LorroZa.Web.Manage.Controllers.HomeController(), "Menu", name))
+    End Sub
+
 End Class
 
 Public Class HubUserTests
