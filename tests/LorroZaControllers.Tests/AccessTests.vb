@@ -36,9 +36,7 @@ Public Class AccessTests
             Using New Sydatra.Data.DataSession
                 Dim keeper As New LorroZa.Core.Security.User(name) With {.LicenseType = LorroZa.Services.Security.UserLicenseType.Full}
                 keeper.Persist()
-                ' The right is looked up type by type in name order; "Accounts" comes before the types that
-                ' FormFieldTests inserts by SQL with no ACL.
-                LorroZa.Core.EntityType.Create("test." & Guid.NewGuid().ToString("N"), "book", "Accounts").ACL.Add(keeper, 131072, 0)
+                LorroZa.Core.EntityType.Create("test." & Guid.NewGuid().ToString("N"), "book", "Ledger").ACL.Add(keeper, 131072, 0)
             End Using
         End Using
 

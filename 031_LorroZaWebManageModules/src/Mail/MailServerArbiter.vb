@@ -60,8 +60,7 @@ Public Class MailServerArbiter
         Dim dto As MailServerSettingsDTO = Nothing
         Dim response As ServiceResponse(Of MailServerSettingsDTO) = _mailService.LoadSettings()
         ' A failed load is passed to RuleViolationManager rather than returned to the caller.
-        If response.HasError Then RuleViolationManager.Throw(response.Error)
-        If Not response.HasError Then dto = response.Data
+        If response.HasError Then RuleViolationManager.Throw(response.Error) Else dto = response.Data
         Return dto
     End Function
 

@@ -49,8 +49,7 @@ Public Class RepositoryArbiter
         Dim dto As RepositoryDTO = Nothing
         Dim response As ServiceResponse(Of RepositoryDTO) = _storageService.LoadRepository()
         ' On error the service error is raised, so Load and Commit report it.
-        If response.HasError Then RuleViolationManager.Throw(response.Error)
-        If Not response.HasError Then dto = response.Data
+        If response.HasError Then RuleViolationManager.Throw(response.Error) Else dto = response.Data
         Return dto
     End Function
 
