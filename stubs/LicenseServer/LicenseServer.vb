@@ -1,4 +1,4 @@
-' Stand-in for the licence server that the Elixir client (026 LorroZa.Core.Elixir.ElixirClient) calls, which can't be
+' Stand-in for the licence server that the Elixir client (LorroZa.Core.Elixir.ElixirClient) calls, which can't be
 ' had. It answers every request (inquire, issue, confirm, statistics, and the links the user follows) with 403 Forbidden:
 ' it issues no licence and takes no key, so the program runs unlicensed.
 ' Usage: mono LicenseServer.exe [URL], URL being the licensing settings' ServerURL (PDDBX's Data.sql seeds

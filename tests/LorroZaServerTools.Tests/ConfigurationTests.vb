@@ -15,7 +15,7 @@ Imports LorroZa.Server.Configuration
 Imports LorroZa.Services.Variables
 
 ''' <summary>
-''' The configuration's export and import (006) on a database of their own, installed through the install tool's
+''' The configuration's export and import (LorroZaServerConfiguration) on a database of their own, installed through the install tool's
 ''' DBX on the SQL Server stand-in (stubs/SqlServer/db.sh start): the package written by ExportTask from the
 ''' database's export functions, read back by ImportTask's handlers into the database installed anew.
 ''' </summary>

@@ -4,7 +4,7 @@ Imports System.Net.Sockets
 
 ''' <summary>
 ''' The web application as the README's start runs it: its database installed with PDDBX (here LorroZaWebAppTests
-''' on the SQL Server stand-in, stubs/SqlServer/db.sh start), then 013_LorroZa/src served by the web host on a free
+''' on the SQL Server stand-in, stubs/SqlServer/db.sh start), then LorroZa/src served by the web host on a free
 ''' port of 127.0.0.1 under the virtual directory /lorroza. The site is copied so that its Web.config names this database
 ''' and server. The administrator's initial password is changed once, as at the first sign-in, so that every test
 ''' starts from the same state and signs in for itself. Stopped when the tests end.
@@ -25,7 +25,7 @@ Public NotInheritable Class WebApp
         ' A new database each run: PDDBX installs only into a missing or empty one.
         TestDatabase.Install(DbName)
         If Directory.Exists(Site) Then Directory.Delete(Site, True)
-        Run(Root, "cp", "-r 013_LorroZa/src " & Site)
+        Run(Root, "cp", "-r LorroZa/src " & Site)
         Dim config = Path.Combine(Site, "Web.config")
         File.WriteAllText(config, File.ReadAllText(config).Replace("Data Source=127.0.0.1,1433;Initial Catalog=VELDEMEX;User ID=sa;Password=sa;Encrypt=False", ConnectionString))
 

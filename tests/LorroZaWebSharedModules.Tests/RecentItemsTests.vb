@@ -4,7 +4,7 @@ Imports LorroZa.Web.Shared.Modules.Profiles
 
 ''' <summary>
 ''' The personal workspace's recent items as the Hub's ProfileController answers them: the framework's recent
-''' entities and views mapped to a RecentItemCollection with the maps of 016's MappingRegistrar.
+''' entities and views mapped to a RecentItemCollection with the maps of LorroZaWebHubModules's MappingRegistrar.
 ''' </summary>
 <Collection("AutoMapper")>
 Public Class RecentItemsTests

@@ -85,7 +85,7 @@ Public Class CanvasMappingTests
     End Class
 
     ''' <summary>
-    ''' The web application may load the elements' part (034) before the canvas part (033) whose element map the
+    ''' The web application may load the elements' part (LorroZaWebUICanvasElements) before the canvas part (LorroZaWebUICanvas) whose element map the
     ''' elements' maps include: an element's id still reaches its DTO.
     ''' </summary>
     <Fact>
