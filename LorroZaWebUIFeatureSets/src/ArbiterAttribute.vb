@@ -1,29 +1,57 @@
-''' <summary>
-''' represents an attribute on a feature that can be serialized
-''' </summary>
-Public Class ArbiterAttribute(Of T)
-    Inherits ArbiterAttribute
+Public Class ArbiterAttribute
 
-    Public Shadows Property Value As T
-        Get
-            Return DirectCast(MyBase.Value, T)
-        End Get
-        Set(value As T)
-            ' Values are run through ProcessValue before storing, so a TargetContext is saved as
-            ' it is assigned.
-            MyBase.Value = ProcessValue(value)
-        End Set
-    End Property
+#Region " Properties "
 
-    Public Function ProcessValue(value As T) As T
-        Dim _value As Object = value
+    Private _transformedInstance As Object = Nothing
+    Private _transformedSource As Object = Nothing
+    Private _transformedType As Type = Nothing
+    Public Property Value As Object
+    Public Property ValueType As String
 
-        ' Only an exact TargetContext type argument triggers processing. The engine's result
-        ' replaces the assigned value.
-        If GetType(T).Equals(GetType(TargetContext)) Then
-            _value = Modules.FeatureSetEngine.Process(TryCast(value, TargetContext), Modules.FeatureSetEngineAction.Save, False)
-        End If
+#End Region
 
-        Return DirectCast(_value, T)
+#Region " Methods "
+
+    ''' <summary>
+    ''' Resolved from the ValueType name on every call.
+    ''' </summary>
+    Public Function GetValueType() As Type
+        GetValueType = Sydatra.Client.Environment.ClientEnvironment.Assemblies.GetType(ValueType, True)
     End Function
+
+    Public Function GetValue(Of T)() As T
+        GetValue = Nothing
+        ' An exact type match is a plain cast. Any other target type goes through a transformer.
+        If GetValueType.Equals(GetType(T)) Then
+            GetValue = CType(Value, T)
+        Else
+            GetValue = Transform(Of T)()
+        End If
+    End Function
+
+#End Region
+
+#Region " Helper Methods "
+
+    ''' <summary>
+    ''' The first non-null transform result is cached for the current Value and target type and returned
+    ''' by later calls without asking a transformer again. With no transformer it returns the default of T.
+    ''' </summary>
+    Private Function Transform(Of T)() As T
+        Transform = Nothing
+        Dim transformer As IArbiterAttributeTransformer = Nothing
+        If _transformedInstance Is Nothing OrElse Not Object.ReferenceEquals(_transformedSource, Value) OrElse Not GetType(T).Equals(_transformedType) Then
+            _transformedInstance = Nothing
+            _transformedSource = Value
+            _transformedType = GetType(T)
+            transformer = ArbiterAttributeTransformers.GetInstance(GetValueType, GetType(T))
+            If transformer IsNot Nothing Then
+                _transformedInstance = transformer.Transform(Me)
+            End If
+        End If
+        If _transformedInstance IsNot Nothing Then Return CType(_transformedInstance, T)
+    End Function
+
+#End Region
+
 End Class
