@@ -4,7 +4,7 @@ Imports LorroZa.Core.Extensions
 Imports LorroZa.Services.Extensions
 
 ''' <summary>
-''' Data extensions, their columns, selection lists and search groups through the clients of 005, on the
+''' Data extensions, their columns, selection lists and search groups through the clients of LorroZaServices, on the
 ''' installed database: each extension gets its own table and view (ExtensionSQL, UpdateExtensionView).
 ''' </summary>
 Public Class ExtensionServiceTests

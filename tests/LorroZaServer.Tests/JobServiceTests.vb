@@ -3,7 +3,7 @@ Imports LorroZa.Core.Jobs
 Imports LorroZa.Services.Jobs
 
 ''' <summary>
-''' Scheduled jobs through the client of 005. The jobs module is licensed and no licence is applied here, so the
+''' Scheduled jobs through the client of LorroZaServices. The jobs module is licensed and no licence is applied here, so the
 ''' service answers as it does unlicensed.
 ''' </summary>
 Public Class JobServiceTests

@@ -7,7 +7,7 @@ Imports LorroZa.Core.Canvas
 Imports LorroZa.Services.Reports
 
 ''' <summary>
-''' Report templates through the client of 005, on the installed database: added, saved, listed and rendered, a rule
+''' Report templates through the client of LorroZaServices, on the installed database: added, saved, listed and rendered, a rule
 ''' script's report rendered, and kept from deletion while a canvas opens them.
 ''' </summary>
 Public Class ReportServiceTests

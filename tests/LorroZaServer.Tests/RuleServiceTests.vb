@@ -6,7 +6,7 @@ Imports LorroZa.Services.Rules
 Imports LorroZa.Services.Expressions
 
 ''' <summary>
-''' Rule scripts, their tags and the tag expressions through the clients of 005, on the installed database.
+''' Rule scripts, their tags and the tag expressions through the clients of LorroZaServices, on the installed database.
 ''' </summary>
 Public Class RuleServiceTests
 

@@ -7,7 +7,7 @@ Imports LorroZa.Services.Security
 Imports PC = LorroZa.Core.Security
 
 ''' <summary>
-''' Self-registration and group administration through the clients of 005, on the installed database.
+''' Self-registration and group administration through the clients of LorroZaServices, on the installed database.
 ''' </summary>
 Public Class SecurityServiceTests
 

@@ -6,7 +6,7 @@ Imports LorroZa.Core.Themes
 Imports LorroZa.Services.Themes
 
 ''' <summary>
-''' The installation's colours through the clients of 005, on the installed database.
+''' The installation's colours through the clients of LorroZaServices, on the installed database.
 ''' </summary>
 Public Class ThemeServiceTests
 
