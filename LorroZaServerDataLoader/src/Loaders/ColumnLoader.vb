@@ -113,7 +113,7 @@ Namespace Loaders
                ImportConstraints(row, col)
                DirectCast(col, IFormattable).Format = Me.GetString(row, Column.Format, True)
                ' Decimal columns have a fixed size of 28; the sheet gives the scale.
-               DirectCast(col, DecimalColumn).SetSizeAndScale(28, Me.GetInt(row, Column.Scale).Value)
+               DirectCast(col, DecimalColumn).SetSizeAndScale(DecimalColumn.DEFAULT_SIZE, Me.GetInt(row, Column.Scale).Value)
             Case "StringColumn"
                ImportConstraints(row, col)
             Case "MultiSelectListColumn", "SingleSelectListColumn"
