@@ -111,24 +111,24 @@ Public Class FeatureSetsRegistrar
     End With
 
     ' Settings
-    Dim logo = UI.FeatureSets.Configuration.Current.RegisterFeatureSet(GetType(Settings.BooleanSettingUIO))
-    logo.Modules.Add(New FeatureSets.AdministratorsOnly())
-    With logo.RegisterGroup("general", "General", New UI.FeatureSets.MacroEditorAssembler())
+    Dim booleanSetting = UI.FeatureSets.Configuration.Current.RegisterFeatureSet(GetType(Settings.BooleanSettingUIO))
+    booleanSetting.Modules.Add(New FeatureSets.AdministratorsOnly())
+    With booleanSetting.RegisterGroup("general", "General", New UI.FeatureSets.MacroEditorAssembler())
       .RegisterFeature(GetType(Settings.BooleanSettingFeature))
     End With
-    Dim logoMark = UI.FeatureSets.Configuration.Current.RegisterFeatureSet(GetType(Settings.StringSettingUIO))
-    logoMark.Modules.Add(New FeatureSets.AdministratorsOnly())
-    With logoMark.RegisterGroup("general", "General", New UI.FeatureSets.MacroEditorAssembler())
+    Dim stringSetting = UI.FeatureSets.Configuration.Current.RegisterFeatureSet(GetType(Settings.StringSettingUIO))
+    stringSetting.Modules.Add(New FeatureSets.AdministratorsOnly())
+    With stringSetting.RegisterGroup("general", "General", New UI.FeatureSets.MacroEditorAssembler())
       .RegisterFeature(GetType(Settings.StringSettingFeature))
     End With
-    Dim deployRewards = UI.FeatureSets.Configuration.Current.RegisterFeatureSet(GetType(Settings.IntegerSettingUIO))
-    deployRewards.Modules.Add(New FeatureSets.AdministratorsOnly())
-    With deployRewards.RegisterGroup("general", "General", New UI.FeatureSets.MacroEditorAssembler())
+    Dim integerSetting = UI.FeatureSets.Configuration.Current.RegisterFeatureSet(GetType(Settings.IntegerSettingUIO))
+    integerSetting.Modules.Add(New FeatureSets.AdministratorsOnly())
+    With integerSetting.RegisterGroup("general", "General", New UI.FeatureSets.MacroEditorAssembler())
       .RegisterFeature(GetType(Settings.IntegerSettingFeature))
     End With
-    Dim dashboardSummaryType = UI.FeatureSets.Configuration.Current.RegisterFeatureSet(GetType(Settings.ListSettingUIO))
-    dashboardSummaryType.Modules.Add(New FeatureSets.AdministratorsOnly())
-    With dashboardSummaryType.RegisterGroup("general", "General", New UI.FeatureSets.MacroEditorAssembler())
+    Dim listSetting = UI.FeatureSets.Configuration.Current.RegisterFeatureSet(GetType(Settings.ListSettingUIO))
+    listSetting.Modules.Add(New FeatureSets.AdministratorsOnly())
+    With listSetting.RegisterGroup("general", "General", New UI.FeatureSets.MacroEditorAssembler())
       .RegisterFeature(GetType(Settings.ListSettingFeature))
     End With
 
@@ -149,9 +149,9 @@ Public Class FeatureSetsRegistrar
     End With
 
     ' Home Page Settings
-    Dim community = UI.FeatureSets.Configuration.Current.RegisterFeatureSet(GetType(Settings.HomePageSettingUIO))
-    community.Modules.Add(New FeatureSets.AdministratorsOnly())
-    With community.RegisterGroup("contentEditor", "Content Editor", New UI.FeatureSets.MacroEditorAssembler())
+    Dim homePageSetting = UI.FeatureSets.Configuration.Current.RegisterFeatureSet(GetType(Settings.HomePageSettingUIO))
+    homePageSetting.Modules.Add(New FeatureSets.AdministratorsOnly())
+    With homePageSetting.RegisterGroup("contentEditor", "Content Editor", New UI.FeatureSets.MacroEditorAssembler())
       .RegisterFeature(GetType(Settings.HomePageEditorFeature))
     End With
 
@@ -277,19 +277,19 @@ Public Class FeatureSetsRegistrar
 
 
     ' Events
-    Dim esp = UI.FeatureSets.Configuration.Current.RegisterFeatureSet(GetType(Events.EventUIO))
-    esp.Modules.Add(New FeatureSets.AdministratorsOnly())
-    esp.Modules.Add(New UI.FeatureSets.Modules.CategoryOrder({
+    Dim eventSet = UI.FeatureSets.Configuration.Current.RegisterFeatureSet(GetType(Events.EventUIO))
+    eventSet.Modules.Add(New FeatureSets.AdministratorsOnly())
+    eventSet.Modules.Add(New UI.FeatureSets.Modules.CategoryOrder({
        "General",
        "HTTP",
        "Content"
       }))
-    With esp.RegisterGroup("general", "General")
+    With eventSet.RegisterGroup("general", "General")
       .RegisterFeature(Of Events.EventGeneralFeature)()
     End With
     ' Event detail goes in its own MacroEditorAssembler group. The "HTTP" and "Content"
     ' categories sit between general and detail.
-    With esp.RegisterGroup("detail", "Detail", New UI.FeatureSets.MacroEditorAssembler())
+    With eventSet.RegisterGroup("detail", "Detail", New UI.FeatureSets.MacroEditorAssembler())
       .RegisterFeature(Of Events.EventDetailFeature)()
     End With
 
