@@ -1,12 +1,12 @@
-Imports mscorlib = LorroZa.Services.Canvas
+Imports CanvasServices = LorroZa.Services.Canvas
 Imports AutoMapper
 
 
 Public Class CanvasUIService
    Public Shared Function LoadDocument(ByVal id As Guid) As Document
-		Dim lService As mscorlib.ICanvasService = New mscorlib.CanvasServiceClient
+		Dim lService As CanvasServices.ICanvasService = New CanvasServices.CanvasServiceClient
 
-     Dim lResponse As Sydatra.Services.ServiceResponse(Of mscorlib.DesignerDTO) = lService.LoadDesignDocument(id)
+     Dim lResponse As Sydatra.Services.ServiceResponse(Of CanvasServices.DesignerDTO) = lService.LoadDesignDocument(id)
 
 		' Service errors are raised as rule violations before the response data is mapped.
 		If lResponse.HasError Then RuleViolationManager.Throw(lResponse.Error)
@@ -15,11 +15,11 @@ Public Class CanvasUIService
 
    End Function
 	Public Shared Function SaveDocument(ByVal document As Document) As SaveResponse
-		Dim lService As mscorlib.ICanvasService = New mscorlib.CanvasServiceClient
+		Dim lService As CanvasServices.ICanvasService = New CanvasServices.CanvasServiceClient
 
 		' The document goes to the service as a DTO, and the reply is mapped back to the local
 		' SaveResponse type.
-		Dim lResponse As Sydatra.Services.ServiceResponse(Of mscorlib.SaveResponse) = lService.SaveDesignDocument(Mapper.Map(Of mscorlib.DocumentDTO)(document))
+		Dim lResponse As Sydatra.Services.ServiceResponse(Of CanvasServices.SaveResponse) = lService.SaveDesignDocument(Mapper.Map(Of CanvasServices.DocumentDTO)(document))
 
      If lResponse.HasError Then RuleViolationManager.Throw(lResponse.Error)
 
@@ -29,7 +29,7 @@ Public Class CanvasUIService
    End Function
    Public Shared Sub CommitDocument(ByVal id As Guid)
 
-		Dim lService As mscorlib.ICanvasService = New mscorlib.CanvasServiceClient
+		Dim lService As CanvasServices.ICanvasService = New CanvasServices.CanvasServiceClient
 
 		' Commit and revert return no data, so only the error flag is checked.
 		Dim lResponse As Sydatra.Services.ServiceResponse = lService.CommitDesignDocument(id)
@@ -39,7 +39,7 @@ Public Class CanvasUIService
 	End Sub
 	Public Shared Sub RevertDocument(ByVal id As Guid)
 
-		Dim lService As mscorlib.ICanvasService = New mscorlib.CanvasServiceClient
+		Dim lService As CanvasServices.ICanvasService = New CanvasServices.CanvasServiceClient
 
 		Dim lResponse As Sydatra.Services.ServiceResponse = lService.RevertDesignDocument(id)
 
@@ -52,15 +52,15 @@ Public Class CanvasUIService
 	''' </summary>
 	Public Shared Function GetDocument(ByVal id As String, Optional ByVal entityId? As Integer = Nothing) As Document
 
-		Dim documentRequest As New mscorlib.DocumentRequest With {
+		Dim documentRequest As New CanvasServices.DocumentRequest With {
 				.DocumentID = Guid.Parse(id),
 				.EntityID = entityId
 			}
 
 
-		Dim lService As mscorlib.ICanvasService = New mscorlib.CanvasServiceClient
+		Dim lService As CanvasServices.ICanvasService = New CanvasServices.CanvasServiceClient
 
-		Dim lResponse As Sydatra.Services.ServiceResponse(Of mscorlib.DocumentDTO) = lService.LoadActualDocument(documentRequest)
+		Dim lResponse As Sydatra.Services.ServiceResponse(Of CanvasServices.DocumentDTO) = lService.LoadActualDocument(documentRequest)
 
 		If lResponse.HasError Then RuleViolationManager.Throw(lResponse.Error)
 
