@@ -25,17 +25,17 @@ Namespace Security
         Public Overrides Sub Load()
             MyBase.Load()
             Dim settingsDTO As PasswordPolicyDTO = Nothing
-            Dim playlistUIO As New PasswordPolicyUIO()
+            Dim policyUIO As New PasswordPolicyUIO()
 
             settingsDTO = GetSettings()
 
-            playlistUIO.MinDigits = settingsDTO.MinDigits
-            playlistUIO.MinLength = settingsDTO.MinLength
-            playlistUIO.MinLower = settingsDTO.MinLower
-            playlistUIO.MinSpecial = settingsDTO.MinSpecial
-            playlistUIO.MinUpper = settingsDTO.MinUpper
+            policyUIO.MinDigits = settingsDTO.MinDigits
+            policyUIO.MinLength = settingsDTO.MinLength
+            policyUIO.MinLower = settingsDTO.MinLower
+            policyUIO.MinSpecial = settingsDTO.MinSpecial
+            policyUIO.MinUpper = settingsDTO.MinUpper
 
-            MyBase.InnerTarget = playlistUIO
+            MyBase.InnerTarget = policyUIO
         End Sub
 
         Public Overrides Sub Commit()
@@ -43,15 +43,15 @@ Namespace Security
             ' Re-reads the stored policy so any DTO values the UIO does not carry keep their
             ' stored values.
             Dim settingsDTO As PasswordPolicyDTO = GetSettings()
-            Dim playlistUIO As PasswordPolicyUIO = TryCast(MyBase.InnerTarget, PasswordPolicyUIO)
+            Dim policyUIO As PasswordPolicyUIO = TryCast(MyBase.InnerTarget, PasswordPolicyUIO)
 
             ' If the service returns no policy, nothing is saved.
             If settingsDTO IsNot Nothing Then
-                settingsDTO.MinDigits = playlistUIO.MinDigits
-                settingsDTO.MinLength = playlistUIO.MinLength
-                settingsDTO.MinLower = playlistUIO.MinLower
-                settingsDTO.MinSpecial = playlistUIO.MinSpecial
-                settingsDTO.MinUpper = playlistUIO.MinUpper
+                settingsDTO.MinDigits = policyUIO.MinDigits
+                settingsDTO.MinLength = policyUIO.MinLength
+                settingsDTO.MinLower = policyUIO.MinLower
+                settingsDTO.MinSpecial = policyUIO.MinSpecial
+                settingsDTO.MinUpper = policyUIO.MinUpper
 
                 SaveSettings(settingsDTO)
             End If
