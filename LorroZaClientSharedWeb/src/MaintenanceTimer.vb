@@ -159,10 +159,10 @@ Public Class MaintenanceTimer
 		Dim users As New List(Of String)()
 
 		For Each user In GetUsers()
-			Dim yo As Boolean = Settings.IsUserAllowedAccess(user.UserName)
+			Dim isAllowed As Boolean = Settings.IsUserAllowedAccess(user.UserName)
 			' And binds tighter than OrElse, so a user is taken when their access matches
 			' allowedAccess.
-			If allowedAccess AndAlso yo OrElse Not allowedAccess AndAlso Not yo Then
+			If allowedAccess AndAlso isAllowed OrElse Not allowedAccess AndAlso Not isAllowed Then
 				users.Add(user.UserName)
 			End If
 		Next
