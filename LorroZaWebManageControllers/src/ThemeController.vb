@@ -149,9 +149,7 @@ Public Class ThemeController
         If themeCollectionResponse.HasError Then RuleViolationManager.Throw(themeCollectionResponse.Error)
 
         ' Mapping to the UI collection happens only after the error check.
-        Dim themes = AutoMapper.Mapper.Map(Of ThemeCollectionUIO)(themeCollectionResponse.Data)
-
-        Return themes
+        Return AutoMapper.Mapper.Map(Of ThemeCollectionUIO)(themeCollectionResponse.Data)
     End Function
 
 End Class

@@ -36,9 +36,7 @@ Public Class CustomUrlContent
 
         Dim response = service.ReplaceTags(request)
         If response.HasError Then Web.RuleViolationManager.Throw("Data tags in '{0}' could not be replaced.", text)
-        Dim output = response.Data
-
-        Return output
+        Return response.Data
     End Function
 End Class
 End Namespace

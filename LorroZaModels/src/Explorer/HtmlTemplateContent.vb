@@ -37,9 +37,7 @@ Public Class HtmlTemplateContent
 
         Dim response = service.ReplaceTags(request)
         If response.HasError Then Web.RuleViolationManager.Throw("The data tags of the HTML template could not be replaced.")
-        Dim output = response.Data
-
-        Return output
+        Return response.Data
     End Function
 End Class
 End Namespace

@@ -68,8 +68,7 @@ Public Class FeatureModifierValidation
         ' Returns Nothing when the property has no MicroEditor attribute, and that Nothing is
         ' passed into the details.
         Dim attribute As MicroEditor = info.GetCustomAttribute(Of MicroEditor)
-        Dim editorDetails As MicroEditorDetails = New PropEditorDetails(feature, attribute, info)
-        Return editorDetails
+        Return New PropEditorDetails(feature, attribute, info)
 
     End Function
 

@@ -180,8 +180,7 @@ Public Class FeatureSetEngineEventArgs
 
     Private Function CloneTarget() As Object
         Dim serialized As String = Sydatra.Client.Serialization.JsonNet.Encode(Context.Arbiter.Target)
-        Dim newTarget As Object = Sydatra.Client.Serialization.JsonNet.Decode(serialized, Sydatra.Client.Environment.ClientEnvironment.Assemblies.GetType(Context.Arbiter.TargetType, False))
-        Return newTarget
+        Return Sydatra.Client.Serialization.JsonNet.Decode(serialized, Sydatra.Client.Environment.ClientEnvironment.Assemblies.GetType(Context.Arbiter.TargetType, False))
     End Function
 
 End Class
