@@ -83,9 +83,9 @@ Public Class ActiveDirectoryController
 
         Dim result = _syncService.DeleteSettings(request)
         If result.HasError Then
-            ' Error code 1 is not raised. The caller gets requiresConfirmation instead and can
+            ' SettingsInUse is not raised. The caller gets requiresConfirmation instead and can
             ' resend with confirmed set to True. Every other error code is thrown.
-            If result.Error.Code = 1 Then
+            If result.Error.Code = ISyncService.Error.SettingsInUse Then
 
                 Return JsonNet(New With {
                 .requiresConfirmation = True

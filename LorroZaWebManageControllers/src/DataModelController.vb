@@ -52,9 +52,9 @@ Public Class DataModelController
         Dim response = _extensionService.DeleteExtension(id, confirmation)
 
         If response.HasError Then
-            ' Error code 3 is answered with requiresConfirmation instead of being thrown, so
+            ' ExtensionHasData is answered with requiresConfirmation instead of being thrown, so
             ' the client can repeat the call with confirmation True.
-            If response.Error.Code = 3 Then
+            If response.Error.Code = IExtensionService.Error.ExtensionHasData Then
                 result = New JsonNetResult() With {.Data = New With {Key .requiresConfirmation = True}}
             Else
                 RuleViolationManager.Throw(response.Error)

@@ -26,10 +26,10 @@ Public Class ExpressionsController
 		Dim request = New DeleteRequest(ids, confirmed)
 		Dim response = _expressionsService.DeleteExpressions(request)
 		If response.HasError Then
-			' Error code 5 is answered with requiresConfirmation instead of an error. The
-			' client then repeats the call with confirmed = True. TagsController checks 4
-			' instead, so keep each code matched to its own service.
-			If response.Error.Code = 5 Then
+			' ExpressionInUse is answered with requiresConfirmation instead of an error. The
+			' client then repeats the call with confirmed = True. TagsController checks its
+			' own service's TagInUse instead, so keep each code matched to its own service.
+			If response.Error.Code = IExpressionService.Error.ExpressionInUse Then
 				result = JsonNet(New With {.requiresConfirmation = True})
 			Else
 				RuleViolationManager.Throw(response.Error)

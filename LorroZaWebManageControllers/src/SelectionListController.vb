@@ -61,9 +61,9 @@ Public Class SelectionListController
         response = _selectionListItemService.DeleteListItems(request)
 
         If response.HasError Then
-            ' Item deletion uses error code 5 for the confirmation reply, not the 0 or 3 used
-            ' in DataModelController.
-            If response.Error.Code = 5 Then
+            ' Item deletion uses ItemInUse for the confirmation reply, not the ExtensionHasData
+            ' of DataModelController.
+            If response.Error.Code = ISelectionListItemService.Error.ItemInUse Then
                 result = New JsonNetResult() With {.Data = New With {Key .confirmation = CType(response.Error.Tags("confirmation"), Object), Key .names = CType(response.Error.Tags("names"), Object), Key .requiresConfirmation = True}}
             Else
                 RuleViolationManager.Throw(response.Error)

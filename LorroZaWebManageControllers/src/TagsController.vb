@@ -22,9 +22,9 @@ Public Class TagsController
 		Dim request = New DeleteRequest(ids, confirmed)
 		Dim response = _tagService.DeleteTags(request)
 		If response.HasError Then
-			' Error code 4 from the tag service becomes requiresConfirmation. Every other
+			' TagInUse from the tag service becomes requiresConfirmation. Every other
 			' error goes to RuleViolationManager.
-			If response.Error.Code = 4 Then
+			If response.Error.Code = ITagService.Error.TagInUse Then
 				result = JsonNet(New With {.requiresConfirmation = True})
 			Else
 				RuleViolationManager.Throw(response.Error)
