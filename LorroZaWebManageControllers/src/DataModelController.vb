@@ -77,9 +77,9 @@ Public Class DataModelController
         response = _columnService.DeleteColumns(request)
 
         If response.HasError Then
-            ' For columns, code 0 signals confirmation. The confirmation value and affected
+            ' For columns, ColumnHasData signals confirmation. The confirmation value and affected
             ' names from the error tags go back so the client can send that value again.
-            If response.Error.Code = 0 Then
+            If response.Error.Code = IColumnService.Error.ColumnHasData Then
                 result = New JsonNetResult() With {.Data = New With {Key .confirmation = CType(response.Error.Tags("confirmation"), Object), Key .names = CType(response.Error.Tags("names"), Object), Key .requiresConfirmation = True}}
             Else
                 RuleViolationManager.Throw(response.Error)

@@ -61,8 +61,8 @@ Public Class SelectionListController
         response = _selectionListItemService.DeleteListItems(request)
 
         If response.HasError Then
-            ' Item deletion uses ItemInUse for the confirmation reply, not the ExtensionHasData
-            ' of DataModelController.
+            ' Item deletion uses ItemInUse for the confirmation reply, not the ColumnHasData or
+            ' ExtensionHasData of DataModelController.
             If response.Error.Code = ISelectionListItemService.Error.ItemInUse Then
                 result = New JsonNetResult() With {.Data = New With {Key .confirmation = CType(response.Error.Tags("confirmation"), Object), Key .names = CType(response.Error.Tags("names"), Object), Key .requiresConfirmation = True}}
             Else
