@@ -113,7 +113,7 @@ Public Class ExplorerFolderController
 		If formTypeId IsNot Nothing AndAlso FormType.Load(formTypeId.Value).IsFormType(Of ListDataForm) Then
 
 			ControllerContext.HttpContext.Response.Clear()
-			ControllerContext.HttpContext.Response.StatusCode = 202
+			ControllerContext.HttpContext.Response.StatusCode = HttpStatusCode.Accepted
 
 			Return Json(New With {
 					   .controller = "ExplorerFolder",

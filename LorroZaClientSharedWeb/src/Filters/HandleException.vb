@@ -32,7 +32,7 @@ Public Class HandleException
         Dim data As Object = New With {.message = exception.Message}
         Dim result As JsonResult
 
-        Response.StatusCode = 500
+        Response.StatusCode = System.Net.HttpStatusCode.InternalServerError
 
         result = New Sydatra.Client.Web.Serialization.JsonNetResult With {.Data = data}
 
@@ -50,7 +50,7 @@ Public Class HandleException
             ' Ajax callers get a bare 400 with the message in the "error-message" header, not
             ' HTML.
             Case IsAjaxRequest
-                result = New HttpStatusCodeResult(400)
+                result = New HttpStatusCodeResult(System.Net.HttpStatusCode.BadRequest)
                 Response.AddHeader("error-message", ex.Message)
             Case Else
                 result = New MessageScreenViewResult(msg)

@@ -15,10 +15,10 @@ Public Class HandleRuleViolation
             ' other callers get a message screen with status 200.
             If IsAjaxRequest AndAlso Not AcceptsHtml Then
                 ' return the violation as json
-                Context.HttpContext.Response.StatusCode = 400
+                Context.HttpContext.Response.StatusCode = System.Net.HttpStatusCode.BadRequest
                 Context.Result = GetJsonResult(violation)
             Else
-                Context.HttpContext.Response.StatusCode = 200
+                Context.HttpContext.Response.StatusCode = System.Net.HttpStatusCode.OK
                 Context.Result = GetMessageScreenResult(violation)
             End If
 

@@ -33,7 +33,7 @@ Public Class HandleUnauthorizedException
         data.Add(New With {.message = ex.MessageData.Message})
 
         ' Always 400, whatever the exception carries.
-        Response.StatusCode = 400
+        Response.StatusCode = System.Net.HttpStatusCode.BadRequest
 
         If ex.Redirects Then
             Response.AddHeader("Http-Redirect", GetRedirectUrl(ex))

@@ -56,7 +56,7 @@ Namespace Filters
 			' may be used to indicate to endpoints and the browser that there is a problem with the 
 			' data included in the request (e.g. disabling Ajax pagination in jqGrid).
 
-			context.HttpContext.Response.StatusCode = 400 ' "Bad request. There's something wrong with the entities you sent."
+			context.HttpContext.Response.StatusCode = System.Net.HttpStatusCode.BadRequest ' "Bad request. There's something wrong with the entities you sent."
 			'// Prevent the iis custom error page to hijack the response
 			context.HttpContext.Response.TrySkipIisCustomErrors = True
 

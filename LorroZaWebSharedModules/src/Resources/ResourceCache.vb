@@ -455,7 +455,7 @@ Namespace Resources
 		End Function
 
 		Private Sub SetHttpStatusCode404()
-			System.Web.HttpContext.Current.Response.StatusCode = 404
+			System.Web.HttpContext.Current.Response.StatusCode = System.Net.HttpStatusCode.NotFound
 		End Sub
 
 		''' <summary>

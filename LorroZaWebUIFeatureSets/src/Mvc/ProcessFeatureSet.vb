@@ -40,7 +40,7 @@ Namespace Mvc
             If Validate Then
                 Dim errors = GetErrors(context)
                 If errors.Count > 0 Then
-                    filterContext.HttpContext.Response.StatusCode = 400
+                    filterContext.HttpContext.Response.StatusCode = System.Net.HttpStatusCode.BadRequest
                     filterContext.HttpContext.Response.TrySkipIisCustomErrors = True
                     filterContext.Result = Sydatra.Client.Web.Serialization.JsonNetResult.GetResult(errors)
                 End If
