@@ -103,9 +103,9 @@ Public Class MaintenanceSettings
     End Function
     Public Function IsMaintenanceUser(ByVal userName As String) As Boolean
         SyncLock _lock
-            Dim valueTuple As MaintenanceUserSettings = Nothing
-            If Not _userSettings.TryGetValue(userName, valueTuple) Then Return False
-            Return valueTuple.IsMaintenanceUser
+            Dim settings As MaintenanceUserSettings = Nothing
+            If Not _userSettings.TryGetValue(userName, settings) Then Return False
+            Return settings.IsMaintenanceUser
         End SyncLock
     End Function
     ''' <summary>
@@ -113,9 +113,9 @@ Public Class MaintenanceSettings
     ''' </summary>
     Public Function IsUserAllowedAccess(ByVal userName As String) As Boolean
         SyncLock _lock
-            Dim valueTuple As MaintenanceUserSettings = Nothing
-            If Not _userSettings.TryGetValue(userName, valueTuple) Then Return False
-            Return valueTuple.IsAllowedAccess
+            Dim settings As MaintenanceUserSettings = Nothing
+            If Not _userSettings.TryGetValue(userName, settings) Then Return False
+            Return settings.IsAllowedAccess
         End SyncLock
     End Function
     ''' <summary>
