@@ -36,11 +36,11 @@ Namespace Forms
 
             Dim e As EntityBase = ctx.GetEntity()
             If (Not (e) Is Nothing) Then
-                Me.DefaultLabel = (DirectCast(e.Type, EntityType).Name + EntityNameField.LABEL_SUFFIX)
-                Me.Value = DirectCast(e, EntityBase).Name
+                Me.DefaultLabel = (e.Type.Name + EntityNameField.LABEL_SUFFIX)
+                Me.Value = e.Name
             Else
                 If (Not ctx.EntType Is Nothing) Then
-                    Me.DefaultLabel = (DirectCast(ctx.EntType, EntityType).Name + EntityNameField.LABEL_SUFFIX)
+                    Me.DefaultLabel = (ctx.EntType.Name + EntityNameField.LABEL_SUFFIX)
                 End If
             End If
         End Sub
@@ -68,7 +68,7 @@ Namespace Forms
 
             ' Only records whose type has CustomId "sys.file" are checked for file-name
             ' characters. A Nothing value skips the check and is stored as Nothing.
-            If ((Not Me.Value Is Nothing) AndAlso ("sys.file".Equals(DirectCast(e.Type, EntityType).CustomId))) Then
+            If ((Not Me.Value Is Nothing) AndAlso ("sys.file".Equals(e.Type.CustomId))) Then
 
                 Dim invalid() As Char = System.IO.Path.GetInvalidFileNameChars()
 

@@ -60,7 +60,7 @@ Namespace Forms
 
             Dim e As EntityBase = ctx.GetEntity()
 
-            Dim et As EntityType = If(DirectCast(e, EntityBase)?.Type, ctx.EntType)
+            Dim et As EntityType = If(e?.Type, ctx.EntType)
             Me.EntityTypeID = et.Id
 
             If (Not et.IsRoot) Then
@@ -91,7 +91,7 @@ Namespace Forms
                 p = ctx.Parent
                 If (Not p Is Nothing) Then
 
-                    If (pt.ContainsKey(DirectCast(p.Type, EntityType).Id)) Then
+                    If (pt.ContainsKey(p.Type.Id)) Then
                         Me.IsDisabled = True
 
                     Else
@@ -176,8 +176,8 @@ Namespace Forms
 
                 ' The parent's type must be linked to this record's type. The user also needs the
                 ' permission to add children to the parent.
-                If (EntityTypeLink.Load(DirectCast(p.Type, EntityType).Id,
-                                            DirectCast(e.Type, EntityType).Id) Is Nothing) Then
+                If (EntityTypeLink.Load(p.Type.Id,
+                                            e.Type.Id) Is Nothing) Then
                     Throw New ValidationException("The selected parent is not valid for this entity.")
                 End If
 

@@ -55,11 +55,11 @@ Namespace Forms
 
             If (Not e Is Nothing) Then
                 p = e.Process
-                Me.EntityTypeID = DirectCast(e.Type, EntityType).Id
+                Me.EntityTypeID = e.Type.Id
 
             Else
                 p = Nothing
-                Me.EntityTypeID = DirectCast(ctx.EntType, EntityType).Id
+                Me.EntityTypeID = ctx.EntType.Id
             End If
 
             If (Not p Is Nothing) Then
