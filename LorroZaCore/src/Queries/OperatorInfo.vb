@@ -71,7 +71,7 @@ Namespace Queries
         ''' </remarks>
         Public ReadOnly Property IsListOperator As Boolean
             Get
-                Return (Me.Id And CType(196608, FilterOperator)) <> 0
+                Return (Me.Id And CType(OperatorFlags.ListOps, FilterOperator)) <> 0
             End Get
         End Property
 
@@ -86,7 +86,7 @@ Namespace Queries
         ''' </remarks>
         Public ReadOnly Property IsNullOperator As Boolean
             Get
-                Return (Me.Id And CType(192, FilterOperator)) <> 0
+                Return (Me.Id And CType(OperatorFlags.NullOps, FilterOperator)) <> 0
             End Get
         End Property
 
@@ -101,7 +101,7 @@ Namespace Queries
         ''' </remarks>
         Public ReadOnly Property IsTagOperator As Boolean
             Get
-                Return (Me.Id And CType(34816, FilterOperator)) <> 0
+                Return (Me.Id And CType(OperatorFlags.TagOps, FilterOperator)) <> 0
             End Get
         End Property
 
@@ -182,7 +182,7 @@ Namespace Queries
 
         Private ReadOnly Property IsLikeOperator As Boolean
             Get
-                Return (Me.Id And CType(30464, FilterOperator)) <> 0
+                Return (Me.Id And CType(OperatorFlags.LikeOps, FilterOperator)) <> 0
             End Get
         End Property
 
