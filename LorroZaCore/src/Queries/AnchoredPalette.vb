@@ -123,17 +123,17 @@ Namespace Queries
       Private Sub ExpandWhereSQL()
          Dim sql As New StringBuilder
          ' Tracks whether any condition has been written yet, so AND appears only between terms.
-         Dim and0 As Boolean = False
+         Dim appendAND As Boolean = False
 
          If Me.Template.WhereSQL IsNot Nothing Then
             sql.Append(Me.Template.WhereSQL.SQL)
-            and0 = True
+            appendAND = True
          End If
 
-         Me.AppendNodeFilters(sql, and0)
+         Me.AppendNodeFilters(sql, appendAND)
 
          If Me.IsDocTypeTargetable Then
-            Me.AppendDocTypeFilters(sql, and0)
+            Me.AppendDocTypeFilters(sql, appendAND)
          End If
 
          Me.WhereSQL = New QuerySQL(sql.ToString)
