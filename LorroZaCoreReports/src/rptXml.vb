@@ -253,18 +253,18 @@ Public NotInheritable Class XmlReportProcessor
 	End Sub
 
 	Private Sub ParseBreak(root As XElement)
-		Dim lh As XElement = root.Elements("break").FirstOrDefault()
+		Dim breakNode As XElement = root.Elements("break").FirstOrDefault()
 
-		If lh IsNot Nothing Then
-			Break = lh.Value
+		If breakNode IsNot Nothing Then
+			Break = breakNode.Value
 		End If
 	End Sub
 
 	Private Sub ParseEmpty(root As XElement)
-		Dim lh As XElement = root.Elements("empty").FirstOrDefault()
+		Dim emptyNode As XElement = root.Elements("empty").FirstOrDefault()
 
-		If lh IsNot Nothing Then
-			Empty = lh.Value
+		If emptyNode IsNot Nothing Then
+			Empty = emptyNode.Value
 		End If
 	End Sub
 
