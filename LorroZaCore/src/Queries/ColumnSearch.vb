@@ -117,22 +117,22 @@ Namespace Queries
                 Else 'Include column searching once if it has any matching source
                     ' Non-expanded mode adds a column once if any enabled test matches. The jumps
                     ' skip the remaining source loops after the first hit.
-                    Dim match1 As Boolean = False
+                    Dim matched As Boolean = False
 
-                    If (match And 1) \ 1 = 1 AndAlso kw.IsMatch(name) Then match1 = True
-                    If match1 = False AndAlso (match And 2) \ 2 = 1 Then
+                    If (match And 1) \ 1 = 1 AndAlso kw.IsMatch(name) Then matched = True
+                    If matched = False AndAlso (match And 2) \ 2 = 1 Then
                         For Each src As QueryColumn.Source In col.Sources
-                            If kw.IsMatch(src.Name) Then match1 = True : GoTo Test
+                            If kw.IsMatch(src.Name) Then matched = True : GoTo Test
                         Next
                     End If
 Test:
-                    If match1 = False AndAlso (match And 4) \ 4 = 1 Then
+                    If matched = False AndAlso (match And 4) \ 4 = 1 Then
                         For Each src As QueryColumn.Source In col.Sources
-                            If kw.IsMatch(src.Path) Then match1 = True : GoTo Add
+                            If kw.IsMatch(src.Path) Then matched = True : GoTo Add
                         Next
                     End If
 Add:
-                    If match1 Then searchResults.Add(New ColumnSource(col, name))
+                    If matched Then searchResults.Add(New ColumnSource(col, name))
                 End If
             Next
 
