@@ -34,9 +34,7 @@ Public NotInheritable Class TemplateProcessor
 
     Private Shared Function InitConfiguration() As HandlebarsConfiguration
         ' Lets templates read members of Newtonsoft JSON objects passed in as data.
-        Dim configuration = New HandlebarsConfiguration().UseNewtonsoftJson()
-
-        Return configuration
+        Return New HandlebarsConfiguration().UseNewtonsoftJson()
     End Function
 
 End Class

@@ -134,8 +134,7 @@ Namespace Queries
       If (IsExternalEnabled()) Then
         If (Not IO.Path.IsPathRooted(path)) Then path = IO.Path.Combine(Application.ConfigPath, path)
         If (IO.File.Exists(path)) Then
-          Dim doc = XDocument.Load(path)
-          Return doc
+          Return XDocument.Load(path)
         End If
       End If
       Return Application.LoadDocument(path)
