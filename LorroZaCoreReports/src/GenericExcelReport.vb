@@ -240,53 +240,53 @@ Public NotInheritable Class GenericExcelReport
 				End If
 
 				'get <header_range>
-				Dim rng1 = lists.Cells(row, ListColumn.HeaderRange).StringValue
+				Dim headerRange = lists.Cells(row, ListColumn.HeaderRange).StringValue
 
-				If Not String.IsNullOrWhiteSpace(rng1) Then
-					Dim arr1 = rng1.Trim.Split(":"c)
+				If Not String.IsNullOrWhiteSpace(headerRange) Then
+					Dim headerCells = headerRange.Trim.Split(":"c)
 
 					' A range must be exactly two cell names, e.g. "A2:D4". A single cell or a
 					' third part is rejected.
-					If arr1.Length <> 2 Then
-						Log.WarnFormat("List [{0}]: Header Range [{1}] is not valid.", item.Name, rng1)
+					If headerCells.Length <> 2 Then
+						Log.WarnFormat("List [{0}]: Header Range [{1}] is not valid.", item.Name, headerRange)
 						Continue For
 					End If
 
 					Try
-						item.HeaderArea = CreateArea(arr1(0).Trim, arr1(1).Trim)
+						item.HeaderArea = CreateArea(headerCells(0).Trim, headerCells(1).Trim)
 					Catch ex As Exception
-						Log.WarnFormat(ex, "List [{0}]: Header Range [{1}] is not valid.", item.Name, rng1)
+						Log.WarnFormat(ex, "List [{0}]: Header Range [{1}] is not valid.", item.Name, headerRange)
 						Continue For
 					End Try
 				End If
 
 				'get <result_range>
-				Dim rng2 = lists.Cells(row, ListColumn.ResultRange).StringValue
+				Dim resultRange = lists.Cells(row, ListColumn.ResultRange).StringValue
 
 				'the <result_range> is a required element
-				If String.IsNullOrWhiteSpace(rng2) Then
+				If String.IsNullOrWhiteSpace(resultRange) Then
 					Log.WarnFormat("List [{0}]: Result Range not specified.", item.Name)
 					Continue For
 				End If
 
-				Dim arr2 = rng2.Trim.Split(":"c)
+				Dim resultCells = resultRange.Trim.Split(":"c)
 
-				If arr2.Length <> 2 Then
-					Log.WarnFormat("List [{0}]: Result Range [{1}] is not valid.", item.Name, rng2)
+				If resultCells.Length <> 2 Then
+					Log.WarnFormat("List [{0}]: Result Range [{1}] is not valid.", item.Name, resultRange)
 					Continue For
 				End If
 
 				'parse and validate result range
 				Try
-					item.ResultArea = CreateArea(arr2(0).Trim, arr2(1).Trim)
+					item.ResultArea = CreateArea(resultCells(0).Trim, resultCells(1).Trim)
 				Catch ex As Exception
-					Log.WarnFormat(ex, "List [{0}]: Result Range [{1}] is not valid.", item.Name, rng2)
+					Log.WarnFormat(ex, "List [{0}]: Result Range [{1}] is not valid.", item.Name, resultRange)
 					Continue For
 				End Try
 
 				'validate the result range
 				If item.HeaderArea IsNot Nothing AndAlso (item.ResultArea.StartRow < item.HeaderArea.Value.StartRow OrElse item.ResultArea.EndRow > item.HeaderArea.Value.EndRow) Then
-					Log.WarnFormat("List [{0}]: Result Range [{1}] is not within Header Range [{2}].", item.Name, rng2, rng1)
+					Log.WarnFormat("List [{0}]: Result Range [{1}] is not within Header Range [{2}].", item.Name, resultRange, headerRange)
 					Continue For
 				End If
 
