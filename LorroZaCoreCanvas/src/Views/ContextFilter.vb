@@ -245,25 +245,25 @@ Namespace Views
         ''' Callers invoke this only once ViewID has a value; .Value throws otherwise.
         ''' </summary>
         Private Function GetProvider(Optional ctx As ICanvasContext = Nothing) As Queries.IViewStateIdProvider
-            Dim ie As Boolean
-            Dim j As Nullable(Of Integer)
-            Dim u As Nullable(Of Integer)
+            Dim isEditor As Boolean
+            Dim entID As Nullable(Of Integer)
+            Dim userID As Nullable(Of Integer)
             Dim vsip As Queries.ViewStateIDProvider
 
-            ie = (ctx Is Nothing)
-            j = Nothing
+            isEditor = (ctx Is Nothing)
+            entID = Nothing
 
-            If (ie) Then
+            If (isEditor) Then
                 ' The user ID is Nothing when there is no current user. In editor mode the entity
                 ' ID is never set.
-                u = Security.User.GetCurrentUser?.Id
+                userID = Security.User.GetCurrentUser?.Id
             Else
-                u = ctx.GetCurrentUserID()
+                userID = ctx.GetCurrentUserID()
                 ' At run time the entity joins the state key only when a scope applies.
-                If (Me.Scope <> ElementContextScope.None) Then j = If(Me.EntityID, ctx.EntityID)
+                If (Me.Scope <> ElementContextScope.None) Then entID = If(Me.EntityID, ctx.EntityID)
             End If
 
-            vsip = New Queries.ViewStateIDProvider With {.IsEditor = ie, .UserID = u, .EntityID = j}
+            vsip = New Queries.ViewStateIDProvider With {.IsEditor = isEditor, .UserID = userID, .EntityID = entID}
             vsip.ViewID = Me.ViewID.Value
 
             Return vsip
