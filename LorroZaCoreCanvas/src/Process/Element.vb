@@ -302,15 +302,15 @@ Namespace Process
 
             End If
 
-            For Each th In ep.Process.ListKeys
+            For Each key In ep.Process.ListKeys
 
                 ' Example: visited IDs {3, 5} and keys 3, 4, 5 give flags True, False, True.
-                Dim kn = New KeyNode(th, pvkeys.Contains(th.Id))
+                Dim kn = New KeyNode(key, pvkeys.Contains(key.Id))
 
                 If (Me.ShowStages) Then
-                    For Each ts In th.ListStages
+                    For Each stage In key.ListStages
                         ' Stages are appended in key order, then in each key's stage order.
-                        Me.Stages.Add(New StageNode(ts, pvstages.Contains(ts.Id)))
+                        Me.Stages.Add(New StageNode(stage, pvstages.Contains(stage.Id)))
                     Next
                 End If
 
