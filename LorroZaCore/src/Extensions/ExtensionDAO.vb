@@ -182,8 +182,8 @@ Namespace Extensions
 
                 ' Merged only after the write succeeded. If InsertRow or UpdateRow throws, the
                 ' pending values stay in RowMods and a later Flush can retry them.
-                For Each be In Me.RowMods
-                    Me.RowData(be.Key) = be.Value
+                For Each kvp In Me.RowMods
+                    Me.RowData(kvp.Key) = kvp.Value
                 Next
 
                 ' Clear all mods now that we have sent an update.
