@@ -290,13 +290,13 @@ Namespace Canvas
         Friend Function IsAllowed(ByVal type As CanvasType) As Boolean
             ' There is no early exit. Every element is checked, so each disallowed element records
             ' its own error, not only the first.
-            Dim Configured = True
+            Dim allowed = True
             For Each E In Me
                 If E.IsAllowed(type) = False Then
-                    Configured = False
+                    allowed = False
                 End If
             Next
-            Return Configured
+            Return allowed
         End Function
 
         ''' <summary>
