@@ -342,23 +342,23 @@ Namespace Canvas
             ' from the copy instead of enumerating the collection while changing it. Order is
             ' kept.
             Dim elems As List(Of Element) = Me.ToList()
-            Dim vm As New Dictionary(Of String, String)
+            Dim map As New Dictionary(Of String, String)
             Me.Clear()
             For Each Elem In elems
-                Dim id1 = Elem.ID.ToString()
+                Dim oldID = Elem.ID.ToString()
                 Elem.ID = Guid.NewGuid()
                 ' Keys and values are GUID strings. For example, an element with ID A and new ID B
-                ' gives the entry vm("A") = "B".
-                vm(id1) = Elem.ID.ToString()
+                ' gives the entry map("A") = "B".
+                map(oldID) = Elem.ID.ToString()
                 Me.Add(Elem)
             Next
 
             ' update group element references
             For Each G In Me.OfType(Of GroupElement)()
-                G.UpdateIDs(vm)
+                G.UpdateIDs(map)
             Next
 
-            Return vm
+            Return map
         End Function
 
         Friend Sub UpdateDynamics(ByVal cvars As CanvasVariableMap)
