@@ -272,11 +272,11 @@ Public NotInheritable Class ViewExporter
     End Sub
 
     Private Sub AddColumnHeaders()
-        Dim count As Integer = FirstColumn
+        Dim currentCol As Integer = FirstColumn
 
         For Each column As ViewDesignColumn In Headers
             Dim headerTitle As String = column.GetFullName("{0} ({1})")
-            Dim excelCell As Cell = Cells(HeaderRow, count)
+            Dim excelCell As Cell = Cells(HeaderRow, currentCol)
             excelCell.PutValue(headerTitle)
 
             ' If column has auto-generated name, add font contrast to source column name(s)
@@ -294,7 +294,7 @@ Public NotInheritable Class ViewExporter
                 End If
             End If
 
-            count += 1
+            currentCol += 1
         Next
     End Sub
 
