@@ -407,17 +407,17 @@ Namespace Queries
 
             Dim buf As New System.Text.StringBuilder("(")
 
-            Dim no1stPass = True
+            Dim firstPass = True
 
-            For Each chile In target.Node.SubTerms
-                If no1stPass = True Then
-                    no1stPass = False
+            For Each child In target.Node.SubTerms
+                If firstPass = True Then
+                    firstPass = False
                 Else
                     buf.AppendLine()
                     buf.Append(listOp).Append(" ")
                 End If
 
-                buf.Append(String.Format("({0} {1})", ToSQL(chile), op))
+                buf.Append(String.Format("({0} {1})", ToSQL(child), op))
             Next
 
             buf.Append(")")
@@ -456,11 +456,11 @@ Namespace Queries
 
             buf.Append(String.Format("({0} {1} (", ToSQL(one), listOp))
 
-            Dim no1stPass = True
+            Dim firstPass = True
 
             For Each two In target.Node.SubTerms.Skip(1)
-                If no1stPass = True Then
-                    no1stPass = False
+                If firstPass = True Then
+                    firstPass = False
                 Else
                     buf.Append(", ")
                 End If
@@ -486,17 +486,17 @@ Namespace Queries
 
             Dim buf As New System.Text.StringBuilder("(")
 
-            Dim no1stPass = True
+            Dim firstPass = True
 
-            For Each chile In target.Node.SubTerms
-                If no1stPass = True Then
-                    no1stPass = False
+            For Each child In target.Node.SubTerms
+                If firstPass = True Then
+                    firstPass = False
                 Else
                     buf.AppendLine()
                     buf.Append(op)
                 End If
 
-                buf.Append(ToSQL(chile))
+                buf.Append(ToSQL(child))
             Next
 
             buf.Append(")")
