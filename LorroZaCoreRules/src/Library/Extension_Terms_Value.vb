@@ -58,29 +58,29 @@ Namespace Library
         ''' name a different column in each context.
         ''' </summary>
         Public Overrides Sub AssignTo(ctx As Context, that As Term)
-            Dim constCtx = DirectCast(ctx, EntityContext)
-            Dim constAdvancedColumn = constCtx.LoadExtensionColumn(Node, ID, IDTerm)
-            Dim dal = constCtx.GetDAL(Node, constAdvancedColumn)
+            Dim etx = DirectCast(ctx, EntityContext)
+            Dim col = etx.LoadExtensionColumn(Node, ID, IDTerm)
+            Dim dal = etx.GetDAL(Node, col)
             ' When no DAL is found for this column, the assignment is dropped without any error.
             If dal Is Nothing Then Return
             Dim newValue = that.GetBoolean(ctx)
             ' A missing value is written as Nothing, so assigning an empty term clears the field
             ' instead of leaving the old value in place.
             If newValue.HasValue Then
-                dal.SetObject(constAdvancedColumn, newValue.Value)
+                dal.SetObject(col, newValue.Value)
             Else
-                dal.SetObject(constAdvancedColumn, Nothing)
+                dal.SetObject(col, Nothing)
             End If
         End Sub
 
         Protected Overrides Function GetBooleanValue(ctx As Context) As Boolean?
-            Dim constCtx = DirectCast(ctx, EntityContext)
-            Dim constAdvancedColumn = constCtx.LoadExtensionColumn(Node, ID, IDTerm)
-            Dim dal = constCtx.GetDAL(Node, constAdvancedColumn)
+            Dim etx = DirectCast(ctx, EntityContext)
+            Dim col = etx.LoadExtensionColumn(Node, ID, IDTerm)
+            Dim dal = etx.GetDAL(Node, col)
             ' A missing DAL and a stored Nothing both read as no value, and callers cannot tell
             ' the two apart.
             If dal Is Nothing Then Return Nothing
-            Dim obj = dal.GetObject(constAdvancedColumn, OldValue)
+            Dim obj = dal.GetObject(col, OldValue)
             If obj Is Nothing Then Return Nothing
             ' CBool accepts any value that VB can convert; for example, a stored nonzero number
             ' reads as True.
@@ -125,24 +125,24 @@ Namespace Library
         End Sub
 
         Public Overrides Sub AssignTo(ctx As Context, that As Term)
-            Dim constCtx = DirectCast(ctx, EntityContext)
-            Dim constAdvancedColumn = constCtx.LoadExtensionColumn(Node, ID, IDTerm)
-            Dim dal = constCtx.GetDAL(Node, constAdvancedColumn)
+            Dim etx = DirectCast(ctx, EntityContext)
+            Dim col = etx.LoadExtensionColumn(Node, ID, IDTerm)
+            Dim dal = etx.GetDAL(Node, col)
             If dal Is Nothing Then Return
             Dim newValue = that.GetDate(ctx)
             If newValue.HasValue Then
-                dal.SetObject(constAdvancedColumn, newValue.Value)
+                dal.SetObject(col, newValue.Value)
             Else
-                dal.SetObject(constAdvancedColumn, Nothing)
+                dal.SetObject(col, Nothing)
             End If
         End Sub
 
         Protected Overrides Function GetDateValue(ctx As Context) As Date?
-            Dim constCtx = DirectCast(ctx, EntityContext)
-            Dim constAdvancedColumn = constCtx.LoadExtensionColumn(Node, ID, IDTerm)
-            Dim dal = constCtx.GetDAL(Node, constAdvancedColumn)
+            Dim etx = DirectCast(ctx, EntityContext)
+            Dim col = etx.LoadExtensionColumn(Node, ID, IDTerm)
+            Dim dal = etx.GetDAL(Node, col)
             If dal Is Nothing Then Return Nothing
-            Dim obj = dal.GetObject(constAdvancedColumn, OldValue)
+            Dim obj = dal.GetObject(col, OldValue)
             If obj Is Nothing Then Return Nothing
             ' CDate parses a stored String using the current culture, so the same text can give
             ' different dates under different cultures.
@@ -187,24 +187,24 @@ Namespace Library
         End Sub
 
         Public Overrides Sub AssignTo(ctx As Context, that As Term)
-            Dim constCtx = DirectCast(ctx, EntityContext)
-            Dim constAdvancedColumn = constCtx.LoadExtensionColumn(Node, ID, IDTerm)
-            Dim dal = constCtx.GetDAL(Node, constAdvancedColumn)
+            Dim etx = DirectCast(ctx, EntityContext)
+            Dim col = etx.LoadExtensionColumn(Node, ID, IDTerm)
+            Dim dal = etx.GetDAL(Node, col)
             If dal Is Nothing Then Return
             Dim newValue = that.GetDecimal(ctx)
             If newValue.HasValue Then
-                dal.SetObject(constAdvancedColumn, newValue.Value)
+                dal.SetObject(col, newValue.Value)
             Else
-                dal.SetObject(constAdvancedColumn, Nothing)
+                dal.SetObject(col, Nothing)
             End If
         End Sub
 
         Protected Overrides Function GetDecimalValue(ctx As Context) As Decimal?
-            Dim constCtx = DirectCast(ctx, EntityContext)
-            Dim constAdvancedColumn = constCtx.LoadExtensionColumn(Node, ID, IDTerm)
-            Dim dal = constCtx.GetDAL(Node, constAdvancedColumn)
+            Dim etx = DirectCast(ctx, EntityContext)
+            Dim col = etx.LoadExtensionColumn(Node, ID, IDTerm)
+            Dim dal = etx.GetDAL(Node, col)
             If dal Is Nothing Then Return Nothing
-            Dim obj = dal.GetObject(constAdvancedColumn, OldValue)
+            Dim obj = dal.GetObject(col, OldValue)
             If obj Is Nothing Then Return Nothing
             Return CDec(obj)
         End Function
@@ -246,24 +246,24 @@ Namespace Library
         End Sub
 
         Public Overrides Sub AssignTo(ctx As Context, that As Term)
-            Dim constCtx = DirectCast(ctx, EntityContext)
-            Dim constAdvancedColumn = constCtx.LoadExtensionColumn(Node, ID, IDTerm)
-            Dim dal = constCtx.GetDAL(Node, constAdvancedColumn)
+            Dim etx = DirectCast(ctx, EntityContext)
+            Dim col = etx.LoadExtensionColumn(Node, ID, IDTerm)
+            Dim dal = etx.GetDAL(Node, col)
             If dal Is Nothing Then Return
             Dim newValue = that.GetInteger(ctx)
             If newValue.HasValue Then
-                dal.SetObject(constAdvancedColumn, newValue.Value)
+                dal.SetObject(col, newValue.Value)
             Else
-                dal.SetObject(constAdvancedColumn, Nothing)
+                dal.SetObject(col, Nothing)
             End If
         End Sub
 
         Protected Overrides Function GetIntegerValue(ctx As Context) As Integer?
-            Dim constCtx = DirectCast(ctx, EntityContext)
-            Dim constAdvancedColumn = constCtx.LoadExtensionColumn(Node, ID, IDTerm)
-            Dim dal = constCtx.GetDAL(Node, constAdvancedColumn)
+            Dim etx = DirectCast(ctx, EntityContext)
+            Dim col = etx.LoadExtensionColumn(Node, ID, IDTerm)
+            Dim dal = etx.GetDAL(Node, col)
             If dal Is Nothing Then Return Nothing
-            Dim obj = dal.GetObject(constAdvancedColumn, OldValue)
+            Dim obj = dal.GetObject(col, OldValue)
             If obj Is Nothing Then Return Nothing
             ' CInt rounds fractions to even, so a stored 2.5 reads as 2 and 3.5 reads as 4. A
             ' value outside the Int32 range throws OverflowException.
@@ -307,24 +307,24 @@ Namespace Library
         End Sub
 
         Public Overrides Sub AssignTo(ctx As Context, that As Term)
-            Dim constCtx = DirectCast(ctx, EntityContext)
-            Dim constAdvancedColumn = constCtx.LoadExtensionColumn(Node, ID, IDTerm)
-            Dim dal = constCtx.GetDAL(Node, constAdvancedColumn)
+            Dim etx = DirectCast(ctx, EntityContext)
+            Dim col = etx.LoadExtensionColumn(Node, ID, IDTerm)
+            Dim dal = etx.GetDAL(Node, col)
             If dal Is Nothing Then Return
             Dim newValue = that.GetLong(ctx)
             If newValue.HasValue Then
-                dal.SetObject(constAdvancedColumn, newValue.Value)
+                dal.SetObject(col, newValue.Value)
             Else
-                dal.SetObject(constAdvancedColumn, Nothing)
+                dal.SetObject(col, Nothing)
             End If
         End Sub
 
         Protected Overrides Function GetLongValue(ctx As Context) As Long?
-            Dim constCtx = DirectCast(ctx, EntityContext)
-            Dim constAdvancedColumn = constCtx.LoadExtensionColumn(Node, ID, IDTerm)
-            Dim dal = constCtx.GetDAL(Node, constAdvancedColumn)
+            Dim etx = DirectCast(ctx, EntityContext)
+            Dim col = etx.LoadExtensionColumn(Node, ID, IDTerm)
+            Dim dal = etx.GetDAL(Node, col)
             If dal Is Nothing Then Return Nothing
-            Dim obj = dal.GetObject(constAdvancedColumn, OldValue)
+            Dim obj = dal.GetObject(col, OldValue)
             If obj Is Nothing Then Return Nothing
             ' Converting to Long rounds fractions to even in the same way as CInt, and throws
             ' OverflowException outside the Int64 range.
@@ -369,26 +369,26 @@ Namespace Library
         End Sub
 
         Public Overrides Sub AssignTo(ctx As Context, that As Term)
-            Dim constCtx = DirectCast(ctx, EntityContext)
-            Dim constAdvancedColumn = constCtx.LoadExtensionColumn(Node, ID, IDTerm)
-            Dim dal = constCtx.GetDAL(Node, constAdvancedColumn)
+            Dim etx = DirectCast(ctx, EntityContext)
+            Dim col = etx.LoadExtensionColumn(Node, ID, IDTerm)
+            Dim dal = etx.GetDAL(Node, col)
             If dal Is Nothing Then Return
             Dim newValue As String = that.GetString(ctx)
             ' Empty and whitespace-only text clears the field, so "  " is stored as Nothing and
             ' later reads back as Nothing rather than as blank text.
             If Not String.IsNullOrWhiteSpace(newValue) Then
-                dal.SetObject(constAdvancedColumn, newValue)
+                dal.SetObject(col, newValue)
             Else
-                dal.SetObject(constAdvancedColumn, Nothing)
+                dal.SetObject(col, Nothing)
             End If
         End Sub
 
         Protected Overrides Function GetStringValue(ctx As Context) As String
-            Dim constCtx = DirectCast(ctx, EntityContext)
-            Dim constAdvancedColumn = constCtx.LoadExtensionColumn(Node, ID, IDTerm)
-            Dim dal = constCtx.GetDAL(Node, constAdvancedColumn)
+            Dim etx = DirectCast(ctx, EntityContext)
+            Dim col = etx.LoadExtensionColumn(Node, ID, IDTerm)
+            Dim dal = etx.GetDAL(Node, col)
             If dal Is Nothing Then Return Nothing
-            Dim obj = dal.GetObject(constAdvancedColumn, OldValue)
+            Dim obj = dal.GetObject(col, OldValue)
             If obj Is Nothing Then Return Nothing
             Return CStr(obj)
         End Function
@@ -435,20 +435,20 @@ Namespace Library
         End Sub
 
         Protected Overrides Function GetStringValue(ctx As Context) As String
-            Dim constCtx = DirectCast(ctx, EntityContext)
-            Dim constEntityColumn = constCtx.LoadEntityColumn(Node, ID, IDTerm)
-            Dim dal = constCtx.GetDAL(Node, constEntityColumn)
+            Dim etx = DirectCast(ctx, EntityContext)
+            Dim col = etx.LoadEntityColumn(Node, ID, IDTerm)
+            Dim dal = etx.GetDAL(Node, col)
             If dal Is Nothing Then Return Nothing
-            Dim obj = dal.GetObject(constEntityColumn, OldValue)
+            Dim obj = dal.GetObject(col, OldValue)
             If obj Is Nothing Then Return Nothing
             ' Entity fields store the referenced record's integer id. CType throws if the stored
             ' value cannot be converted to Integer.
             Dim intID = CType(obj, Integer)
-            Dim constEnt = constCtx.GetEntity(intID)
+            Dim ent = etx.GetEntity(intID)
             ' If GetEntity no longer finds the referenced record, the term yields Nothing instead
             ' of a link.
-            If constEnt Is Nothing Then Return Nothing
-            Return constCtx.ReplaceTag(Node, URL, constEnt.Id, 0)
+            If ent Is Nothing Then Return Nothing
+            Return etx.ReplaceTag(Node, URL, ent.Id, 0)
         End Function
     End Class
 
@@ -489,16 +489,16 @@ Namespace Library
         End Sub
 
         Protected Overrides Function GetStringValue(ctx As Context) As String
-            Dim constCtx = DirectCast(ctx, EntityContext)
-            Dim constEntityColumn = constCtx.LoadEntityColumn(Node, ID, IDTerm)
-            Dim dal = constCtx.GetDAL(Node, constEntityColumn)
+            Dim etx = DirectCast(ctx, EntityContext)
+            Dim col = etx.LoadEntityColumn(Node, ID, IDTerm)
+            Dim dal = etx.GetDAL(Node, col)
             If dal Is Nothing Then Return Nothing
-            Dim obj = dal.GetObject(constEntityColumn, OldValue)
+            Dim obj = dal.GetObject(col, OldValue)
             If obj Is Nothing Then Return Nothing
             Dim intID = CType(obj, Integer)
-            Dim constEnt = constCtx.GetEntity(intID)
-            If constEnt Is Nothing Then Return Nothing
-            Return constEnt.Description
+            Dim ent = etx.GetEntity(intID)
+            If ent Is Nothing Then Return Nothing
+            Return ent.Description
         End Function
     End Class
 
@@ -538,23 +538,23 @@ Namespace Library
         End Sub
 
         Public Overrides Sub AssignTo(ctx As Context, that As Term)
-            Dim constCtx = DirectCast(ctx, EntityContext)
-            Dim constEntityColumn = constCtx.LoadEntityColumn(Node, ID, IDTerm)
-            Dim dal = constCtx.GetDAL(Node, constEntityColumn)
+            Dim etx = DirectCast(ctx, EntityContext)
+            Dim col = etx.LoadEntityColumn(Node, ID, IDTerm)
+            Dim dal = etx.GetDAL(Node, col)
             If dal Is Nothing Then Return
             Dim newID = that.GetInteger(ctx)
             ' An empty input clears the reference without looking up any record.
             If Not newID.HasValue Then
-                dal.SetObject(constEntityColumn, Nothing)
+                dal.SetObject(col, Nothing)
             Else
                 ' Only an id that GetEntity resolves is stored. An unknown id clears the field
                 ' instead of keeping a reference to a record that cannot be found.
-                Dim constEnt = constCtx.GetEntity(newID.Value)
-                If constEnt IsNot Nothing Then
+                Dim ent = etx.GetEntity(newID.Value)
+                If ent IsNot Nothing Then
                     ' The stored value is the id of the loaded record, not the raw input value.
-                    dal.SetObject(constEntityColumn, constEnt.Id)
+                    dal.SetObject(col, ent.Id)
                 Else
-                    dal.SetObject(constEntityColumn, Nothing)
+                    dal.SetObject(col, Nothing)
                 End If
             End If
         End Sub
@@ -564,11 +564,11 @@ Namespace Library
         ''' without checking that the record still exists.
         ''' </summary>
         Protected Overrides Function GetIntegerValue(ctx As Context) As Integer?
-            Dim constCtx = DirectCast(ctx, EntityContext)
-            Dim constEntityColumn = constCtx.LoadEntityColumn(Node, ID, IDTerm)
-            Dim dal = constCtx.GetDAL(Node, constEntityColumn)
+            Dim etx = DirectCast(ctx, EntityContext)
+            Dim col = etx.LoadEntityColumn(Node, ID, IDTerm)
+            Dim dal = etx.GetDAL(Node, col)
             If dal Is Nothing Then Return Nothing
-            Dim obj = dal.GetObject(constEntityColumn, OldValue)
+            Dim obj = dal.GetObject(col, OldValue)
             If obj Is Nothing Then Return Nothing
             Return CType(obj, Integer)
         End Function
@@ -611,16 +611,16 @@ Namespace Library
         End Sub
 
         Protected Overrides Function GetStringValue(ctx As Context) As String
-            Dim constCtx = DirectCast(ctx, EntityContext)
-            Dim constEntityColumn = constCtx.LoadEntityColumn(Node, ID, IDTerm)
-            Dim dal = constCtx.GetDAL(Node, constEntityColumn)
+            Dim etx = DirectCast(ctx, EntityContext)
+            Dim col = etx.LoadEntityColumn(Node, ID, IDTerm)
+            Dim dal = etx.GetDAL(Node, col)
             If dal Is Nothing Then Return Nothing
-            Dim obj = dal.GetObject(constEntityColumn, OldValue)
+            Dim obj = dal.GetObject(col, OldValue)
             If obj Is Nothing Then Return Nothing
             Dim intID = CType(obj, Integer)
-            Dim constEnt = constCtx.GetEntity(intID)
-            If constEnt Is Nothing Then Return Nothing
-            Return constEnt.Name
+            Dim ent = etx.GetEntity(intID)
+            If ent Is Nothing Then Return Nothing
+            Return ent.Name
         End Function
     End Class
 
@@ -661,16 +661,16 @@ Namespace Library
         End Sub
 
         Protected Overrides Function GetStringValue(ctx As Context) As String
-            Dim constCtx = DirectCast(ctx, EntityContext)
-            Dim constEntityColumn = constCtx.LoadEntityColumn(Node, ID, IDTerm)
-            Dim dal = constCtx.GetDAL(Node, constEntityColumn)
+            Dim etx = DirectCast(ctx, EntityContext)
+            Dim col = etx.LoadEntityColumn(Node, ID, IDTerm)
+            Dim dal = etx.GetDAL(Node, col)
             If dal Is Nothing Then Return Nothing
-            Dim obj = dal.GetObject(constEntityColumn, OldValue)
+            Dim obj = dal.GetObject(col, OldValue)
             If obj Is Nothing Then Return Nothing
             Dim intID = CType(obj, Integer)
-            Dim constEnt = constCtx.GetEntity(intID)
-            If constEnt Is Nothing Then Return Nothing
-            Return constEnt.Type.Name
+            Dim ent = etx.GetEntity(intID)
+            If ent Is Nothing Then Return Nothing
+            Return ent.Type.Name
         End Function
     End Class
 
@@ -711,16 +711,16 @@ Namespace Library
         End Sub
 
         Protected Overrides Function GetStringValue(ctx As Context) As String
-            Dim constCtx = DirectCast(ctx, EntityContext)
-            Dim constEntityColumn = constCtx.LoadEntityColumn(Node, ID, IDTerm)
-            Dim dal = constCtx.GetDAL(Node, constEntityColumn)
+            Dim etx = DirectCast(ctx, EntityContext)
+            Dim col = etx.LoadEntityColumn(Node, ID, IDTerm)
+            Dim dal = etx.GetDAL(Node, col)
             If dal Is Nothing Then Return Nothing
-            Dim obj = dal.GetObject(constEntityColumn, OldValue)
+            Dim obj = dal.GetObject(col, OldValue)
             If obj Is Nothing Then Return Nothing
             Dim intID = CType(obj, Integer)
-            Dim constEnt = constCtx.GetEntity(intID)
-            If constEnt Is Nothing Then Return Nothing
-            Return constEnt.Type.CustomId
+            Dim ent = etx.GetEntity(intID)
+            If ent Is Nothing Then Return Nothing
+            Return ent.Type.CustomId
         End Function
     End Class
 
