@@ -41,15 +41,15 @@ Namespace Library
         ''' throw.
         ''' </summary>
         Protected Function GetItem(ctx As Context) As SelectionListItem
-            Dim ctx0 = CType(ctx, EntityContext)
+            Dim etx = CType(ctx, EntityContext)
 
             ' Both the fixed ID and the term are passed. The constructor sets exactly one of them.
-            Dim col = ctx0.LoadSingleSelectColumn(Me.Node, Me.ID, Me.IDTerm)
-            Dim itemID = ctx0.GetItemID(Me.Node, Me.ItemID, Me.ItemTerm)
+            Dim col = etx.LoadSingleSelectColumn(Me.Node, Me.ID, Me.IDTerm)
+            Dim itemID = etx.GetItemID(Me.Node, Me.ItemID, Me.ItemTerm)
 
             ' OldValue is forwarded so the item reflects the value before the change when
             ' requested.
-            Return ctx0.LoadListItem(Me.Node, col, itemID, Me.OldValue)
+            Return etx.LoadListItem(Me.Node, col, itemID, Me.OldValue)
         End Function
 
         Protected ReadOnly ID, ItemID As String
@@ -111,10 +111,10 @@ Namespace Library
         End Sub
 
         Protected Overrides Function GetStringValue(ctx As Context) As String
-            Dim ctx0 = CType(ctx, EntityContext)
+            Dim etx = CType(ctx, EntityContext)
 
-            Dim col = ctx0.LoadUserColumn(Me.Node, Me.ID, Me.IDTerm)
-            Dim dal = ctx0.GetDAL(Me.Node, col)
+            Dim col = etx.LoadUserColumn(Me.Node, Me.ID, Me.IDTerm)
+            Dim dal = etx.GetDAL(Me.Node, col)
             ' No DAL means there is no record to read, so the term yields Nothing instead of
             ' failing.
             If dal Is Nothing Then Return Nothing
@@ -174,10 +174,10 @@ Namespace Library
         ''' stores Nothing.
         ''' </summary>
         Public Overrides Sub AssignTo(ctx As Context, that As Term)
-            Dim ctx0 = CType(ctx, EntityContext)
+            Dim etx = CType(ctx, EntityContext)
 
-            Dim col = ctx0.LoadUserColumn(Me.Node, Me.ID, Me.IDTerm)
-            Dim dal = ctx0.GetDAL(Me.Node, col)
+            Dim col = etx.LoadUserColumn(Me.Node, Me.ID, Me.IDTerm)
+            Dim dal = etx.GetDAL(Me.Node, col)
             If dal Is Nothing Then Return
 
             Dim userID = that.GetInteger(ctx)
@@ -195,10 +195,10 @@ Namespace Library
         End Sub
 
         Protected Overrides Function GetIntegerValue(ctx As Context) As Integer?
-            Dim ctx0 = CType(ctx, EntityContext)
+            Dim etx = CType(ctx, EntityContext)
 
-            Dim col = ctx0.LoadUserColumn(Me.Node, Me.ID, Me.IDTerm)
-            Dim dal = ctx0.GetDAL(Me.Node, col)
+            Dim col = etx.LoadUserColumn(Me.Node, Me.ID, Me.IDTerm)
+            Dim dal = etx.GetDAL(Me.Node, col)
             If dal Is Nothing Then Return Nothing
 
             Dim ID = dal.GetObject(col, Me.OldValue)
@@ -249,10 +249,10 @@ Namespace Library
         End Sub
 
         Protected Overrides Function GetStringValue(ctx As Context) As String
-            Dim ctx0 = CType(ctx, EntityContext)
+            Dim etx = CType(ctx, EntityContext)
 
-            Dim col = ctx0.LoadUserColumn(Me.Node, Me.ID, Me.IDTerm)
-            Dim dal = ctx0.GetDAL(Me.Node, col)
+            Dim col = etx.LoadUserColumn(Me.Node, Me.ID, Me.IDTerm)
+            Dim dal = etx.GetDAL(Me.Node, col)
             If dal Is Nothing Then Return Nothing
 
             Dim ID = dal.GetObject(col, Me.OldValue)
@@ -304,10 +304,10 @@ Namespace Library
         End Sub
 
         Public Overrides Sub AssignTo(ctx As Context, that As Term)
-            Dim ctx0 = CType(ctx, EntityContext)
+            Dim etx = CType(ctx, EntityContext)
 
-            Dim col = ctx0.LoadUserColumn(Me.Node, Me.ID, Me.IDTerm)
-            Dim dal = ctx0.GetDAL(Me.Node, col)
+            Dim col = etx.LoadUserColumn(Me.Node, Me.ID, Me.IDTerm)
+            Dim dal = etx.GetDAL(Me.Node, col)
             If dal Is Nothing Then Return
 
             Dim userName = that.GetString(ctx)
@@ -326,10 +326,10 @@ Namespace Library
         End Sub
 
         Protected Overrides Function GetStringValue(ctx As Context) As String
-            Dim ctx0 = CType(ctx, EntityContext)
+            Dim etx = CType(ctx, EntityContext)
 
-            Dim col = ctx0.LoadUserColumn(Me.Node, Me.ID, Me.IDTerm)
-            Dim dal = ctx0.GetDAL(Me.Node, col)
+            Dim col = etx.LoadUserColumn(Me.Node, Me.ID, Me.IDTerm)
+            Dim dal = etx.GetDAL(Me.Node, col)
             If dal Is Nothing Then Return Nothing
 
             Dim ID = dal.GetObject(col, Me.OldValue)

@@ -81,10 +81,10 @@ Namespace Library
         End Sub
 
         Protected Overrides Function GetBooleanValue(ctx As Context) As Boolean?
-            Dim ctx0 = CType(ctx, EntityContext)
+            Dim etx = CType(ctx, EntityContext)
 
             ' No decision gives False, not Nothing, so the term stays a definite condition.
-            If ctx0.Decision Is Nothing Then Return False
+            If etx.Decision Is Nothing Then Return False
 
             Dim target = Me.TargetID
             If Me.TargetTerm IsNot Nothing Then
@@ -96,7 +96,7 @@ Namespace Library
 
             ' Ordinal and case-insensitive: "Approve" matches "APPROVE", but no culture rules
             ' apply.
-            Return String.Equals(ctx0.Decision.CustomId, target, StringComparison.OrdinalIgnoreCase)
+            Return String.Equals(etx.Decision.CustomId, target, StringComparison.OrdinalIgnoreCase)
         End Function
 
         Private ReadOnly TargetID As String
