@@ -653,11 +653,11 @@ Namespace Library
 #Region " Private Methods "
 
     Protected Overrides Function GetDecimalValue(ByVal ctx As Context) As Decimal?
-      Dim y = Node.SubTerms(0).GetDecimal(ctx)
-      If y Is Nothing Then Return Nothing
-      Dim x = Node.SubTerms(1).GetDecimal(ctx)
+      Dim x = Node.SubTerms(0).GetDecimal(ctx)
       If x Is Nothing Then Return Nothing
-      Dim value = CDec(Math.Atan2(CDbl(x), CDbl(y)))
+      Dim y = Node.SubTerms(1).GetDecimal(ctx)
+      If y Is Nothing Then Return Nothing
+      Dim value = CDec(Math.Atan2(CDbl(y), CDbl(x)))
       Return value
     End Function
 
