@@ -657,8 +657,7 @@ Namespace Library
       If x Is Nothing Then Return Nothing
       Dim y = Node.SubTerms(1).GetDecimal(ctx)
       If y Is Nothing Then Return Nothing
-      Dim value = CDec(Math.Atan2(CDbl(y), CDbl(x)))
-      Return value
+      Return CDec(Math.Atan2(CDbl(y), CDbl(x)))
     End Function
 
 #End Region
@@ -774,8 +773,7 @@ Namespace Library
       ' Math.Acos returns NaN outside [-1, 1], and CDec of NaN throws OverflowException, so such
       ' input fails instead of giving Nothing. The trip through Double keeps only about 15
       ' significant digits.
-      Dim value = CDec(Math.Acos(CDbl(x)))
-      Return value
+      Return CDec(Math.Acos(CDbl(x)))
     End Function
 
 #End Region
@@ -817,8 +815,7 @@ Namespace Library
       If x Is Nothing Then Return Nothing
       ' Exp exceeds Decimal's range above about 66.5, since e^66.5 ≈ 7.9E28. CDec then throws
       ' OverflowException. For example, exp(1) ≈ 2.718281828459045.
-      Dim value = CDec(Math.Exp(CDbl(x)))
-      Return value
+      Return CDec(Math.Exp(CDbl(x)))
     End Function
 
 #End Region
@@ -860,8 +857,7 @@ Namespace Library
       If x Is Nothing Then Return Nothing
       ' Math.Log10 gives -Infinity for zero and NaN for negative input, and CDec throws
       ' OverflowException on both. For example, log10(1000) = 3.
-      Dim value = CDec(Math.Log10(CDbl(x)))
-      Return value
+      Return CDec(Math.Log10(CDbl(x)))
     End Function
 
 #End Region
@@ -902,8 +898,7 @@ Namespace Library
       Dim x = Node.SubTerms(0).GetDecimal(ctx)
       If x Is Nothing Then Return Nothing
       ' Zero and negative input fail in CDec just as they do in log10. For example, ln(e) ≈ 1.
-      Dim value = CDec(Math.Log(CDbl(x)))
-      Return value
+      Return CDec(Math.Log(CDbl(x)))
     End Function
 
 #End Region
@@ -949,8 +944,7 @@ Namespace Library
       ' Math.Log takes the value first and the base second, so logn(2, 8) = Math.Log(8, 2) = 3. A
       ' base of 1 or a non-positive value produces NaN or an infinity, which CDec rejects with
       ' OverflowException.
-      Dim value = CDec(Math.Log(CDbl(x), CDbl(b)))
-      Return value
+      Return CDec(Math.Log(CDbl(x), CDbl(b)))
     End Function
 
 #End Region
@@ -991,8 +985,7 @@ Namespace Library
       Dim x = Node.SubTerms(0).GetDecimal(ctx)
       If x Is Nothing Then Return Nothing
       ' Cosh grows like e^|x| / 2, so inputs beyond about ±67.2 overflow Decimal in CDec.
-      Dim value = CDec(Math.Cosh(CDbl(x)))
-      Return value
+      Return CDec(Math.Cosh(CDbl(x)))
     End Function
 
 #End Region
@@ -1033,8 +1026,7 @@ Namespace Library
       Dim x = Node.SubTerms(0).GetDecimal(ctx)
       If x Is Nothing Then Return Nothing
       ' Tanh always stays within [-1, 1], so the conversion back to Decimal cannot overflow.
-      Dim value = CDec(Math.Tanh(CDbl(x)))
-      Return value
+      Return CDec(Math.Tanh(CDbl(x)))
     End Function
 
 #End Region
@@ -1155,8 +1147,7 @@ Namespace Library
       Dim x = Node.SubTerms(0).GetDecimal(ctx)
       If x Is Nothing Then Return Nothing
       ' Like acos, input outside [-1, 1] gives NaN and makes CDec throw OverflowException.
-      Dim value = CDec(Math.Asin(CDbl(x)))
-      Return value
+      Return CDec(Math.Asin(CDbl(x)))
     End Function
 
 #End Region
@@ -1198,8 +1189,7 @@ Namespace Library
       If x Is Nothing Then Return Nothing
       ' Atan always returns a value within (-π/2, π/2), so the conversion back to Decimal cannot
       ' overflow.
-      Dim value = CDec(Math.Atan(CDbl(x)))
-      Return value
+      Return CDec(Math.Atan(CDbl(x)))
     End Function
 
 #End Region
