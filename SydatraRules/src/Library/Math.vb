@@ -19,7 +19,7 @@ Namespace Library
             ' With a single term, a literal holding "by" (default 1) is appended to the node's own
             ' list. A later construction then sees two terms and appends nothing more.
             If node.SubTerms.Count < 2 Then
-                Dim n As Decimal = CType(node.GetDecimal("by", Decimal.One), Decimal)
+                Dim n As Decimal = node.GetDecimal("by", Decimal.One)
                 Dim l As New DecimalLiteral(New TreeNode(node, Nothing, Nothing), n)
                 node.SubTerms.Add(l)
             End If
@@ -63,7 +63,7 @@ Namespace Library
 
             ' As in dec, a lone term gets a "by" literal (default 1) appended to the node's list.
             If node.SubTerms.Count < 2 Then
-                Dim n As Decimal = CType(node.GetDecimal("by", Decimal.One), Decimal)
+                Dim n As Decimal = node.GetDecimal("by", Decimal.One)
                 Dim l As New DecimalLiteral(New TreeNode(node, Nothing, Nothing), n)
                 node.SubTerms.Add(l)
             End If
