@@ -301,9 +301,8 @@ Namespace Library
         End Sub
 
         Protected Overrides Function GetLongValue(ctx As Context) As Long?
-            ' 24 h × 3,600 s × 10,000,000 ticks per second = 864,000,000,000. The literal is too
-            ' large for Integer, so it is typed Long.
-            Return 864000000000
+            ' 24 h × 3,600 s × 10,000,000 ticks per second = 864,000,000,000.
+            Return TimeSpan.TicksPerDay
         End Function
 
         Friend NotInheritable Class Factory
@@ -329,7 +328,7 @@ Namespace Library
 
         Protected Overrides Function GetLongValue(ctx As Context) As Long?
             ' 3,600 s × 10,000,000 ticks per second = 36,000,000,000.
-            Return 36000000000
+            Return TimeSpan.TicksPerHour
         End Function
 
         Friend NotInheritable Class Factory
