@@ -1064,9 +1064,9 @@ Namespace Library
 #Region " Private Methods "
 
     Protected Overrides Function GetDecimalValue(ByVal ctx As Context) As Decimal?
-      ' The literal carries 29 significant digits, the most Decimal holds. Terms computed through
+      ' E carries 29 significant digits, the most Decimal holds. Terms computed through
       ' Double, such as exp(1), match it only to about 15 digits.
-      Return 2.7182818284590452353602874714D
+      Return E
     End Function
 
 #End Region
@@ -1106,7 +1106,7 @@ Namespace Library
     Protected Overrides Function GetDecimalValue(ByVal ctx As Context) As Decimal?
       ' As with the Euler constant, 29 significant digits are kept here, while trigonometric
       ' results through Double keep about 15.
-      Return 3.1415926535897932384626433833D
+      Return PI
     End Function
 
 #End Region
