@@ -49,9 +49,9 @@ Friend NotInheritable Class ReportAppend
         Inherits ActionFactory
 
         Friend Sub New()
-            ' At least one term is required. 2147483647 is Int32.MaxValue, so in practice there is
-            ' no upper limit.
-            MyBase.New("report-append", 1, 2147483647)
+            ' At least one term is required. Int32.MaxValue means that in practice there is no
+            ' upper limit.
+            MyBase.New("report-append", 1, Int32.MaxValue)
         End Sub
 
         Public Overrides Function Create(node As TreeNode) As Action
