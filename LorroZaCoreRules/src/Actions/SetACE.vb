@@ -54,7 +54,7 @@ Namespace Actions
                 Dim denied = Me.GetDenied(ctx)
 
                 ' Do not let assignment of security be applied to these.
-                Const filter As Integer = 29311
+                Const filter As Integer = SetPermissionsMask
 
                 ' Both masks pass through the same filter, so bits outside it are dropped even
                 ' when a term supplies them.

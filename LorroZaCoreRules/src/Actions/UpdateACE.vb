@@ -122,15 +122,15 @@ Namespace Actions
         Private Function GetAddMask(ByVal vals As String(), ByVal name As String) As Integer
             Dim csv As String = String.Join(",", From val As String In vals Where Not val.StartsWith("-") Select If(val.StartsWith("+"), val.Substring(1), val))
             If String.IsNullOrWhiteSpace(csv) Then Return 0
-            ' Parsed bits are masked with &H727F, so bits outside that mask are never added or
-            ' removed.
-            Return (Node.ParsePermissions(csv, name) And &H727F)
+            ' Parsed bits are masked with SetPermissionsMask, so bits outside that mask are never
+            ' added or removed.
+            Return (Node.ParsePermissions(csv, name) And SetPermissionsMask)
         End Function
 
         Private Function GetRemoveMask(ByVal vals As String(), ByVal name As String) As Integer
             Dim csv As String = String.Join(",", From val As String In vals Where val.StartsWith("-") Select val.Substring(1))
             If String.IsNullOrWhiteSpace(csv) Then Return 0
-            Return (Node.ParsePermissions(csv, name) And &H727F)
+            Return (Node.ParsePermissions(csv, name) And SetPermissionsMask)
         End Function
 
         Private Function Split(ByVal csv As String) As String()

@@ -39,7 +39,7 @@ Namespace Library
 			Dim user = DirectCast(ctx, EntityContext).LoadUser(Node, ID, IDTerm)
 
 			'Only return "standard" permission flags
-			Return CType(entity.ACL.GetPermissions(user) And &H3727F, EntitySecurity.Permissions).ToString()
+			Return CType(entity.ACL.GetPermissions(user) And GetPermissionsMask, EntitySecurity.Permissions).ToString()
 		End Function
 
 #Region " Factory "

@@ -119,8 +119,8 @@ Namespace Library
 
 		Private Function Matches(perms As Integer, mask As Integer) As Boolean
 			'Only use normal (standard) permission flags
-			mask = mask And &H3727F
-			perms = perms And &H3727F
+			mask = mask And GetPermissionsMask
+			perms = perms And GetPermissionsMask
 
 			' Example with perms 3 and mask 1: All and Any are True, Only is False. A mask of 0
 			' makes All always True and Any always False.

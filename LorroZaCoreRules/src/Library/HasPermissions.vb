@@ -42,8 +42,8 @@ Friend NotInheritable Class HasPermissions
     Dim usr As User = ectx.LoadUser(Node, ID, IDTerm)
     ' True only when every requested bit is granted. Requested 5 is True with granted 7 and False
     ' with granted 4. Both sides use the same mask, and a requested mask of 0 is always True.
-    Dim reqMask As Integer = (GetMask(ctx) And 225919)
-    Dim permissions As Integer = (ent.ACL.GetPermissions(usr) And 225919)
+    Dim reqMask As Integer = (GetMask(ctx) And GetPermissionsMask)
+    Dim permissions As Integer = (ent.ACL.GetPermissions(usr) And GetPermissionsMask)
     Return ((permissions And reqMask) = reqMask)
   End Function
 

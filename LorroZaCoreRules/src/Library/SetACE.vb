@@ -39,10 +39,10 @@ Namespace Library
       If Not (ent Is Nothing) Then
         Dim identity As Security.Identity = etx.LoadIdentity(Me.Node, Me.ID, Me.IDTerm)
 
-        ' Both sides are masked with 29311 after evaluation, so a term value can't set bits
-        ' outside that mask.
-        Dim allow As Integer = (Me.GetAllowed(ctx) And 29311)
-        Dim deny As Integer = (Me.GetDenied(ctx) And 29311)
+        ' Both sides are masked with SetPermissionsMask after evaluation, so a term value can't
+        ' set bits outside that mask.
+        Dim allow As Integer = (Me.GetAllowed(ctx) And SetPermissionsMask)
+        Dim deny As Integer = (Me.GetDenied(ctx) And SetPermissionsMask)
 
         ent.ACL.Add(identity, allow, deny)
       End If

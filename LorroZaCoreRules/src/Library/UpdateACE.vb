@@ -126,9 +126,9 @@ Namespace Library
       If String.IsNullOrWhiteSpace(val) Then
         result = 0
       Else
-        ' Parsed flags are masked with 29311, so bits outside that mask are never added or
-        ' removed.
-        result = (CInt(Me.Node.ParsePermissions(val, name)) And 29311)
+        ' Parsed flags are masked with SetPermissionsMask, so bits outside that mask are never
+        ' added or removed.
+        result = (CInt(Me.Node.ParsePermissions(val, name)) And SetPermissionsMask)
       End If
 
       Return result
@@ -141,7 +141,7 @@ Namespace Library
       If String.IsNullOrWhiteSpace(val) Then
         result = 0
       Else
-        result = (CInt(Me.Node.ParsePermissions(val, name)) And 29311)
+        result = (CInt(Me.Node.ParsePermissions(val, name)) And SetPermissionsMask)
       End If
 
       Return result

@@ -33,7 +33,7 @@ Namespace Terms
 			Dim usr = rctx.LoadUser(Me.Node, Me.ID, Me.IDTerm)
 			' This is the same mask as HasPermissions, so the text lists only the bits that term
 			' can test.
-			Dim perms = entity.ACL.GetPermissions(usr) And 225919
+			Dim perms = entity.ACL.GetPermissions(usr) And GetPermissionsMask
 
 			' A value with no matching enum name is printed as its number.
 			Return CType(perms, EntitySecurity.Permissions).ToString()

@@ -93,8 +93,8 @@ Namespace Terms
 		Private Function Matches(ByVal perms As Integer, ByVal maskBits As Integer) As Boolean
 			' Both values are masked first. With a mask of 0110: All accepts 0111, Any accepts
 			' 0010, and Only accepts exactly 0110.
-			maskBits = maskBits And 225919
-			perms = perms And 225919
+			maskBits = maskBits And GetPermissionsMask
+			perms = perms And GetPermissionsMask
 
 			Select Case Me.Match
 				Case MatchMode.All : Return (perms And maskBits) = maskBits

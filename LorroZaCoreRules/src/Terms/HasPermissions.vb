@@ -47,8 +47,8 @@ Namespace Terms
 			' Both sides are masked with the same constant used by HasACE and GetPermissions, so
 			' other bits never affect the result. For example, required 0101 with user 0111 gives
 			' True, and with user 0011 gives False. A required mask of 0 is always True.
-			Dim requiredMask = Me.GetMask(ctx) And 225919
-			Dim userPermissions = entity.ACL.GetPermissions(usr) And 225919
+			Dim requiredMask = Me.GetMask(ctx) And GetPermissionsMask
+			Dim userPermissions = entity.ACL.GetPermissions(usr) And GetPermissionsMask
 
 			Return (userPermissions And requiredMask) = requiredMask
 		End Function
