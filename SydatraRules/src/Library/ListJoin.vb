@@ -39,7 +39,7 @@ Namespace Library
 
         Protected Overrides Function GetStringValue(ByVal ctx As Context) As String
             Dim result As New StringBuilder
-            Dim list As IListTerm = DirectCast(Me, IListRef).GetList(ctx)
+            Dim list As IListTerm = Me.GetList(ctx)
             ' Order is Nothing unless "sort" was set, so an unsorted join walks the list in stored
             ' order, optionally reversed.
             For Each item As Term In list.Iterate(ctx, Order, Me.Reverse)
@@ -78,7 +78,7 @@ Namespace Library
         End Function
 
         Private Function Iterate(ByVal ctx As Context) As IEnumerable(Of Term) Implements IListRef.Iterate
-            Dim list As IListTerm = DirectCast(Me, IListRef).GetList(ctx)
+            Dim list As IListTerm = Me.GetList(ctx)
             Return list.Iterate(ctx, Me.Order, Me.Reverse)
         End Function
 
