@@ -18,7 +18,7 @@ Namespace Library
       Dim sql As String = ctx.Format(MyBase.Node, MyBase.Node.SubTerms)
 
       ' No result is read. Any error from the database propagates out of the action.
-      CType(Sydatra.Data.CurrentSession.CreateSQLQuery(sql, False), IQuery).Execute()
+      Sydatra.Data.CurrentSession.CreateSQLQuery(sql, False).Execute()
 
       Return Sydatra.Rules.Internals.Control.Continue
     End Function
