@@ -257,11 +257,11 @@ Namespace Library
 				Return ExecuteBlock(etx, Node)
 			Finally
 				' The flush runs whether or not the block succeeded, and an exception from it
-				' replaces any exception from the block. Database code 4 is reported as a
-				' uniqueness error that names the unique columns.
+				' replaces any exception from the block. A unique constraint violation is reported
+				' as a uniqueness error that names the unique columns.
 				Try
 					etx.DAL.Flush(lex, True)
-				Catch ex As Sydatra.Data.DatabaseException When ex.Code = 4
+				Catch ex As Sydatra.Data.DatabaseException When ex.Code = Sydatra.Data.DatabaseError.UniqueConstraintViolation
 					Throw CreateException(lex)
 				Catch ex As Exception
 					Log.Error("Flush failed.", ex)
