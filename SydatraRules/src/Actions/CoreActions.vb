@@ -311,7 +311,7 @@ Namespace Actions
 			Finally
 				If FinallyBlock IsNot Nothing Then
 					Dim finallyResult = FinallyBlock.Execute(ctx)
-					If finallyResult = 0 Then
+					If finallyResult = Control.Abort Then
 						result = Control.Abort
 					End If
 				End If
