@@ -236,10 +236,10 @@ Namespace Services.Explorer
       End If
 
       ' Expand each of our sub-folders.
-      For Each xnodead In folders
-        Dim fnode = Convert(req, xnodead)
+      For Each folder In folders
+        Dim fnode = Convert(req, folder)
 
-        AddFolderNodes(req, xnodead, fnode, tabs)
+        AddFolderNodes(req, folder, fnode, tabs)
         pnode.Nodes.Add(fnode)
       Next
 
