@@ -327,20 +327,20 @@ Namespace Handlers
                 ' First extension.
                 Dim defID As Integer = Integer.Parse(m.Groups(1).Value)
                 Dim ext1ID As Integer = Integer.Parse(m.Groups(2).Value)
-                Dim reg1ID As Integer = Integer.Parse(m.Groups(3).Value)
+                Dim col1ID As Integer = Integer.Parse(m.Groups(3).Value)
 
                 ' Second extension.
                 Dim ext2ID As Integer = Integer.Parse(m.Groups(4).Value)
-                Dim reg2ID As Integer = Integer.Parse(m.Groups(5).Value)
+                Dim col2ID As Integer = Integer.Parse(m.Groups(5).Value)
 
                 ' Update ids.
                 ext1ID = Task.UpdateID(Of Core.Extensions.Extension)(ext1ID)
-                reg1ID = Task.UpdateID(Of Core.Extensions.ExtensionColumn)(reg1ID)
+                col1ID = Task.UpdateID(Of Core.Extensions.ExtensionColumn)(col1ID)
                 ext2ID = Task.UpdateID(Of Core.Extensions.Extension)(ext2ID)
-                reg2ID = Task.UpdateID(Of Core.Extensions.ExtensionColumn)(reg2ID)
+                col2ID = Task.UpdateID(Of Core.Extensions.ExtensionColumn)(col2ID)
 
                 ' Combined.
-                Dim result As String = String.Format("d{0}ext{1}col{2}ext{3}col{4}", defID, ext1ID, reg1ID, ext2ID, reg2ID)
+                Dim result As String = String.Format("d{0}ext{1}col{2}ext{3}col{4}", defID, ext1ID, col1ID, ext2ID, col2ID)
 
                 Return result
             End If
