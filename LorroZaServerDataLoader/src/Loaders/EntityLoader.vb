@@ -79,8 +79,8 @@ Namespace Loaders
             ' Rows are imported in batches of ten, each in its own DataSession, and PutValues runs
             ' after every batch so the written IDs reach the sheet batch by batch. For example,
             ' MaxDataRow 25 gives the batches 1-10, 11-20 and 21-25.
-            For offset As Integer = 1 To MaxDataRow Step 10
-                Dim extent = Math.Min(MaxDataRow, offset + 10 - 1)
+            For offset As Integer = 1 To MaxDataRow Step ROWS_PER_TX
+                Dim extent = Math.Min(MaxDataRow, offset + ROWS_PER_TX - 1)
                 Using New DataSession()
                     ImportRows(offset, extent, sw)
                 End Using

@@ -41,8 +41,8 @@ Namespace Loaders
         Protected Overrides Sub OnImport()
             Dim sw = Stopwatch.StartNew
 
-            For r1 = 1 To MaxDataRow Step 10
-                Dim r2 As Integer = Math.Min(MaxDataRow, r1 + 10 - 1)
+            For r1 = 1 To MaxDataRow Step ROWS_PER_TX
+                Dim r2 As Integer = Math.Min(MaxDataRow, r1 + ROWS_PER_TX - 1)
 
                 Using Session As New DataSession
                     ImportRows(r1, r2, sw)

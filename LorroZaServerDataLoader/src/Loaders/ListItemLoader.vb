@@ -48,8 +48,8 @@ Namespace Loaders
       ''' </summary>
       Protected Overrides Sub OnImport()
          Dim sw As Stopwatch = Stopwatch.StartNew()
-         For i As Integer = 1 To MaxDataRow Step 10
-            Dim nextRow As Integer = Math.Min(MaxDataRow, i + 10 - 1)
+         For i As Integer = 1 To MaxDataRow Step ROWS_PER_TX
+            Dim nextRow As Integer = Math.Min(MaxDataRow, i + ROWS_PER_TX - 1)
             Using New DataSession
                ImportRows(i, nextRow, sw)
             End Using

@@ -38,8 +38,8 @@ Namespace Loaders
       ''' </summary>
       Protected Overrides Sub OnImport()
          Dim sw As Stopwatch = Stopwatch.StartNew()
-         For i As Integer = 1 To MaxDataRow Step 10
-            Dim nextRow As Integer = Math.Min(MaxDataRow, i + 10 - 1)
+         For i As Integer = 1 To MaxDataRow Step ROWS_PER_TX
+            Dim nextRow As Integer = Math.Min(MaxDataRow, i + ROWS_PER_TX - 1)
             Using ds As New DataSession
                ImportRows(i, nextRow, sw)
             End Using

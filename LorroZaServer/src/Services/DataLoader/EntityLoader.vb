@@ -58,8 +58,8 @@ Namespace Services.DataLoader
 
       ' Rows go in batches of ten, each in its own session. With MaxDataRow = 25 the batches are
       ' 1-10, 11-20 and 21-25.
-      For row2 As Integer = 1 To Me.MaxDataRow Step 10
-        Dim row3 = Math.Min(Me.MaxDataRow, row2 + 10 - 1)
+      For row2 As Integer = 1 To Me.MaxDataRow Step ROWS_PER_TX
+        Dim row3 = Math.Min(Me.MaxDataRow, row2 + ROWS_PER_TX - 1)
         Using New CoreSession()
           Using New CoreTransaction()
             ImportRows(row2, row3, tt)

@@ -34,8 +34,8 @@ Namespace Services.DataLoader
 
             ' Rows are handled in batches of ten, each batch in its own session and transaction.
             ' For example, MaxDataRow = 25 gives 1-10, 11-20 and 21-25.
-            For r = 1 To MaxDataRow Step 10
-                Dim r2 = Math.Min(MaxDataRow, r + 10 - 1)
+            For r = 1 To MaxDataRow Step ROWS_PER_TX
+                Dim r2 = Math.Min(MaxDataRow, r + ROWS_PER_TX - 1)
 
                 Using New Sydatra.Core.CoreSession
                     Using New Sydatra.Core.CoreTransaction
@@ -223,8 +223,8 @@ Namespace Services.DataLoader
 
             Dim sw = Stopwatch.StartNew
 
-            For r = 1 To MaxDataRow Step 10
-                Dim r2 = Math.Min(MaxDataRow, r + 10 - 1)
+            For r = 1 To MaxDataRow Step ROWS_PER_TX
+                Dim r2 = Math.Min(MaxDataRow, r + ROWS_PER_TX - 1)
 
                 Using New Sydatra.Core.CoreSession
                     Using New Sydatra.Core.CoreTransaction

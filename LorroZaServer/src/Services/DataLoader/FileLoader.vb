@@ -36,8 +36,8 @@ Namespace Services.DataLoader
             Dim sw = Stopwatch.StartNew
             ' Rows are committed in batches of ten, each in its own session and transaction. With
             ' MaxDataRow = 25 the batches are 1-10, 11-20 and 21-25.
-            For row1 = 1 To MaxDataRow Step 10
-                Dim row2 As Integer = Math.Min(MaxDataRow, row1 + 10 - 1)
+            For row1 = 1 To MaxDataRow Step ROWS_PER_TX
+                Dim row2 As Integer = Math.Min(MaxDataRow, row1 + ROWS_PER_TX - 1)
                 Using New CoreSession
                     Using New CoreTransaction
                         ImportRows(row1, row2, sw)

@@ -29,8 +29,8 @@ Namespace Services.DataLoader
 
             Dim sw = Stopwatch.StartNew
 
-            For r = 1 To MaxDataRow Step 10
-                Dim r2 = Math.Min(MaxDataRow, r + 10 - 1)
+            For r = 1 To MaxDataRow Step ROWS_PER_TX
+                Dim r2 = Math.Min(MaxDataRow, r + ROWS_PER_TX - 1)
 
                 Using New Sydatra.Core.CoreSession
                     Using New Sydatra.Core.CoreTransaction
@@ -183,8 +183,8 @@ Namespace Services.DataLoader
 
             Dim sw = Stopwatch.StartNew
 
-            For r = 1 To MaxDataRow Step 10
-                Dim r2 = Math.Min(MaxDataRow, r + 10 - 1)
+            For r = 1 To MaxDataRow Step ROWS_PER_TX
+                Dim r2 = Math.Min(MaxDataRow, r + ROWS_PER_TX - 1)
 
                 Using New Sydatra.Core.CoreSession
                     Using New Sydatra.Core.CoreTransaction
