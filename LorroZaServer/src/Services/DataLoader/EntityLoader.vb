@@ -58,17 +58,17 @@ Namespace Services.DataLoader
 
       ' Rows go in batches of ten, each in its own session. With MaxDataRow = 25 the batches are
       ' 1-10, 11-20 and 21-25.
-      For row2 As Integer = 1 To Me.MaxDataRow Step ROWS_PER_TX
-        Dim row3 = Math.Min(Me.MaxDataRow, row2 + ROWS_PER_TX - 1)
+      For row1 As Integer = 1 To Me.MaxDataRow Step ROWS_PER_TX
+        Dim row2 = Math.Min(Me.MaxDataRow, row1 + ROWS_PER_TX - 1)
         Using New CoreSession()
           Using New CoreTransaction()
-            ImportRows(row2, row3, tt)
+            ImportRows(row1, row2, tt)
           End Using
           ' Cell values queued during the batch are written after the transaction block ends but
           ' while the session is still open.
           PutValues()
         End Using
-      Next row2
+      Next row1
 
       Me.Task.LogInfo("Processed {0} entities.", Me.MaxDataRow)
     End Sub
