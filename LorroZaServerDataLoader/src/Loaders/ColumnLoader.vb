@@ -145,7 +145,7 @@ Namespace Loaders
          If colId Is Nothing Then Return
 
          Me.GetString(row, Column.Name, "Name", 50, True)
-         Me.GetString(row, Column.Description, "Description", LOG_ELAPSED_MS, False)
+         Me.GetString(row, Column.Description, "Description", 1000, False)
          Dim databaseName = Me.GetDatabaseName(row, Column.DatabaseName, "Database Column Name", 100, False)
 
          Dim typeText = Me.GetString(row, Column.Type, "Type", Nothing, True)

@@ -481,7 +481,7 @@ Namespace Loaders
         End Sub
 
         Private Sub ValidateDescription(row As Integer, col As Integer)
-            GetString(row, col, "Entity Description", LOG_ELAPSED_MS, False)
+            GetString(row, col, "Entity Description", 1000, False)
         End Sub
 
         Private Sub ValidateIcon(row As Integer, col As Integer)

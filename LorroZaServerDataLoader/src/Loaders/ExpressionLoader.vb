@@ -77,7 +77,7 @@ Namespace Loaders
                      Me.AddError(row, Column.Name, Tag.Pattern.GetMessage("Name"))
                   End If
 
-                  Dim description = Me.GetString(row, Column.Description, "Description", LOG_ELAPSED_MS, False)
+                  Dim description = Me.GetString(row, Column.Description, "Description", 1000, False)
                   Dim text = Me.GetString(row, Column.Expression, "Expression", Nothing, True)
                   If text IsNot Nothing Then
                      Me.ValidateExpression(row, text)

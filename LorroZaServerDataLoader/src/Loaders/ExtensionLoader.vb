@@ -93,7 +93,7 @@ Namespace Loaders
          Dim customId = Me.GetCustomID(row, Column.CustomID, False)  '-- unique & required
          If customId IsNot Nothing Then
             Dim name = Me.GetString(row, Column.Name, "Name", 50, True)
-            Dim description = Me.GetString(row, Column.Description, "Description", LOG_ELAPSED_MS, False)
+            Dim description = Me.GetString(row, Column.Description, "Description", 1000, False)
             Dim databaseName = Me.GetDatabaseName(row, Column.DatabaseName, "Database Table Name", 100, False)
 
             ' The cache holds custom IDs added by earlier rows, so a custom ID repeated within the

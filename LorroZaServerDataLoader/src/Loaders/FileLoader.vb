@@ -197,7 +197,7 @@ Namespace Loaders
                             Case ColumnType.Name
                                 GetString(row, col, "File Name", 234, False)
                             Case ColumnType.Description
-                                GetString(row, col, "File Description", LOG_ELAPSED_MS, False)
+                                GetString(row, col, "File Description", 1000, False)
                             Case ColumnType.DocType
                                 ValidateDocType(row, col)
                             Case ColumnType.Extension

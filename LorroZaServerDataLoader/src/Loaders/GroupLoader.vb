@@ -87,7 +87,7 @@ Namespace Loaders
                Continue For
             End If
 
-            Dim desc As String = GetString(row, Column.Description, "Description", LOG_ELAPSED_MS, False)
+            Dim desc As String = GetString(row, Column.Description, "Description", 1000, False)
 
             ' Records the name in the task cache, which UserLoader queries with IsGroup when
             ' checking its group headers.

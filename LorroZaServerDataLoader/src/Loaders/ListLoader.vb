@@ -128,7 +128,7 @@ Namespace Loaders
          End If
 
          Dim name As String = GetString(row, Column.Name, "Name", 50, True)
-         Dim desc As String = GetString(row, Column.Description, "Description", LOG_ELAPSED_MS, False)
+         Dim desc As String = GetString(row, Column.Description, "Description", 1000, False)
          Dim datatype As SelectionListDataType = GetDataType(row)
 
          Dim scale As Integer = 0

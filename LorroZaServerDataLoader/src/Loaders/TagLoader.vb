@@ -98,7 +98,7 @@ Namespace Loaders
                   AddError(row, Column.Name, Tag.Pattern.GetMessage("Name"))
                End If
 
-               Dim desc As String = GetString(row, Column.Description, "Description", LOG_ELAPSED_MS, False)
+               Dim desc As String = GetString(row, Column.Description, "Description", 1000, False)
 
                ' The name is cached even when it fails the pattern check.
                Task.Cache.AddTag(name)

@@ -269,7 +269,7 @@ Namespace Loaders
                Else
                   Select Case ct
                      Case ColumnType.Description
-                        GetString(row, col, "Description", LOG_ELAPSED_MS, False)
+                        GetString(row, col, "Description", 1000, False)
                      Case ColumnType.EMail
                         GetString(row, col, "EMail", 50, False)
                      Case ColumnType.FirstName

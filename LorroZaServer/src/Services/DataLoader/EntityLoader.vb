@@ -446,7 +446,7 @@ Namespace Services.DataLoader
     End Sub
 
     Private Sub ValidateDescription(ByVal row As Integer, ByVal col As Integer)
-      Dim txt As String = Me.GetString(row, col, "Entity Description", LOG_ELAPSED_MS, False)
+      Dim txt As String = Me.GetString(row, col, "Entity Description", 1000, False)
     End Sub
 
     Private Sub ValidateIcon(ByVal row As Integer, ByVal col As Integer)

@@ -90,7 +90,7 @@ Namespace Services.DataLoader
 						If Not Tag.Pattern.IsMatch(name) Then
 							AddError(row, CInt(Column.Name), Tag.Pattern.GetMessage(NameOf(Column.Name)))
 						End If
-						GetString(row, CInt(Column.Description), NameOf(Column.Description), LOG_ELAPSED_MS, False)
+						GetString(row, CInt(Column.Description), NameOf(Column.Description), 1000, False)
 						' No length limit is passed for the expression text.
 						Dim text As String = GetString(row, CInt(Column.Text), NameOf(Column.Text), Nothing, False)
 						If text IsNot Nothing Then

@@ -118,7 +118,7 @@ Namespace Services.DataLoader
             If cid Is Nothing Then Return
 
             Dim name = GetString(row, 3, "Name", 50, True)
-            Dim desc = GetString(row, 4, "Description", LOG_ELAPSED_MS, False)
+            Dim desc = GetString(row, 4, "Description", 1000, False)
             Dim tableName = GetDatabaseName(row, 2, "Database Table Name", 100, False)
 
             ' The cache holds every Custom ID seen so far in this sheet, so a repeat within the
@@ -374,7 +374,7 @@ Namespace Services.DataLoader
             If cid2 Is Nothing Then Return
 
             Dim name = GetString(row, 3, "Name", 50, True)
-            Dim desc = GetString(row, 4, "Description", LOG_ELAPSED_MS, False)
+            Dim desc = GetString(row, 4, "Description", 1000, False)
             Dim dbname = GetDatabaseName(row, 2, "Database Column Name", 100, False)
             Dim type = ValidateColumnType(row)
 

@@ -71,7 +71,7 @@ Namespace Services.DataLoader
 		Protected Overrides Sub _Validate()
 			For row As Integer = 1 To MaxDataRow
 				Dim name As String = GetString(row, CInt(Column.Name), NameOf(Column.Name), 255, True)
-				GetString(row, CInt(Column.Description), NameOf(Column.Description), LOG_ELAPSED_MS, False)
+				GetString(row, CInt(Column.Description), NameOf(Column.Description), 1000, False)
 				' Non-empty names are recorded in the task cache during validation, before any
 				' group exists.
 				If name IsNot Nothing Then

@@ -112,7 +112,7 @@ Namespace Services.DataLoader
 			Dim id As String = GetCustomID(row, CInt(Column.CustomID), False)
 			If id IsNot Nothing Then
 				GetString(row, CInt(Column.Name), NameOf(Column.Name), 50, True)
-				GetString(row, CInt(Column.Description), NameOf(Column.Description), LOG_ELAPSED_MS, False)
+				GetString(row, CInt(Column.Description), NameOf(Column.Description), 1000, False)
 				Dim type As SelectionListDataType = GetDataType(row)
 
 				Dim dataPrecision As Integer = 0

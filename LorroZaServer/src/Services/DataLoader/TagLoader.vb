@@ -84,7 +84,7 @@ Namespace Services.DataLoader
 						If Not Tag.Pattern.IsMatch(name) Then
 							AddError(row, CInt(Column.Name), Tag.Pattern.GetMessage(NameOf(Column.Name)))
 						End If
-						GetString(row, CInt(Column.Description), NameOf(Column.Description), LOG_ELAPSED_MS, False)
+						GetString(row, CInt(Column.Description), NameOf(Column.Description), 1000, False)
 						' Records the name in the task cache that expression validation reads
 						' through GetTags.
 						Task.Cache.AddTag(name)

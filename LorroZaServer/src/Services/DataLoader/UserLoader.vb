@@ -191,7 +191,7 @@ Namespace Services.DataLoader
 		Private Sub ValidateData()
 			For row As Integer = 1 To MaxDataRow
 				Dim name As String = GetString(row, CInt(Column.Name), NameOf(Column.Name), 255, True)
-				GetString(row, CInt(Column.Description), NameOf(Column.Description), LOG_ELAPSED_MS, False)
+				GetString(row, CInt(Column.Description), NameOf(Column.Description), 1000, False)
 				GetString(row, CInt(Column.FirstName), "First Name", 50, False)
 				GetString(row, CInt(Column.LastName), "Last Name", 50, False)
 				GetString(row, CInt(Column.EMail), "E-mail", 50, False)
