@@ -173,7 +173,7 @@ Namespace Services.Entities
             If ent.Type.IsSecurable Then
                 Dim currentUser As User = User.GetCurrentUser()
                 ret.IsViewable = True
-                ret.IsEditable = ent.ACL.HasPermissions(4096, currentUser)
+                ret.IsEditable = ent.ACL.HasPermissions(Global.LorroZa.Services.Security.Permissions.Entity.ChangePermissions, currentUser)
                 ret.IsCascadeAllowed = currentUser.IsAdmin(Nothing)
             End If
             ret.ACL = GetACL(ent)
@@ -183,7 +183,7 @@ Namespace Services.Entities
 
         Friend Shared Function GetSecurity(et As EntityType, parent As EntityBase) As SecurityDTO
             Dim ret As New SecurityDTO()
-            If et.IsSecurable AndAlso et.HasPermissions(4096) Then
+            If et.IsSecurable AndAlso et.HasPermissions(Global.LorroZa.Services.Security.Permissions.EntityType.ChangePermissions) Then
                 ret.IsViewable = True
                 ret.IsEditable = True
             End If
@@ -197,7 +197,7 @@ Namespace Services.Entities
             If ent.Type.IsSecurable Then
                 ' When creating without this permission on the type, the supplied entries are
                 ' discarded and the default security is used instead.
-                If create AndAlso Not ent.Type.HasPermissions(4096) Then
+                If create AndAlso Not ent.Type.HasPermissions(Global.LorroZa.Services.Security.Permissions.EntityType.ChangePermissions) Then
                     acl = GetACL(ent.Type, ent.GetParent())
                 End If
                 Dim newACL As New ACL()

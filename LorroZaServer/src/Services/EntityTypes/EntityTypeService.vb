@@ -138,7 +138,7 @@ Namespace Services.EntityTypes
 				result = True
 			Else
 				For Each type In EntityType.ListExplorable()
-					If type.ACL.HasPermissions(131072, user) Then
+					If type.ACL.HasPermissions(Global.LorroZa.Services.Security.Permissions.EntityType.ManageEntities, user) Then
 						result = True
 						Exit For
 					End If
@@ -167,7 +167,7 @@ Namespace Services.EntityTypes
 			Dim skipCheck = user.IsAdmin(Nothing)
 
 			For Each type In EntityType.ListExplorable()
-				If skipCheck OrElse type.ACL.HasPermissions(131072, user) Then
+				If skipCheck OrElse type.ACL.HasPermissions(Global.LorroZa.Services.Security.Permissions.EntityType.ManageEntities, user) Then
 					result.Add(Convert(type))
 				End If
 			Next

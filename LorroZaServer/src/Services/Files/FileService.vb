@@ -19,7 +19,7 @@ Namespace Services.Files
 
 			Dim pFile As File = LoadFile(fileID)
 
-			Dim canRead = pFile.GetParent().ACL.HasPermissions(1, Nothing)
+			Dim canRead = pFile.GetParent().ACL.HasPermissions(Global.LorroZa.Services.Security.Permissions.Entity.Read, Nothing)
 			If Not canRead Then
 				Throw New ServiceException(1, "You do not have premission to read this file.")
 			End If

@@ -73,7 +73,7 @@ Namespace Services.Storage
       If Not id.HasValue Then Return False
       Dim canview As Boolean = False
       If (Not cache.TryGetValue(id.Value, canview)) Then
-        If (CType(item, EntityBase).GetParent().ACL.HasPermissions(1, Nothing)) Then
+        If (CType(item, EntityBase).GetParent().ACL.HasPermissions(Global.LorroZa.Services.Security.Permissions.Entity.Read, Nothing)) Then
           canview = True
         End If
         cache(id.Value) = canview

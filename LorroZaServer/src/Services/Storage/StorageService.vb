@@ -69,7 +69,7 @@ Namespace Services.Storage
       End If
       Dim ent As LorroZa.Core.EntityBase = CType(item, LorroZa.Core.EntityBase).GetParent()
       CheckStatus(ent) 'throws error if folder is not active.
-      If (Not ent.ACL.HasPermissions(64, Nothing)) Then
+      If (Not ent.ACL.HasPermissions(Global.LorroZa.Services.Security.Permissions.Entity.ReplaceFile, Nothing)) Then
         Throw New ServiceException(ServiceError.DoesNotExist, "You do not have permission to replace files.")
       ElseIf (Not String.Equals(IO.Path.GetExtension(req.FileName), item.Extension, StringComparison.OrdinalIgnoreCase)) Then
         Throw New ServiceException(ServiceError.InvalidFileType, "Files can only be replaced by a file with the same extension.")

@@ -108,7 +108,7 @@ Friend NotInheritable Class DeleteListDataTask
                     Me.FailTask("{0} is in the Recycle Bin.", ent.Name)
                 End If
             End If
-            If Not ent.ACL.HasPermissions(16, Nothing) Then Me.FailTask(My.Resources.LIST_DATA_DELETE_NOT_ALLOWED)
+            If Not ent.ACL.HasPermissions(Global.LorroZa.Services.Security.Permissions.Entity.DeleteListItem, Nothing) Then Me.FailTask(My.Resources.LIST_DATA_DELETE_NOT_ALLOWED)
         End Using
 
         Return ent
