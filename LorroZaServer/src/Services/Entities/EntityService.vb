@@ -69,7 +69,7 @@ Namespace Services.Entities
                 Return New ServiceResponse(Of SecurityDTO)(EntitySecurity.GetSecurity(type, parent))
             End If
             'Error
-            Throw New ServiceException(4, "Entity ID or Entity Type ID must be specified.")
+            Throw New ServiceException(IEntityService.Error.SourceRequired, "Entity ID or Entity Type ID must be specified.")
         End Function
 
         ''' <summary>
@@ -127,7 +127,7 @@ Namespace Services.Entities
             Dim ent = EntityBase.Load(id)
             'Check for entity
             If ent Is Nothing Then
-                Throw New ServiceException(0, "Entity ID {0} not found.", id)
+                Throw New ServiceException(IEntityService.Error.EntityNotFound, "Entity ID {0} not found.", id)
             End If
             'Return entity
             Return ent
@@ -138,7 +138,7 @@ Namespace Services.Entities
             Dim et = EntityType.Load(id)
             'Check for entity
             If et Is Nothing Then
-                Throw New ServiceException(1, "Entity Type ID {0} not found.", id)
+                Throw New ServiceException(IEntityService.Error.EntityTypeNotFound, "Entity Type ID {0} not found.", id)
             End If
             'Return
             Return et
@@ -150,7 +150,7 @@ Namespace Services.Entities
             Dim ent = EntityBase.Load(id.Value)
             'Check for entity
             If ent Is Nothing Then
-                Throw New ServiceException(3, "Parent ID {0} not found.", id.Value)
+                Throw New ServiceException(IEntityService.Error.ParentNotFound, "Parent ID {0} not found.", id.Value)
             End If
             'Return entity
             Return ent
@@ -161,7 +161,7 @@ Namespace Services.Entities
             Dim idy = Identity.Load(id)
             'Check for entity
             If idy Is Nothing Then
-                Throw New ServiceException(2, "Identity ID {0} not found.", id)
+                Throw New ServiceException(IEntityService.Error.IdentityNotFound, "Identity ID {0} not found.", id)
             End If
             'Return entity
             Return idy
