@@ -30,7 +30,7 @@ Namespace Services.EntityTypes
 		Friend Function AddEntityType(src As EntityTypeDTO) As ServiceResponse(Of Integer?) Implements IEntityTypeService.AddEntityType
 			Validate(src)
 			If ElementWithCustomId(Of EntityType, Integer).Exists(src.CustomID) Then
-				Throw New ServiceException(0, My.Resources.ENT_TYPE_DUPLICATE_CUSTOM_ID)
+				Throw New ServiceException(IEntityTypeService.Error.InvalidCustomID, My.Resources.ENT_TYPE_DUPLICATE_CUSTOM_ID)
 			End If
 
 			Dim type = EntityType.Create(src.CustomID, src.Icon, src.Name, src.Description)
@@ -55,12 +55,12 @@ Namespace Services.EntityTypes
 			Dim type = GetEntityType(typeID)
 
 			If type.IsBuiltIn Then
-				Throw New ServiceException(8, "The entity type cannot be deleted because it is required by the system.")
+				Throw New ServiceException(IEntityTypeService.Error.EntityTypeInUse, "The entity type cannot be deleted because it is required by the system.")
 			End If
 
 			Dim count = type.GetEntityCount
 			If count > 0 Then
-				Throw New ServiceException(8, "The entity type cannot be deleted because there are {0} instance(s).", count)
+				Throw New ServiceException(IEntityTypeService.Error.EntityTypeInUse, "The entity type cannot be deleted because there are {0} instance(s).", count)
 			End If
 
 			ReportReferenceCache.Instance.ClearReferencesFromEntType(type.ID)
@@ -101,7 +101,7 @@ Namespace Services.EntityTypes
 
 			Dim type = GetEntityType(src.ID.Value)
 			If Not type.SetCustomId(src.CustomID, True) Then
-				Throw New ServiceException(0, My.Resources.ENT_TYPE_DUPLICATE_CUSTOM_ID)
+				Throw New ServiceException(IEntityTypeService.Error.InvalidCustomID, My.Resources.ENT_TYPE_DUPLICATE_CUSTOM_ID)
 			End If
 			type.Name = src.Name
 			type.Description = src.Description
@@ -121,7 +121,7 @@ Namespace Services.EntityTypes
 			Else
 				type.DefaultDocType = GetDocumentType(src.DefaultDocTypeID.Value)
 				If Not type.DefaultDocType.IsDefault AndAlso type.DefaultDocType.Links.Count > 0 AndAlso Not type.DefaultDocType.Links.Contains(type) Then
-					Throw New ServiceException(4, "The selected Document Type is not allowed on this Entity Type.")
+					Throw New ServiceException(IEntityTypeService.Error.DocumentTypeNotAllowed, "The selected Document Type is not allowed on this Entity Type.")
 				End If
 			End If
 
@@ -269,7 +269,7 @@ Namespace Services.EntityTypes
 		Private Shared Function GetDocumentType(id As Integer) As DocumentType
 			Dim type = PersistableBase(Of DocumentType, Integer).Load(id)
 			If type Is Nothing Then
-				Throw New ServiceException(5, "Document Type not found.")
+				Throw New ServiceException(IEntityTypeService.Error.DocumentTypeNotFound, "Document Type not found.")
 			End If
 
 			Return type
@@ -278,7 +278,7 @@ Namespace Services.EntityTypes
 		Private Shared Function GetEntityType(id As Integer) As EntityType
 			Dim type = PersistableBase(Of EntityType, Integer).Load(id)
 			If type Is Nothing Then
-				Throw New ServiceException(6, "Entity Type not found.")
+				Throw New ServiceException(IEntityTypeService.Error.EntityTypeNotFound, "Entity Type not found.")
 			End If
 
 			Return type
@@ -287,7 +287,7 @@ Namespace Services.EntityTypes
 		Private Shared Function GetIdentity(id As Integer) As Identity
 			Dim ident = PersistableBase(Of Identity, Integer).Load(id)
 			If ident Is Nothing Then
-				Throw New ServiceException(7, "Identity not found.")
+				Throw New ServiceException(IEntityTypeService.Error.IdentityNotFound, "Identity not found.")
 			End If
 
 			Return ident
@@ -308,40 +308,40 @@ Namespace Services.EntityTypes
 
 			' Custom ID
 			If String.IsNullOrWhiteSpace(type.CustomID) Then
-				Throw New ServiceException(0, My.Resources.ENT_TYPE_CUSTOM_ID_REQUIRED)
+				Throw New ServiceException(IEntityTypeService.Error.InvalidCustomID, My.Resources.ENT_TYPE_CUSTOM_ID_REQUIRED)
 			End If
 			type.CustomID = type.CustomID.Trim()
 			If type.CustomID.Length > 50 Then
-				Throw New ServiceException(0, My.Resources.ENT_TYPE_CUSTOM_ID_LENGTH)
+				Throw New ServiceException(IEntityTypeService.Error.InvalidCustomID, My.Resources.ENT_TYPE_CUSTOM_ID_LENGTH)
 			End If
 			If Not Pattern.CustomID.IsMatch(type.CustomID) Then
-				Throw New ServiceException(0, Pattern.CustomID.GetMessage("Custom ID"))
+				Throw New ServiceException(IEntityTypeService.Error.InvalidCustomID, Pattern.CustomID.GetMessage("Custom ID"))
 			End If
 
 			' Name
 			If String.IsNullOrWhiteSpace(type.Name) Then
-				Throw New ServiceException(3, My.Resources.ENT_TYPE_NAME_REQUIRED)
+				Throw New ServiceException(IEntityTypeService.Error.InvalidName, My.Resources.ENT_TYPE_NAME_REQUIRED)
 			End If
 			type.Name = type.Name.Trim()
 			If type.Name.Length > 50 Then
-				Throw New ServiceException(3, My.Resources.ENT_TYPE_NAME_LENGTH)
+				Throw New ServiceException(IEntityTypeService.Error.InvalidName, My.Resources.ENT_TYPE_NAME_LENGTH)
 			End If
 
 			' Description
 			If Not String.IsNullOrWhiteSpace(type.Description) Then
 				type.Description = type.Description.Trim()
 				If type.Description.Length > 1000 Then
-					Throw New ServiceException(1, My.Resources.ENT_TYPE_DESC_LENGTH)
+					Throw New ServiceException(IEntityTypeService.Error.InvalidDescription, My.Resources.ENT_TYPE_DESC_LENGTH)
 				End If
 			End If
 
 			' Icon
 			If String.IsNullOrWhiteSpace(type.Icon) Then
-				Throw New ServiceException(2, My.Resources.ENT_TYPE_ICON_REQUIRED)
+				Throw New ServiceException(IEntityTypeService.Error.InvalidIcon, My.Resources.ENT_TYPE_ICON_REQUIRED)
 			End If
 			type.Icon = type.Icon.Trim()
 			If type.Icon.Length > 50 Then
-				Throw New ServiceException(2, My.Resources.ENT_TYPE_ICON_LENGTH)
+				Throw New ServiceException(IEntityTypeService.Error.InvalidIcon, My.Resources.ENT_TYPE_ICON_LENGTH)
 			End If
 
 		End Sub
