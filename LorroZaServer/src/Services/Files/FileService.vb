@@ -21,7 +21,7 @@ Namespace Services.Files
 
 			Dim canRead = pFile.GetParent().ACL.HasPermissions(Global.LorroZa.Services.Security.Permissions.Entity.Read, Nothing)
 			If Not canRead Then
-				Throw New ServiceException(1, "You do not have premission to read this file.")
+				Throw New ServiceException(IFileService.Error.FileNotAccessible, "You do not have premission to read this file.")
 			End If
 
 			Dim resp As New ExportResponse With { _
