@@ -11,7 +11,7 @@ Namespace Services.Settings
       Friend Function LoadSetting(id As String) As ServiceResponse(Of LorroZa.Services.Settings.SettingDTO) Implements LorroZa.Services.Settings.ISettingService.LoadSetting
          Dim src = Core.Settings.SystemSetting.Load(id, True)
          If src Is Nothing Then
-            Throw New ServiceException(0, My.Resources.Resources.SETTING_NOT_FOUND).AddTag("ID", id)
+            Throw New ServiceException(LorroZa.Services.Settings.ISettingService.Error.SettingNotFound, My.Resources.Resources.SETTING_NOT_FOUND).AddTag("ID", id)
          End If
          Dim result As New LorroZa.Services.Settings.SettingDTO With {
             .Id = src.Id,
@@ -77,10 +77,10 @@ Namespace Services.Settings
 
       Private Shared Sub CheckRestricted(src As Core.Settings.SystemSetting)
          If src Is Nothing Then
-            Throw New ServiceException(0, My.Resources.Resources.SETTING_NOT_FOUND)
+            Throw New ServiceException(LorroZa.Services.Settings.ISettingService.Error.SettingNotFound, My.Resources.Resources.SETTING_NOT_FOUND)
          End If
          If src.IsRestricted AndAlso Not Core.Security.User.GetCurrentUser().IsSysAdmin(Nothing) Then
-            Throw New ServiceException(1, "Only system administrators may change this setting.")
+            Throw New ServiceException(LorroZa.Services.Settings.ISettingService.Error.SettingIsRestricted, "Only system administrators may change this setting.")
          End If
       End Sub
    End Class
