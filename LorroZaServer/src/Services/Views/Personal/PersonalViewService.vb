@@ -62,7 +62,7 @@ Namespace Services.Views.Personal
 			Dim v = LoadView(viewID)
 			Dim currentUser = User.GetCurrentUser
 			If Not (v.IsPublic OrElse v.IsOwner OrElse currentUser.IsAdmin(Nothing)) Then
-				Throw New Sydatra.Server.Services.ServiceException(1, "View not accessible.").AddTag("ID", viewID)
+				Throw New Sydatra.Server.Services.ServiceException(IPersonalViewService.Error.ViewNotAccessible, "View not accessible.").AddTag("ID", viewID)
 			Else
 				currentUser.Preferences.RecentViews.Insert(v.Id)
 				Dim dto As New PersonalViewDTO With {
@@ -92,7 +92,7 @@ Namespace Services.Views.Personal
 			Validate(src)
 			Dim v = LoadView(src.ViewID)
 			If Not v.IsOwner Then
-				Throw New Sydatra.Server.Services.ServiceException(1, "View not accessible.").AddTag("ID", src.ViewID)
+				Throw New Sydatra.Server.Services.ServiceException(IPersonalViewService.Error.ViewNotAccessible, "View not accessible.").AddTag("ID", src.ViewID)
 			End If
 
 			'Load the data from the model
@@ -138,7 +138,7 @@ Namespace Services.Views.Personal
 		Private Shared Function GetViewStateID(ByVal customID As String) As String
 			Dim str = ViewCache.GetViewStateID(customID, Nothing)
 			If String.IsNullOrWhiteSpace(str) Then
-				Throw New Sydatra.Server.Services.ServiceException(0, "View not found.").AddTag("ID", customID)
+				Throw New Sydatra.Server.Services.ServiceException(IPersonalViewService.Error.ViewNotFound, "View not found.").AddTag("ID", customID)
 			Else
 				Return str
 			End If
@@ -153,7 +153,7 @@ Namespace Services.Views.Personal
 				v = View.Load(viewID)
 			End If
 			If v Is Nothing Then
-				Throw New Sydatra.Server.Services.ServiceException(0, "View not found.").AddTag("ID", viewID)
+				Throw New Sydatra.Server.Services.ServiceException(IPersonalViewService.Error.ViewNotFound, "View not found.").AddTag("ID", viewID)
 			Else
 				Return v
 			End If
@@ -162,7 +162,7 @@ Namespace Services.Views.Personal
 		Private Shared Function LoadView(ByVal viewID As Integer) As LorroZa.Core.Queries.View
 			Dim v = View.Load(viewID)
 			If v Is Nothing Then
-				Throw New Sydatra.Server.Services.ServiceException(0, "View not found.").AddTag("ID", viewID)
+				Throw New Sydatra.Server.Services.ServiceException(IPersonalViewService.Error.ViewNotFound, "View not found.").AddTag("ID", viewID)
 			Else
 				Return v
 			End If
@@ -170,18 +170,18 @@ Namespace Services.Views.Personal
 
 		Private Shared Sub Validate(ByVal src As PersonalViewDTO)
 			If String.IsNullOrWhiteSpace(src.Name) Then
-				Throw New Sydatra.Server.Services.ServiceException(2, "Name is required.")
+				Throw New Sydatra.Server.Services.ServiceException(IPersonalViewService.Error.InvalidName, "Name is required.")
 			ElseIf src.Name.Length > 255 Then
-				Throw New Sydatra.Server.Services.ServiceException(2, "Name must be 255 characters or less.")
+				Throw New Sydatra.Server.Services.ServiceException(IPersonalViewService.Error.InvalidName, "Name must be 255 characters or less.")
 			ElseIf Not String.IsNullOrWhiteSpace(src.Description) AndAlso src.Description.Length > 1000 Then
-				Throw New Sydatra.Server.Services.ServiceException(4, "Description must be 1000 characters or less.")
+				Throw New Sydatra.Server.Services.ServiceException(IPersonalViewService.Error.InvalidDescription, "Description must be 1000 characters or less.")
 			Else
 				ValidateCategory(src.Category)
 			End If
 		End Sub
 		Private Shared Sub ValidateCategory(ByVal category As String)
 			If Not String.IsNullOrWhiteSpace(category) AndAlso category.Length > 100 Then
-				Throw New Sydatra.Server.Services.ServiceException(3, "Category must be 100 characters or less.")
+				Throw New Sydatra.Server.Services.ServiceException(IPersonalViewService.Error.InvalidCategory, "Category must be 100 characters or less.")
 			End If
 		End Sub
 
