@@ -20,13 +20,13 @@ Namespace Services.Reports
         ''' </summary>
         Private Shared Function GetReport(reportID As Integer) As ReportTemplate
             Dim report = PersistableBase(Of ReportTemplate, Integer).Load(reportID)
-            If report Is Nothing Then Throw New ServiceException(4, My.Resources.REPORT_NOT_FOUND)
+            If report Is Nothing Then Throw New ServiceException(Global.LorroZa.Services.Reports.IReportService.Error.ReportNotFound, My.Resources.REPORT_NOT_FOUND)
             Return report
         End Function
 
         Private Shared Function GetScript(scriptID As Guid) As RuleScript
             Dim script = PersistableBase(Of RuleScript, Guid).Load(scriptID)
-            If script Is Nothing Then Throw New ServiceException(13, "Rule Script not found.")
+            If script Is Nothing Then Throw New ServiceException(Global.LorroZa.Services.Reports.IReportService.Error.ScriptNotFound, "Rule Script not found.")
             Return script
         End Function
 
@@ -34,7 +34,7 @@ Namespace Services.Reports
             Dim dirSrc As String = SystemSetting.GetSharedFolder()
 
             If String.IsNullOrWhiteSpace(dirSrc) Then
-                Throw New ServiceException(5, "Application Work Directory is not set.")
+                Throw New ServiceException(Global.LorroZa.Services.Reports.IReportService.Error.WorkDirectoryNotSet, "Application Work Directory is not set.")
             End If
 
             ' This has no effect if the folder already exists. It ensures the folder is there
@@ -89,14 +89,14 @@ Namespace Services.Reports
             }
 
             If src.ReportType = Global.LorroZa.Services.Reports.ReportType.Rule Then
-                If Not src.ScriptID.HasValue Then Throw New ServiceException(12, "Rule Script is required.")
+                If Not src.ScriptID.HasValue Then Throw New ServiceException(Global.LorroZa.Services.Reports.IReportService.Error.ScriptRequired, "Rule Script is required.")
                 dest.Script = GetScript(src.ScriptID.Value)
             Else
                 ' The order matters: a missing extension (code 3) is reported before an
                 ' unsupported one (code 2), then missing content (code 0).
-                If Not Path.HasExtension(src.TemplateName) Then Throw New ServiceException(3, My.Resources.REPORT_EXTENSION_REQUIRED)
-                If Not ReportBase.HasValidExtension(src.TemplateName) Then Throw New ServiceException(2, My.Resources.REPORT_EXTENSION_NOT_SUPPORTED, Path.GetExtension(src.TemplateName))
-                If src.TemplateContent Is Nothing Then Throw New ServiceException(0, My.Resources.REPORT_CONTENT_REQUIRED)
+                If Not Path.HasExtension(src.TemplateName) Then Throw New ServiceException(Global.LorroZa.Services.Reports.IReportService.Error.ExtensionRequired, My.Resources.REPORT_EXTENSION_REQUIRED)
+                If Not ReportBase.HasValidExtension(src.TemplateName) Then Throw New ServiceException(Global.LorroZa.Services.Reports.IReportService.Error.ExtensionNotSupported, My.Resources.REPORT_EXTENSION_NOT_SUPPORTED, Path.GetExtension(src.TemplateName))
+                If src.TemplateContent Is Nothing Then Throw New ServiceException(Global.LorroZa.Services.Reports.IReportService.Error.ContentRequired, My.Resources.REPORT_CONTENT_REQUIRED)
                 ' Only the bare file name is kept; any path sent with it is discarded.
                 dest.TemplateName = Path.GetFileName(src.TemplateName)
                 dest.SetContent(src.TemplateContent)
@@ -127,7 +127,7 @@ Namespace Services.Reports
             ' The type comes from the stored record, not the request, so a save can never change a
             ' report's type. Rule reports must still name a script on every save.
             If dest.ReportType = Global.LorroZa.Services.Reports.ReportType.Rule Then
-                If Not src.ScriptID.HasValue Then Throw New ServiceException(12, "Rule Script is required.")
+                If Not src.ScriptID.HasValue Then Throw New ServiceException(Global.LorroZa.Services.Reports.IReportService.Error.ScriptRequired, "Rule Script is required.")
                 dest.Script = GetScript(src.ScriptID.Value)
             ElseIf src.TemplateContent IsNot Nothing Then
                 Dim extToAdd As String = Path.GetExtension(src.TemplateName)
@@ -135,7 +135,7 @@ Namespace Services.Reports
 
                 ' The new file must keep the stored extension, compared without regard to case.
                 ' For example, ".docx" may replace ".DOCX", but ".pdf" may not replace ".docx".
-                If Not String.Equals(extToAdd, extToUpdate, StringComparison.OrdinalIgnoreCase) Then Throw New ServiceException(1, My.Resources.REPORT_EXTENSION_CHANGED)
+                If Not String.Equals(extToAdd, extToUpdate, StringComparison.OrdinalIgnoreCase) Then Throw New ServiceException(Global.LorroZa.Services.Reports.IReportService.Error.ExtensionChanged, My.Resources.REPORT_EXTENSION_CHANGED)
                 ' GetFileName drops any directory part sent by the client, so only the bare file
                 ' name is stored.
                 dest.TemplateName = Path.GetFileName(src.TemplateName)
@@ -195,21 +195,21 @@ Namespace Services.Reports
 
             ' This is checked before an engine is built, so a non-HTML report is rejected without
             ' any rendering work.
-            If req.OnlyHTML AndAlso Not report.IsHTML Then Throw New ServiceException(14, "Only HTML reports can be rendered.")
+            If req.OnlyHTML AndAlso Not report.IsHTML Then Throw New ServiceException(Global.LorroZa.Services.Reports.IReportService.Error.ReportNotHTML, "Only HTML reports can be rendered.")
             Dim engine = ReportBase.CreateReport(report)
 
             ' Without an EntityID, the report is rendered with no record context and no active or
             ' deleted checks.
             If req.EntityID.HasValue Then
                 Dim ent = PersistableBase(Of EntityBase, Integer).Load(req.EntityID.Value)
-                If ent Is Nothing Then Throw New ServiceException(7, "Entity not found.")
+                If ent Is Nothing Then Throw New ServiceException(Global.LorroZa.Services.Reports.IReportService.Error.EntityNotFound, "Entity not found.")
                 If Not ent.IsActive Then
                     ' IsActive is false here. InActive marks a deactivated record (code 8); any
                     ' other inactive record is treated as recycled (code 9).
                     If ent.InActive Then
-                        Throw New ServiceException(8, "Entity is not active.")
+                        Throw New ServiceException(Global.LorroZa.Services.Reports.IReportService.Error.EntityNotActive, "Entity is not active.")
                     Else
-                        Throw New ServiceException(9, "Entity is in the Recycle Bin.")
+                        Throw New ServiceException(Global.LorroZa.Services.Reports.IReportService.Error.EntityInRecycleBin, "Entity is in the Recycle Bin.")
                     End If
                 End If
 
