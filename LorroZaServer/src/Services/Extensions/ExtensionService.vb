@@ -32,7 +32,7 @@ Friend NotInheritable Class ExtensionService
 					' A False result is reported as a duplicate custom ID (error 1), and Persist
 					' is never reached.
 					If (ext.SetCustomId(src.CustomID, True) = False) Then
-						Throw New J4L.ServiceException(1, My.Resources.EXT_DUPLICATE_CUSTOM_ID)
+						Throw New J4L.ServiceException(Svc.IExtensionService.Error.DuplicateCustomID, My.Resources.EXT_DUPLICATE_CUSTOM_ID)
 					End If
 					ext.SetTableName(src.DatabaseName)
 					ext.Persist()
@@ -45,7 +45,7 @@ Friend NotInheritable Class ExtensionService
 				Return New J4S.ServiceResponse(Of Integer?)(ext.Id)
 			End Using
 		Catch ex As J4D.DatabaseException When ex.Code = 5
-			Throw New J4L.ServiceException(2, My.Resources.EXT_DUPLICATE_DATABASE_NAME)
+			Throw New J4L.ServiceException(Svc.IExtensionService.Error.DuplicateDatabaseName, My.Resources.EXT_DUPLICATE_DATABASE_NAME)
 		End Try
 	End Function
 
@@ -62,7 +62,7 @@ Friend NotInheritable Class ExtensionService
 		If (confirmed = False) Then
 			If (Core.Extensions.ExtensionUsage.HasData(ext) OrElse
 			 Core.Extensions.ExtensionUsage.HasAuditData(ext)) Then
-				Throw New J4L.ServiceException(3, My.Resources.EXT_HAS_DATA)
+				Throw New J4L.ServiceException(Svc.IExtensionService.Error.ExtensionHasData, My.Resources.EXT_HAS_DATA)
 			End If
 		End If
 		' Caches and the view go first, while the loaded extension can still supply its view name.
@@ -103,7 +103,7 @@ Friend NotInheritable Class ExtensionService
 					ext.Name = src.Name
 					ext.Description = src.Description
 					If (ext.SetCustomId(src.CustomID, True) = False) Then
-						Throw New J4L.ServiceException(1, My.Resources.EXT_DUPLICATE_CUSTOM_ID)
+						Throw New J4L.ServiceException(Svc.IExtensionService.Error.DuplicateCustomID, My.Resources.EXT_DUPLICATE_CUSTOM_ID)
 					End If
 					' The view name is read before SetTableName, so the drop below removes the
 					' view as it was named before the rename.
@@ -129,7 +129,7 @@ Friend NotInheritable Class ExtensionService
 
 			Return J4S.ServiceResponse.OK
 		Catch ex As J4D.DatabaseException When ex.Code = 5
-			Throw New J4L.ServiceException(2, My.Resources.EXT_DUPLICATE_DATABASE_NAME)
+			Throw New J4L.ServiceException(Svc.IExtensionService.Error.DuplicateDatabaseName, My.Resources.EXT_DUPLICATE_DATABASE_NAME)
 		End Try
 	End Function
 
@@ -206,7 +206,7 @@ Friend NotInheritable Class ExtensionService
 		' An unknown ID is reported as error 4 rather than as a null result.
 		Dim ext = Core.Extensions.Extension.Load(extID)
 		If (ext Is Nothing) Then
-			Throw New J4L.ServiceException(4, My.Resources.EXT_NOT_FOUND)
+			Throw New J4L.ServiceException(Svc.IExtensionService.Error.ExtensionNotFound, My.Resources.EXT_NOT_FOUND)
 		End If
 		Return ext
 	End Function
@@ -220,16 +220,16 @@ Friend NotInheritable Class ExtensionService
 		' NAME (REQUIRED, MAX 50 CHARS)
 		If (String.IsNullOrWhiteSpace(ext.Name) = True) Then
 			' A name that is only whitespace counts as missing.
-			Throw New J4L.ServiceException(9, My.Resources.EXT_NAME_REQUIRED)
+			Throw New J4L.ServiceException(Svc.IExtensionService.Error.NameRequired, My.Resources.EXT_NAME_REQUIRED)
 		ElseIf (ext.Name.Length > 50) Then
-			Throw New J4L.ServiceException(8, "Name must be 50 characters or less.")
+			Throw New J4L.ServiceException(Svc.IExtensionService.Error.InvalidName, "Name must be 50 characters or less.")
 		End If
 
 		' DESCRIPTION (MAX 1000 CHARS)
 		If (String.IsNullOrWhiteSpace(ext.Description) = False) Then
 			' A blank description skips the length check.
 			If (ext.Description.Length > 1000) Then
-				Throw New J4L.ServiceException(7, "Description must be 1000 characters or less.")
+				Throw New J4L.ServiceException(Svc.IExtensionService.Error.InvalidDescription, "Description must be 1000 characters or less.")
 			End If
 		End If
 
@@ -237,9 +237,9 @@ Friend NotInheritable Class ExtensionService
 		If (String.IsNullOrWhiteSpace(ext.CustomID) = False) Then
 			' The length is checked before the pattern, and both failures share error 5.
 			If (ext.CustomID.Length > 50) Then
-				Throw New J4L.ServiceException(5, "Custom ID must be 50 characters or less.")
+				Throw New J4L.ServiceException(Svc.IExtensionService.Error.InvalidCustomID, "Custom ID must be 50 characters or less.")
 			ElseIf (Not Sydatra.Core.Internals.Pattern.CustomID.IsMatch(ext.CustomID)) Then
-				Throw New J4L.ServiceException(5, Sydatra.Core.Internals.Pattern.CustomID.GetMessage("Custom ID"))
+				Throw New J4L.ServiceException(Svc.IExtensionService.Error.InvalidCustomID, Sydatra.Core.Internals.Pattern.CustomID.GetMessage("Custom ID"))
 			End If
 		End If
 
@@ -247,9 +247,9 @@ Friend NotInheritable Class ExtensionService
 		If (String.IsNullOrWhiteSpace(ext.DatabaseName) = False) Then
 			' The length is checked before the pattern, and both failures share error 6.
 			If (ext.DatabaseName.Length > 128) Then
-				Throw New J4L.ServiceException(6, "Database Name must be 128 characters or less.")
+				Throw New J4L.ServiceException(Svc.IExtensionService.Error.InvalidDatabaseName, "Database Name must be 128 characters or less.")
 			ElseIf (Sydatra.Core.Internals.Pattern.SQLObjectName.IsMatch(ext.DatabaseName) = False) Then
-				Throw New J4L.ServiceException(6, Sydatra.Core.Internals.Pattern.SQLObjectName.GetMessage("Database Name"))
+				Throw New J4L.ServiceException(Svc.IExtensionService.Error.InvalidDatabaseName, Sydatra.Core.Internals.Pattern.SQLObjectName.GetMessage("Database Name"))
 			End If
 		End If
 
