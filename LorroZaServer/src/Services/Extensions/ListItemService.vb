@@ -51,7 +51,7 @@ Friend NotInheritable Class ListItemService
                 ' Custom id is set after the item joins the list; a duplicate throws before views
                 ' and caches are touched.
                 If newItem.SetCustomId(src.CustomID, True) = False Then
-                    Throw New ServiceException(0, My.Resources.LIST_ITEM_CUSTOM_ID_NOT_UNIQUE, src.CustomID)
+                    Throw New ServiceException(ISelectionListItemService.Error.DuplicateCustomID, My.Resources.LIST_ITEM_CUSTOM_ID_NOT_UNIQUE, src.CustomID)
                 End If
 
                 ' - update MultiSelectListColumns of selection list
@@ -128,7 +128,7 @@ Friend NotInheritable Class ListItemService
                     ' - verify confirmation id has been included in the request. 
                     If req.Confirmation Is Nothing OrElse req.Confirmation <> confirmation Then
                         Dim names As New StringCollection(itemsInUse.Select(Function(item) item.Label))
-                        Throw New ServiceException(5, My.Resources.LIST_ITEM_IN_USE).AddTag("confirmation", confirmation).AddTag("names", names)
+                        Throw New ServiceException(ISelectionListItemService.Error.ItemInUse, My.Resources.LIST_ITEM_IN_USE).AddTag("confirmation", confirmation).AddTag("names", names)
                     End If
                 End If
 
@@ -223,7 +223,7 @@ Friend NotInheritable Class ListItemService
                 listItem = GetListItem(src.ID.Value)
                 Validate(listItem.SelectionList, src.Value)
                 If listItem.SetCustomId(src.CustomID, True) = False Then
-                    Throw New ServiceException(0, My.Resources.LIST_ITEM_CUSTOM_ID_NOT_UNIQUE, src.CustomID)
+                    Throw New ServiceException(ISelectionListItemService.Error.DuplicateCustomID, My.Resources.LIST_ITEM_CUSTOM_ID_NOT_UNIQUE, src.CustomID)
                 End If
 
                 ' - update the list item
@@ -310,7 +310,7 @@ Friend NotInheritable Class ListItemService
 
         If listItem Is Nothing Then
             ' Code 6 means the item id did not load.
-            Throw New ServiceException(6, My.Resources.LIST_ITEM_NOT_FOUND)
+            Throw New ServiceException(ISelectionListItemService.Error.ItemNotFound, My.Resources.LIST_ITEM_NOT_FOUND)
         End If
 
         Return listItem
@@ -324,7 +324,7 @@ Friend NotInheritable Class ListItemService
 
         If list Is Nothing Then
             ' Code 8 means the list id did not load.
-            Throw New ServiceException(8, My.Resources.LIST_NOT_FOUND)
+            Throw New ServiceException(ISelectionListItemService.Error.ListNotFound, My.Resources.LIST_NOT_FOUND)
         End If
 
         Return list
@@ -343,27 +343,27 @@ Friend NotInheritable Class ListItemService
         ' check.
         If String.IsNullOrWhiteSpace(item.CustomID) = False Then
             If item.CustomID.Length > 50 Then
-                Throw New ServiceException(1, "Custom ID must be 50 characters or less.")
+                Throw New ServiceException(ISelectionListItemService.Error.InvalidCustomID, "Custom ID must be 50 characters or less.")
             End If
             If Pattern.CustomID.IsMatch(item.CustomID) = False Then
-                Throw New ServiceException(1, Pattern.CustomID.GetMessage("Custom ID"))
+                Throw New ServiceException(ISelectionListItemService.Error.InvalidCustomID, Pattern.CustomID.GetMessage("Custom ID"))
             End If
         End If
 
         If String.IsNullOrWhiteSpace(item.Icon) = False AndAlso item.Icon.Length > 50 Then
-            Throw New ServiceException(2, "Icon must be 50 characters or less.")
+            Throw New ServiceException(ISelectionListItemService.Error.InvalidIcon, "Icon must be 50 characters or less.")
         End If
 
         If String.IsNullOrWhiteSpace(item.Label) Then
-            Throw New ServiceException(7, "Label is required.")
+            Throw New ServiceException(ISelectionListItemService.Error.LabelRequired, "Label is required.")
         End If
         ' The Length check relies on the blank check above having rejected a Nothing label.
         If item.Label.Length > 100 Then
-            Throw New ServiceException(3, "Name must be 100 characters or less.")
+            Throw New ServiceException(ISelectionListItemService.Error.InvalidLabel, "Name must be 100 characters or less.")
         End If
 
         If String.IsNullOrWhiteSpace(item.Value) Then
-            Throw New ServiceException(9, "Value is required.")
+            Throw New ServiceException(ISelectionListItemService.Error.ValueRequired, "Value is required.")
         End If
         ' Trims the DTO's Value in place, so later type checks and the stored value both see the
         ' trimmed text. This is why Validate(src) must run before Validate(list, value).
@@ -400,7 +400,7 @@ Friend NotInheritable Class ListItemService
         ' Limits dates to the range SQL Server datetime can store. Text that does not parse gets
         ' the same message.
         If SYS.DateTime.TryParse(value, date0) = False OrElse date0 < SqlTypes.SqlDateTime.MinValue.Value OrElse date0 > SqlTypes.SqlDateTime.MaxValue.Value Then
-            Throw New ServiceException(4, "Value must be a valid date between {0} and {1}.", SqlTypes.SqlDateTime.MinValue.Value.ToString("d"), SqlTypes.SqlDateTime.MaxValue.Value.ToString("d"))
+            Throw New ServiceException(ISelectionListItemService.Error.InvalidValue, "Value must be a valid date between {0} and {1}.", SqlTypes.SqlDateTime.MinValue.Value.ToString("d"), SqlTypes.SqlDateTime.MaxValue.Value.ToString("d"))
         End If
         value = date0.ToString("d")
 
@@ -412,7 +412,7 @@ Friend NotInheritable Class ListItemService
         ' Accepts -9007199254740991 to 9007199254740991 inclusive. Digit and decimal-place limits
         ' are checked separately below.
         If SYS.Decimal.TryParse(value, decimal0) = False OrElse decimal0 < -9007199254740991D OrElse decimal0 > 9007199254740991D Then
-            Throw New ServiceException(4, "Value must be a valid decimal between {0:N0} to {1:N0}.", -9007199254740991L, 9007199254740991L)
+            Throw New ServiceException(ISelectionListItemService.Error.InvalidValue, "Value must be a valid decimal between {0:N0} to {1:N0}.", -9007199254740991L, 9007199254740991L)
         End If
 
         Try
@@ -420,16 +420,16 @@ Friend NotInheritable Class ListItemService
             ' datasize and datascale of the column 
             Dim dValue As SqlTypes.SqlDecimal = SqlTypes.SqlDecimal.Parse(value)
             If dValue.Precision > list.DataSize Then
-                Throw New ServiceException(4, "Value cannot contain more than {0} digits.", list.DataSize)
+                Throw New ServiceException(ISelectionListItemService.Error.InvalidValue, "Value cannot contain more than {0} digits.", list.DataSize)
             End If
             If dValue.Scale > list.DataScale Then
-                Throw New ServiceException(4, "Value cannot contain more than {0} decimal places.", list.DataScale)
+                Throw New ServiceException(ISelectionListItemService.Error.InvalidValue, "Value cannot contain more than {0} decimal places.", list.DataScale)
             End If
 
         Catch ex As ServiceException
             Throw
         Catch ex As SYS.Exception
-            Throw New ServiceException(4, "Value must be a valid decimal between {0:N0} to {1:N0}.", -9007199254740991L, 9007199254740991L)
+            Throw New ServiceException(ISelectionListItemService.Error.InvalidValue, "Value must be a valid decimal between {0:N0} to {1:N0}.", -9007199254740991L, 9007199254740991L)
         End Try
 
     End Sub
@@ -438,7 +438,7 @@ Friend NotInheritable Class ListItemService
 
         Dim int0 As Integer
         If SYS.Int32.TryParse(value, int0) = False Then
-            Throw New ServiceException(4, "Value must be a valid integer between {0:N0} to {1:N0}.", SYS.Int32.MinValue, SYS.Int32.MaxValue)
+            Throw New ServiceException(ISelectionListItemService.Error.InvalidValue, "Value must be a valid integer between {0:N0} to {1:N0}.", SYS.Int32.MinValue, SYS.Int32.MaxValue)
         End If
 
     End Sub
@@ -448,7 +448,7 @@ Friend NotInheritable Class ListItemService
         Dim int0 As Long
         ' Narrower than the Int64 range; the bounds are the same ones used for decimals.
         If SYS.Int64.TryParse(value, int0) = False OrElse int0 < -9007199254740991L OrElse int0 > 9007199254740991L Then
-            Throw New ServiceException(4, "Value must be a valid integer between {0:N0} to {1:N0}.", -9007199254740991L, 9007199254740991L)
+            Throw New ServiceException(ISelectionListItemService.Error.InvalidValue, "Value must be a valid integer between {0:N0} to {1:N0}.", -9007199254740991L, 9007199254740991L)
         End If
 
     End Sub
@@ -457,7 +457,7 @@ Friend NotInheritable Class ListItemService
 
         ' Values must be 1 to 250 characters long.
         If value.Length < 1 OrElse value.Length > 250 Then
-            Throw New ServiceException(4, "Value must be a string between 1 and 250 characters.")
+            Throw New ServiceException(ISelectionListItemService.Error.InvalidValue, "Value must be a string between 1 and 250 characters.")
         End If
 
     End Sub
