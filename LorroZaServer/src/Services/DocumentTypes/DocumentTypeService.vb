@@ -23,7 +23,7 @@ Friend NotInheritable Class DocumentTypeService
 
       Dim docType = New PDFiles.DocumentType(src.Name, src.Description)
       If Not String.IsNullOrWhiteSpace(src.CustomID) AndAlso Not docType.SetCustomId(src.CustomID, True) Then
-         Throw New Sydatra.Server.Services.ServiceException(7, My.Resources.DOC_TYPE_DUPLICATE_CUSTOM_ID)
+         Throw New Sydatra.Server.Services.ServiceException(PDDocTypes.IDocumentTypeService.Error.InvalidCustomID, My.Resources.DOC_TYPE_DUPLICATE_CUSTOM_ID)
       End If
       docType.Category     = src.Category
       docType.IsAssignable = src.IsAssignable
@@ -48,9 +48,9 @@ Friend NotInheritable Class DocumentTypeService
    Friend Function DeleteDocumentType(docTypeID As Integer) As Sydatra.Services.ServiceResponse Implements PDDocTypes.IDocumentTypeService.DeleteDocumentType
       Dim docType = LoadDocType(docTypeID)
       If docType.IsDefault Then
-         Throw New Sydatra.Server.Services.ServiceException(1, "The default Document Type cannot be deleted.")
+         Throw New Sydatra.Server.Services.ServiceException(PDDocTypes.IDocumentTypeService.Error.DeleteNotAllowed, "The default Document Type cannot be deleted.")
       ElseIf docType.FileCount() > 0 Then
-         Throw New Sydatra.Server.Services.ServiceException(2, "The Document Type cannot be deleted because it is currently in use.")
+         Throw New Sydatra.Server.Services.ServiceException(PDDocTypes.IDocumentTypeService.Error.DocumentTypeInUse, "The Document Type cannot be deleted because it is currently in use.")
       End If
 
       PDReports.ReportReferenceCache.Instance.ClearReferencesFromDocType(docType.Id)
@@ -76,14 +76,14 @@ Friend NotInheritable Class DocumentTypeService
       ' Check permissions on parent
       Dim entity = LoadEntity(parentID)
       If Not entity.ACL.HasPermissions(Global.LorroZa.Services.Security.Permissions.Entity.AddFiles, Nothing) Then
-         Throw New Sydatra.Server.Services.ServiceException(10, "You do not have permissions to add files.")
+         Throw New Sydatra.Server.Services.ServiceException(PDDocTypes.IDocumentTypeService.Error.PermissionDenied, "You do not have permissions to add files.")
       End If
       Dim folder = LoadFolder(folderID)
 
       ' Validate the file repository is configured
       Dim pdfError = PDFiles.FileRepository.Load().CheckConfiguration()
       If pdfError IsNot Nothing Then
-         Throw New Sydatra.Server.Services.ServiceException(11, "The File Repository has not been configured.").AddTag("Reason", pdfError.Message)
+         Throw New Sydatra.Server.Services.ServiceException(PDDocTypes.IDocumentTypeService.Error.RepositoryNotConfigured, "The File Repository has not been configured.").AddTag("Reason", pdfError.Message)
       End If
 
       Dim dto = Convert(If(DirectCast(folder.Form, PD_Core.Explorer.FileFolderForm).DefaultDocType, If(entity.Type.DefaultDocType, PDFiles.DocumentType.LoadDefault())))
@@ -124,7 +124,7 @@ Friend NotInheritable Class DocumentTypeService
       Dim id = src.ID
       Dim docType = LoadDocType(id.Value)
       If Not String.IsNullOrWhiteSpace(src.CustomID) AndAlso Not docType.SetCustomId(src.CustomID, True) Then
-         Throw New Sydatra.Server.Services.ServiceException(7, My.Resources.DOC_TYPE_DUPLICATE_CUSTOM_ID)
+         Throw New Sydatra.Server.Services.ServiceException(PDDocTypes.IDocumentTypeService.Error.InvalidCustomID, My.Resources.DOC_TYPE_DUPLICATE_CUSTOM_ID)
       End If
       docType.Category    = src.Category
       docType.Name        = src.Name
@@ -185,19 +185,19 @@ Friend NotInheritable Class DocumentTypeService
 
    Private Shared Function LoadDocType(docTypeID As Integer) As PDFiles.DocumentType
       Dim src = PDFiles.DocumentType.Load(docTypeID)
-      If src Is Nothing Then Throw New Sydatra.Server.Services.ServiceException(3, "Document Type not found.").AddTag("ID", docTypeID)
+      If src Is Nothing Then Throw New Sydatra.Server.Services.ServiceException(PDDocTypes.IDocumentTypeService.Error.DocumentTypeNotFound, "Document Type not found.").AddTag("ID", docTypeID)
       Return src
    End Function
 
    Private Shared Function LoadEntity(entID As Integer) As PD_Core.EntityBase
       Dim ent = PD_Core.EntityBase.Load(entID)
-      If ent Is Nothing Then Throw New Sydatra.Server.Services.ServiceException(4, "Entity not found.")
+      If ent Is Nothing Then Throw New Sydatra.Server.Services.ServiceException(PDDocTypes.IDocumentTypeService.Error.EntityNotFound, "Entity not found.")
       Return ent
    End Function
 
    Private Shared Function LoadFolder(folderID As Integer) As PD_Core.Explorer.ExplorerFolder
       Dim item = PD_Core.Explorer.ExplorerFolder.Load(folderID)
-      If item Is Nothing Then Throw New Sydatra.Server.Services.ServiceException(5, "Folder not found.")
+      If item Is Nothing Then Throw New Sydatra.Server.Services.ServiceException(PDDocTypes.IDocumentTypeService.Error.FolderNotFound, "Folder not found.")
       Return item
    End Function
 
@@ -207,31 +207,31 @@ Friend NotInheritable Class DocumentTypeService
 
    Private Shared Sub Validate(docType As PDDocTypes.DocumentTypeDTO)
       If String.IsNullOrWhiteSpace(docType.Name) Then
-         Throw New Sydatra.Server.Services.ServiceException(9, My.Resources.DOC_TYPE_NAME_REQUIRED)
+         Throw New Sydatra.Server.Services.ServiceException(PDDocTypes.IDocumentTypeService.Error.InvalidName, My.Resources.DOC_TYPE_NAME_REQUIRED)
       End If
       docType.Name = docType.Name.Trim()
       If docType.Name.Length > 50 Then
-         Throw New Sydatra.Server.Services.ServiceException(9, My.Resources.DOC_TYPE_NAME_LENGTH)
+         Throw New Sydatra.Server.Services.ServiceException(PDDocTypes.IDocumentTypeService.Error.InvalidName, My.Resources.DOC_TYPE_NAME_LENGTH)
       End If
       If Not String.IsNullOrWhiteSpace(docType.CustomID) Then
          docType.CustomID = docType.CustomID.Trim()
          If docType.CustomID.Length > 50 Then
-            Throw New Sydatra.Server.Services.ServiceException(7, My.Resources.DOC_TYPE_CUSTOM_ID_LENGTH)
+            Throw New Sydatra.Server.Services.ServiceException(PDDocTypes.IDocumentTypeService.Error.InvalidCustomID, My.Resources.DOC_TYPE_CUSTOM_ID_LENGTH)
          End If
          If Not Pattern.CustomID.IsMatch(docType.CustomID) Then
-            Throw New Sydatra.Server.Services.ServiceException(7, Pattern.CustomID.GetMessage("Custom ID"))
+            Throw New Sydatra.Server.Services.ServiceException(PDDocTypes.IDocumentTypeService.Error.InvalidCustomID, Pattern.CustomID.GetMessage("Custom ID"))
          End If
       End If
       If Not String.IsNullOrWhiteSpace(docType.Category) Then
          docType.Category = docType.Category.Trim()
          If docType.Category.Length > 50 Then
-            Throw New Sydatra.Server.Services.ServiceException(6, My.Resources.DOC_TYPE_CATEGORY_LENGTH)
+            Throw New Sydatra.Server.Services.ServiceException(PDDocTypes.IDocumentTypeService.Error.InvalidCategory, My.Resources.DOC_TYPE_CATEGORY_LENGTH)
          End If
       End If
       If Not String.IsNullOrWhiteSpace(docType.Description) Then
          docType.Description = docType.Description.Trim()
          If docType.Description.Length > 1000 Then
-            Throw New Sydatra.Server.Services.ServiceException(8, My.Resources.DOC_TYPE_DESC_LENGTH)
+            Throw New Sydatra.Server.Services.ServiceException(PDDocTypes.IDocumentTypeService.Error.InvalidDescription, My.Resources.DOC_TYPE_DESC_LENGTH)
          End If
       End If
    End Sub
