@@ -29,7 +29,7 @@ Namespace Services.Rules
 
       ' Code 1 marks a duplicate name here and in SaveTag.
       If RuleScriptTag.Exists(src.Name) Then
-        Throw New ServiceException(1, "Name must be unique.")
+        Throw New ServiceException(IRuleScriptTagService.Error.InvalidName, "Name must be unique.")
       End If
 
       Dim tag As New RuleScriptTag(src.Name) With {.Description = src.Description, .Color = src.Color}
@@ -84,7 +84,7 @@ Namespace Services.Rules
       ' unchanged. In that case no rename and no cache invalidation happen.
       If Not String.Equals(src.Name, tag.Name, StringComparison.OrdinalIgnoreCase) Then
         If RuleScriptTag.Exists(src.Name) Then
-          Throw New ServiceException(1, "Name must be unique.")
+          Throw New ServiceException(IRuleScriptTagService.Error.InvalidName, "Name must be unique.")
         End If
 
         ' Rename reads the old name from tag.Name, so it must run before tag.Name is overwritten.
@@ -208,13 +208,13 @@ Namespace Services.Rules
         ' Function calls are rejected before tag names are checked, so this error takes
         ' precedence.
         If expr.FunctionReferences.Count > 0 Then
-          Throw New ServiceException(4, "Functions are not allowed.")
+          Throw New ServiceException(IRuleScriptTagService.Error.InvalidExpression, "Functions are not allowed.")
         End If
 
         Dim undefined As TagSet = GetUndefined(expr)
 
         If undefined.Count > 0 Then
-          Dim ex As New ServiceException(4, "References undefined tags.")
+          Dim ex As New ServiceException(IRuleScriptTagService.Error.InvalidExpression, "References undefined tags.")
 
           ' Sorting the names keeps the message the same whatever order they appear in the
           ' expression.
@@ -235,7 +235,7 @@ Namespace Services.Rules
       Catch ex As SyntaxException
         ' Syntax errors are rethrown with code 4, the same code as the other expression checks, so
         ' a caller sees one code for every invalid expression.
-        Throw New ServiceException(4, ex.Message)
+        Throw New ServiceException(IRuleScriptTagService.Error.InvalidExpression, ex.Message)
       End Try
     End Function
 
@@ -265,7 +265,7 @@ Namespace Services.Rules
 
       ' A missing script becomes a ServiceException with code 6 rather than a null result.
       If LoadScript Is Nothing Then
-        Throw New ServiceException(6, "Script not found.")
+        Throw New ServiceException(IRuleScriptTagService.Error.ScriptNotFound, "Script not found.")
       End If
     End Function
 
@@ -278,7 +278,7 @@ Namespace Services.Rules
 
       ' A missing tag becomes a ServiceException with code 5.
       If LoadScriptTag Is Nothing Then
-        Throw New ServiceException(5, "Tag not found.")
+        Throw New ServiceException(IRuleScriptTagService.Error.TagNotFound, "Tag not found.")
       End If
     End Function
 

@@ -23,22 +23,22 @@ Friend NotInheritable Class RuleScriptTagValidator
     End Sub
 
     Friend Shared Function ValidateName(name As String) As String
-        If String.IsNullOrWhiteSpace(name) Then Throw New ServiceException(1, "Name is required.")
+        If String.IsNullOrWhiteSpace(name) Then Throw New ServiceException(IRuleScriptTagService.Error.InvalidName, "Name is required.")
         ' Trimming happens before the length and pattern checks, so surrounding spaces never count
         ' toward the 50-character limit.
         name = name.Trim()
-        If name.Length > 50 Then Throw New ServiceException(1, "Name must be 50 characters or less.")
-        If Not Tag.Pattern.IsMatch(name) Then Throw New ServiceException(1, Tag.Pattern.GetMessage("Name"))
+        If name.Length > 50 Then Throw New ServiceException(IRuleScriptTagService.Error.InvalidName, "Name must be 50 characters or less.")
+        If Not Tag.Pattern.IsMatch(name) Then Throw New ServiceException(IRuleScriptTagService.Error.InvalidName, Tag.Pattern.GetMessage("Name"))
         ' The keyword check runs last, on a name that already passed the pattern.
-        If ExpressionEngine.IsKeyword(name) Then Throw New ServiceException(1, "{0} is a reserved keyword.", name)
+        If ExpressionEngine.IsKeyword(name) Then Throw New ServiceException(IRuleScriptTagService.Error.InvalidName, "{0} is a reserved keyword.", name)
         Return name
     End Function
 
     Friend Shared Function ValidateColor(color As String) As String
-        If String.IsNullOrWhiteSpace(color) Then Throw New ServiceException(3, "Color is required.")
+        If String.IsNullOrWhiteSpace(color) Then Throw New ServiceException(IRuleScriptTagService.Error.InvalidColor, "Color is required.")
         color = color.Trim()
-        If color.Length > 10 Then Throw New ServiceException(3, "Color must be {0} characters or less.", 10)
-        If Not ColorPattern.IsMatch(color) Then Throw New ServiceException(3, ColorPattern.GetMessage("Color"))
+        If color.Length > 10 Then Throw New ServiceException(IRuleScriptTagService.Error.InvalidColor, "Color must be {0} characters or less.", 10)
+        If Not ColorPattern.IsMatch(color) Then Throw New ServiceException(IRuleScriptTagService.Error.InvalidColor, ColorPattern.GetMessage("Color"))
         Return color
     End Function
 
@@ -46,7 +46,7 @@ Friend NotInheritable Class RuleScriptTagValidator
         ' A blank description is stored as Nothing, not as an empty string.
         If String.IsNullOrWhiteSpace(desc) Then Return Nothing
         desc = desc.Trim()
-        If desc.Length > 1000 Then Throw New ServiceException(2, "Description must be {0} characters or less.", 1000)
+        If desc.Length > 1000 Then Throw New ServiceException(IRuleScriptTagService.Error.InvalidDescription, "Description must be {0} characters or less.", 1000)
         Return desc
     End Function
 End Class
