@@ -37,13 +37,13 @@ Namespace Services.Explorer.Model
       Dim parent As ExplorerFolder = LoadFolderX(src.ParentID)
       ' Tabs may not have child folders.
       If parent.IsTab Then
-        Throw New ServiceException(13, "Cannot add child folder because parent folder is a tab.")
+        Throw New ServiceException(IExplorerModelService.Error.ParentIsTab, "Cannot add child folder because parent folder is a tab.")
       End If
 
       ' Custom IDs are checked for duplicates among the parent's children before anything is
       ' created.
       If parent.Exists(src.CustomID) Then
-        Throw New ServiceException(0, "The specified Custom ID is already in use.")
+        Throw New ServiceException(IExplorerModelService.Error.InvalidCustomID, "The specified Custom ID is already in use.")
       End If
 
       Dim folder As New ExplorerFolder(src.Name, src.Description)
@@ -64,14 +64,14 @@ Namespace Services.Explorer.Model
         ' unknown ID or a property extension each fail with code 4.
         If TypeOf folder.Form Is ListDataForm Then
           If Not src.ExtensionID.HasValue Then
-            Throw New ServiceException(4, "List Data Extension required.")
+            Throw New ServiceException(IExplorerModelService.Error.InvalidExtension, "List Data Extension required.")
           Else
             Dim ext As Extension = Extension.Load(src.ExtensionID.Value)
 
             If ext Is Nothing Then
-              Throw New ServiceException(4, "List Data Extension not found.")
+              Throw New ServiceException(IExplorerModelService.Error.InvalidExtension, "List Data Extension not found.")
             ElseIf Not ext.IsList Then
-              Throw New ServiceException(4, "Property Data Extension not allowed.")
+              Throw New ServiceException(IExplorerModelService.Error.InvalidExtension, "Property Data Extension not allowed.")
             Else
               DirectCast(folder.Form, ListDataForm).SetExtension(ext)
             End If
@@ -91,7 +91,7 @@ Namespace Services.Explorer.Model
       Dim folder As ExplorerFolder = LoadFolderX(folderID)
 
       If folder.FileCount() > 0 Then
-        Throw New ServiceException(8, "The folder cannot be deleted because it contains one or more files.")
+        Throw New ServiceException(IExplorerModelService.Error.FolderInUse, "The folder cannot be deleted because it contains one or more files.")
       End If
 
       ' The references cached for this folder are dropped before the row is deleted. Only folders
@@ -121,7 +121,7 @@ Namespace Services.Explorer.Model
       Dim folder As ExplorerFolder = LoadFolderX(folderID.Value)
 
       If Not folder.SetCustomID(src.CustomID, True) Then
-        Throw New ServiceException(0, "The specified Custom ID is already in use.")
+        Throw New ServiceException(IExplorerModelService.Error.InvalidCustomID, "The specified Custom ID is already in use.")
       End If
 
       ' No default icon is applied here, unlike AddFolder, so a Nothing icon is stored as Nothing.
@@ -157,7 +157,7 @@ Namespace Services.Explorer.Model
       Dim entType As EntityType = EntityType.Load(entTypeID)
 
       If entType Is Nothing Then
-        Throw New ServiceException(6, "Entity Type not found: {0}", entTypeID)
+        Throw New ServiceException(IExplorerModelService.Error.EntityTypeNotFound, "Entity Type not found: {0}", entTypeID)
       End If
 
       ' The root folder is shown as an "entity-type" node carrying its own ID. Its children are
@@ -290,7 +290,7 @@ Namespace Services.Explorer.Model
       Dim folder As ExplorerFolder = ExplorerFolder.Load(folderID)
 
       If folder Is Nothing Then
-        Throw New ServiceException(7, "Folder not found.")
+        Throw New ServiceException(IExplorerModelService.Error.FolderNotFound, "Folder not found.")
       End If
 
       Return folder
@@ -300,7 +300,7 @@ Namespace Services.Explorer.Model
       Dim ne As NamedExpression = NamedExpression.Load(id)
 
       If ne Is Nothing Then
-        Throw New ServiceException(12, "Expression not found.")
+        Throw New ServiceException(IExplorerModelService.Error.ExpressionNotFound, "Expression not found.")
       End If
 
       Return ne
@@ -330,11 +330,11 @@ Namespace Services.Explorer.Model
         ' Blank or whitespace-only values come back unchanged rather than as Nothing. Only
         ' non-blank values are trimmed, then checked for length and pattern.
         If customID.Length > 50 Then
-          Throw New ServiceException(0, "Custom ID must be 50 characters or less.")
+          Throw New ServiceException(IExplorerModelService.Error.InvalidCustomID, "Custom ID must be 50 characters or less.")
         End If
 
         If Not Pattern.CustomID.IsMatch(customID) Then
-          Throw New ServiceException(0, Pattern.CustomID.GetMessage("Custom ID"))
+          Throw New ServiceException(IExplorerModelService.Error.InvalidCustomID, Pattern.CustomID.GetMessage("Custom ID"))
         End If
       End If
 
@@ -343,14 +343,14 @@ Namespace Services.Explorer.Model
 
     Private Shared Function ValidateName(name As String) As String
       If String.IsNullOrWhiteSpace(name) Then
-        Throw New ServiceException(3, "Name is required.")
+        Throw New ServiceException(IExplorerModelService.Error.InvalidName, "Name is required.")
       End If
 
       ' Trimming happens before the length check, so surrounding spaces do not count toward the
       ' 50.
       name = name.Trim()
       If name.Length > 50 Then
-        Throw New ServiceException(3, "Name must be 50 characters or less.")
+        Throw New ServiceException(IExplorerModelService.Error.InvalidName, "Name must be 50 characters or less.")
       End If
 
       Return name
@@ -361,7 +361,7 @@ Namespace Services.Explorer.Model
         desc = desc.Trim()
 
         If desc.Length > 1000 Then
-          Throw New ServiceException(1, "Description must be 1000 characters or less.")
+          Throw New ServiceException(IExplorerModelService.Error.InvalidDescription, "Description must be 1000 characters or less.")
         End If
       End If
 
@@ -373,7 +373,7 @@ Namespace Services.Explorer.Model
         icon = icon.Trim()
 
         If icon.Length > 50 Then
-          Throw New ServiceException(2, "Icon must be 50 characters or less.")
+          Throw New ServiceException(IExplorerModelService.Error.InvalidIcon, "Icon must be 50 characters or less.")
         End If
       End If
 

@@ -237,7 +237,7 @@ Namespace Services.Explorer.Model
           If Not dm.DefaultDocType.IsDefault Then
             If dm.DefaultDocType.Links.Count > 0 Then 'Formfolder only an exception is non-default dt w/o eT concept
               If Not (dm.DefaultDocType.Links.Contains(folder.EntityType)) Then
-                Throw New Sydatra.Server.Services.ServiceException(10, "The selected Document Type is not allowed on this Entity Type.")
+                Throw New Sydatra.Server.Services.ServiceException(LorroZa.Services.Explorer.Model.IExplorerModelService.Error.DocTypeNotAllowed, "The selected Document Type is not allowed on this Entity Type.")
               End If
             End If
           End If
@@ -271,7 +271,7 @@ Namespace Services.Explorer.Model
     Friend Shared Function LoadFormType(ByVal customID As String) As Core.Explorer.FormType
       Dim ft As Core.Explorer.FormType = Core.Explorer.FormType.Load(customID)
       If (ft Is Nothing) Then
-        Throw New Sydatra.Server.Services.ServiceException(11, "Form Type not found.")
+        Throw New Sydatra.Server.Services.ServiceException(LorroZa.Services.Explorer.Model.IExplorerModelService.Error.FormTypeNotFound, "Form Type not found.")
       End If
       Return ft
     End Function
@@ -320,7 +320,7 @@ Namespace Services.Explorer.Model
     Private Shared Function LoadDocumentType(ByVal id As Integer) As Core.Files.DocumentType
       Dim dt As Core.Files.DocumentType = Core.Files.DocumentType.Load(id)
       If (dt Is Nothing) Then
-        Throw New Sydatra.Server.Services.ServiceException(9, "Document Type not found.")
+        Throw New Sydatra.Server.Services.ServiceException(LorroZa.Services.Explorer.Model.IExplorerModelService.Error.DocTypeNotFound, "Document Type not found.")
       End If
       Return dt
     End Function
