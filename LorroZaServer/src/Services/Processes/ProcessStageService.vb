@@ -28,7 +28,7 @@ Namespace Services.Processes
 			' The custom ID is set first so that a duplicate throws before Icon, Name or
 			' Description on the loaded stage change.
 			If Not obj.SetCustomId(src.CustomID, True) Then Throw New ServiceException(
-      0, My.Resources._CUSTOM_ID_NOT_UNIQUE)
+      IProcessStageService.Error.InvalidCustomID, My.Resources._CUSTOM_ID_NOT_UNIQUE)
 			obj.Icon = src.Icon
 			obj.Name = src.Name
 			obj.Description = src.Description
@@ -69,23 +69,23 @@ Namespace Services.Processes
 
 		Private Shared Function LoadProcessKey(id As Integer) As ProcessKey
 			Dim obj = ProcessKey.Load(id)
-			If obj Is Nothing Then Throw New ServiceException(5, My.Resources.PROC_KEY_NOT_FOUND)
+			If obj Is Nothing Then Throw New ServiceException(IProcessStageService.Error.KeyNotFound, My.Resources.PROC_KEY_NOT_FOUND)
 			Return obj
 		End Function
 
 		Private Shared Function LoadProcessStage(id As Integer) As ProcessStage
 			Dim obj = ProcessStage.Load(id)
-			If obj Is Nothing Then Throw New ServiceException(4, "Process Stage not found.")
+			If obj Is Nothing Then Throw New ServiceException(IProcessStageService.Error.StageNotFound, "Process Stage not found.")
 			Return obj
 		End Function
 
 		Private Shared Sub Validate(obj As ProcessStageDTO)
 
-			If String.IsNullOrWhiteSpace(obj.Name) Then Throw New ServiceException(2, My.Resources._NAME_REQUIRED)
+			If String.IsNullOrWhiteSpace(obj.Name) Then Throw New ServiceException(IProcessStageService.Error.InvalidName, My.Resources._NAME_REQUIRED)
 			' Trimming comes before the length check, so surrounding spaces don't count toward the
 			' 50-character limit.
 			obj.Name = obj.Name.Trim()
-			If obj.Name.Length > 50 Then Throw New ServiceException(2, My.Resources._NAME_TOO_LONG, 50)
+			If obj.Name.Length > 50 Then Throw New ServiceException(IProcessStageService.Error.InvalidName, My.Resources._NAME_TOO_LONG, 50)
 
 			' A null or blank icon becomes "GEAR.PNG".
 			If String.IsNullOrWhiteSpace(obj.Icon) Then obj.Icon = "GEAR.PNG"
@@ -94,14 +94,14 @@ Namespace Services.Processes
 			' is trimmed and limited to 1000 characters.
 			If Not String.IsNullOrWhiteSpace(obj.Description) Then
 				obj.Description = obj.Description.Trim()
-				If obj.Description.Length > 1000 Then Throw New ServiceException(3, My.Resources._DESC_TOO_LONG, 1000)
+				If obj.Description.Length > 1000 Then Throw New ServiceException(IProcessStageService.Error.InvalidDescription, My.Resources._DESC_TOO_LONG, 1000)
 			End If
 
 			If Not String.IsNullOrWhiteSpace(obj.CustomID) Then
 				obj.CustomID = obj.CustomID.Trim()
-				If obj.CustomID.Length > 50 Then Throw New ServiceException(0, My.Resources._CUSTOM_ID_TOO_LONG, 50)
+				If obj.CustomID.Length > 50 Then Throw New ServiceException(IProcessStageService.Error.InvalidCustomID, My.Resources._CUSTOM_ID_TOO_LONG, 50)
 				' The pattern is tested on the trimmed value.
-				If Not Sydatra.Core.Internals.Pattern.CustomID.IsMatch(obj.CustomID) Then Throw New ServiceException(0, Sydatra.Core.Internals.Pattern.CustomID.GetMessage("Custom ID"))
+				If Not Sydatra.Core.Internals.Pattern.CustomID.IsMatch(obj.CustomID) Then Throw New ServiceException(IProcessStageService.Error.InvalidCustomID, Sydatra.Core.Internals.Pattern.CustomID.GetMessage("Custom ID"))
 			End If
 
 		End Sub
