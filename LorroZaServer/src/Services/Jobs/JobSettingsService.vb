@@ -46,9 +46,9 @@ Namespace Services.Jobs
 
                 settings.RunAs = settings.RunAs.Trim()
                 runAsUser = User.LoadByName(settings.RunAs)
-                If runAsUser Is Nothing Then Throw New ServiceException(1, "User not found.")
-                If runAsUser.IsActive = False Then Throw New ServiceException(1, "User must be active.")
-                If runAsUser.LicenseType <> LorroZa.Services.Security.UserLicenseType.Full Then Throw New ServiceException(1, "User requires a full license.")
+                If runAsUser Is Nothing Then Throw New ServiceException(IJobSettingsService.Error.InvalidRunAs, "User not found.")
+                If runAsUser.IsActive = False Then Throw New ServiceException(IJobSettingsService.Error.InvalidRunAs, "User must be active.")
+                If runAsUser.LicenseType <> LorroZa.Services.Security.UserLicenseType.Full Then Throw New ServiceException(IJobSettingsService.Error.InvalidRunAs, "User requires a full license.")
             End If
 
             SystemSetting.SetStringValue("jobs.default.run.as", settings.RunAs)
@@ -101,7 +101,7 @@ Namespace Services.Jobs
                 expression = ExpressionValidator.Validate(expression)
 
             Catch exception As Exception
-                Throw New ServiceException(0, exception.Message)
+                Throw New ServiceException(IJobSettingsService.Error.InvalidExpression, exception.Message)
 
             End Try
 
@@ -147,7 +147,7 @@ Namespace Services.Jobs
             Next
 
             If errors.Count > 0 Then
-                Throw New ServiceException(0, "Invalid expressions!").AddTag("errors", errors)
+                Throw New ServiceException(IJobSettingsService.Error.InvalidExpression, "Invalid expressions!").AddTag("errors", errors)
             End If
 
             expressions.Save()
