@@ -202,7 +202,7 @@ Namespace Services.Canvas
             Dim doc = CanvasDocument.Load(docID)
             If doc Is Nothing Then
                 ' Error code 1 carries the missing ID as a tag.
-                Throw New ServiceException(1, My.Resources.CANVAS_DOCUMENT_NOT_FOUND).AddTag("ID", docID.ToString())
+                Throw New ServiceException(ICanvasService.Error.DocumentNotFound, My.Resources.CANVAS_DOCUMENT_NOT_FOUND).AddTag("ID", docID.ToString())
             End If
             Return doc
         End Function
