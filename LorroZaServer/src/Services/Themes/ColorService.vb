@@ -39,10 +39,10 @@ Namespace Services.Themes
                 ' Error code 0 is for a duplicate ID and code 1 is for a duplicate unique name.
                 ' Callers can tell the two cases apart by the code.
                 If lst.ContainsKey(ret.ID) Then
-                    Throw New Sydatra.Server.Services.ServiceException(0, My.Resources.Resources.THEME_COLOR_ID_NOT_UNIQUE_CUSTOM)
+                    Throw New Sydatra.Server.Services.ServiceException(IColorService.Error.InvalidID, My.Resources.Resources.THEME_COLOR_ID_NOT_UNIQUE_CUSTOM)
                 End If
                 If lst.GetUniqueNames().Contains(ret.UniqueName) Then
-                    Throw New Sydatra.Server.Services.ServiceException(1, My.Resources.Resources.THEME_COLOR_NAME_NOT_UNIQUE_CUSTOM)
+                    Throw New Sydatra.Server.Services.ServiceException(IColorService.Error.InvalidName, My.Resources.Resources.THEME_COLOR_NAME_NOT_UNIQUE_CUSTOM)
                 End If
                 ' The ID was just shown to be absent, so this assignment adds a new entry.
                 lst(ret.ID) = ret
@@ -105,7 +105,7 @@ Namespace Services.Themes
             Dim src As ThemeColor = Nothing
             ' An unknown ID gives error code 4, the same code SaveCustomColor uses.
             If Not lst.TryGetValue(colorID, src) Then
-                Throw New Sydatra.Server.Services.ServiceException(4, My.Resources.Resources.THEME_COLOR_NOT_FOUND)
+                Throw New Sydatra.Server.Services.ServiceException(IColorService.Error.ColorNotFound, My.Resources.Resources.THEME_COLOR_NOT_FOUND)
             End If
             Dim ret As CustomColorDTO = ToCustom(src)
             Return New ServiceResponse(Of CustomColorDTO)(ret)
@@ -124,7 +124,7 @@ Namespace Services.Themes
                 Dim lst As ThemeColors = ThemeColors.GetCustomColors()
                 Dim trg As ThemeColor = Nothing
                 If Not lst.TryGetValue(src.ID, trg) Then
-                    Throw New Sydatra.Server.Services.ServiceException(4, My.Resources.Resources.THEME_COLOR_NOT_FOUND)
+                    Throw New Sydatra.Server.Services.ServiceException(IColorService.Error.ColorNotFound, My.Resources.Resources.THEME_COLOR_NOT_FOUND)
                 End If
                 ' A name that differs only in letter case counts as unchanged. In that case the
                 ' uniqueness check and the Name update are both skipped, so the stored Name keeps
@@ -133,7 +133,7 @@ Namespace Services.Themes
                     ' This check is reached only when the name has changed, so the color's own
                     ' current name can never cause a rejection.
                     If lst.GetUniqueNames().Contains(src.UniqueName) Then
-                        Throw New Sydatra.Server.Services.ServiceException(1, My.Resources.Resources.THEME_COLOR_NAME_NOT_UNIQUE_CUSTOM)
+                        Throw New Sydatra.Server.Services.ServiceException(IColorService.Error.InvalidName, My.Resources.Resources.THEME_COLOR_NAME_NOT_UNIQUE_CUSTOM)
                     End If
                     trg.Name = src.Name
                 End If
@@ -174,7 +174,7 @@ Namespace Services.Themes
             ' Path.GetExtension includes the dot, and String.Equals compares ordinally with case,
             ' so ".CCX" is rejected. Error code 6 passes the expected extension with the message.
             If Not String.Equals(System.IO.Path.GetExtension(filePath), ".ccx") Then
-                Throw New Sydatra.Server.Services.ServiceException(6, My.Resources.Resources.THEME_COLOR_INVALID_EXTENSION, ".ccx")
+                Throw New Sydatra.Server.Services.ServiceException(IColorService.Error.InvalidExtension, My.Resources.Resources.THEME_COLOR_INVALID_EXTENSION, ".ccx")
             End If
             SyncLock ThemeColors.Lock
                 ' The import runs under the same lock as the other writers.
@@ -260,7 +260,7 @@ Namespace Services.Themes
         <Diagnostics.CodeAnalysis.SuppressMessage("Microsoft.Design", "CA1011")>
         Friend Function ImportBrandingColors(filePath As String) As Sydatra.Services.ServiceResponse Implements IColorService.ImportBrandingColors
             If Not String.Equals(System.IO.Path.GetExtension(filePath), ".bcx") Then
-                Throw New Sydatra.Server.Services.ServiceException(6, My.Resources.Resources.THEME_COLOR_INVALID_EXTENSION, ".bcx")
+                Throw New Sydatra.Server.Services.ServiceException(IColorService.Error.InvalidExtension, My.Resources.Resources.THEME_COLOR_INVALID_EXTENSION, ".bcx")
             End If
             SyncLock ThemeColors.Lock
                 BrandingColorImporter.Import(filePath)

@@ -19,19 +19,19 @@ Namespace Services.Themes
         End Sub
 
         Private Shared Function ValidateID(ByVal colorID As String) As String
-            If String.IsNullOrWhiteSpace(colorID) Then Throw New ServiceException(0, My.Resources.THEME_COLOR_ID_REQUIRED)
+            If String.IsNullOrWhiteSpace(colorID) Then Throw New ServiceException(ICustomColorService.Error.InvalidID, My.Resources.THEME_COLOR_ID_REQUIRED)
             ' The ID is trimmed and lower-cased before matching, so " Brand-Accent " is stored as
             ' "brand-accent".
             colorID = colorID.Trim().ToLower()
-            If Not ColorID_Regex.IsMatch(colorID) Then Throw New ServiceException(0, My.Resources.THEME_COLOR_ID_INVALID)
+            If Not ColorID_Regex.IsMatch(colorID) Then Throw New ServiceException(ICustomColorService.Error.InvalidID, My.Resources.THEME_COLOR_ID_INVALID)
             Return colorID
         End Function
 
         Private Shared Function ValidateName(ByVal name As String) As String
-            If String.IsNullOrWhiteSpace(name) Then Throw New ServiceException(1, My.Resources.THEME_COLOR_NAME_REQUIRED)
+            If String.IsNullOrWhiteSpace(name) Then Throw New ServiceException(ICustomColorService.Error.InvalidName, My.Resources.THEME_COLOR_NAME_REQUIRED)
             name = name.Trim()
             ' The 50-character limit applies after trimming.
-            If name.Length > 50 Then Throw New ServiceException(1, My.Resources.THEME_COLOR_NAME_TOO_LONG)
+            If name.Length > 50 Then Throw New ServiceException(ICustomColorService.Error.InvalidName, My.Resources.THEME_COLOR_NAME_TOO_LONG)
             Return name
         End Function
 
@@ -40,7 +40,7 @@ Namespace Services.Themes
             If String.IsNullOrWhiteSpace(desc) Then desc = Nothing
             If desc IsNot Nothing Then
                 desc = desc.Trim()
-                If desc.Length > 1000 Then Throw New ServiceException(3, My.Resources.THEME_COLOR_DESC_TOO_LONG)
+                If desc.Length > 1000 Then Throw New ServiceException(ICustomColorService.Error.InvalidDescription, My.Resources.THEME_COLOR_DESC_TOO_LONG)
             End If
             Return desc
         End Function

@@ -141,7 +141,7 @@ Namespace Services.Themes
 
             End Using
 
-            If String.IsNullOrWhiteSpace(sharedFolder) Then Throw New ServiceException(10, "Application Work Directory is not set.")
+            If String.IsNullOrWhiteSpace(sharedFolder) Then Throw New ServiceException(Global.LorroZa.Services.Themes.IThemeService.Error.WorkDirectoryNotSet, "Application Work Directory is not set.")
 
             Return sharedFolder
         End Function

@@ -55,7 +55,7 @@ Namespace Services.Themes
 
                 If item.IsRequired AndAlso String.IsNullOrWhiteSpace(color) Then
                     ' Throws on the first blank required colour, tagged with its ID.
-                    Throw New ServiceException(3, My.Resources.THEME_COLOR_REQUIRED).AddTag("ID", item.ID)
+                    Throw New ServiceException(IThemeService.Error.ColorIsRequired, My.Resources.THEME_COLOR_REQUIRED).AddTag("ID", item.ID)
                 End If
 
                 dst.Colors(item.ID) = color

@@ -20,9 +20,9 @@ Namespace Services.Themes
         ''' text, so 50 characters plus surrounding spaces still pass.
         ''' </summary>
         Friend Shared Function ValidateName(ByVal name As String) As String
-            If String.IsNullOrWhiteSpace(name) Then Throw New ServiceException(0, My.Resources.THEME_NAME_REQUIRED)
+            If String.IsNullOrWhiteSpace(name) Then Throw New ServiceException(IThemeService.Error.InvalidName, My.Resources.THEME_NAME_REQUIRED)
             name = name.Trim()
-            If name.Length > 50 Then Throw New ServiceException(0, My.Resources.THEME_NAME_TOO_LONG)
+            If name.Length > 50 Then Throw New ServiceException(IThemeService.Error.InvalidName, My.Resources.THEME_NAME_TOO_LONG)
             Return name
         End Function
 
@@ -31,15 +31,15 @@ Namespace Services.Themes
             If String.IsNullOrWhiteSpace(desc) Then desc = Nothing
             If desc IsNot Nothing Then
                 desc = desc.Trim()
-                If desc.Length > 1000 Then Throw New ServiceException(1, My.Resources.THEME_DESC_TOO_LONG)
+                If desc.Length > 1000 Then Throw New ServiceException(IThemeService.Error.InvalidDescription, My.Resources.THEME_DESC_TOO_LONG)
             End If
             Return desc
         End Function
 
         Private Shared Function ValidateEditorTheme(ByVal name As String) As String
-            If String.IsNullOrWhiteSpace(name) Then Throw New ServiceException(2, My.Resources.THEME_EDITOR_REQUIRED)
+            If String.IsNullOrWhiteSpace(name) Then Throw New ServiceException(IThemeService.Error.InvalidEditorTheme, My.Resources.THEME_EDITOR_REQUIRED)
             name = name.Trim()
-            If name.Length > 50 Then Throw New ServiceException(2, My.Resources.THEME_EDITOR_TOO_LONG)
+            If name.Length > 50 Then Throw New ServiceException(IThemeService.Error.InvalidEditorTheme, My.Resources.THEME_EDITOR_TOO_LONG)
             Return name
         End Function
 
