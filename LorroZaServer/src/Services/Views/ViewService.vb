@@ -15,12 +15,12 @@ Namespace Services.Views
 
         <SessionOperation()>
         Friend Function AddView(view As ViewDTO) As ServiceResponse(Of Integer?) Implements IViewService.AddView
-            If Not String.IsNullOrWhiteSpace(view.CustomId) AndAlso Not Pattern.CustomID.IsMatch(view.CustomId) Then Throw New ServiceException(4, Pattern.CustomID.GetMessage("Custom ID"))
+            If Not String.IsNullOrWhiteSpace(view.CustomId) AndAlso Not Pattern.CustomID.IsMatch(view.CustomId) Then Throw New ServiceException(IViewService.Error.InvalidCustomID, Pattern.CustomID.GetMessage("Custom ID"))
 
             Try
                 Dim template As QueryTemplate = QueryTemplate.Load(view.TemplateId.Value)
                 If template Is Nothing OrElse Not template.IsCreatable Then
-                    Throw New ServiceException(2, My.Resources.VIEW_TEMPLATE_NOT_FOUND)
+                    Throw New ServiceException(IViewService.Error.TemplateNotFound, My.Resources.VIEW_TEMPLATE_NOT_FOUND)
                 End If
 
                 Dim queryView As New View(ViewType.Default, template, view.Name, view.Description, Nothing) With {
@@ -30,7 +30,7 @@ Namespace Services.Views
                 }
 
                 If Not queryView.SetCustomId(view.CustomId, True) Then
-                    Throw New ServiceException(0, My.Resources.VIEW_CUSTOM_ID_NOT_UNIQUE, view.CustomId)
+                    Throw New ServiceException(IViewService.Error.CustomIdNotUnique, My.Resources.VIEW_CUSTOM_ID_NOT_UNIQUE, view.CustomId)
                 End If
 
                 queryView.Persist()
@@ -38,7 +38,7 @@ Namespace Services.Views
                 Return New ServiceResponse(Of Integer?)(queryView.Id)
             Catch e As UniqueConstraintException
                 Log.Warn("Failed to add View.", e)
-                Throw New ServiceException(0, My.Resources.VIEW_CUSTOM_ID_NOT_UNIQUE, view.CustomId)
+                Throw New ServiceException(IViewService.Error.CustomIdNotUnique, My.Resources.VIEW_CUSTOM_ID_NOT_UNIQUE, view.CustomId)
             End Try
         End Function
 
@@ -60,7 +60,7 @@ Namespace Services.Views
             If queryView IsNot Nothing Then
                 If queryView.Type <> ViewType.Default Then Throw New NotSupportedException
 
-                If Not User.GetCurrentUser.IsAdmin(Nothing) Then Throw New ServiceException(1, My.Resources.VIEW_DELETE_NOT_ALLOWED)
+                If Not User.GetCurrentUser.IsAdmin(Nothing) Then Throw New ServiceException(IViewService.Error.OperationNotAllowed, My.Resources.VIEW_DELETE_NOT_ALLOWED)
 
                 If deleteLinked Then
                     queryView.DeleteLinkedViews()
@@ -84,7 +84,7 @@ Namespace Services.Views
         <SessionOperation()>
         Friend Function GetViewInfo(req As ViewInfoRequest) As ServiceResponse(Of ViewInfoDTO) Implements IViewService.GetViewInfo
             If Not req.ID.HasValue Then
-                If String.IsNullOrWhiteSpace(req.CustomID) Then Throw New ServiceException(5, "ID or CustomID is required.")
+                If String.IsNullOrWhiteSpace(req.CustomID) Then Throw New ServiceException(IViewService.Error.InvalidRequest, "ID or CustomID is required.")
                 req.ID = GetViewID(req.CustomID)
             End If
 
@@ -201,9 +201,9 @@ Namespace Services.Views
                 Dim queryView As View = GetView(view.Id.Value)
 
                 If queryView.Type <> ViewType.BuiltIn AndAlso Not String.IsNullOrWhiteSpace(view.CustomId) Then
-                    If Not Pattern.CustomID.IsMatch(view.CustomId) Then Throw New ServiceException(4, Pattern.CustomID.GetMessage("Custom ID"))
+                    If Not Pattern.CustomID.IsMatch(view.CustomId) Then Throw New ServiceException(IViewService.Error.InvalidCustomID, Pattern.CustomID.GetMessage("Custom ID"))
                     If Not queryView.SetCustomId(view.CustomId, True) Then
-                        Throw New ServiceException(0, My.Resources.VIEW_CUSTOM_ID_NOT_UNIQUE, view.CustomId)
+                        Throw New ServiceException(IViewService.Error.CustomIdNotUnique, My.Resources.VIEW_CUSTOM_ID_NOT_UNIQUE, view.CustomId)
                     End If
                 End If
 
@@ -217,7 +217,7 @@ Namespace Services.Views
 
                 queryView.GetState(map).Commit()
             Catch e As UniqueConstraintException
-                Throw New ServiceException(0, My.Resources.VIEW_CUSTOM_ID_NOT_UNIQUE, view.CustomId)
+                Throw New ServiceException(IViewService.Error.CustomIdNotUnique, My.Resources.VIEW_CUSTOM_ID_NOT_UNIQUE, view.CustomId)
             End Try
 
             Return ServiceResponse.OK
@@ -265,7 +265,7 @@ Namespace Services.Views
             Dim currentUserID As Integer = User.GetCurrentUser.Id
             If Not User.GetCurrentUser.IsAdmin(Nothing) AndAlso
                 (req.UserIDs Is Nothing OrElse req.UserIDs.Count = 0 OrElse req.UserIDs.Any(Function(id) id <> currentUserID)) Then
-                Throw New ServiceException(1, "Resetting views of other users is not allowed.")
+                Throw New ServiceException(IViewService.Error.OperationNotAllowed, "Resetting views of other users is not allowed.")
             End If
 
             Dim map As New ViewStateMask
@@ -309,7 +309,7 @@ Namespace Services.Views
         Private Shared Function GetViewID(customID As String) As Integer
             Dim viewID As Integer? = ViewCache.GetViewID(customID)
             If Not viewID.HasValue Then Throw _
-                New ServiceException(3, My.Resources.VIEW_NOT_FOUND) _
+                New ServiceException(IViewService.Error.ViewNotFound, My.Resources.VIEW_NOT_FOUND) _
                 .AddTag("CustomID", customID)
 
             Return viewID.Value
@@ -318,7 +318,7 @@ Namespace Services.Views
         Private Shared Function GetView(viewID As Integer) As View
             Dim queryView As View = View.Load(viewID)
             If queryView Is Nothing Then Throw _
-                New ServiceException(3, My.Resources.VIEW_NOT_FOUND) _
+                New ServiceException(IViewService.Error.ViewNotFound, My.Resources.VIEW_NOT_FOUND) _
                 .AddTag("ID", viewID)
 
             Return queryView
