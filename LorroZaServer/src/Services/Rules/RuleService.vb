@@ -207,7 +207,7 @@ Namespace Services.Rules
                 If Not confirmed AndAlso src.ChangedDate <> dst.ChangedDate Then
                     ' Optimistic concurrency check. A caller that passes confirmed=True overwrites
                     ' changes made by others.
-                    Throw New ServiceException(18, "The Rule script has changed since it was opened.")
+                    Throw New ServiceException(IRuleService.Error.ScriptHasChanged, "The Rule script has changed since it was opened.")
                 End If
 
                 'validate name & description (not for built-in Scripts)
@@ -418,7 +418,7 @@ Namespace Services.Rules
 
             Dim script As RuleScript = RuleScript.Load(id)
             If script Is Nothing Then
-                Throw New ServiceException(6, My.Resources.RULE_SCRIPT_NOT_FOUND)
+                Throw New ServiceException(IRuleService.Error.ScriptNotFound, My.Resources.RULE_SCRIPT_NOT_FOUND)
             End If
 
             Return script
