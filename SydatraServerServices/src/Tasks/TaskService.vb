@@ -21,7 +21,7 @@ Namespace Tasks
     <ServiceOperation>
     Friend Function GetTaskStatus(taskID As Guid) As ServiceResponse(Of TaskStatusDTO) Implements ITaskService.GetTaskStatus
       Dim stask = ServiceTask.GetTask(taskID)
-      If stask Is Nothing Then Throw New ServiceException(0, TASK_NOT_FOUND).AddTag("ID", taskID)
+      If stask Is Nothing Then Throw New ServiceException(ITaskService.Error.TaskNotFound, TASK_NOT_FOUND).AddTag("ID", taskID)
       ' Relies on a conversion from the DTO to the response type declared by this operation.
       Return CType(stask.GetTaskStatus(), TaskStatusDTO)
     End Function
@@ -34,9 +34,9 @@ Namespace Tasks
     <ServiceOperation>
     Friend Function NotifyTask(reply As TaskReplyDTO) As ServiceResponse Implements ITaskService.NotifyTask
       Dim stask = ServiceTask.GetTask(reply.TaskID)
-      If stask Is Nothing Then Throw New ServiceException(0, TASK_NOT_FOUND).AddTag("ID", reply.TaskID)
+      If stask Is Nothing Then Throw New ServiceException(ITaskService.Error.TaskNotFound, TASK_NOT_FOUND).AddTag("ID", reply.TaskID)
       ' A reply the task refuses gives code 1, so callers can tell it from an unknown task.
-      If Not stask.NotifyTask(reply) Then Throw New ServiceException(1, TASK_INVALID_REPLY)
+      If Not stask.NotifyTask(reply) Then Throw New ServiceException(ITaskService.Error.InvalidReply, TASK_INVALID_REPLY)
       Return ServiceResponse.OK
     End Function
 
