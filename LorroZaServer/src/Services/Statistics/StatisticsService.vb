@@ -44,10 +44,10 @@ Namespace Services.Statistics
 
       Private Shared Sub Validate(src As LorroZa.Services.Statistics.StatisticsSettingsDTO)
          If String.IsNullOrWhiteSpace(src.ServerURL) Then
-            Throw New ServiceException(1, "Server URL is required.")
+            Throw New ServiceException(LorroZa.Services.Statistics.IStatisticsService.Error.InvalidServerURL, "Server URL is required.")
          End If
          If src.Interval <= 0 Then
-            Throw New ServiceException(0, "Interval must be greater than zero.")
+            Throw New ServiceException(LorroZa.Services.Statistics.IStatisticsService.Error.InvalidInterval, "Interval must be greater than zero.")
          End If
       End Sub
    End Class
