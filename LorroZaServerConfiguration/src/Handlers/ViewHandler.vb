@@ -340,9 +340,7 @@ Namespace Handlers
                 col2ID = Task.UpdateID(Of Core.Extensions.ExtensionColumn)(col2ID)
 
                 ' Combined.
-                Dim result As String = String.Format("d{0}ext{1}col{2}ext{3}col{4}", defID, ext1ID, col1ID, ext2ID, col2ID)
-
-                Return result
+                Return String.Format("d{0}ext{1}col{2}ext{3}col{4}", defID, ext1ID, col1ID, ext2ID, col2ID)
             End If
 
             ' Prefix format: d[DefinitionID]ext[ExtensionID]col[ColumnID]
@@ -358,8 +356,7 @@ Namespace Handlers
                 colID = Task.UpdateID(Of Core.Extensions.ExtensionColumn)(colID)
 
                 ' Combined.
-                Dim result As String = String.Format("d{0}ext{1}col{2}", defID, extID, colID)
-                Return result
+                Return String.Format("d{0}ext{1}col{2}", defID, extID, colID)
             End If
 
             ' Prefix format: d[DefinitionID]
@@ -367,8 +364,7 @@ Namespace Handlers
             ' Only extension and column ids are remapped; the definition id is kept unchanged.
             If m.Success Then
                 Dim defId As Integer = Integer.Parse(m.Groups(1).Value)
-                Dim result = String.Format("d{0}", defId)
-                Return result
+                Return String.Format("d{0}", defId)
             End If
 
             ' A prefix that matches none of the patterns is returned unchanged.
@@ -393,8 +389,7 @@ Namespace Handlers
             ' The element holds base64 of UTF-16 text. A missing or blank element returns Nothing,
             ' and the caller then skips the update.
             Dim b = Convert.FromBase64String(s)
-            Dim xml = System.Text.Encoding.Unicode.GetString(b)
-            Return xml
+            Return System.Text.Encoding.Unicode.GetString(b)
 
         End Function
 
