@@ -199,9 +199,7 @@ Namespace Services.Security
 			CheckAuthMode()
 
 			Dim task = SyncGroupTask.Run(id)
-			Dim response = New ServiceResponse(Of TaskDTO)(task)
-
-			Return response
+			Return New ServiceResponse(Of TaskDTO)(task)
 		End Function
 
 		<ServiceOperation>
@@ -209,9 +207,7 @@ Namespace Services.Security
 			CheckAuthMode()
 
 			Dim task = SyncGroupTask.Run
-			Dim response = New ServiceResponse(Of TaskDTO)(task)
-
-			Return response
+			Return New ServiceResponse(Of TaskDTO)(task)
 		End Function
 
 		<ServiceOperation>
@@ -219,9 +215,7 @@ Namespace Services.Security
 			CheckAuthMode()
 
 			Dim task = SyncUserTask.Run(id)
-			Dim response = New ServiceResponse(Of TaskDTO)(task)
-
-			Return response
+			Return New ServiceResponse(Of TaskDTO)(task)
 		End Function
 
 		<ServiceOperation>
@@ -229,9 +223,7 @@ Namespace Services.Security
 			CheckAuthMode()
 
 			Dim task = SyncUserTask.Run
-			Dim response = New ServiceResponse(Of TaskDTO)(task)
-
-			Return response
+			Return New ServiceResponse(Of TaskDTO)(task)
 		End Function
 
 		#End Region
