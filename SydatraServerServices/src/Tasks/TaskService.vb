@@ -23,7 +23,7 @@ Namespace Tasks
       Dim stask = ServiceTask.GetTask(taskID)
       If stask Is Nothing Then Throw New ServiceException(ITaskService.Error.TaskNotFound, TASK_NOT_FOUND).AddTag("ID", taskID)
       ' Relies on a conversion from the DTO to the response type declared by this operation.
-      Return CType(stask.GetTaskStatus(), TaskStatusDTO)
+      Return stask.GetTaskStatus()
     End Function
 
     <ServiceOperation>

@@ -249,7 +249,7 @@ Namespace Services.Security
 		Private Shared Function Convert(ByVal src As SyncSettings) As SyncSettingsDTO
 			Dim dest = New SyncSettingsDTO
 
-			dest.ID = CType(If(src.ID = Guid.Empty, New Guid?(), src.ID), Guid?)
+			dest.ID = If(src.ID = Guid.Empty, New Guid?(), src.ID)
 			dest.DomainName = src.DomainName
 			dest.BaseDN = src.BaseDN
 			dest.IsEnabled = src.IsEnabled

@@ -109,7 +109,7 @@ Namespace Services.Views.Personal
 			Validate(src)
 
 			Dim src2 As New ViewStateIDProvider With {
-				.UserID = CInt(User.GetCurrentUser.Id),
+				.UserID = User.GetCurrentUser.Id,
 				.ViewID = src.ViewID
 			}
 
