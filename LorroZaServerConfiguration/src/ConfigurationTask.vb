@@ -58,7 +58,7 @@ Public MustInherit Class ConfigurationTask
 
     Private Sub References()
         Dim be As New Core.Canvas.Common.ButtonElement()
-        Dim rerp = New Core.Reports.ReportException(String.Empty)
+        Dim rex = New Core.Reports.ReportException(String.Empty)
     End Sub
 
 End Class
