@@ -20,10 +20,10 @@ Namespace Library
 				' A "depth" that parses as an integer, such as "2", becomes Depth 2. Any other
 				' text, such as "abc", is kept as a custom id. CustomID also holds "2", but
 				' Execute checks Depth first.
-				Dim x As Integer = 0
+				Dim parsedDepth As Integer = 0
 				CustomID = node.GetString("depth")
-				If Integer.TryParse(CustomID, x) Then
-					Depth = x
+				If Integer.TryParse(CustomID, parsedDepth) Then
+					Depth = parsedDepth
 				End If
 			End If
 		End Sub
