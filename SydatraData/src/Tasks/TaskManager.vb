@@ -118,8 +118,8 @@ Namespace Global.Sydatra.Core.Internals
         Public Shared Sub StartTimer(task As TimerCallback, state As Object, period As TimeSpan)
             ' Increment returns the new value and is safe under concurrent calls. Each caller gets
             ' a distinct delay, so timers started together do not all fire at once.
-            Dim x = Interlocked.Increment(TimerDelay)
-            Dim dueTime = New TimeSpan(0, x, 0)
+            Dim delayMinutes = Interlocked.Increment(TimerDelay)
+            Dim dueTime = New TimeSpan(0, delayMinutes, 0)
             TimerCallbackContext.StartTimer(task, state, dueTime, period)
         End Sub
 
