@@ -349,8 +349,8 @@ Namespace Library
       Dim view = ElementWithCustomId(Of QB.View, Integer).Load(ViewID)
       If view Is Nothing Then Throw New RuleException(Node, "View not found: {0}", ViewID)
 
-      Dim lu = view.LoadPalette()
-      Dim q = view.CreateQuery(lu, True, True)
+      Dim palette = view.LoadPalette()
+      Dim q = view.CreateQuery(palette, True, True)
 
       ' Unless "global" is set, results are limited through the view palette's "DescendantsOnly"
       ' filter, bound to the current record ID. A view whose palette lacks that filter cannot be
