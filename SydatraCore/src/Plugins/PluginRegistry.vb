@@ -84,7 +84,7 @@ Namespace Plugins
         Public Shared Function [GetPlugins]() As IEnumerable(Of IPlugin)
             ' Ordering by CustomID makes the sequence, and therefore Hash, independent of
             ' registration order.
-            Return PluginTypes.Values.OrderBy(Function(pin As IPlugin) pin.CustomID)
+            Return PluginTypes.Values.OrderBy(Function(plugin As IPlugin) plugin.CustomID)
         End Function
 
         ''' <summary>
