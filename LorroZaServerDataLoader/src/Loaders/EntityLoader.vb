@@ -650,14 +650,13 @@ Namespace Loaders
         End Function
 
         ''' <summary>
-        ''' Returns how many rows carry the name, and 0 when none do, despite the local variable's
-        ''' name.
+        ''' Returns how many rows carry the name, and 0 when none do.
         ''' </summary>
         Friend Function GetEntityCountByName(name As String) As Integer
-            Dim row As Integer = 0
-            EntityNames.TryGetValue(name, row)
+            Dim count As Integer = 0
+            EntityNames.TryGetValue(name, count)
 
-            Return row
+            Return count
         End Function
 
         Friend Function GetEntityIdByName(name As String) As Integer?
