@@ -55,12 +55,12 @@ Namespace Loaders
 
       Private Sub ImportRow(row As Integer)
          ' Rows without a custom ID are skipped.
-         Dim paramId = Me.GetCustomID(row, Column.CustomID, False)
-         If paramId IsNot Nothing Then
+         Dim customId = Me.GetCustomID(row, Column.CustomID, False)
+         If customId IsNot Nothing Then
             Dim name = Me.GetString(row, Column.Name, True)
             Dim description = Me.GetString(row, Column.Description, True)
 
-            Dim ext = Me.Task.Cache.LoadExtension(paramId)
+            Dim ext = Me.Task.Cache.LoadExtension(customId)
             If ext Is Nothing Then
                ext = New Extension(name, description)
                ' IsList is read only for new extensions; an existing one keeps its stored value.
@@ -71,7 +71,7 @@ Namespace Loaders
                ext.Name = name
                ext.Description = description
             End If
-            ext.SetCustomId(paramId, False)
+            ext.SetCustomId(customId, False)
             ext.SetTableName(Me.GetString(row, Column.DatabaseName, True))
             ext.Persist()
 
