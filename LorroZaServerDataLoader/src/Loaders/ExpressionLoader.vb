@@ -24,7 +24,7 @@ Namespace Loaders
 
       Protected Overrides Sub OnImport()
          Dim sw = Stopwatch.StartNew()
-         Dim batchSize As Integer = 10
+         Dim batchSize As Integer = ROWS_PER_TX
          ' Rows are handled ten at a time, each batch in its own DataSession; with MaxDataRow 25
          ' the batches are 1-10, 11-20 and 21-25.
          For i As Integer = 1 To Me.MaxDataRow Step batchSize

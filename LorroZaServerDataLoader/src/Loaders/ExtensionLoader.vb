@@ -26,7 +26,7 @@ Namespace Loaders
 
       Protected Overrides Sub OnImport()
          Dim sw = Stopwatch.StartNew()
-         Dim batchSize As Integer = 10
+         Dim batchSize As Integer = ROWS_PER_TX
          For i As Integer = 1 To Me.MaxDataRow Step batchSize
             Dim row2 = Math.Min(Me.MaxDataRow, i + batchSize - 1)
             Using ds = New DataSession()
