@@ -284,7 +284,7 @@ Public NotInheritable Class DataLoaderTask
     End Sub
 
     Private Sub References()
-        Dim req = New ServiceResponse
+        Dim response = New ServiceResponse
     End Sub
 
 End Class
