@@ -15,12 +15,12 @@ Friend NotInheritable Class Menu
 #Region " Database Methods "
 
 	Private Shared Sub InitDAL(clp As YACLParser)
-		' Default connection string.
+		' Default database name.
 		Dim ver = Main.GetVersion()
-		Dim connectionString = String.Format("PDDB_{0}_{1}_{2}_{3}", ver.Major, ver.Minor, ver.Build, ver.Revision)
+		Dim dbName = String.Format("PDDB_{0}_{1}_{2}_{3}", ver.Major, ver.Minor, ver.Build, ver.Revision)
 
 		Dim builder = New ConnectionStringBuilder("PDFEX")
-		builder.Init(clp, connectionString)
+		builder.Init(clp, dbName)
 
 		' Loop until you successfully connect.
 		Do
