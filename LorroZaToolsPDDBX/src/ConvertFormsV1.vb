@@ -108,7 +108,7 @@ Friend NotInheritable Class ConvertFormsV1
   ''' Folder IDs whose form has one of the two retired types, ordered by type and then by folder.
   ''' </summary>
   Private Function QueryFolders() As List(Of Integer)
-    Dim xml As String = <![CDATA[
+    Dim sql As String = <![CDATA[
 SELECT ef.[FolderID]
 FROM [dbo].[Explorer_Folder] AS ef
 INNER JOIN [dbo].[Form] AS f ON f.[FormID] = ef.[FormID]
@@ -117,7 +117,7 @@ WHERE ft.[CustomID] IN ('event.history', 'process.manager')
 ORDER BY ft.[CustomID], ef.[FolderID];
 ]]>.Value
 
-    Dim query = CurrentSession.CreateSQLQuery(xml, False)
+    Dim query = CurrentSession.CreateSQLQuery(sql, False)
     Using New CoreTransaction
       Return query.List(Of Integer).ToList()
     End Using

@@ -28,12 +28,12 @@ Friend NotInheritable Class UpdateThemesV1
   End Sub
 
   Private Sub DeleteThemes(dal As DAL)
-    Dim xml As String = <![CDATA[
+    Dim sql As String = <![CDATA[
 DELETE [dbo].[Theme];
 ]]>.Value
 
     ' Removes every Theme row. InstallThemes then fills the table again.
-    dal.ExecuteNonQuery(xml)
+    dal.ExecuteNonQuery(sql)
   End Sub
 
 End Class
