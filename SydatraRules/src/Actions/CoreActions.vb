@@ -95,20 +95,20 @@ Namespace Actions
 					Throw New RuleException(Node, My.Resources.ERR_VAR_CONTEXT_NOT_ALLOWED)
 				End If
 			End If
-			Dim noparens As New TreeNode(Node, Node.SubTerms)
+			Dim argsNode As New TreeNode(Node, Node.SubTerms)
 			Select Case Type
 				Case DataType.Boolean
-					Return New Terms.BooleanVariable(ctx, noparens, ID, isContext)
+					Return New Terms.BooleanVariable(ctx, argsNode, ID, isContext)
 				Case DataType.Date
-					Return New Terms.DateVariable(ctx, noparens, ID, isContext)
+					Return New Terms.DateVariable(ctx, argsNode, ID, isContext)
 				Case DataType.Decimal
-					Return New Terms.DecimalVariable(ctx, noparens, ID, isContext)
+					Return New Terms.DecimalVariable(ctx, argsNode, ID, isContext)
 				Case DataType.Integer
-					Return New Terms.IntegerVariable(ctx, noparens, ID, isContext)
+					Return New Terms.IntegerVariable(ctx, argsNode, ID, isContext)
 				Case DataType.Long
-					Return New Terms.LongVariable(ctx, noparens, ID, isContext)
+					Return New Terms.LongVariable(ctx, argsNode, ID, isContext)
 				Case DataType.String
-					Return New Terms.StringVariable(ctx, noparens, ID, isContext)
+					Return New Terms.StringVariable(ctx, argsNode, ID, isContext)
 				' The data type is read when the node is built, but an unsupported type is
 				' rejected only when the action executes.
 				Case Else
