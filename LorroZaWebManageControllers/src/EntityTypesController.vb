@@ -30,13 +30,13 @@ Public Class EntityTypesController
         Dim res = _entityTypeService.ListExplorable()
         Dim items As New List(Of Object)
         If res.HasError Then RuleViolationManager.Throw(res.Error)
-        For Each Tran In res.Data
+        For Each entityType In res.Data
             items.Add(New With {
-                .id = Tran.ID,
-                .customId = Tran.CustomID,
-                .description = Tran.Description,
-                .icon = Tran.Icon,
-                .name = Tran.Name
+                .id = entityType.ID,
+                .customId = entityType.CustomID,
+                .description = entityType.Description,
+                .icon = entityType.Icon,
+                .name = entityType.Name
             })
         Next
         Return JsonNetResult.GetResult(items)
