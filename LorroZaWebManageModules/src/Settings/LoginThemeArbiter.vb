@@ -33,9 +33,9 @@ Namespace Settings
 
             ' The theme is loaded as a DTO, then mapped to the UIO through the static AutoMapper
             ' configuration. A missing map makes Map throw.
-            Dim response As LoginThemeUIO = Mapper.Map(Of LoginThemeUIO)(GetLoginTheme())
+            Dim uio As LoginThemeUIO = Mapper.Map(Of LoginThemeUIO)(GetLoginTheme())
 
-            Me.InnerTarget = response
+            Me.InnerTarget = uio
         End Sub
 
         Public Overrides Sub Commit()
