@@ -31,10 +31,10 @@ Public Class ToolBox
         If _items Is Nothing Then
             ' Every concrete ToolBoxItem in a marked assembly is instantiated, so each needs a
             ' public parameterless constructor or CreateInstance throws.
-            Dim uls = Environment.ClientEnvironment.Assemblies.GetAssembliesWithAttribute(Of CanvasElementAssembly)()
+            Dim assemblies = Environment.ClientEnvironment.Assemblies.GetAssembliesWithAttribute(Of CanvasElementAssembly)()
             _items = New List(Of ToolBoxItem)()
-            For Each ul In uls
-                For Each Type In ul.GetTypes
+            For Each asm In assemblies
+                For Each Type In asm.GetTypes
                     If Type.IsAbstract = False AndAlso GetType(ToolBoxItem).IsAssignableFrom(Type) Then
                         ' Each instance gets a new Guid ID here, so IDs change whenever the
                         ' process restarts.
