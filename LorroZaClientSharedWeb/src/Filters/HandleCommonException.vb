@@ -13,17 +13,17 @@ Public Class HandleCommonException
         ' read.
         MyBase.OnException(exceptionContext)
 
-        Dim taskEx As CommonException = TryCast(exceptionContext.Exception, CommonException)
+        Dim commonEx As CommonException = TryCast(exceptionContext.Exception, CommonException)
 
-        If taskEx IsNot Nothing Then
+        If commonEx IsNot Nothing Then
             ' Skipped when an earlier filter has already handled the exception.
             If Not exceptionContext.ExceptionHandled Then
                 ' Plain JSON is returned only to Ajax callers that do not accept HTML, and only
                 ' when the exception does not force a message screen.
-                If Not taskEx.ForceMessageScreen AndAlso Not AcceptsHtml AndAlso IsAjaxRequest Then
-                    Me.Context.Result = GetAjaxResult(taskEx)
+                If Not commonEx.ForceMessageScreen AndAlso Not AcceptsHtml AndAlso IsAjaxRequest Then
+                    Me.Context.Result = GetAjaxResult(commonEx)
                 Else
-                    Me.Context.Result = GetMessageScreenResult(taskEx, taskEx.ForceMessageScreen)
+                    Me.Context.Result = GetMessageScreenResult(commonEx, commonEx.ForceMessageScreen)
                 End If
 
                 exceptionContext.ExceptionHandled = True
