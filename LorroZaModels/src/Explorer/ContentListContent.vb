@@ -107,8 +107,8 @@ Public Class ContentListContent
         'get all link types, both by and categories by which the entity has children
         If (Form.AllowCreateEntity AndAlso TargetEntity.ACL.HasPermissions(SecurityPermission.AddChildren)) Then
             ' One child type can appear under several links, so ids can repeat here.
-            For Each entity As EntityTypeLink In TargetEntity.Type.Links
-                idsAllChildTypes.Add(entity.ChildType.Id)
+            For Each link As EntityTypeLink In TargetEntity.Type.Links
+                idsAllChildTypes.Add(link.ChildType.Id)
             Next
 
             'get types in view ("what are list considered refined to")
