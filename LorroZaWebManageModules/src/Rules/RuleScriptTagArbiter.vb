@@ -24,7 +24,7 @@ Namespace Rules
 
             Dim result As ServiceResponse(Of RuleScriptTagDTO) = Nothing
 
-            Dim rule As RuleScriptTagDTO = Nothing
+            Dim tag As RuleScriptTagDTO = Nothing
 
             ' With no ID, no service call is made and Nothing is returned.
             If Me.ID.HasValue Then
@@ -35,11 +35,11 @@ Namespace Rules
                 If result.HasError Then
                     Me.Errors.AddError(result.Error)
                 Else
-                    rule = result.Data
+                    tag = result.Data
                 End If
             End If
 
-            Return rule
+            Return tag
         End Function
 
 
