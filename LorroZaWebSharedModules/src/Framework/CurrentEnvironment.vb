@@ -2,7 +2,7 @@ Imports System.Web
 Imports AutoMapper
 Imports Sydatra.Services
 Imports LorroZa.Services.Framework
-Imports DirectorFramework = LorroZa.Services.Framework
+Imports FrameworkServices = LorroZa.Services.Framework
 
 Namespace Framework
     ''' <summary>
@@ -14,7 +14,7 @@ Namespace Framework
 #Region " Instance Methods "
         Private Shared CURRENT_ENVIRONMENT_KEY As String = "CurrentEnvironment"
 
-        Private _frameworkService As IFrameworkService = New DirectorFramework.FrameworkServiceClient()
+        Private _frameworkService As IFrameworkService = New FrameworkServices.FrameworkServiceClient()
         Private _frameworkData As FrameworkUIO = Nothing
 
         Public Sub New()
@@ -44,7 +44,7 @@ Namespace Framework
         End Sub
 
         Private Sub LoadFrameworkData()
-            Dim response As ServiceResponse(Of DirectorFramework.FrameworkDTO) = _frameworkService.GetFrameworkData()
+            Dim response As ServiceResponse(Of FrameworkServices.FrameworkDTO) = _frameworkService.GetFrameworkData()
 
             ' Throws before mapping, so the constructor fails and EnsureInstance stores no
             ' half-built instance.
