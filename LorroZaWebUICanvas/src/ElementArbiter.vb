@@ -57,9 +57,9 @@ Public Class ElementArbiter
         ' The target is replaced by the mapped service result, so changes the service makes,
         ' including Errors, become the new state.
         Dim src = AutoMapper.Mapper.Map(Of ElementDTO)(Element)
-        Dim e = _elementService.ValidateElement(src)
-        If e.HasError Then RuleViolationManager.Throw(e.Error)
-        InnerTarget = AutoMapper.Mapper.Map(Of Element)(e.Data)
+        Dim response = _elementService.ValidateElement(src)
+        If response.HasError Then RuleViolationManager.Throw(response.Error)
+        InnerTarget = AutoMapper.Mapper.Map(Of Element)(response.Data)
     End Sub
 
     Private Sub CheckForErrors()
