@@ -75,11 +75,11 @@ Namespace Charts
             ' Cleared first so that repeated initialization does not duplicate the entries.
             Me.TemplateList.Clear()
 
-            For Each details As Services.Queries.TemplateDTO In Me.GetQueryTemplates
+            For Each template As Services.Queries.TemplateDTO In Me.GetQueryTemplates
 
                 ' Pairs each display name with the template id that Save later stores in
                 ' TemplateId.
-                Me.TemplateList.Add(New EditorListItem(details.Name, details.Id))
+                Me.TemplateList.Add(New EditorListItem(template.Name, template.Id))
 
             Next
 
