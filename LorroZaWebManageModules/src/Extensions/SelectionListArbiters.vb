@@ -72,10 +72,10 @@ Namespace Extensions
     Public Class SelectionListItemArbiter
         Inherits UI.FeatureSets.Arbiter(Of SelectionListItemDTO, SelectionListItemUIO)
 
-        Private _selectionListService As ISelectionListItemService
+        Private _selectionListItemService As ISelectionListItemService
 
         Public Sub New()
-            _selectionListService = New SelectionListItemServiceClient
+            _selectionListItemService = New SelectionListItemServiceClient
         End Sub
 
 
@@ -90,7 +90,7 @@ Namespace Extensions
         End Function
 
         Protected Overrides Function OnLoad() As SelectionListItemDTO
-            Dim response As ServiceResponse(Of SelectionListItemDTO) = _selectionListService.LoadListItem(ID.Value)
+            Dim response As ServiceResponse(Of SelectionListItemDTO) = _selectionListItemService.LoadListItem(ID.Value)
             Dim model As SelectionListItemDTO = Nothing
 
             If response.HasError Then
@@ -103,7 +103,7 @@ Namespace Extensions
         End Function
 
         Protected Overrides Sub OnCommit(dto As SelectionListItemDTO)
-            Dim response As ServiceResponse = _selectionListService.SaveListItem(dto)
+            Dim response As ServiceResponse = _selectionListItemService.SaveListItem(dto)
 
             If response.HasError Then
                 Errors.AddError(response.Error)
@@ -111,7 +111,7 @@ Namespace Extensions
         End Sub
 
         Protected Overrides Sub OnCreate(dto As SelectionListItemDTO)
-            Dim response As ServiceResponse(Of Integer?) = _selectionListService.AddListItem(dto)
+            Dim response As ServiceResponse(Of Integer?) = _selectionListItemService.AddListItem(dto)
 
             If response.HasError Then
                 Errors.AddError(response.Error)
