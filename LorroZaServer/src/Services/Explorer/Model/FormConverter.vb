@@ -111,14 +111,14 @@ Namespace Services.Explorer.Model
 
         Case "HtmlTemplateForm"
 
-          Dim canvasForm As Core.Explorer.HtmlTemplateForm = CType(form, Core.Explorer.HtmlTemplateForm)
+          Dim htmlForm As Core.Explorer.HtmlTemplateForm = CType(form, Core.Explorer.HtmlTemplateForm)
           Dim retval As New LorroZa.Services.Explorer.Model.HtmlTemplateFormDTO
-          retval.ID = canvasForm.Id
-          retval.Type = Convert(canvasForm.FormType)
+          retval.ID = htmlForm.Id
+          retval.Type = Convert(htmlForm.FormType)
           ' With no resource, ResourceID and ResourcePath are both Nothing. UpdateForm reads a
           ' missing ResourceID as "clear the resource".
-          retval.ResourceID = canvasForm.Resource?.Id
-          retval.ResourcePath = canvasForm.Resource?.GetPath("/")
+          retval.ResourceID = htmlForm.Resource?.Id
+          retval.ResourcePath = htmlForm.Resource?.GetPath("/")
           Return retval
 
         Case "ListDataForm"
