@@ -107,16 +107,16 @@ Namespace Services.Entities
       End If
     End Sub
 
-    Private Sub ApplyStatus(ent As EntityBase, stat1 As EntityStatus, stat2 As EntityStatus)
+    Private Sub ApplyStatus(ent As EntityBase, status As EntityStatus, childStatus As EntityStatus)
       ' If the entity already has the target status, it is not updated and no rules run. Its
       ' children are still visited.
-      If ent.Status <> stat1 Then
+      If ent.Status <> status Then
         ' Rules are skipped when an explicitly Inactive child is marked ImplicitlyInactive,
         ' because it was already inactive. Example: deactivating a parent turns its Inactive child
         ' into ImplicitlyInactive without running Deactivate rules.
-        Dim execRules = Not (ent.Status = EntityStatus.Inactive AndAlso stat1 = EntityStatus.ImplicitlyInactive)
+        Dim execRules = Not (ent.Status = EntityStatus.Inactive AndAlso status = EntityStatus.ImplicitlyInactive)
         '
-        ent.Status = stat1
+        ent.Status = status
         If execRules Then
           If Request.Active Then
             Me.ExecRules(RuleEvent.Entity.Activate, ent, "activate")
@@ -139,9 +139,9 @@ Namespace Services.Entities
           SetInfo("Deactivating children of '{0}' ...", ent.Name)
         End If
         For Each c In cmps
-          ' Descendants get stat2 for both arguments. On activation, this also turns explicitly
+          ' Descendants get childStatus for both arguments. On activation, this also turns explicitly
           ' Inactive descendants Active.
-          ApplyStatus(c, stat2, stat2)
+          ApplyStatus(c, childStatus, childStatus)
         Next
       End If
     End Sub
