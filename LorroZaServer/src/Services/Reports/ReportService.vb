@@ -167,8 +167,8 @@ Namespace Services.Reports
         Friend Function ListHtmlReports() As ServiceResponse(Of Global.LorroZa.Services.Reports.ReportCollection) Implements Global.LorroZa.Services.Reports.IReportService.ListHtmlReports
             Dim rval = New Global.LorroZa.Services.Reports.ReportCollection()
 
-            For Each emp In ReportTemplate.ListHTML()
-                rval.Add(ReportService.ToReportDTO(emp))
+            For Each template In ReportTemplate.ListHTML()
+                rval.Add(ReportService.ToReportDTO(template))
             Next
 
             Return New ServiceResponse(Of Global.LorroZa.Services.Reports.ReportCollection)(rval)
@@ -181,8 +181,8 @@ Namespace Services.Reports
 
             ' An unknown entity id yields an empty list rather than an error.
             If ent IsNot Nothing Then
-                For Each emp In ReportTemplate.List(ent.Type.Id)
-                    rval.Add(ReportService.ToReportDTO(emp))
+                For Each template In ReportTemplate.List(ent.Type.Id)
+                    rval.Add(ReportService.ToReportDTO(template))
                 Next
             End If
 
