@@ -288,18 +288,18 @@ Namespace Services.DataLoader
         End Sub
         Private Sub ValidateDate(row As Int32, col As Int32, str As String, xcol As DateTimeColumn)
 
-            Dim date1 = Date.MinValue
-            If Not Date.TryParse(str, date1) Then
+            Dim value = Date.MinValue
+            If Not Date.TryParse(str, value) Then
                 AddError(row, col, "Not a valid date/time!")
             Else
                 ' Column Min and Max fall back to AbsoluteMin and AbsoluteMax. Only one range
                 ' error is reported per cell.
-                Dim date2 = If(xcol.Min, xcol.AbsoluteMin).ToDateTime(Nothing)
-                Dim date3 = If(xcol.Max, xcol.AbsoluteMax).ToDateTime(Nothing)
-                If date1 < date2 Then
-                    AddError(row, col, "Must not be before {0}!", date2)
-                ElseIf date1 > date3 Then
-                    AddError(row, col, "Must not be after {0}!", date3)
+                Dim minDate = If(xcol.Min, xcol.AbsoluteMin).ToDateTime(Nothing)
+                Dim maxDate = If(xcol.Max, xcol.AbsoluteMax).ToDateTime(Nothing)
+                If value < minDate Then
+                    AddError(row, col, "Must not be before {0}!", minDate)
+                ElseIf value > maxDate Then
+                    AddError(row, col, "Must not be after {0}!", maxDate)
                 End If
             End If
 
