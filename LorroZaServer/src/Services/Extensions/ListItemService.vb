@@ -118,12 +118,12 @@ Friend NotInheritable Class ListItemService
 
                 If itemsInUse.Any Then
                     ' - confirmation id -- defend against equal list of items being modified between confirmation prompts
-                    Dim confirmName As String = "|"
+                    Dim sep As String = "|"
                     ' Confirmation id is the hash of the sorted in-use item ids joined with "|",
                     ' e.g. items 7 and 3 hash "3|7". Request order does not matter, but a
                     ' different set of in-use items gives a different string, so a confirmation
                     ' issued for one set does not match another.
-                    Dim confirmation As Integer = String.Join(confirmName, itemsInUse.OrderBy(Function(item) item.Id).Select(Function(item) item.Id)).GetHashCode
+                    Dim confirmation As Integer = String.Join(sep, itemsInUse.OrderBy(Function(item) item.Id).Select(Function(item) item.Id)).GetHashCode
 
                     ' - verify confirmation id has been included in the request. 
                     If req.Confirmation Is Nothing OrElse req.Confirmation <> confirmation Then
