@@ -32,9 +32,9 @@ Namespace Services.Entities
     End Sub
 
     Friend Shared Function Run(req As ReparentRequest) As TaskDTO
-      Dim sts = New ReparentTask(req)
-      sts.RunTask(AddressOf sts.Reparent, Nothing)
-      Return New TaskDTO(sts.Id)
+      Dim task = New ReparentTask(req)
+      task.RunTask(AddressOf task.Reparent, Nothing)
+      Return New TaskDTO(task.Id)
     End Function
 
     Private Sub Reparent(state As Object)
