@@ -228,9 +228,9 @@ Namespace Services.Security
         ''' A description is optional: null or whitespace-only values pass without any length check.
         ''' Otherwise anything over 1000 characters is rejected.
         ''' </summary>
-        Private Shared Sub ValidateDescription(name As String)
-            If Not String.IsNullOrWhiteSpace(name) Then
-                If name.Length > 1000 Then
+        Private Shared Sub ValidateDescription(desc As String)
+            If Not String.IsNullOrWhiteSpace(desc) Then
+                If desc.Length > 1000 Then
                     Throw New ServiceException(ErrorType.TOO_LONG, My.Resources.GROUP_DESC_TOO_LONG, 1000)
                 End If
             End If
