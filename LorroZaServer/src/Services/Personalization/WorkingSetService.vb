@@ -198,14 +198,14 @@ Namespace Services.Personalization
 
         Friend Shared Function GetName(ByVal item As WorkingSetItem) As String
 
-            Dim id = item.Route.Splitter("/"c).ToList()
+            Dim segments = item.Route.Splitter("/"c).ToList()
             ' A resolvable route needs at least four segments, with segment 1 equal to "module",
             ' segment 2 the kind and segment 3 the target id. Any other route keeps its stored
             ' name.
-            If id.Count >= 4 AndAlso String.Equals(id.Item(1), "module", StringComparison.OrdinalIgnoreCase) Then
+            If segments.Count >= 4 AndAlso String.Equals(segments.Item(1), "module", StringComparison.OrdinalIgnoreCase) Then
 
-                Dim m = id.Item(2)
-                Dim t = id.Item(3)
+                Dim m = segments.Item(2)
+                Dim t = segments.Item(3)
                 Dim n As String = Nothing
 
                 Select Case m.ToLower()
