@@ -108,12 +108,12 @@ Namespace Services.Views.Personal
 		Friend Function SaveAs(ByVal src As PersonalViewDTO) As ServiceResponse(Of Integer?) Implements IPersonalViewService.SaveAs
 			Validate(src)
 
-			Dim src2 As New ViewStateIDProvider With {
+			Dim provider As New ViewStateIDProvider With {
 				.UserID = User.GetCurrentUser.Id,
 				.ViewID = src.ViewID
 			}
 
-			Dim v = LoadView(src.ViewID).CreateUserView(src2, src.Name, src.Description)
+			Dim v = LoadView(src.ViewID).CreateUserView(provider, src.Name, src.Description)
 
 			'Load the data from the model
 			v.Category = src.Category
