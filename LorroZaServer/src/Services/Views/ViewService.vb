@@ -240,9 +240,9 @@ Namespace Services.Views
         <SessionOperation()>
         Friend Function GetViewState(viewStateID As String) As ServiceResponse(Of String) Implements IViewService.GetViewState
             Dim map As New ViewStateIDProvider(viewStateID)
-            Dim queryView As ViewState = GetView(map.ViewID.Value).GetState(map)
-            Dim bounds As String = Convert.ToBase64String(ContractSerializer.ToBinary(queryView.Bounds))
-            Dim design As String = Convert.ToBase64String(ContractSerializer.ToBinary(queryView.Design))
+            Dim viewState As ViewState = GetView(map.ViewID.Value).GetState(map)
+            Dim bounds As String = Convert.ToBase64String(ContractSerializer.ToBinary(viewState.Bounds))
+            Dim design As String = Convert.ToBase64String(ContractSerializer.ToBinary(viewState.Design))
 
             Return New ServiceResponse(Of String)($"{bounds}|{design}")
         End Function
@@ -250,12 +250,12 @@ Namespace Services.Views
         <SessionOperation()>
         Friend Function SetViewState(viewStateID As String, state As String) As ServiceResponse Implements IViewService.SetViewState
             Dim map As New ViewStateIDProvider(viewStateID)
-            Dim queryView As ViewState = GetView(map.ViewID.Value).GetState(map)
+            Dim viewState As ViewState = GetView(map.ViewID.Value).GetState(map)
             Dim components() As String = state.Split("|"c)
 
-            queryView.Bounds = ContractSerializer.FromBinary(Of ViewBounds)(Convert.FromBase64String(components(0)))
-            queryView.Design = ContractSerializer.FromBinary(Of ViewDesign)(Convert.FromBase64String(components(1)))
-            queryView.Save()
+            viewState.Bounds = ContractSerializer.FromBinary(Of ViewBounds)(Convert.FromBase64String(components(0)))
+            viewState.Design = ContractSerializer.FromBinary(Of ViewDesign)(Convert.FromBase64String(components(1)))
+            viewState.Save()
 
             Return ServiceResponse.OK
         End Function
