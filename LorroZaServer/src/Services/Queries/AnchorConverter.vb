@@ -75,12 +75,12 @@ Namespace Services.Queries
 
           ' Each group becomes one node, in order. Only type Ids are kept and group names are
           ' dropped.
-          Dim norm As New QueryAnchor.Node
+          Dim node As New QueryAnchor.Node
           For Each et As EntityTypeDTO In egrp.Types
-            norm.Add(et.Id)
+            node.Add(et.Id)
           Next
 
-          anc.Add(norm)
+          anc.Add(node)
         Next
 
         For Each ty As DocumentTypeDTO In src.DocumentTypes.Types
