@@ -25,9 +25,9 @@ Friend NotInheritable Class DeleteListDataTask
     End Sub
 
     Friend Shared Function Run(req As DeleteListDataRequest) As TaskDTO
-        Dim internal As New DeleteListDataTask(req)
-        internal.RunTask(AddressOf internal.DoWork, Nothing)
-        Return New TaskDTO(internal.Id)
+        Dim task As New DeleteListDataTask(req)
+        task.RunTask(AddressOf task.DoWork, Nothing)
+        Return New TaskDTO(task.Id)
     End Function
 
     Private Sub DoWork(state As Object)
