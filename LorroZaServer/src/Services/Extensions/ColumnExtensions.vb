@@ -162,11 +162,11 @@ Namespace Services.Extensions
 					' A missing listID reads as 0 and is rejected here.
 					If id = 0 Then Throw New ServiceException(ErrorCode.SelectionRequired, "Selection List is required.")
 
-					Dim org As SelectionList = SelectionList.Load(id)
-					If org Is Nothing Then Throw New ServiceException(ErrorCode.RequestedItemMissing, "Selection List not found.")
+					Dim list As SelectionList = SelectionList.Load(id)
+					If list Is Nothing Then Throw New ServiceException(ErrorCode.RequestedItemMissing, "Selection List not found.")
 
 					' SetList's result decides whether the caller sees a storage resize.
-					resize = lc.SetList(org)
+					resize = lc.SetList(list)
 				End If
 			ElseIf TypeOf col Is ReferenceColumn Then
 				Dim rc As ReferenceColumn = DirectCast(col, ReferenceColumn)
