@@ -14,11 +14,11 @@ Friend NotInheritable Class SetPropertiesTask
     Friend Shared Function Run(req As PS.SetPropertiesRequest) As TaskDTO
         Dim t As New SetPropertiesTask
         ' The request travels as task state, not as a field.
-        t.RunTask(AddressOf t.SetStatusTask, req)
+        t.RunTask(AddressOf t.SetPropertiesProc, req)
         Return New TaskDTO(t.Id)
     End Function
 
-    Protected Sub SetStatusTask(state As Object)
+    Protected Sub SetPropertiesProc(state As Object)
 
         Dim req = DirectCast(state, PS.SetPropertiesRequest)
         Using New CoreSession
