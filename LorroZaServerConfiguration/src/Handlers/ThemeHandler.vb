@@ -60,8 +60,8 @@ Namespace Handlers
 
             ' import
             Dim def = ParseBoolean(e.@<default>, False)
-            ' The editable flag comes from the enabled attribute and defaults to True when absent.
-            Dim editable = ParseBoolean(e.@enabled, True)
+            ' The enabled flag comes from the enabled attribute and defaults to True when absent.
+            Dim enabled = ParseBoolean(e.@enabled, True)
             SetAction("Importing Theme: {0} ...", theme.Name)
 
             ' config
@@ -70,7 +70,7 @@ Namespace Handlers
             theme.IsDark = ParseBoolean(e.@dark, False)
             theme.IsExtended = ParseBoolean(e.@extended, False)
             theme.SetColors(GetColors(e.<colors>))
-            theme.SetState(def, editable)
+            theme.SetState(def, enabled)
 
             ' save
             theme.Persist()
