@@ -29,8 +29,8 @@ Namespace Handlers
          ' The namespace must be rewritten before parsing. The axis queries below resolve against
          ' the v6 canvas namespace imported at the top of the file, so elements still in the old
          ' namespace would match nothing and pass through unmapped.
-         Dim hold = XDocument.Parse(xml)
-         Dim element = hold.Root
+         Dim xdoc = XDocument.Parse(xml)
+         Dim element = xdoc.Root
 
          ' The form-level script is remapped separately from the scripts on FormButton elements.
          UpdateElements(element)
@@ -38,7 +38,7 @@ Namespace Handlers
          UpdateVariables(element)
 
          ' DisableFormatting keeps the content free of added indentation and line breaks.
-         xml = hold.ToString(SaveOptions.DisableFormatting)
+         xml = xdoc.ToString(SaveOptions.DisableFormatting)
          doc.ImportContent(xml)
       End Sub
       Private Sub UpdateElements(parent As XElement)
