@@ -29,11 +29,8 @@ Namespace Extensions
 
     End Function
 
-    ''' <summary>
-    ''' The parameter is a ColumnDTO despite its name.
-    ''' </summary>
-    Public Function SaveColumn(ext As ColumnDTO) As ServiceResponse Implements IColumnService.SaveColumn
-      Return Invoke(Function(service) service.SaveColumn(ext))
+    Public Function SaveColumn(col As ColumnDTO) As ServiceResponse Implements IColumnService.SaveColumn
+      Return Invoke(Function(service) service.SaveColumn(col))
 
     End Function
 
