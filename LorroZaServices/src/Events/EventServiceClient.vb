@@ -14,13 +14,13 @@ Namespace Events
 			)
 		End Function
 		''' <summary>
-		''' The days argument is passed by position, unlike the named arguments elsewhere, so it
+		''' The hours argument is passed by position, unlike the named arguments elsewhere, so it
 		''' binds to the first parameter of IEventService.ClearEvents.
 		''' </summary>
-		Public Function ClearEvents(ByVal days As Integer) As ServiceResponse Implements IEventService.ClearEvents
+		Public Function ClearEvents(ByVal hours As Integer) As ServiceResponse Implements IEventService.ClearEvents
 			Return Invoke(
 				Function(service) service.ClearEvents(
-					days
+					hours
 				)
 			)
 		End Function
