@@ -184,7 +184,7 @@ Namespace Services.Resources
             If DuplicateFileAction.HasValue Then
                 Return DuplicateFileAction.Value
             End If
-            Dim alert As New TaskAlertDTO(1)
+            Dim alert As New TaskAlertDTO(TaskAlert.Code.DuplicateFile)
             alert.Tags("name") = name
             alert.Tags("sourcepath") = parentPath
             alert.Tags("targetpath") = dstPath
@@ -228,7 +228,7 @@ Namespace Services.Resources
                 Return DuplicateFolderAction.Value
             End If
             ' The alert type is 2 for folder clashes and 1 for file clashes.
-            Dim msg As New TaskAlertDTO(2)
+            Dim msg As New TaskAlertDTO(TaskAlert.Code.DuplicateFolder)
             msg.Tags("name") = name
             msg.Tags("sourcepath") = parentPath
             msg.Tags("targetpath") = dstPath
