@@ -302,7 +302,7 @@ Namespace Services.Resources
         ''' </summary>
         Private Function HandleDuplicateFile(name As String, srcPath As String, dstPath As String) As FileAction
             If DuplicateFileAction Is Nothing Then
-                Dim alert As New TaskAlertDTO(1)
+                Dim alert As New TaskAlertDTO(TaskAlert.Code.DuplicateFile)
                 alert.Tags("name") = name
                 alert.Tags("sourcepath") = srcPath
                 alert.Tags("targetpath") = dstPath
@@ -325,7 +325,7 @@ Namespace Services.Resources
         ''' </summary>
         Private Function HandleDuplicateFolder(name As String, srcPath As String, dstPath As String) As FolderAction
             If DuplicateFolderAction Is Nothing Then
-                Dim alert As New TaskAlertDTO(2)
+                Dim alert As New TaskAlertDTO(TaskAlert.Code.DuplicateFolder)
                 alert.Tags("name") = name
                 alert.Tags("sourcepath") = srcPath
                 alert.Tags("targetpath") = dstPath
