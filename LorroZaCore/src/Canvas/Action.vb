@@ -24,9 +24,9 @@ Namespace Canvas
                 For Each p In Parameters
                     If p.Type = Services.Canvas.ParameterType.Report Then
                         Dim value = CType(p.Value, String)
-                        Dim comp As Integer
-                        If Integer.TryParse(value, comp) Then
-                            Return comp
+                        Dim reportID As Integer
+                        If Integer.TryParse(value, reportID) Then
+                            Return reportID
                         End If
                         ' Only the first Report parameter counts; if its value is not an integer,
                         ' later Report parameters are not tried.
@@ -94,9 +94,9 @@ Namespace Canvas
                 For Each p In Parameters
                     If p.Type = Services.Canvas.ParameterType.RuleScript Then
                         Dim value = CType(p.Value, String)
-                        Dim surrogate As Guid
-                        If Guid.TryParse(value, surrogate) Then
-                            Yield surrogate
+                        Dim scriptID As Guid
+                        If Guid.TryParse(value, scriptID) Then
+                            Yield scriptID
                         End If
                     End If
                 Next
