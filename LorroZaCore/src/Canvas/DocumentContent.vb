@@ -246,16 +246,16 @@ Namespace Canvas
         End Function
 
         Private Sub UpdateTabIndexes(map As Dictionary(Of String, String))
-            Dim i As String = Nothing
-            If Me.Attributes.TryGetValue(TabIndexes, i) Then
-                If Not String.IsNullOrWhiteSpace(i) Then
+            Dim indexes As String = Nothing
+            If Me.Attributes.TryGetValue(TabIndexes, indexes) Then
+                If Not String.IsNullOrWhiteSpace(indexes) Then
                     For Each kv In map
                         ' Each old ID is replaced by its new ID as plain text, in the order of the
                         ' map.
-                        i = i.Replace(kv.Key, kv.Value)
+                        indexes = indexes.Replace(kv.Key, kv.Value)
                     Next
 
-                    Me.Attributes(TabIndexes) = i
+                    Me.Attributes(TabIndexes) = indexes
                 End If
             End If
         End Sub
