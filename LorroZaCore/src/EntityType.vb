@@ -108,8 +108,8 @@ Public Class EntityType
     RaiseEvent PreDelete(Me)
     Me.DestroyDocuments()
 
-    For Each ent In Me.GetParentTypes()
-      ent.Links.Remove(Me)
+    For Each parentType In Me.GetParentTypes()
+      parentType.Links.Remove(Me)
     Next
 
     MyBase.Delete()
