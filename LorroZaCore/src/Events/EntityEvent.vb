@@ -136,30 +136,30 @@ Namespace Events
 
             ' Construction records the creator and time but does not assign EventIndex or the
             ' first/last flags. Update does that inside the lock.
-            Dim ent = New EntityEvent(entityID, category, action, message)
+            Dim ev = New EntityEvent(entityID, category, action, message)
 
             Try
 
                 ' Serializes Update and Persist per EntityID, so two events for one entity cannot
                 ' read the same previous event and take the same EventIndex. The maps are Shared,
                 ' so this only covers callers in this process.
-                SyncLock ent.GetLock()
+                SyncLock ev.GetLock()
 
                     ' Must run before Persist, since it fills EventIndex, InitialDate and the
                     ' flags from the previous event.
-                    ent.Update()
+                    ev.Update()
 
-                    ent.Persist()
+                    ev.Persist()
 
                 End SyncLock
 
             Finally
                 ' Every GetLock needs exactly one ReleaseLock, including when Update or Persist
                 ' throws, or the count never reaches zero.
-                ent.ReleaseLock()
+                ev.ReleaseLock()
             End Try
 
-            Return ent
+            Return ev
 
         End Function
 
