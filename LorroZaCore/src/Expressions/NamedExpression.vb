@@ -142,8 +142,8 @@ Namespace Expressions
       ' Find all occurrences of the tag within the expression...
 
       Dim pattern As String = $"(?:#[^#]*#)|\b({Regex.Escape(oldTag)})\b"
-      Dim match As New Regex(pattern, RegexOptions.IgnoreCase)
-      Dim matches As MatchCollection = match.Matches(Me.Text)
+      Dim rex As New Regex(pattern, RegexOptions.IgnoreCase)
+      Dim matches As MatchCollection = rex.Matches(Me.Text)
       ' With no match, Text is left as it is.
       If matches.Count <= 0 Then Return
 
