@@ -36,22 +36,22 @@ Public NotInheritable Class ObjectSession
     End Function
 
     Public Sub Load(ByVal obj As Object, ByVal entID As Integer, Optional ByVal rowID As Integer = 0)
-        Dim ext = Me.Session.GetDAL(entID, rowID)
+        Dim dal = Me.Session.GetDAL(entID, rowID)
 
         For Each prop In Me.GetProperties(obj)
             Dim col = Me.GetColumn(prop)
-            Dim val = ext.GetObject(col, False)
+            Dim val = dal.GetObject(col, False)
             Me.SetPropertyValue(prop, obj, val)
         Next
     End Sub
 
     Public Sub Save(ByVal obj As Object, ByVal entID As Integer, Optional ByVal rowID As Integer = 0)
-        Dim ext = Me.Session.GetDAL(entID, rowID)
+        Dim dal = Me.Session.GetDAL(entID, rowID)
 
         For Each prop In Me.GetProperties(obj)
             Dim col = Me.GetColumn(prop)
             Dim val = Me.GetPropertyValue(prop, obj)
-            ext.SetObject(col, val)
+            dal.SetObject(col, val)
         Next
     End Sub
 
