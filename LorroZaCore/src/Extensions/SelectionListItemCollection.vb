@@ -51,7 +51,7 @@ Namespace Extensions
         Public Overloads Function Add(ByVal item As SelectionListItem) As Boolean
             ' The size is taken before adding, so a column resize happens only when this item
             ' makes the list grow. The result is True only then.
-            Dim parentEndSize As Integer = Me.Parent.BinarySize
+            Dim sizeBefore As Integer = Me.Parent.BinarySize
             Me.Items.Add(item)
 
             ' Handle parent transference.
@@ -61,7 +61,7 @@ Namespace Extensions
             End If
 
             ' Resize tables if needed.
-            If Me.Parent.BinarySize > parentEndSize Then
+            If Me.Parent.BinarySize > sizeBefore Then
                 MultiSelectListColumn.Resize(Me.Parent)
                 Return True
             End If
