@@ -273,16 +273,16 @@ Namespace Files
                 If fileName.Length <> RECOVERY_FORMAT.Length + 37 Then Continue For
 
                 Dim recDate = fileName.Substring(0, RECOVERY_FORMAT.Length)
-                Dim date1 As DateTime
+                Dim fileDate As DateTime
                 Try
                     ' A Nothing provider means the current culture. Names that fail to parse are
                     ' skipped.
-                    date1 = DateTime.ParseExact(recDate, RECOVERY_FORMAT, Nothing)
+                    fileDate = DateTime.ParseExact(recDate, RECOVERY_FORMAT, Nothing)
                 Catch ex As Exception
                     Continue For
                 End Try
 
-                Dim delta = now.Subtract(date1)
+                Dim delta = now.Subtract(fileDate)
                 ' Fractional days. With RecoveryAge 3, copies older than 72 hours are deleted, and
                 ' with 0 every earlier copy is deleted.
                 If delta.TotalDays > age Then System.IO.File.Delete(filePath)
