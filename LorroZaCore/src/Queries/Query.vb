@@ -176,8 +176,8 @@ Namespace Queries
                 ' one-element array so Rows keeps one array per row.
                 If cols.Count = 1 Then
                     Dim rows As New List(Of Object())
-                    For Each col As Object In q.List(Of Object)()
-                        rows.Add({col})
+                    For Each value As Object In q.List(Of Object)()
+                        rows.Add({value})
                     Next
                     Return New QueryResult(cols, rows)
                 Else
