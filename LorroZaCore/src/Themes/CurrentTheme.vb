@@ -95,11 +95,11 @@ Public NotInheritable Class CurrentTheme
     Public Shared Function GetSettings() As ThemeSettingsDTO
 
         Dim default_theme As Theme = Core.Themes.Theme.LoadDefault
-        Dim user_prefs As Security.User = Security.User.GetCurrentUser()
+        Dim current_user As Security.User = Security.User.GetCurrentUser()
         Dim dto As New ThemeSettingsDTO With {
-            .HubThemeID = user_prefs.Preferences.HubThemeID,
-            .ManageThemeID = user_prefs.Preferences.ManageThemeID,
-            .CanvasThemeID = user_prefs.Preferences.CanvasThemeID,
+            .HubThemeID = current_user.Preferences.HubThemeID,
+            .ManageThemeID = current_user.Preferences.ManageThemeID,
+            .CanvasThemeID = current_user.Preferences.CanvasThemeID,
             .DefaultThemeID = default_theme.Id,
             .DefaultThemeEditor = default_theme.EditorTheme
         }
