@@ -339,10 +339,10 @@ Namespace Charts
                     ' toward min and max.
                     Dim isNumeric As Boolean? = Nothing
                     Dim val As Object = row(field.ResultIndex)
-                    Dim icon As IConvertible = TryCast(val, IConvertible)
-                    If icon IsNot Nothing Then
+                    Dim convertible As IConvertible = TryCast(val, IConvertible)
+                    If convertible IsNot Nothing Then
                         If Not isNumeric.HasValue Then
-                            Select Case icon.GetTypeCode()
+                            Select Case convertible.GetTypeCode()
                                 Case TypeCode.Int32, TypeCode.Int64, TypeCode.Double, TypeCode.Decimal
                                     isNumeric = True
                             End Select
@@ -350,7 +350,7 @@ Namespace Charts
                         If isNumeric Then
                             ' A Double outside the Decimal range makes ToDecimal throw
                             ' OverflowException.
-                            Dim dec As Decimal = icon.ToDecimal(Nothing)
+                            Dim dec As Decimal = convertible.ToDecimal(Nothing)
                             If MinValue.HasValue Then
                                 MinValue = Math.Min(MinValue.Value, dec)
                             Else
