@@ -51,20 +51,20 @@ Namespace Handlers
 			End If
 
 			'load the document type using either the ID or Custom ID
-			Dim assetType As DocumentType = Nothing
+			Dim docType As DocumentType = Nothing
 			Dim typeID As Int32 = 0
 			' A numeric value is read as the ID and anything else as the custom ID, so a custom ID
 			' made only of digits is looked up as an ID.
 			If Int32.TryParse(path.Value, typeID) Then
-				assetType = DocumentType.Load(typeID)
+				docType = DocumentType.Load(typeID)
 			Else
-				assetType = DocumentType.Load(path.Value)
+				docType = DocumentType.Load(path.Value)
 			End If
 
-			If assetType Is Nothing Then
+			If docType Is Nothing Then
 				Throw New DataTagException(DataTagError.ObjectNotFound, path.URL, "Document Type '{0}' not found!", path.Value)
 			End If
-			Return assetType
+			Return docType
 		End Function
 
 #End Region
