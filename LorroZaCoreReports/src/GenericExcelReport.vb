@@ -337,14 +337,14 @@ Public NotInheritable Class GenericExcelReport
 
 			Dim hdr = list.InsertHeader(offset)
 
-			For Each view In rows
+			For Each row In rows
 
 				Dim subctx As ReportContext
 
-				If view.RowID IsNot Nothing Then
-					subctx = New ReportContext(view.EntID, view.RowID.Value)
+				If row.RowID IsNot Nothing Then
+					subctx = New ReportContext(row.EntID, row.RowID.Value)
 				Else
-					subctx = New ReportContext(view.EntID)
+					subctx = New ReportContext(row.EntID)
 				End If
 
 				list.InsertResult(offset)

@@ -133,15 +133,15 @@ Friend Class XmlViewSection
 
 		Dim res As New StringBuilder()
 
-		For Each rez As ReportView.Result In View.Execute(ctx, MaxRows)
+		For Each result As ReportView.Result In View.Execute(ctx, MaxRows)
 			Dim ictx As XmlReportContext
 
 			' Each row renders the child sections in its own context, passing the extension
 			' row id when the view has one.
-			If rez.RowID IsNot Nothing Then
-				ictx = New XmlReportContext(ctx, rez.EntID, rez.RowID.Value)
+			If result.RowID IsNot Nothing Then
+				ictx = New XmlReportContext(ctx, result.EntID, result.RowID.Value)
 			Else
-				ictx = New XmlReportContext(ctx, rez.EntID)
+				ictx = New XmlReportContext(ctx, result.EntID)
 			End If
 
 			For Each sct As XmlReportSection In Sections
