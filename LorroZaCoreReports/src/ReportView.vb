@@ -126,9 +126,9 @@ Friend Class ReportView
 
 			For Each row In output.Rows
 				Dim ent As Integer = row(colId)
-				Dim ext As Integer = row(rowCol)
+				Dim rowID As Integer = row(rowCol)
 
-				res.Add(New Result(ent, ext))
+				res.Add(New Result(ent, rowID))
 			Next row
 
 		Else
