@@ -149,10 +149,10 @@ Public NotInheritable Class XmlReportProcessor
 	Default Friend ReadOnly Property View(id As String) As ReportView
 		Get
 			' Returns Nothing for an id not listed under <views>.
-			Dim viewId As ReportView = Nothing
-			Views.TryGetValue(id, viewId)
+			Dim found As ReportView = Nothing
+			Views.TryGetValue(id, found)
 
-			Return viewId
+			Return found
 		End Get
 	End Property
 
