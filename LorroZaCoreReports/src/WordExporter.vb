@@ -2,7 +2,6 @@ Imports System.Drawing.Imaging
 Imports System.IO
 Imports Aspose.Words
 Imports Aspose.Words.Tables
-Imports PD = LorroZa.Core.Templating
 
 ''' <summary>
 ''' Holds one document at a time. Both Save overloads always write DOCX.

@@ -1,4 +1,3 @@
-Imports jr = Sydatra.Resources
 Imports LorroZa.Core.Files
 
 Namespace Handlers

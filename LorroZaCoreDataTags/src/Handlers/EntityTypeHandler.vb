@@ -1,5 +1,3 @@
-Imports jr = Sydatra.Resources
-
 Namespace Handlers
 	''' <summary>the data tags handler for entity types</summary>
 	Friend NotInheritable Class EntityTypeHandler

@@ -1,4 +1,3 @@
-Imports pu = Sydatra.Resources
 Imports ct = LorroZa.Core.Themes
 Imports st = LorroZa.Services.Themes
 
