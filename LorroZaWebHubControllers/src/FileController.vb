@@ -60,6 +60,11 @@ Public Class FileController
 
     <HttpGet>
     Function DownloadMultipleFilesZip(path As String) As ActionResult
+        ' Only a package in the work directory's shared folder, where the pack task writes it, is sent.
+        Dim sharedFolder = System.IO.Path.GetFullPath(System.IO.Path.Combine(ClientEnvironment.WorkingDirectory, "Shared")) & System.IO.Path.DirectorySeparatorChar
+        If Not System.IO.Path.GetFullPath(path).StartsWith(sharedFolder, StringComparison.OrdinalIgnoreCase) Then
+            RuleViolationManager.Throw("Package file cannot be located.")
+        End If
         Dim zipName = $"{ClientEnvironment.ApplicationName} Files {DateTime.Now.ToString("yyyy-MM-dd-hh-mm")}.zip"
         Return File(path, "application/zip", zipName)
     End Function

@@ -66,6 +66,13 @@ Public Class FileTests
     End Sub
 
     <Fact>
+    Public Sub AFileOutsideTheSharedFolderIsNotSentAsTheZip()
+        Dim outside = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".zip")
+        File.WriteAllText(outside, "not a package")
+        Assert.Throws(Of LorroZa.Web.RuleViolation)(Sub() Host.Invoke(New FileController(), "DownloadMultipleFilesZip", "admin", New With {.path = outside}, invoker:=New Server.BehindLicenceCheck))
+    End Sub
+
+    <Fact>
     Public Sub AReplacedFileIsDownloadedAnewAndMovedFilesStandInTheirNewFolder()
         Dim stored = Store(("Welcome", "Dear Acme"), ("Invoice", "Total: 12"))
         Directory.CreateDirectory(ClientEnvironment.UploadsDirectory)
