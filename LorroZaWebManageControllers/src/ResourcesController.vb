@@ -271,6 +271,11 @@ Public Class ResourcesController
 
     <HttpGet()>
     Function DownloadPackage(ByVal path As String, ByVal name As String) As ActionResult
+        ' Only a package in the work directory's shared folder, where the pack task writes it, is sent.
+        Dim sharedFolder As String = System.IO.Path.GetFullPath(System.IO.Path.Combine(ClientEnvironment.WorkingDirectory, "Shared")) & System.IO.Path.DirectorySeparatorChar
+        If Not System.IO.Path.GetFullPath(path).StartsWith(sharedFolder, StringComparison.OrdinalIgnoreCase) Then
+            Return New HttpStatusCodeResult(HttpStatusCode.BadRequest)
+        End If
         Return File(path, "application/zip", String.Format("{0}", name))
     End Function
 
