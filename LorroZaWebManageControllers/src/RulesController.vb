@@ -125,6 +125,9 @@ Public Class RulesController
 
     <HttpGet()> _
     Function DownloadPackage(path As String, name As String) As ActionResult
+        ' Only a package in the work directory's shared folder, where the pack task writes it, is sent.
+        Dim sharedFolder = System.IO.Path.GetFullPath(System.IO.Path.Combine(ClientEnvironment.WorkingDirectory, "Shared")) & System.IO.Path.DirectorySeparatorChar
+        If Not System.IO.Path.GetFullPath(path).StartsWith(sharedFolder, StringComparison.OrdinalIgnoreCase) Then RuleViolationManager.Throw("Package file cannot be located.")
         Return File(path, "application/zip", $"{name}")
     End Function
 
