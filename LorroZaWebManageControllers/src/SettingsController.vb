@@ -70,6 +70,11 @@ Public Class SettingsController
 
     <HttpGet()> _
     Function DownloadConfigFile(ByVal path As String, ByVal name As String) As ActionResult
+        ' Only a file in the work directory's shared folder, where the export task writes it, is sent.
+        Dim sharedFolder As String = System.IO.Path.GetFullPath(System.IO.Path.Combine(ClientEnvironment.WorkingDirectory, "Shared")) & System.IO.Path.DirectorySeparatorChar
+        If Not System.IO.Path.GetFullPath(path).StartsWith(sharedFolder, StringComparison.OrdinalIgnoreCase) Then
+            RuleViolationManager.Throw("Configuration file cannot be located.")
+        End If
         Return File(path, "application/octet-stream", name)
     End Function
 
