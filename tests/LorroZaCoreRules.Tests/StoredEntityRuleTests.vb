@@ -66,4 +66,15 @@ Public Class StoredEntityRuleTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub IsUserTakesTheUserFromItsIdTerm()
+        Using CurrentUser.AsSystem()
+            Using New DataSession
+                Dim ctx = Run("<if><condition><is-user><id text=""admin""/></is-user></condition><then><alert text=""user""/></then></if>")
+
+                Assert.Equal({"user"}, ctx.Alerts)
+            End Using
+        End Using
+    End Sub
+
 End Class

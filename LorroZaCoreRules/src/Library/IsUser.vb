@@ -39,9 +39,7 @@ Namespace Library
 			Friend Sub New()
 				MyBase.New("is-user", 0, 1)
 
-				' Unlike the other id terms in these files, id is registered here as a local term
-				' rather than a string term.
-				RegisterLocalTerm("id", 0, 0, Nothing)
+				RegisterStringTerm("id")
 			End Sub
 
 			Public Overrides Function Create(node As TreeNode) As Term

@@ -37,7 +37,7 @@ Namespace Terms
 			Friend Sub New()
 				MyBase.New({"is-user"}, 0, 1)
 
-				Me.RegisterLocalTerm("id", 0, 0, Nothing)
+				Me.RegisterStringTerm("id")
 			End Sub
 
 			Public Overrides Function Create(ByVal node As TreeNode) As Term
