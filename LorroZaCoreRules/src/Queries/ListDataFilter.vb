@@ -12,10 +12,10 @@ Namespace Queries
         Private ReadOnly Extension As Extensions.Extension
         Private ReadOnly LexTable As Extensions.Cache.Table
 
-        Friend Sub New(ByVal query As ForEachQuery, ByVal lexTable As Extensions.Cache.Table)
+        Friend Sub New(ByVal query As ForEachQuery, ByVal extension As Extensions.Extension, ByVal lexTable As Extensions.Cache.Table)
             MyBase.New(query)
 
-            Extension = Extension
+            Me.Extension = extension
             Me.LexTable = lexTable
         End Sub
 

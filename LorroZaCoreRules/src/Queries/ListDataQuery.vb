@@ -66,7 +66,7 @@ Namespace Queries
         Friend Sub Where(ByVal root As Term)
             ' Turns the where clause into sql appends via ToSQL
 
-            Me.FilterSQL = New ListDataFilter(Me, Me.LexTable).ToSQL(root)
+            Me.FilterSQL = New ListDataFilter(Me, Me.Extension, Me.LexTable).ToSQL(root)
         End Sub
 
         ''' <summary>
