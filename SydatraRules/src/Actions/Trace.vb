@@ -8,7 +8,7 @@ Namespace Actions
     Friend NotInheritable Class Trace
         Inherits ActionBase
 
-        Private Sub New(node As ActionNode)
+        Private Sub New(node As TreeNode)
             MyBase.New(node)
         End Sub
 
@@ -24,10 +24,10 @@ Namespace Actions
             Inherits ActionFactory
 
             Friend Sub New()
-                MyBase.New({"tron", "troff"}, 0, 0, 0, 0)
+                MyBase.New("tron", {"troff"}, 0, 0, 0, 0)
             End Sub
 
-            Public Overrides Function Create(node As ActionNode) As Internals.Action
+            Public Overrides Function Create(node As TreeNode) As Internals.Action
                 Return New Trace(node)
             End Function
 
