@@ -161,15 +161,15 @@ Namespace Common
 		
 		Public Function GetData() as Object
 			If (Me.DataObject is Nothing) Then
-				' Whichever GetData overload runs first fills DataObject. Later calls to either
-				' overload reuse that object instead of parsing Data again.
+				' Whichever GetData overload runs first fills DataObject. Later untyped calls reuse
+				' that object; a typed call reuses it only when it is of the asked type.
 				Me.DataObject = New JavaScriptSerializer().DeserializeObject(Me.Data)
 			End If 
 			Return Me.DataObject
         End Function
 
 		Public Function GetData(Of T)() As T
-			If (Me.DataObject is Nothing) Then
+			If Not (TypeOf Me.DataObject Is T) Then
 				Me.DataObject = New JavaScriptSerializer().Deserialize(Of T)(Me.Data)
 			End If 
 			Return CType(Me.DataObject, T)
