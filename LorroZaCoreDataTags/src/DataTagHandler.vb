@@ -107,7 +107,7 @@ Public MustInherit Class DataTagHandler
             Case "full.name", "full" : Return user.DisplayName
             Case "first.name", "first" : Return user.FirstName
             Case "last.name", "last" : Return user.LastName
-            Case "title" : Return user.Department
+            Case "title" : Return user.Title
             Case "department", "dept" : Return user.Department
             Case "description", "desc" : Return user.Description
             Case "last.login", "login" : Return FormatDate(path, user.LastLogin)

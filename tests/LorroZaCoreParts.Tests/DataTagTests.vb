@@ -45,4 +45,29 @@ Public Class DataTagTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub AUserTitleTagGivesTheJobTitle()
+        Using New CoreSession()
+            Dim session = NewSession()
+            session.Register(DataTagHandler(Of StaffHandler).Instance)
+
+            Assert.Equal("Engineer, Research", session.ReplaceTags("[[staff/title]], [[staff/dept]]"))
+        End Using
+    End Sub
+
+    ''' <summary>Resolves "staff" to one user that is never stored.</summary>
+    Public NotInheritable Class StaffHandler
+        Inherits DataTagHandler(Of StaffHandler)
+
+        Protected Overrides ReadOnly Property Keys As IEnumerable(Of String)
+            Get
+                Return New String() {"staff"}
+            End Get
+        End Property
+
+        Public Overrides Function GetData(path As DataTagPath) As Object
+            Return GetUserData(path, New LorroZa.Core.Security.User("jdoe") With {.Title = "Engineer", .Department = "Research"})
+        End Function
+    End Class
+
 End Class
