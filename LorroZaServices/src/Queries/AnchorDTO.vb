@@ -89,7 +89,7 @@ Namespace Queries
 
     End Class
 
-    <DataContract([Namespace]:="http://schemas.vendor.example/v5.3.0/services", Name:="Type")>
+    <DataContract([Namespace]:="http://schemas.vendor.example/v5.3.0/services", Name:="DocumentType")>
     Public NotInheritable Class DocumentTypeDTO
 
         <DataMember()>
