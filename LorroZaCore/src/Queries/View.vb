@@ -321,11 +321,11 @@ Public Class View
     ''' </summary>
     Public Overridable Sub UnlinkLinkedViews()
         Dim nhQuery As NHibernate.IQuery = View.GetQuery("View.GetLinkedViewList").SetInt32("id", Me.Id)
-        ' Linked views get their own copy of these bounds before losing their source.
-        ' ViewState.LoadView merges a linked view's bounds onto its source's bounds, so without
-        ' the copy they would lose the bounds they inherited.
+        ' Linked views keep their own bounds merged onto these before losing their source, as
+        ' ViewState.LoadView merges them, so they lose neither the bounds they inherited nor
+        ' their own.
         For Each linked As View In nhQuery.List(Of View)()
-            linked.Bounds = Me.Bounds.Clone()
+            linked.Bounds = Me.Bounds.Clone(linked.Bounds)
             linked.Source = Nothing
         Next
     End Sub
