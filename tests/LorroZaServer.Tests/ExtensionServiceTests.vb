@@ -101,6 +101,16 @@ Public Class ExtensionServiceTests
             Assert.True(lists.LoadList(-1).HasError)
         End Using
     End Sub
+
+    <Fact>
+    Public Sub DeletingAnUnknownSelectionListIsRefusedAsNotFound()
+        Using CurrentUser.AsUser("admin")
+            Dim deleted = New SelectionListServiceClient().DeleteList(-1)
+
+            Assert.True(deleted.HasError)
+            Assert.Equal(CInt(ISelectionListService.Error.ListNotFound), deleted.Error.Code)
+        End Using
+    End Sub
     <Fact>
     Public Sub ASearchGroupsColumnsAreListedForTheColumnUntilTheGroupGoesAndAGroupWithoutTargetIsRefused()
         Using CurrentUser.AsUser("admin")

@@ -74,9 +74,9 @@ Namespace Services.Extensions
 
 				End Using
 			Catch ex As Exception
-				' Every failure inside the session, not only the InUse check, reaches the caller
-				' as the list being in use.
-				Throw New ServiceException(ServiceException.ExceptionReason.AssociationExists, My.Resources.Resources.LIST_IN_USE)
+				' Every failure inside the session reaches the caller as it was thrown: a missing
+				' list as not found, a list in use as in use, and any other as its own error.
+				Throw
 			End Try
 
 			Return ServiceResponse.OK
