@@ -23,7 +23,7 @@ Namespace Personalization
     Function LoadPreferences(userID As Integer) As ServiceResponse(Of PreferencesDTO)
 
     ''' <summary>
-    ''' Saves changes to the preferences for a specific user.
+    ''' Saves changes to the current user's preferences.
     ''' </summary>
     <OperationContract()>
     Function SavePreferences(prefs As PreferencesDTO) As ServiceResponse

@@ -168,8 +168,8 @@ Namespace Personalization
 		End Function
 
 		''' <summary>
-		''' The user being saved is taken from prefs.UserID, because no separate user argument is
-		''' passed.
+		''' The preferences saved are the current user's, whatever prefs.UserID names; no user
+		''' argument is passed.
 		''' </summary>
 		Public Function SavePreferences(prefs As PreferencesDTO) As Sydatra.Services.ServiceResponse _
 		Implements IPersonalizationService.SavePreferences

@@ -42,7 +42,7 @@ Namespace Services.Personalization
         <SessionOperation()>
         Friend Function SavePreferences(src As PreferencesDTO) As ServiceResponse Implements IPersonalizationService.SavePreferences
 
-            Dim prefs = LoadUser(src.UserID).Preferences
+            Dim prefs = User.GetCurrentUser().Preferences
             prefs.ExplorerAncestorDisplayMode = src.ExplorerAncestorDisplayMode
             prefs.OpenLastViewedExplorerFolder = src.OpenLastViewedExplorerFolder
             prefs.OnCreateBehavior = src.OnCreateBehavior
