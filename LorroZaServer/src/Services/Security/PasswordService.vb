@@ -23,9 +23,18 @@ Namespace Services.Security
             ' Load the user.
             Dim account = LoadUserByName(username)
 
-            ' Check that the password is correct.
+            ' Check that the password is correct. A wrong one counts as a failed login, so the
+            ' error is answered, not thrown, and the count is kept.
             If (Not (account.Properties.VerifyPassword(oldPassword))) Then
-                Throw New ServiceException(PasswordError.USER_PASSWORD_INCORRECT, My.Resources.PASSWORD_INCORRECT)
+                account.LoginFailed()
+                Dim rsp As New ServiceResponse()
+                rsp.SetError(PasswordError.USER_PASSWORD_INCORRECT, My.Resources.PASSWORD_INCORRECT)
+                Return rsp
+            End If
+
+            ' Check that the account is not locked, as the login does.
+            If (account.IsLocked) Then
+                Throw New ServiceException(ServiceError.AccessDenied, My.Resources.LOGIN_ACCOUNT_LOCKED)
             End If
 
             ' Check that the password is different.
