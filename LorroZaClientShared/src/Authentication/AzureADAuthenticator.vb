@@ -108,8 +108,13 @@ Namespace Authentication
                                             End Function,
                     .SecurityTokenValidated = Function(context)
                                                   LogClaims(context)
-                                                  Login(New AuthenticatorCredentials() With {
-                                                                                .UserName = context.AuthenticationTicket.Identity.Name})
+                                                  ' A user whom the login service refuses is not signed in: the response ends here, refused.
+                                                  If Not Login(New AuthenticatorCredentials() With {
+                                                                                .UserName = context.AuthenticationTicket.Identity.Name}).Success Then
+                                                      context.HandleResponse()
+                                                      context.Response.StatusCode = 403
+                                                      Return Task.FromResult(0)
+                                                  End If
                                                   If context.ProtocolMessage.Parameters.Keys.Contains("redirectUrl") AndAlso
                                                       IsApplicationUrl(context.ProtocolMessage.Parameters("redirectUrl"), context.Request.Uri) Then
                                                       context.AuthenticationTicket.Properties.RedirectUri = context.ProtocolMessage.Parameters("redirectUrl")
