@@ -143,7 +143,8 @@ Namespace LorroZa
                 If cached Then Exit Sub
 
                 With CType(New SettingServiceClient(), ISettingService)
-                    .SetRequestURL($"{req.Url.Scheme}://{req.Url.Authority}{req.ApplicationPath}")
+                    ' The server's own address and port, not the Host header, which the client chooses.
+                    .SetRequestURL(New UriBuilder(req.Url.Scheme, req.ServerVariables("LOCAL_ADDR"), CInt(req.ServerVariables("SERVER_PORT")), req.ApplicationPath).Uri.ToString())
                 End With
 
                 ' Set only after the call returns. If it throws, cached stays False and the next
