@@ -111,6 +111,7 @@ Public Class ExtensionServiceTests
             Assert.Equal(CInt(ISelectionListService.Error.ListNotFound), deleted.Error.Code)
         End Using
     End Sub
+
     <Fact>
     Public Sub ASearchGroupsColumnsAreListedForTheColumnUntilTheGroupGoesAndAGroupWithoutTargetIsRefused()
         Using CurrentUser.AsUser("admin")
