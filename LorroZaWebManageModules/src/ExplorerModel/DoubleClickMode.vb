@@ -5,7 +5,6 @@ Namespace ExplorerModel
 	Public Enum DoubleClickMode
 		OpenEntity
 		OpenProperties
-		OpenEntityProperties = OpenProperties
 	End Enum
 
 End Namespace

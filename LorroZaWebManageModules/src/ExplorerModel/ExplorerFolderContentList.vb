@@ -92,7 +92,7 @@ Namespace ExplorerModel
 
             Dim lst As New EditorList
             lst.Add(New EditorListItem("Open Entity", DoubleClickMode.OpenEntity))
-            lst.Add(New EditorListItem("Open Entity Properties", DoubleClickMode.OpenEntityProperties))
+            lst.Add(New EditorListItem("Open Entity Properties", DoubleClickMode.OpenProperties))
             ' Dictionary.Add throws if the key is already present, so the base initialization must
             ' not add "doubleClickMode" itself.
             data.Add("doubleClickMode", lst)
