@@ -19,7 +19,7 @@ Namespace Terms
         ''' A sub-term overrides the attribute. Without the sub-term, the id or path attribute is
         ''' required, and a missing one throws RuleCompileException.
         ''' </summary>
-        Private Sub New(node As Internals.TermNode)
+        Private Sub New(node As Internals.TreeNode)
             MyBase.New(node)
             IDTerm = node.GetTerm("id", False)
             If IDTerm Is Nothing Then ID = node.GetID()
@@ -57,7 +57,7 @@ Namespace Terms
                 RegisterLocalTerm("path", 0, 1, Format.Factory.Instance)
             End Sub
 
-            Public Overrides Function Create(node As TermNode) As Internals.Term
+            Public Overrides Function Create(node As TreeNode) As Internals.Term
                 Return New ArrayCount(node)
             End Function
 

@@ -6,7 +6,7 @@ Namespace Terms
 	Friend NotInheritable Class Pow
 		Inherits DecimalTerm
 
-		Private Sub New(ByVal node As TermNode)
+		Private Sub New(ByVal node As TreeNode)
 			MyBase.New(node)
 		End Sub
 
@@ -34,7 +34,7 @@ Namespace Terms
 				MyBase.New(New String() {"pow", "power"}, 1, Integer.MaxValue)
 			End Sub
 
-			Public Overrides Function Create(ByVal node As TermNode) As Term
+			Public Overrides Function Create(ByVal node As TreeNode) As Term
 				Return New Pow(node)
 			End Function
 		End Class

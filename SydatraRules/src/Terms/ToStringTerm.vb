@@ -6,7 +6,7 @@ Namespace Terms
 
 		Private ReadOnly Target As Term
 
-		Private Sub New(node As TermNode)
+		Private Sub New(node As TreeNode)
 			MyBase.New(node)
 			Target = node.SubTerms(0)
 		End Sub
@@ -33,7 +33,7 @@ Namespace Terms
 				MyBase.New({"cstr", "to-string"}, 1, 1)
 			End Sub
 
-			Public Overrides Function Create(node As TermNode) As Term
+			Public Overrides Function Create(node As TreeNode) As Term
 				Return New ToStringTerm(node)
 			End Function
 		End Class
